@@ -1,0 +1,3 @@
+Public Class Tactical_WorkSpace
+
+End Class

@@ -1,0 +1,30 @@
+Imports System.Globalization
+Imports System.Windows.Data
+
+Namespace Util.ValueConverters
+    ''' <summary>
+    ''' Shows a string without leading or trailing whitespace. Only the Convert direction is
+    ''' supported.
+    ''' </summary>
+    <ValueConversion(GetType(String), GetType(String))>
+    Public Class StringToTrimmed
+        Implements IValueConverter
+
+        Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object _
+            Implements IValueConverter.Convert
+            If targetType IsNot GetType(String) Then Throw New InvalidOperationException("The target must be a String")
+
+            ' A Nothing value throws here, because Trim is called on the cast result.
+            Return DirectCast(value, String).Trim
+        End Function
+
+        Public Function ConvertBack(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object _
+            Implements IValueConverter.ConvertBack
+            ' The target is checked first, so a wrong target reports that error instead of the
+            ' not-implemented one.
+            If targetType IsNot GetType(String) Then Throw New InvalidOperationException("The target must be a String")
+
+            Throw New NotImplementedException()
+        End Function
+    End Class
+End Namespace

@@ -1,0 +1,24 @@
+Namespace Views.SubViews
+''' <summary>
+''' Interaction logic for Nis_CharacterDetails.xaml
+''' </summary>
+Public Class Nis_CharacterDetails
+
+#Region "Constructors"
+
+    ''' <summary>
+    ''' Nothing is set up beyond the designer call; the XAML grid is empty.
+    ''' </summary>
+    Public Sub New()
+
+        ' This call is required by the designer.
+        InitializeComponent()
+
+        ' Add any initialization after the InitializeComponent() call.
+
+    End Sub
+
+#End Region
+
+End Class
+End Namespace
