@@ -179,7 +179,7 @@ Namespace EveOnline.EndPoints
 
             If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 8388608) = 0 Then Return Nothing
             Dim parameterString As String = GenerateQueryString(_apiKey, {String.Format("characterID={0}", _characterId),
-                                                                          IIf(contractId = 0, String.Empty, String.Format("contractID={0}", contractId))})
+                                                                          CStr(IIf(contractId = 0, String.Empty, String.Format("contractID={0}", contractId)))})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationContracts, subUrl)
             Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
@@ -200,7 +200,7 @@ Namespace EveOnline.EndPoints
         Public Async Function GetCorpContractsAsync(Optional ByVal contractId As Long = 0, Optional ByVal cacheRoot As String = Nothing) As Task(Of CorporationContracts)
             If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 8388608) = 0 Then Return Nothing
             Dim parameterString As String = GenerateQueryString(_apiKey, {String.Format("characterID={0}", _characterId),
-                                                                          IIf(contractId = 0, String.Empty, String.Format("contractID={0}", contractId))})
+                                                                          CStr(IIf(contractId = 0, String.Empty, String.Format("contractID={0}", contractId)))})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationContracts, subUrl)
             Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)

@@ -80,7 +80,7 @@ Namespace EveOnline.EndPoints
 
 #Region "Methods"
 
-        Protected Function GenerateQueryString(Optional ByRef apiKey As ApiKey = Nothing, Optional args As String() = Nothing) As String
+        Protected Function GenerateQueryString(ByRef apiKey As ApiKey, ParamArray args As String()) As String
             Dim queryString As String = "?"
             If Not apiKey Is Nothing Then
                 ' Example: key 5 with vCode "abc" and args {"a=1"} gives "?keyID=5&vCode=abc&a=1".

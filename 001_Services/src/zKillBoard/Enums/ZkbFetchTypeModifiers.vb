@@ -13,5 +13,9 @@ Namespace zKillBoard.Enums
         Both = 3
         WSpace = 4
         Solo = 8
+        ''' <summary>
+        ''' Kills at the settings' LocationId, with no kills or losses segment.
+        ''' </summary>
+        LocationID = 16
     End Enum
 End Namespace

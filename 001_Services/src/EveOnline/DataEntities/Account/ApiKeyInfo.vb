@@ -78,8 +78,8 @@ Public Class ApiKeyInfo
 
         ' Each character is copied as well, so changing the copy's list or its rows leaves the
         ' source untouched.
-        For Each character In _characters
-            aCopy._characters.Add(character.DeepCopy)
+        For Each keyCharacter In _characters
+            aCopy._characters.Add(keyCharacter.DeepCopy)
         Next
         Return aCopy
     End Function
