@@ -117,7 +117,7 @@ Public Class ThreadSafeObservableCollection(Of T)
 										 _addRangeMode = True
 
 										 Try
-											 For Each item In newItems
+											 For Each item As T In newItems
 												 Me.Add(item)
 											 Next
 										 Finally
@@ -135,7 +135,7 @@ Public Class ThreadSafeObservableCollection(Of T)
 										 _removeRangeMode = True
 
 										 Try
-											 For Each item In itemsToRemove
+											 For Each item As T In itemsToRemove
 												 ' Only the first equal entry is removed and absent
 												 ' items are skipped, so listing a value twice
 												 ' removes two occurrences.

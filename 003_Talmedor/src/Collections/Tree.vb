@@ -786,7 +786,7 @@ Namespace Collections
             ' one grandchild give a height of 2.
             Dim localHeight As Integer = Nothing
             For Each childNode As TreeNode(Of E) In n.Children
-                localHeight = Math.Max(localHeight, 1 + Me.Height(childNode))
+                localHeight = System.Math.Max(localHeight, 1 + Me.Height(childNode))
             Next
 
             Return localHeight

@@ -284,7 +284,7 @@ Public Class GridCanvas
         Children.Clear()
         ' Before the first layout the actual sizes are 0, so nothing is built until a real size
         ' arrives.
-        If Math.Abs(ActualHeight) < 1 OrElse Math.Abs(ActualWidth) < 1 Then Return
+        If System.Math.Abs(ActualHeight) < 1 OrElse System.Math.Abs(ActualWidth) < 1 Then Return
         Dim pointHorizontal As New Point(0, ActualHeight / 2)
         Dim pointVertical As New Point(ActualWidth / 2, 0)
         ' Keyed by position so that coinciding lines collapse into one. Keys match exactly because

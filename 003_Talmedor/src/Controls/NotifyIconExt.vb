@@ -87,13 +87,13 @@ Public Class NotifyIconExt
     End Property
 
 #Region "Events"
-    Public Event TrayIconMouseDown(sender As Object, e As Input.MouseButtonEventArgs)
-    Public Event TrayIconMouseUp(sender As Object, e As Input.MouseButtonEventArgs)
-    Public Event TrayIconMouseMove(sender As Object, e As Input.MouseEventArgs)
-    Public Event TrayIconMouseEnter(sender As Object, e As Input.MouseEventArgs)
-    Public Event TrayIconMouseLeave(sender As Object, e As Input.MouseEventArgs)
-    Public Event TrayIconMouseClick(sender As Object, e As Input.MouseEventArgs)
-    Public Event TrayIconMouseDoubleClick(sender As Object, e As Input.MouseEventArgs)
+    Public Event TrayIconMouseDown(sender As Object, e As Windows.Input.MouseButtonEventArgs)
+    Public Event TrayIconMouseUp(sender As Object, e As Windows.Input.MouseButtonEventArgs)
+    Public Event TrayIconMouseMove(sender As Object, e As Windows.Input.MouseEventArgs)
+    Public Event TrayIconMouseEnter(sender As Object, e As Windows.Input.MouseEventArgs)
+    Public Event TrayIconMouseLeave(sender As Object, e As Windows.Input.MouseEventArgs)
+    Public Event TrayIconMouseClick(sender As Object, e As Windows.Input.MouseEventArgs)
+    Public Event TrayIconMouseDoubleClick(sender As Object, e As Windows.Input.MouseEventArgs)
 
     Public Event TrayIconClick(sender As Object, e As EventArgs)
     Public Event TrayIconDoubleClick(sender As Object, e As EventArgs)
@@ -158,51 +158,51 @@ Public Class NotifyIconExt
     Private Sub _notifyIcon_MouseClick(sender As Object, e As Windows.Forms.MouseEventArgs) Handles _notifyIcon.MouseClick
         ' These args carry only the primary mouse device and a tick-count timestamp in ms, not the
         ' WinForms button or position.
-        RaiseEvent TrayIconMouseClick(sender, New Input.MouseEventArgs(Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount))
+        RaiseEvent TrayIconMouseClick(sender, New Windows.Input.MouseEventArgs(Windows.Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount))
     End Sub
 
     Private Sub _notifyIcon_MouseDoubleClick(sender As Object, e As Windows.Forms.MouseEventArgs) Handles _notifyIcon.MouseDoubleClick
-        RaiseEvent TrayIconMouseDoubleClick(sender, New Input.MouseEventArgs(Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount))
+        RaiseEvent TrayIconMouseDoubleClick(sender, New Windows.Input.MouseEventArgs(Windows.Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount))
     End Sub
 
     Private Sub _notifyIcon_MouseDown(sender As Object, e As Windows.Forms.MouseEventArgs) Handles _notifyIcon.MouseDown
         ' Unmapped buttons, such as None, are reported as Left.
-        Dim btn = Input.MouseButton.Left
+        Dim btn = Windows.Input.MouseButton.Left
 
         Select Case e.Button
             Case Windows.Forms.MouseButtons.Left
-                btn = Input.MouseButton.Left
+                btn = Windows.Input.MouseButton.Left
             Case Windows.Forms.MouseButtons.Middle
-                btn = Input.MouseButton.Middle
+                btn = Windows.Input.MouseButton.Middle
             Case Windows.Forms.MouseButtons.Right
-                btn = Input.MouseButton.Right
+                btn = Windows.Input.MouseButton.Right
             Case Windows.Forms.MouseButtons.XButton1
-                btn = Input.MouseButton.XButton1
+                btn = Windows.Input.MouseButton.XButton1
             Case Windows.Forms.MouseButtons.XButton2
-                btn = Input.MouseButton.XButton2
+                btn = Windows.Input.MouseButton.XButton2
         End Select
         ' MouseDown and MouseUp pass this wrapper as sender. Click, move and enter events pass the
         ' inner NotifyIcon.
-        RaiseEvent TrayIconMouseDown(Me, New Input.MouseButtonEventArgs(Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount, btn))
+        RaiseEvent TrayIconMouseDown(Me, New Windows.Input.MouseButtonEventArgs(Windows.Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount, btn))
 
     End Sub
 
     Private Sub _notifyIcon_MouseUp(sender As Object, e As Windows.Forms.MouseEventArgs) Handles _notifyIcon.MouseUp
-        Dim btn = Input.MouseButton.Left
+        Dim btn = Windows.Input.MouseButton.Left
 
         Select Case e.Button
             Case Windows.Forms.MouseButtons.Left
-                btn = Input.MouseButton.Left
+                btn = Windows.Input.MouseButton.Left
             Case Windows.Forms.MouseButtons.Middle
-                btn = Input.MouseButton.Middle
+                btn = Windows.Input.MouseButton.Middle
             Case Windows.Forms.MouseButtons.Right
-                btn = Input.MouseButton.Right
+                btn = Windows.Input.MouseButton.Right
             Case Windows.Forms.MouseButtons.XButton1
-                btn = Input.MouseButton.XButton1
+                btn = Windows.Input.MouseButton.XButton1
             Case Windows.Forms.MouseButtons.XButton2
-                btn = Input.MouseButton.XButton2
+                btn = Windows.Input.MouseButton.XButton2
         End Select
-        RaiseEvent TrayIconMouseUp(Me, New Input.MouseButtonEventArgs(Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount, btn))
+        RaiseEvent TrayIconMouseUp(Me, New Windows.Input.MouseButtonEventArgs(Windows.Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount, btn))
     End Sub
 
     ''' <summary>
@@ -215,9 +215,9 @@ Public Class NotifyIconExt
         User32.GetCursorPos(_currentMousePosition)
         If _mouseEntered = False Then
             _mouseEntered = True
-            RaiseEvent TrayIconMouseEnter(sender, New Input.MouseEventArgs(Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount))
+            RaiseEvent TrayIconMouseEnter(sender, New Windows.Input.MouseEventArgs(Windows.Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount))
         End If
-        RaiseEvent TrayIconMouseMove(sender, New Input.MouseEventArgs(Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount))
+        RaiseEvent TrayIconMouseMove(sender, New Windows.Input.MouseEventArgs(Windows.Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount))
         _delayTimer.Start()
     End Sub
 
@@ -236,7 +236,7 @@ Public Class NotifyIconExt
         ' No MouseMove came since the last one, yet the cursor moved, so it has left the icon. If
         ' the cursor is unchanged, the timer keeps ticking and no leave is raised.
         If cursorPos <> _currentMousePosition Then
-            RaiseEvent TrayIconMouseLeave(Me, New Input.MouseEventArgs(Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount))
+            RaiseEvent TrayIconMouseLeave(Me, New Windows.Input.MouseEventArgs(Windows.Input.InputManager.Current.PrimaryMouseDevice, Environment.TickCount))
             ' Clearing the flag lets the next MouseMove raise TrayIconMouseEnter again.
             _mouseEntered = False
             _delayTimer.Stop()

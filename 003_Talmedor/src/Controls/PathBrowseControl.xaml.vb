@@ -314,7 +314,7 @@ Partial Public Class PathBrowseControl : Inherits UserControl
         ' Now get the rectangle for that last character
         Dim lastCharRect As Rect = PathTextBox.GetRectFromCharacterIndex(PathTextBox.CaretIndex)
         ' Scroll so that the last character is always visible
-        PathTextBox.ScrollToHorizontalOffset(Math.Max(lastCharRect.Right, PathTextBox.CaretIndex))
+        PathTextBox.ScrollToHorizontalOffset(System.Math.Max(lastCharRect.Right, PathTextBox.CaretIndex))
     End Sub
 
     ''' <summary>
@@ -327,7 +327,7 @@ Partial Public Class PathBrowseControl : Inherits UserControl
             ' Now get the rectangle for that last character
             Dim lastCharRect As Rect = PathTextBox.GetRectFromCharacterIndex(PathTextBox.CaretIndex)
             ' Scroll so that the last character is always visible
-            PathTextBox.ScrollToHorizontalOffset(Math.Max(lastCharRect.Right, PathTextBox.CaretIndex))
+            PathTextBox.ScrollToHorizontalOffset(System.Math.Max(lastCharRect.Right, PathTextBox.CaretIndex))
         End If
     End Sub
 

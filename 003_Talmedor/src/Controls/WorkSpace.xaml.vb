@@ -457,7 +457,7 @@ Namespace Controls
                 ' halves to even, so with a minimum of 1200 a value of 3000 (2.5 blocks) becomes
                 ' 2400, while 3100 (2.58 blocks) becomes 3600. Values below the minimum were
                 ' already raised to it above.
-                Dim modulus = Math.Round(value / wsc.MinimumContentWidth)
+                Dim modulus = System.Math.Round(value / wsc.MinimumContentWidth)
                 Return If(value = modulus * wsc.MinimumContentWidth, value, modulus * wsc.MinimumContentWidth)
             End If
         End Function
@@ -469,7 +469,7 @@ Namespace Controls
             Else
                 ' Same snapping as for the width. With a minimum of 800, a value of 2000 (2.5
                 ' blocks) becomes 1600 and a value of 2100 becomes 2400.
-                Dim modulus = Math.Round(value / wsc.MinimumContentHeight)
+                Dim modulus = System.Math.Round(value / wsc.MinimumContentHeight)
                 Return If(value = modulus * wsc.MinimumContentHeight, value, modulus * wsc.MinimumContentHeight)
             End If
         End Function
@@ -647,8 +647,8 @@ Namespace Controls
             ' Rounds up rather than to the nearest block, so the furthest point always lies
             ' inside. For example, maxX 2500 with a minimum width of 1200 gives 3 blocks, which is
             ' 3600. A zero or negative extent is raised to one block by the coercion.
-            ContentWidth = Math.Ceiling(maxX / MinimumContentWidth) * MinimumContentWidth
-            ContentHeight = Math.Ceiling(maxY / MinimumContentHeight) * MinimumContentHeight
+            ContentWidth = System.Math.Ceiling(maxX / MinimumContentWidth) * MinimumContentWidth
+            ContentHeight = System.Math.Ceiling(maxY / MinimumContentHeight) * MinimumContentHeight
             ' Read back after the setters, so the matrix uses the coerced sizes. With minimums of
             ' 1200 by 800, a size of 3600 by 1600 gives 2 rows and 3 columns.
             Dim vpc As Double = ContentWidth / MinimumContentWidth
@@ -1121,7 +1121,7 @@ Namespace Controls
                         ' recorded as its own single-side operation, because Expand and Shrink act
                         ' only on single sides.
                         For i As Integer = 0 To 31
-                            Dim value As Enums.ExpansionAreas = CType(IIf(i = 31, Integer.MaxValue, Math.Pow(2, i)), Enums.ExpansionAreas)
+                            Dim value As Enums.ExpansionAreas = CType(IIf(i = 31, Integer.MaxValue, System.Math.Pow(2, i)), Enums.ExpansionAreas)
                             If expansionArea.AreaLocation.HasFlag(value) Then
                                 UpdateExpansionOperations(expansionOperations, value, nrOfExpansions)
                             End If

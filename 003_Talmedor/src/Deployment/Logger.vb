@@ -90,7 +90,7 @@ Namespace Deployment
 #Region "Fields"
 
         <NonSerialized()> _
-        Private ReadOnly _groupsDictionary As New Dictionary(Of Integer, Group)
+        Private ReadOnly _groupsDictionary As New Dictionary(Of Integer, Util.Group)
         Private ReadOnly _currentLocation As String = Reflection.Assembly.GetExecutingAssembly().Location.Substring(0, Reflection.Assembly.GetExecutingAssembly().Location.LastIndexOf("\", StringComparison.CurrentCulture))
 
         ''' <summary>
@@ -124,7 +124,7 @@ Namespace Deployment
         ''' <summary>
         ''' The collection of groups. Each group must have a unique ID.
         ''' </summary>
-        Private ReadOnly Property GroupsDictionary As Dictionary(Of Integer, Group) Implements IGroupManager.GroupsDictionary
+        Private ReadOnly Property GroupsDictionary As Dictionary(Of Integer, Util.Group) Implements IGroupManager.GroupsDictionary
             Get
                 Return _groupsDictionary
             End Get
@@ -135,13 +135,13 @@ Namespace Deployment
         ''' </summary>
         ''' <param name="g">The group to be added.</param>
         ''' <returns>Whether the group has been added successfully or not.</returns>
-        Public Function TryAddGroup(ByVal g As Group, Optional link As Boolean = True) As Boolean Implements IGroupManager.TryAddGroup
+        Public Function TryAddGroup(ByVal g As Util.Group, Optional link As Boolean = True) As Boolean Implements IGroupManager.TryAddGroup
             If g Is Nothing Then Return False
             If Not GroupsDictionary.Keys.Contains(g.Id) Then
-                GroupsDictionary.Add(g.Id, CType(g.Clone(), Group))
+                GroupsDictionary.Add(g.Id, CType(g.Clone(), Util.Group))
+                If link Then LinkGroups()
                 Return True
             End If
-            If link Then LinkGroups()
             Return False
         End Function
 
@@ -150,7 +150,7 @@ Namespace Deployment
         ''' </summary>
         ''' <param name="groups">The collection of groups to be added.</param>
         ''' <returns>Whether all the groups have been added successfully.</returns>
-        Public Function TryAddGroup(ByVal groups As IEnumerable(Of Group), Optional link As Boolean = True) As Boolean Implements IGroupManager.TryAddGroup
+        Public Function TryAddGroup(ByVal groups As IEnumerable(Of Util.Group), Optional link As Boolean = True) As Boolean Implements IGroupManager.TryAddGroup
             If groups Is Nothing Then Return False
             Dim allSuccess = True
             For Each g In groups
@@ -173,7 +173,7 @@ Namespace Deployment
         ''' </summary>
         ''' <param name="g">The group to be removed.</param>
         ''' <returns>Whether the group has been removed successfully.</returns>
-        Public Function TryRemovegroup(ByVal g As Group) As Boolean Implements IGroupManager.TryRemoveGroup
+        Public Function TryRemovegroup(ByVal g As Util.Group) As Boolean Implements IGroupManager.TryRemoveGroup
             For Each p In _groupsDictionary
                 If p.Value = g Then
                     _groupsDictionary.Remove(p.Key)
@@ -209,7 +209,7 @@ Namespace Deployment
         ''' <param name="cg">The child group.</param>
         ''' <param name="pg">The parent group.</param>
         ''' <returns>Whether the <paramref name="cg"/> group is the <paramref name="pg"/> group or a child of it</returns>
-        Public Function IsChildOrEqual(ByVal cg As Group, ByVal pg As Group) As Boolean Implements IGroupManager.IsChildOrEqual
+        Public Function IsChildOrEqual(ByVal cg As Util.Group, ByVal pg As Util.Group) As Boolean Implements IGroupManager.IsChildOrEqual
             If cg Is Nothing Then Throw New ArgumentNullException("cg")
             If pg Is Nothing Then Throw New ArgumentNullException("pg")
             Dim ancestor = cg
@@ -268,7 +268,7 @@ Namespace Deployment
         ''' An instance of the <see cref="Logger"></see> class is constructed with the location of its log's root directory. 
         ''' </summary>
         Public Sub New(
-            Optional ByVal groups As IEnumerable(Of Group) = Nothing,
+            Optional ByVal groups As IEnumerable(Of Util.Group) = Nothing,
             Optional appName As String = "",
             Optional ByVal root As String = "\Logs\",
             Optional ByVal loggingState As Boolean = True

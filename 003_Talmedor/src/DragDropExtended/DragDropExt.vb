@@ -1050,8 +1050,8 @@ GetType(DragDropExt), New PropertyMetadata(True))
     Private Shared Function IsMovementBigEnough(initialMousePosition As Point, currentPosition As Point) As Boolean
         ' The comparisons are inclusive, so moving exactly the minimum distance counts as a drag.
         Return _
-         Math.Abs(currentPosition.X - initialMousePosition.X) >= MinimumHorizontalDragDistance OrElse _
-         Math.Abs(currentPosition.Y - initialMousePosition.Y) >= MinimumVerticalDragDistance
+         System.Math.Abs(currentPosition.X - initialMousePosition.X) >= MinimumHorizontalDragDistance OrElse _
+         System.Math.Abs(currentPosition.Y - initialMousePosition.Y) >= MinimumVerticalDragDistance
     End Function
 
 #End Region

@@ -20,7 +20,7 @@ Namespace Util
 
             ' Tolerance is relative to testValue: for 200, v must lie strictly between 198 and
             ' 202. Zero or negative testValue never matches.
-            Return Math.Abs(v - testValue) < 0.01 * testValue
+            Return System.Math.Abs(v - testValue) < 0.01 * testValue
 
         End Function
 

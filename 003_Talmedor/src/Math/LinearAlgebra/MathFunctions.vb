@@ -143,7 +143,7 @@ Namespace Math.LinearAlgebra
     Public MustInherit Class MatrixElement
         Implements ICloneable
         Private ReadOnly _elementType As Enums.MatrixElementTypes
-        Protected ReadOnly _Values As New List(Of LFraction)
+        Protected ReadOnly _Values As New List(Of Fractions.LFraction)
         Protected _FractionFormat As FractionFormats = FractionFormats.SubScriptIntegerFraction
         Protected _MatrixElementFormat As Enums.MatrixFormats = Enums.MatrixFormats.Equation
 
@@ -163,7 +163,7 @@ Namespace Math.LinearAlgebra
         ''' <summary>
         ''' The values of the current (row/column)-vector.
         ''' </summary>
-        Public ReadOnly Property Values() As List(Of LFraction)
+        Public ReadOnly Property Values() As List(Of Fractions.LFraction)
             Get
                 Return Me._Values
             End Get
@@ -343,7 +343,7 @@ Namespace Math.LinearAlgebra
 
         Public Sub SetFractionFormat(format As FractionFormats)
             ' Only values already in the list get the format. Values added later keep their own.
-            For Each l As LFraction In _Values
+            For Each l As Fractions.LFraction In _Values
                 l.Format = format
             Next
         End Sub

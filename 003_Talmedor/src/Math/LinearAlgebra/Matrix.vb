@@ -94,6 +94,18 @@ Namespace Math.LinearAlgebra
       End Get
     End Property
 
+    ''' <summary>
+    ''' The row at the 0-based rowIndex. Setting it replaces that row and rebuilds the columns.
+    ''' </summary>
+    Default Public Property Item(ByVal rowIndex As UInt32) As Row
+      Get
+        Return Rows(rowIndex)
+      End Get
+      Set(value As Row)
+        ReplaceRows(New Dictionary(Of UInt32, Row) From {{rowIndex, value}})
+      End Set
+    End Property
+
     Public ReadOnly Property IsSquare As Boolean
       Get
         Return (M = N)

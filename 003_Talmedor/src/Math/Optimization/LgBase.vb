@@ -69,7 +69,7 @@ Namespace Math.Optimization
         ''' <param name="bVal">The sum of aij*xj = bVal</param>
         ''' <param name="format">Format fractions as...</param>
         Public Sub New(ByVal a As Row, ByVal bVal As LFraction, ByVal constraint As ConstraintTypes, ByVal format As Fractions.Enums.FractionFormats, ByVal mFormat As LinearAlgebra.Enums.MatrixFormats)
-            MyBase.New(a.M, format)
+            MyBase.New(CInt(a.M), format)
 
             Me.ARow = a.Clone
             Me.B = bVal.Clone

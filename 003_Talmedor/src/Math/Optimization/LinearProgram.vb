@@ -132,7 +132,7 @@ Namespace Math.Optimization
         Public ReadOnly Property B As Column
             Get
                 If _constraints Is Nothing Then Return Nothing
-                Dim c As New Column(0)
+                Dim c As New Column(0UI)
                 For Each lp As LpRow In _constraints
                     c.Values.Add(lp.B)
                 Next
@@ -548,6 +548,31 @@ Namespace Math.Optimization
                 _nonNegativityConstraints.RemoveAt(i)
                 Exit For
             Next
+        End Sub
+        ''' <summary>
+        ''' Replaces the free variable of column colIndex (0-based) by the difference x' - x'' of two
+        ''' non-negative ones: the column stays as x' and its negation is inserted right after it as
+        ''' x'', which gets its own non-negativity row. Later columns move right by one.
+        ''' </summary>
+        Public Sub SubstituteFreeVariable(ByVal colIndex As UInt32)
+            If colIndex > _objectiveFunction.ObjectiveFunction.M - 1 Then Throw New ArgumentOutOfRangeException("colIndex")
+            Dim c As Int32 = CInt(colIndex)
+            Dim newIndex As Int32 = c + 1
+            Dim varType As VariableTypes = _objectiveFunction.Variables(c)
+
+            For Each lp In _constraints
+                lp.InsertElement(-lp.ARow.Values(c), newIndex, varType)
+            Next
+
+            _objectiveFunction.InsertElement(-_objectiveFunction.ObjectiveFunction.Values(c), newIndex, varType)
+            _reducedCostCoefficients.InsertElement(-_reducedCostCoefficients.ReducedCostCoefficients.Values(c), newIndex)
+            If _solution IsNot Nothing Then _solution.InsertElement(New LFraction(0, _FractionFormat), newIndex, varType)
+
+            For Each nnlp In _nonNegativityConstraints
+                nnlp.InsertElement(New LFraction(0, _FractionFormat), newIndex, varType)
+            Next
+
+            _nonNegativityConstraints.Insert(System.Math.Min(newIndex, _nonNegativityConstraints.Count), New LpRow(New Row(_objectiveFunction.ObjectiveFunction.M, CUInt(newIndex), _FractionFormat, _MatrixFormat), New LFraction(0, _FractionFormat), ConstraintTypes.GreaterThanOrEqualTo, _objectiveFunction.Variables.ToArray))
         End Sub
 #End Region
 

@@ -32,13 +32,13 @@ Public Class SolutionRow
         _MatrixElementFormat = sol.MatrixElementFormat
     End Sub
     Public Sub New(ByVal sol As Row, ByVal format As FractionFormats)
-        MyBase.New(sol.M, format, MatrixFormats.Solution)
+        MyBase.New(CInt(sol.M), format, MatrixFormats.Solution)
         _solution = sol.Clone
         SetFractionFormat(format)
         SetMatrixToStringFormat(MatrixFormats.Solution)
     End Sub
     Public Sub New(ByVal sol As Row, ByVal format As FractionFormats, ByVal mFormat As MatrixFormats)
-        MyBase.New(sol.M, format, mFormat)
+        MyBase.New(CInt(sol.M), format, mFormat)
         _solution = sol.Clone
         SetFractionFormat(format)
         SetMatrixToStringFormat(mFormat)

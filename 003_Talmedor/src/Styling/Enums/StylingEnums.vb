@@ -9,6 +9,7 @@ Namespace Styling.Enums
     ''' </summary>
     <Flags()>
     Public Enum ResourceFileTypes
+        None = 0
         Page = 1
         File = 2
     End Enum

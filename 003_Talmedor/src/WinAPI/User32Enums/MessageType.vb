@@ -37,6 +37,8 @@ Namespace WinAPI.User32Enums
         WmRButtonDown = &H204      'WM_RBUTTONDOWN
         WmRButtonUp = &H205        'WM_RBUTTONUP
 
+        WM_NCLBUTTONDOWN = &HA1     'WM_NCLBUTTONDOWN
+
         ''' <summary>
         ''' These two are window style bits, not message numbers. Their values sit far above the
         ''' message range.

@@ -554,7 +554,7 @@ Namespace Controls.ControlHelpers.WorkSpaceHelpers
 
         Public Overrides Function ToString() As String
             ' Rounds to two decimals, so Id 5 at (12.3456, 3) gives "5: (12.35, 3)".
-            Return String.Format("{0}: ({1}, {2})", _id, Math.Round(_x, 2), Math.Round(_y, 2))
+            Return String.Format("{0}: ({1}, {2})", _id, System.Math.Round(_x, 2), System.Math.Round(_y, 2))
         End Function
 
         ''' <summary>

@@ -8,6 +8,7 @@ Namespace Math.Optimization.Enums
     ''' Bit values. Equal is bracketed to avoid a clash with the Equals member name.
     ''' </summary>
     Public Enum ConstraintTypes
+        Unset = 0
         [Equal] = 1
         LessThanOrEqualTo = 2
         GreaterThanOrEqualTo = 4

@@ -13,11 +13,11 @@ Public Class ZoomAdjustConverter
     Implements IValueConverter
 
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.Convert
-        Return Math.Log(DirectCast(value, Double))
+        Return System.Math.Log(DirectCast(value, Double))
     End Function
 
     Public Function ConvertBack(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-        Return Math.Exp(DirectCast(value, Double))
+        Return System.Math.Exp(DirectCast(value, Double))
     End Function
 
     ''' <summary>
