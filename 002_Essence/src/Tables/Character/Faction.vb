@@ -71,7 +71,7 @@ Namespace Tables.Character
                 If Not _iconLinked Then
                     ' If the icon is not found, the flag stays false and the next call tries
                     ' again.
-                    If Not dataCore.Browser.TryFind(DataTables.ICONS, _iconId, _Icon) Then Exit Sub
+                    If Not dataCore.Browser.TryFind(DataTables.Icons, _iconId, _Icon) Then Exit Sub
                     _iconLinked = True
                 End If
             Else

@@ -51,7 +51,7 @@ Namespace Tables.Inventory
                 If Not _blueprintProductTypeLinked Then
                     ' If the type is not found, the flag stays false and the next call tries
                     ' again.
-                    If Not dataCore.Browser.TryFind(DataTables.TYPES, _TypeId, _BlueprintProductType) Then Exit Sub
+                    If Not dataCore.Browser.TryFind(DataTables.ProductTypes, _TypeId, _BlueprintProductType) Then Exit Sub
                     _blueprintProductTypeLinked = True
                 End If
             Else

@@ -35,7 +35,7 @@ Namespace Tables.Inventory
         Public Sub Link(ByRef dataCore As DataCore) Implements IDataTableEntry.Link
             If LinkState = Enums.LinkStates.FullyLinked Then Exit Sub
             If _IconId <> -1 AndAlso Not _iconLinked Then
-                If Not dataCore.Browser.TryFind(DataTables.System_Icons, _IconId, _Icon) Then Exit Sub
+                If Not dataCore.Browser.TryFind(DataTables.Icons, _IconId, _Icon) Then Exit Sub
                 _iconLinked = True
             Else
                 _iconLinked = True

@@ -58,7 +58,7 @@ Public Class Group
         If Me.LinkState = LinkStates.FullyLinked Then Return
 
         If Me._CategoryId <> -1 AndAlso Not Me._categoryLinked Then
-            If dataCore.Browser.TryFind(DataTables.CATEGORY, Me._CategoryId, Me._Category) Then
+            If dataCore.Browser.TryFind(DataTables.Categories, Me._CategoryId, Me._Category) Then
                 Me._categoryLinked = True
             End If
         Else
@@ -66,7 +66,7 @@ Public Class Group
         End If
 
         If Me._IconId <> -1 AndAlso Not Me._iconLinked Then
-            If Not dataCore.Browser.TryFind(DataTables.ICON, Me._IconId, Me._Icon) Then Return
+            If Not dataCore.Browser.TryFind(DataTables.Icons, Me._IconId, Me._Icon) Then Return
             Me._iconLinked = True
         Else
             Me._iconLinked = True

@@ -54,7 +54,7 @@ Public Class MarketGroup
         If Me.LinkState = LinkStates.FullyLinked Then Return
 
         If Me._ParentGroupId <> -1 AndAlso Not Me._ParentMarketGroupLinked Then
-            If dataCore.Browser.TryFind(DataTables.MARKETGROUP, Me._ParentGroupId, Me._Parent) Then
+            If dataCore.Browser.TryFind(DataTables.MarketGroups, Me._ParentGroupId, Me._Parent) Then
                 Me._ParentMarketGroupLinked = True
             End If
         Else
@@ -62,7 +62,7 @@ Public Class MarketGroup
         End If
 
         If Me._IconId <> -1 AndAlso Not Me._iconLinked Then
-            If Not dataCore.Browser.TryFind(DataTables.ICON, Me._IconId, Me._Icon) Then Return
+            If Not dataCore.Browser.TryFind(DataTables.Icons, Me._IconId, Me._Icon) Then Return
             Me._iconLinked = True
         Else
             Me._iconLinked = True

@@ -76,7 +76,7 @@ Public Class ProductTypeMaterial
         If Me.LinkState = LinkStates.FullyLinked Then Return
 
         If Me._MaterialTypeId <> -1 AndAlso Not Me._productTypeMaterialLinked Then
-            If dataCore.Browser.TryFind(DataTables.ITEM, Me._MaterialTypeId, Me._Material) Then
+            If dataCore.Browser.TryFind(DataTables.ProductTypes, Me._MaterialTypeId, Me._Material) Then
                 Me._productTypeMaterialLinked = True
             End If
         Else
@@ -85,7 +85,7 @@ Public Class ProductTypeMaterial
 
         Dim t As ProductType = Nothing
         If Me._TypeId <> -1 AndAlso Not Me._productTypeLinked Then
-            If Not dataCore.Browser.TryFind(DataTables.ITEM, Me.TypeId, t) Then Return
+            If Not dataCore.Browser.TryFind(DataTables.ProductTypes, Me.TypeId, t) Then Return
             Call t.AddProductTypeMaterial(Me)
             Me._productTypeLinked = True
         Else

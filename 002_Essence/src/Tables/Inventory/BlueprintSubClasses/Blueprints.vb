@@ -102,7 +102,7 @@ Namespace Tables.Inventory.BlueprintSubClasses
 
             ' An id of -1 means the key was not recognised, so no lookup is tried and ActivityType
             ' stays Nothing.
-            If _ActivityId <> -1 AndAlso Not _activityTypeLinked AndAlso dataCore.Browser.TryFind(DataTables.BlueprintActivities, _ActivityId, _ActivityType) Then _activityTypeLinked = True
+            If _ActivityId <> -1 AndAlso Not _activityTypeLinked AndAlso dataCore.Browser.TryFind(DataTables.Activities, _ActivityId, _ActivityType) Then _activityTypeLinked = True
 
             ' This variable is reused for all three lists, and each TryGetValue replaces it. A
             ' missing key leaves the matching list empty.
@@ -187,7 +187,7 @@ Namespace Tables.Inventory.BlueprintSubClasses
             If child.Children.TryGetValue(New YamlScalarNode("quantity"), nameYaml) Then _Quantity = CInt(nameYaml)
             If child.Children.TryGetValue(New YamlScalarNode("typeID"), nameYaml) Then _TypeId = nameYaml
 
-            If _TypeId <> -1 AndAlso Not _materialProductTypeLinked AndAlso dataCore.Browser.TryFind(DataTables.Inventory_ProductTypes, _TypeId, _MaterialProductType) Then _materialProductTypeLinked = True
+            If _TypeId <> -1 AndAlso Not _materialProductTypeLinked AndAlso dataCore.Browser.TryFind(DataTables.ProductTypes, _TypeId, _MaterialProductType) Then _materialProductTypeLinked = True
         End Sub
 
         ''' <summary>
@@ -254,7 +254,7 @@ Namespace Tables.Inventory.BlueprintSubClasses
             If child.Children.TryGetValue(New YamlScalarNode("typeID"), nameYaml) Then _TypeId = CInt(nameYaml)
 
             ' Linking happens only here, so a type that is not found leaves the product NotLinked.
-            If _TypeId <> -1 AndAlso Not _productProductTypeLinked AndAlso dataCore.Browser.TryFind(DataTables.Inventory_ProductTypes, _TypeId, _ProductProductType) Then _productProductTypeLinked = True
+            If _TypeId <> -1 AndAlso Not _productProductTypeLinked AndAlso dataCore.Browser.TryFind(DataTables.ProductTypes, _TypeId, _ProductProductType) Then _productProductTypeLinked = True
         End Sub
 
         Public Overrides Function ToString() As String
@@ -312,7 +312,7 @@ Namespace Tables.Inventory.BlueprintSubClasses
             If child.Children.TryGetValue(New YamlScalarNode("level"), nameYaml) Then _Level = nameYaml
             If child.Children.TryGetValue(New YamlScalarNode("typeID"), nameYaml) Then _TypeId = nameYaml
 
-            If _TypeId <> -1 AndAlso Not _skillProductTypeLinked AndAlso dataCore.Browser.TryFind(DataTables.Inventory_ProductTypes, _TypeId, _SkillProductType) Then _skillProductTypeLinked = True
+            If _TypeId <> -1 AndAlso Not _skillProductTypeLinked AndAlso dataCore.Browser.TryFind(DataTables.ProductTypes, _TypeId, _SkillProductType) Then _skillProductTypeLinked = True
         End Sub
 
         Public Overrides Function ToString() As String
