@@ -70,6 +70,7 @@ Namespace Collections
         ''' Replace the item at the given index with a new item and reindex if needed.
         ''' </summary>
         Protected Overrides Sub SetItem(index As Integer, newItem As T)
+            RemoveItem(index)
             InsertItem(index, newItem)
         End Sub
 

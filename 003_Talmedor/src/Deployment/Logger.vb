@@ -91,7 +91,7 @@ Namespace Deployment
 
         <NonSerialized()> _
         Private ReadOnly _groupsDictionary As New Dictionary(Of Integer, Util.Group)
-        Private ReadOnly _currentLocation As String = Reflection.Assembly.GetExecutingAssembly().Location.Substring(0, Reflection.Assembly.GetExecutingAssembly().Location.LastIndexOf("\", StringComparison.CurrentCulture))
+        Private ReadOnly _currentLocation As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
 
         ''' <summary>
         ''' The root directory of the logs files.
@@ -327,12 +327,9 @@ Namespace Deployment
 
 
         Public Function Log(ByVal msg As String, ByVal groups As Integer()) As Boolean
-            Dim output As Boolean = False
-            System.Windows.Application.Current?.Dispatcher?.BeginInvoke(Function()
-                                                                            output = Log(New LogMessage(msg, groups))
-                                                                            Return output
-                                                                        End Function)
-            Return output
+            Dim dispatcher = System.Windows.Application.Current?.Dispatcher
+            If dispatcher Is Nothing Then Return Log(New LogMessage(msg, groups))
+            Return CBool(dispatcher.Invoke(Function() Log(New LogMessage(msg, groups))))
         End Function
 
         ''' <summary>

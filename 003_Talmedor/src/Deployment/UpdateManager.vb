@@ -228,7 +228,7 @@ Namespace Deployment
         End Sub
 
         Private Sub DownloadedNrOfBytesTextHandler(ByVal sender As Object, ByVal e As DownloadEventArgs) _
-            Handles _ftpManager.DownloadedNrOfBytesText, _httpUpdateManager.DownloadedNrOfBytes
+            Handles _ftpManager.DownloadedNrOfBytesText, _httpUpdateManager.DownloadedNrOfBytesText
             Dim d As New DownloadedDelegate(AddressOf OnDownloadedNrOfBytesText)
             Windows.Application.Current.Dispatcher.BeginInvoke(d, sender, e)
         End Sub
@@ -238,7 +238,7 @@ Namespace Deployment
         End Sub
 
         Private Sub DownloadedCancelledHandler(ByVal sender As Object, ByVal e As DownloadEventArgs) _
-            Handles _ftpManager.DownloadedNrOfBytesText, _httpUpdateManager.DownloadedNrOfBytes
+            Handles _httpUpdateManager.DownloadCancelled
             Dim d As New DownloadedDelegate(AddressOf OnDownloadedCancelled)
             Windows.Application.Current.Dispatcher.BeginInvoke(d, sender, e)
         End Sub

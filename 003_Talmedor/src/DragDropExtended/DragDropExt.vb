@@ -118,7 +118,7 @@ Public Class DragDropExt
     ''' </summary>
     ''' <param name="element">Target DependencyObject</param>
     ''' <param name="value">Value for the associated display property</param>
-    Public Shared Sub SetMinimumHorizontalDragDistance(element As DependencyObject, value As Boolean)
+    Public Shared Sub SetMinimumHorizontalDragDistance(element As DependencyObject, value As Double)
         element.SetValue(MinimumHorizontalDragDistanceProperty, value)
     End Sub
 
@@ -127,8 +127,8 @@ Public Class DragDropExt
     ''' </summary>
     ''' <param name="element">Target DependencyObject</param>
     ''' <returns>Value of the associated display property for the attached DependencyObject</returns>
-    Public Shared Function GetMinimumHorizontalDragDistance(element As DependencyObject) As Boolean
-        Return CBool(element.GetValue(MinimumHorizontalDragDistanceProperty))
+    Public Shared Function GetMinimumHorizontalDragDistance(element As DependencyObject) As Double
+        Return CDbl(element.GetValue(MinimumHorizontalDragDistanceProperty))
     End Function
 #End Region
 
@@ -152,7 +152,7 @@ Public Class DragDropExt
     ''' </summary>
     ''' <param name="element">Target DependencyObject</param>
     ''' <param name="value">Value for the associated display property</param>
-    Public Shared Sub SetMinimumVerticalDragDistance(element As DependencyObject, value As Boolean)
+    Public Shared Sub SetMinimumVerticalDragDistance(element As DependencyObject, value As Double)
         element.SetValue(MinimumVerticalDragDistanceProperty, value)
     End Sub
 
@@ -161,8 +161,8 @@ Public Class DragDropExt
     ''' </summary>
     ''' <param name="element">Target DependencyObject</param>
     ''' <returns>Value of the associated display property for the attached DependencyObject</returns>
-    Public Shared Function GetMinimumVerticalDragDistance(element As DependencyObject) As Boolean
-        Return CBool(element.GetValue(MinimumVerticalDragDistanceProperty))
+    Public Shared Function GetMinimumVerticalDragDistance(element As DependencyObject) As Double
+        Return CDbl(element.GetValue(MinimumVerticalDragDistanceProperty))
     End Function
 #End Region
 

@@ -38,6 +38,9 @@ Namespace FileSystem
       Get
         If String.IsNullOrWhiteSpace(_FullPath) Then
           Return String.Empty
+        ElseIf _FullPath.LastIndexOf(".", StringComparison.Ordinal) <= System.Math.Max(_FullPath.LastIndexOf("\", StringComparison.Ordinal), _FullPath.LastIndexOf("/", StringComparison.Ordinal)) Then
+          ' No dot in the file name: the whole last segment is the name.
+          Return _FullPath.Substring(System.Math.Max(_FullPath.LastIndexOf("\", StringComparison.Ordinal), _FullPath.LastIndexOf("/", StringComparison.Ordinal)) + 1)
         ElseIf _FullPath.Contains("\") Then
           ' Takes the text between the last separator and the last dot, e.g. "C:\a\file.txt" gives
           ' "file".
@@ -60,6 +63,9 @@ Namespace FileSystem
     Public ReadOnly Property Extension As String
       Get
         If String.IsNullOrWhiteSpace(_FullPath) Then
+          Return String.Empty
+        ElseIf _FullPath.LastIndexOf(".", StringComparison.Ordinal) <= System.Math.Max(_FullPath.LastIndexOf("\", StringComparison.Ordinal), _FullPath.LastIndexOf("/", StringComparison.Ordinal)) Then
+          ' No dot in the file name: no extension.
           Return String.Empty
         Else
           ' Takes the text from the last dot to the end, dot included, e.g. "C:\a\file.txt" gives
