@@ -11,16 +11,21 @@ Namespace Compression
 
             ' filePath and zipFileName are joined as plain strings, so filePath must end with a
             ' directory separator.
-            Dim archive = System.IO.Compression.ZipFile.OpenRead(filePath & zipFileName)
-            For Each e In archive.Entries
-                ' Matches the entry's file name only, not its folder path, and the first match
-                ' wins.
-                If e.Name = entryName Then
-                    ' The archive is left open here because the returned entry stream reads from
-                    ' it.
-                    Return e.Open()
-                End If
-            Next
+            Using archive = System.IO.Compression.ZipFile.OpenRead(filePath & zipFileName)
+                For Each e In archive.Entries
+                    ' Matches the entry's file name only, not its folder path, and the first match
+                    ' wins.
+                    If e.Name = entryName Then
+                        ' The entry is copied to memory so that the archive can be closed here.
+                        Dim ms As New MemoryStream
+                        Using entryStream = e.Open()
+                            entryStream.CopyTo(ms)
+                        End Using
+                        ms.Position = 0
+                        Return ms
+                    End If
+                Next
+            End Using
 
             Throw New ArgumentException($"The zip file doesn't contain an entry named: {entryName}")
 
@@ -34,14 +39,15 @@ Namespace Compression
 
             ' Uses the same name-only match as GetZipEntryStream, so both methods agree on whether
             ' an entry exists.
-            Dim archive = System.IO.Compression.ZipFile.OpenRead(filePath & zipFileName)
-            For Each e In archive.Entries
+            Using archive = System.IO.Compression.ZipFile.OpenRead(filePath & zipFileName)
+                For Each e In archive.Entries
 
-                If e.Name = entryName Then
-                    Return True
-                End If
+                    If e.Name = entryName Then
+                        Return True
+                    End If
 
-            Next
+                Next
+            End Using
 
             Return False
 

@@ -604,12 +604,12 @@ Namespace Core
                             Return True
                         Case MarketGroupItemsFilter.Blueprints
                             ' With the default Blueprints filter a product is accepted only when
-                            ' its name does not contain "Blueprint"; Items accepts only names that
-                            ' do. The test is case-sensitive, so a lower-case "blueprint" is not
+                            ' its name contains "Blueprint"; Items accepts only names that do
+                            ' not. The test is case-sensitive, so a lower-case "blueprint" is not
                             ' detected.
-                            Return Not pType.Name.Contains("Blueprint")
-                        Case MarketGroupItemsFilter.Items
                             Return pType.Name.Contains("Blueprint")
+                        Case MarketGroupItemsFilter.Items
+                            Return Not pType.Name.Contains("Blueprint")
                         Case Else 'Also do nofilter in case user tries to do wrong enum value.
                             Return True
                     End Select

@@ -23,10 +23,10 @@ Namespace Core
     Private Const _deliminator As String = "$"
     Private ReadOnly _trimChars() As Char = {" "c, """"c}
     ''' <summary>
-    ''' This defaults to the folder of this assembly, including the trailing backslash; for example,
+    ''' This defaults to the folder of this assembly, including the trailing separator; for example,
     ''' "C:\app\Essence.dll" gives "C:\app\".
     ''' </summary>
-    Private ReadOnly _dataSrcDir As String = Assembly.GetExecutingAssembly().Location.Substring(0, Assembly.GetExecutingAssembly().Location.LastIndexOf("\", StringComparison.CurrentCulture) + 1)
+    Private ReadOnly _dataSrcDir As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & Path.DirectorySeparatorChar
     Private ReadOnly _zipFileName As String = "eveStaticData.zip"
     Private ReadOnly _loadDescriptions As Boolean
     ''' <summary>
@@ -82,9 +82,9 @@ Namespace Core
       If Not String.IsNullOrWhiteSpace(dataSrcDir) Then
         _dataSrcDir = dataSrcDir
         ' Paths are later built by plain concatenation (directory & file name), so the directory
-        ' must end in a backslash.
-        If Not _dataSrcDir.EndsWith("\") Then
-          _dataSrcDir += "\"
+        ' must end in a directory separator.
+        If Not _dataSrcDir.EndsWith(Path.DirectorySeparatorChar) Then
+          _dataSrcDir += Path.DirectorySeparatorChar
         End If
       End If
 
@@ -98,6 +98,7 @@ Namespace Core
       Dim oldTablesValue As DataTables = _dc._ContainsTables
       ScheduleReadTables(dTables, False)
       If linkTables Then LinkDataTables()
+      _dc._ModificationInProgress = False
 
       RaiseEvent ModifyDataCoreComplete(Me, New ModifyDataCoreCompleteEventArgs(oldTablesValue, _dc._ContainsTables, linkTables))
     End Sub
@@ -108,15 +109,18 @@ Namespace Core
     ''' </summary>
     Public Async Sub ModifyAsync(Optional dTables As DataTables = DataTables.All, Optional linkTables As Boolean = True)
       Dim oldTablesValue As DataTables = _dc._ContainsTables
+      _dc._ModificationInProgress = True
       ' asyncRead is always False here; True throws NotImplementedException.
       Await Task.Run(Sub() ScheduleReadTables(dTables, False))
       If linkTables Then Await Task.Run(AddressOf LinkDataTables)
+      _dc._ModificationInProgress = False
 
       RaiseEvent ModifyDataCoreComplete(Me, New ModifyDataCoreCompleteEventArgs(oldTablesValue, _dc._ContainsTables, linkTables))
     End Sub
 
     Private Sub ScheduleReadTables(dTables As DataTables, asyncRead As Boolean)
-      ' The flag stays True for the whole read, including while worker tasks are running.
+      ' The flag stays True for the whole read and the linking after it; Modify and ModifyAsync
+      ' clear it.
       _dc._ModificationInProgress = True
 
       If Not asyncRead Then
@@ -175,8 +179,6 @@ Namespace Core
       Else '(asyncUpdate = True)
         Throw New NotImplementedException("asyncRead mode of reading in tables is not implemented.")
       End If
-
-      _dc._ModificationInProgress = False
     End Sub
 
     ''' <summary>
@@ -184,10 +186,10 @@ Namespace Core
     ''' does nothing.
     ''' </summary>
     Private Sub LinkDataTables()
+      ' Every flag below is added arithmetically, so the set starts empty on each run.
+      _dc._LinkedTables = 0
       RaiseEvent DataTableLink(Me, New DataTableLinkEventArgs(DataTables.ProductTypes, _dc._LinkedTables, _linkableTables, GetSetBitCount(_linkableTables), GetSetBitCount(_dc._LinkedTables)))
       LinkTable(_dc.ProductTypes)
-      ' Each flag is added arithmetically, not ORed, so _LinkedTables stays correct only if none
-      ' of these tables was already marked as linked.
       _dc._LinkedTables += DataTables.ProductTypes
       RaiseEvent DataTableLink(Me, New DataTableLinkEventArgs(DataTables.AttributeTypes, _dc._LinkedTables, _linkableTables, GetSetBitCount(_linkableTables), GetSetBitCount(_dc._LinkedTables)))
       LinkTable(_dc.AttributeTypes)
@@ -241,8 +243,7 @@ Namespace Core
       Dim dTableInstance As IDataTableEntry
 
       Using sr As New StreamReader(GetStream(dTable))
-        ' A blank or whitespace-only line ends the read just like end of stream, so any rows after
-        ' it are not loaded.
+        ' Blank or whitespace-only lines are skipped.
         While ReadLine(currentLine, sr)
           dTableInstance = CreateTableEntryInstance(dTable, currentLine)
           AddInstanceToTable(dTable, dTableInstance)
@@ -265,8 +266,7 @@ Namespace Core
 
         Dim line As String = String.Empty
 
-        ' The same rule applies here: the first blank line stops batching, and later lines are
-        ' ignored.
+        ' Blank lines are skipped here too.
         While ReadLineWithoutSplit(line, streamr)
           strRepBuffer.Add(line)
 
@@ -315,6 +315,7 @@ Namespace Core
       Using sr As New StreamReader(GetStream(dTable))
         Dim yamlStream As New YamlStream
         yamlStream.Load(sr)
+        RemoveNullValues(yamlStream.Documents(0).RootNode)
 
         If dTable = DataTables.Factions OrElse dTable = DataTables.Races OrElse
          dTable = DataTables.AttributeTypes OrElse dTable = DataTables.ProductTypeAttributes OrElse
@@ -369,12 +370,36 @@ Namespace Core
     End Sub
 
     ''' <summary>
-    ''' Returns Nothing for a missing or empty row and for tables with no case below;
+    ''' Drops every mapping key whose value is a YAML null ("null", "~" or nothing), so the entry
+    ''' constructors treat it as a missing key.
+    ''' </summary>
+    Private Sub RemoveNullValues(node As YamlNode)
+      If TypeOf node Is YamlMappingNode Then
+        Dim mapNode As YamlMappingNode = CType(node, YamlMappingNode)
+        For Each kvp In mapNode.Children.ToList()
+          Dim scalar As YamlScalarNode = TryCast(kvp.Value, YamlScalarNode)
+          If scalar IsNot Nothing AndAlso scalar.Style = YamlDotNet.Core.ScalarStyle.Plain AndAlso
+             (scalar.Value = "" OrElse scalar.Value = "~" OrElse scalar.Value.ToLowerInvariant = "null") Then
+            mapNode.Children.Remove(kvp.Key)
+          Else
+            RemoveNullValues(kvp.Value)
+          End If
+        Next
+      ElseIf TypeOf node Is YamlSequenceNode Then
+        For Each child In CType(node, YamlSequenceNode).Children
+          RemoveNullValues(child)
+        Next
+      End If
+    End Sub
+
+    ''' <summary>
+    ''' Returns Nothing for a missing or empty row, a header row (a first field that is not a
+    ''' number) and for tables with no case below;
     ''' AddInstanceToTable ignores Nothing, so such rows are dropped. Column positions are fixed,
     ''' and a row with too few fields throws IndexOutOfRangeException.
     ''' </summary>
     Private Function CreateTableEntryInstance(dTable As DataTables, ByRef currentLine As String()) As IDataTableEntry
-      If currentLine Is Nothing OrElse currentLine.Count = 0 Then
+      If currentLine Is Nothing OrElse currentLine.Count = 0 OrElse (currentLine(0) <> "" AndAlso Not IsNumeric(currentLine(0))) Then
         Return Nothing
       Else
         Select Case dTable
@@ -688,17 +713,17 @@ Namespace Core
     End Function
 
     ''' <summary>
-    ''' Returns False at end of stream or on a blank line, leaving currentLine unchanged in both
-    ''' cases.
+    ''' Skips blank lines; returns False at end of stream, leaving currentLine unchanged.
     ''' </summary>
     Private Function ReadLine(ByRef currentLine As String(), ByRef dataSrcStreamReader As StreamReader) As Boolean
       If dataSrcStreamReader Is Nothing OrElse dataSrcStreamReader.BaseStream Is Nothing Then
         Throw New ArgumentException("Either the streamreader or it's enclosed stream references nothing: trying to read a closed stream?")
       Else
-        If dataSrcStreamReader.EndOfStream Then Return False
-
-        Dim sLine = dataSrcStreamReader.ReadLine
-        If String.IsNullOrWhiteSpace(sLine) Then Return False
+        Dim sLine As String
+        Do
+          If dataSrcStreamReader.EndOfStream Then Return False
+          sLine = dataSrcStreamReader.ReadLine
+        Loop While String.IsNullOrWhiteSpace(sLine)
 
         currentLine = sLine.Split(CType(_deliminator, Char()))
         For i = 0 To currentLine.Length - 1
@@ -712,14 +737,11 @@ Namespace Core
       If dataSrcStreamReader Is Nothing OrElse dataSrcStreamReader.BaseStream Is Nothing Then
         Throw New ArgumentException("Either the streamreader or it's enclosed stream references nothing: trying to read a closed stream?")
       Else
-        If dataSrcStreamReader.EndOfStream Then Return False
-        currentLine = dataSrcStreamReader.ReadLine
-
-        If String.IsNullOrWhiteSpace(currentLine) Then
-          Return False
-        Else
-          Return True
-        End If
+        Do
+          If dataSrcStreamReader.EndOfStream Then Return False
+          currentLine = dataSrcStreamReader.ReadLine
+        Loop While String.IsNullOrWhiteSpace(currentLine)
+        Return True
       End If
     End Function
 

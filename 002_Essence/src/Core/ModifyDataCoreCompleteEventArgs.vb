@@ -22,7 +22,7 @@ Namespace Core
                 Return _newTables
             End Get
         End Property
-        ReadOnly Property NewTablesLinked As DataTables
+        ReadOnly Property NewTablesLinked As Boolean
             Get
                 Return _newTablesLinked
             End Get

@@ -106,7 +106,7 @@ Namespace Tables.Map
                 ' as wormhole.
                 If Me._Security = -0.99 Then
                     Return SecurityStatuses.Wormhole
-                ElseIf Me._Security = -1.0 OrElse (Me._Security > -0.99 AndAlso Me._Security <= 0) Then
+                ElseIf Me._Security <= 0 Then
                     Return SecurityStatuses.NullSec
                 ElseIf Me._Security > 0.0 AndAlso Me._Security < 0.5 Then
                     Return SecurityStatuses.LowSec
@@ -343,11 +343,11 @@ Namespace Tables.Map
             'to solarsystem
             If _ToSolarSystemId <> -1 AndAlso Not _toSolarSystemLinked Then
                 ' Must stay after the from step: it adds the destination to _FromSolarSystem's
-                ' neighbours, which needs the from system set. The flag is set in the same branch,
+                ' neighbours, when the from system was found. The flag is set in the same branch,
                 ' so repeated calls add the neighbour once. Only the from side gets a neighbour;
                 ' the reverse direction needs its own jump entry.
                 If dataCore.Browser.TryFind(CType(DataTables.SolarSystems, Int32), _ToSolarSystemId, _ToSolarSystem) Then
-                    _FromSolarSystem.AddAdjacentSolarSystem(_ToSolarSystem)
+                    _FromSolarSystem?.AddAdjacentSolarSystem(_ToSolarSystem)
                     _toSolarSystemLinked = True
                 End If
             Else
