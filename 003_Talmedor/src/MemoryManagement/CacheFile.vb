@@ -44,7 +44,7 @@ Namespace MemoryManagement
                 Return _data
             End Get
             Set(ByVal value As Object)
-                If _data <> value Then _data = value
+                If Not Object.Equals(_data, value) Then _data = value
             End Set
         End Property
 

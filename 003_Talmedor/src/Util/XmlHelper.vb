@@ -101,11 +101,11 @@ Namespace Util
         End Function
 
         ''' <summary>
-        ''' Parses every descendant element named <paramref name="elementName"/> into a T.
+        ''' Parses every element named <paramref name="elementName"/>, the current one included, into a T.
         ''' </summary>
         Public Function ParseToListValue(Of T As {IXmlListItem(Of T), New})(elementName As String) As List(Of T)
             Dim result As New List(Of T)
-            For Each el In _xCurrentElement.Descendants().Where(Function(e) e.Name.LocalName = elementName)
+            For Each el In _xCurrentElement.DescendantsAndSelf().Where(Function(e) e.Name.LocalName = elementName)
                 result.Add((New T).Parse(New XmlHelper(el)))
             Next
             Return result

@@ -119,6 +119,11 @@ Public Class LFraction
     ''' compares stored terms, so values must pass through here to compare correctly.
     ''' </summary>
     Public Sub Simplify()
+        ' Zero is stored as 0/0, as the numeric constructors do, so a parsed "0" equals them.
+        If _Numerator = 0 Then
+            _Denominator = 0
+            Return
+        End If
         ' A positive denominator is what the cross-multiplied comparisons and the stored-term
         ' equality rely on. Example: 3/-6 becomes -3/6, then -1/2 after reduction.
         If _Denominator < 0 Then
