@@ -52,6 +52,7 @@ Public Class BrowserTests
         Dim ships As MarketGroup = Nothing
         Assert.True(_browser.TryFindMarketGroupByName("ships", ships))
         Assert.Null(ships.Parent)
+        Assert.False(_browser.TryFindMarketGroupByName("Nowhere", ships, False))
         Assert.True(_browser.IsSameOrSubMarketGroup(5, 4))
         Assert.False(_browser.IsSameOrSubMarketGroup(4, 5))
 

@@ -305,6 +305,7 @@ Namespace Core
             ' dictionary order, that lies inside (True) or outside (False) the tree of market
             ' group 2. Each check needs the market group table linked and group 2 present,
             ' otherwise it throws.
+            marketGroup = Nothing
             For Each kvp In Me._dc._MarketGroupsTable
                 If kvp.Value.Name.ToLowerInvariant = marketGroupName.ToLowerInvariant Then
                     If searchBlueprints AndAlso Me.IsSameOrSubMarketGroup(kvp.Value, 2) Then

@@ -149,7 +149,7 @@ Public Class ProductTypeMaterial
     End Function
 
     Public Function ToStringCsv() As String
-        Return $"{Me._TypeId}${Me._TypeId}${Me._MaterialTypeId}${Me._Quantity}"
+        Return $"{Me._TypeId}${Me._MaterialTypeId}${Me._Quantity}"
     End Function
 End Class
 End Namespace
