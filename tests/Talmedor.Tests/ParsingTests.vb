@@ -113,3 +113,18 @@ Public Class TorrentTests
         Assert.Equal("d3:keyli-4e3:abcee", Assert.Single(decoded).ToBencodedString())
     End Sub
 End Class
+
+Public Class ByteSizeTests
+    <Fact>
+    Public Sub FormatsSizesInBinaryUnits()
+        Dim previous = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+        Try
+            Assert.Equal("1.50 kB / 3.00 MB", Talmedor.Web.WebHelper.ByteValueConverter(1536UL, 3145728UL))
+            Assert.Equal("512.00 Bytes", Talmedor.Web.WebHelper.ByteValueConverter(512UL))
+            Assert.Equal("2.00 GB", Talmedor.Web.WebHelper.ByteValueConverter(2147483648UL, 0UL))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = previous
+        End Try
+    End Sub
+End Class
