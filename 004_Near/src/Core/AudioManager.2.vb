@@ -30,14 +30,6 @@ Namespace Core
 
 #Region "Properties"
 
-        ''' <summary>
-        ''' Get / set the collection of settings variables.
-        ''' </summary>
-        ''' <value>
-        ''' The settings.
-        ''' </value>
-        Private Property _userSettings As UserSettings
-
 #End Region
 
 #Region "Privates"

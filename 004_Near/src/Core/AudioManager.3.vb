@@ -95,7 +95,7 @@ Partial Public Class AudioManager
                     Case 0
                         ' Names of Cluster systems are spelled out character by character rather
                         ' than read as words.
-                        If system.SecurityStatus = SecurityStatuses.Cluster Then
+                        If system.SecurityStatus = SecurityStatuses.NullSec Then
                             Try
                                 If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
                                     builder.AppendTextWithHint(intelligence.SystemName, Synthesis.SayAs.SpellOut)
@@ -146,7 +146,7 @@ Partial Public Class AudioManager
                             End Try
                         End If
                     Case 1
-                        If system.SecurityStatus = SecurityStatuses.Cluster Then
+                        If system.SecurityStatus = SecurityStatuses.NullSec Then
                             Try
                                 If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
                                     builder.AppendTextWithHint(intelligence.SystemName, Synthesis.SayAs.SpellOut)

@@ -225,7 +225,7 @@ Partial Public Class AudioManager
                                 ' The spoken form of the system name depends on the looked-up
                                 ' security status. Hostile systems get the SpellOut hint, and all
                                 ' others are appended as plain text.
-                                If solarSystem.SecurityStatus = Essence.Tables.Enums.SecurityStatuses.Hostile Then
+                                If solarSystem.SecurityStatus = Essence.Tables.Enums.SecurityStatuses.NullSec Then
                                     Try
                                         If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
                                             message.AppendText(CStr(IIf((intelligence.RefCount <= 1),
@@ -308,7 +308,7 @@ Partial Public Class AudioManager
                         End If
 
                         If rand = 0 Then
-                            If solarSystem.SecurityStatus = Essence.Tables.Enums.SecurityStatuses.Hostile Then
+                            If solarSystem.SecurityStatus = Essence.Tables.Enums.SecurityStatuses.NullSec Then
                                 Try
                                     If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
                                         ' This path speaks the name, then the jump count, then the

@@ -331,7 +331,7 @@ Namespace Core
                                         ' Systems whose SecurityStatus is V have their name
                                         ' spelled out character by character instead of being read
                                         ' as a word.
-                                        If ss.SecurityStatus = SecurityStatuses.V Then
+                                        If ss.SecurityStatus = SecurityStatuses.NullSec Then
                                             builder.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
                                         Else
                                             builder.AppendText(intelligence.SystemName)
@@ -361,7 +361,7 @@ Namespace Core
                                         builder.AppendText($"{a.Radius.ToString()}")
                                         builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                         builder.AppendText("out in")
-                                        If ss.SecurityStatus = SecurityStatuses.V Then
+                                        If ss.SecurityStatus = SecurityStatuses.NullSec Then
                                             builder.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
                                         Else
                                             builder.AppendText(intelligence.SystemName)
@@ -394,7 +394,7 @@ Namespace Core
                                     builder.AppendText($"{a.Radius.ToString()}")
                                     builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                     builder.AppendText("out!")
-                                    If ss.SecurityStatus = SecurityStatuses.V Then
+                                    If ss.SecurityStatus = SecurityStatuses.NullSec Then
                                         builder.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
                                     Else
                                         builder.AppendText(intelligence.SystemName)
@@ -432,7 +432,7 @@ Namespace Core
                                     builder.AppendText($"{a.Radius.ToString()}")
                                     builder.AppendText(IIf(a.Radius <= 1, CType(Application.Current.FindResource("A_Jump"), String), CType(Application.Current.FindResource("A_Jumps"), String)))
                                     builder.AppendText(CType(Application.Current.FindResource("A_20"), String))
-                                    If ss.SecurityStatus = SecurityStatuses.V Then
+                                    If ss.SecurityStatus = SecurityStatuses.NullSec Then
                                         builder.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
                                     Else
                                         builder.AppendText(intelligence.SystemName)
@@ -475,7 +475,7 @@ Namespace Core
                                     builder.AppendText($"{a.Radius.ToString()}")
                                     builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                     builder.AppendText("out in")
-                                    If ss.SecurityStatus = SecurityStatuses.V Then
+                                    If ss.SecurityStatus = SecurityStatuses.NullSec Then
                                         builder.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
                                     Else
                                         builder.AppendText(intelligence.SystemName)
@@ -515,7 +515,7 @@ Namespace Core
                                 builder.AppendText($"{a.Radius.ToString()}")
                                 builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                 builder.AppendText("out in")
-                                If ss.SecurityStatus = SecurityStatuses.V Then
+                                If ss.SecurityStatus = SecurityStatuses.NullSec Then
                                     builder.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
                                 Else
                                     builder.AppendText(intelligence.SystemName)

@@ -20,8 +20,6 @@ Namespace Core
 
 #Region "Fields"
 
-        Private Property _logger As Logger
-        Private Property _userSettings As UserSettings
 
 #End Region
 
@@ -88,7 +86,7 @@ Namespace Core
                     Case 1   ' help has been requested in 
                         ' Names of null security systems are spelled out letter by letter. Other
                         ' system names are read as ordinary words.
-                        If sys.SecurityStatus = SecurityStatuses.Null Then
+                        If sys.SecurityStatus = SecurityStatuses.NullSec Then
                             Try
                                 If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_60"), String)) 'help has been requested in
@@ -132,7 +130,7 @@ Namespace Core
                         Exit Select
 
                     Case 2   ' someone has been tackled in
-                        If sys.SecurityStatus = SecurityStatuses.Null Then
+                        If sys.SecurityStatus = SecurityStatuses.NullSec Then
                             Try
                                 If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_61"), String)) 'someone has been tackled in
@@ -176,7 +174,7 @@ Namespace Core
                         Exit Select
 
                     Case 3  ' your awesomeness is needed in x
-                        If sys.SecurityStatus = SecurityStatuses.Null Then
+                        If sys.SecurityStatus = SecurityStatuses.NullSec Then
                             Try
                                 If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_62"), String)) 'Your awesomeness is needed in
@@ -221,7 +219,7 @@ Namespace Core
 
                     ' Outside null security, this case speaks the same text as case 1.
                     Case 4   ' a newbie requires your help in
-                        If sys.SecurityStatus = SecurityStatuses.Null Then
+                        If sys.SecurityStatus = SecurityStatuses.NullSec Then
                             Try
                                 If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_64"), String)) 'A newbie needs your help in

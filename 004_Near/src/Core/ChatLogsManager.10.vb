@@ -134,7 +134,7 @@ Partial Public Class ChatLogsManager
                         system = Nothing
                         ' A system id missing from the local table is skipped and is not counted
                         ' as an error.
-                        If _myCore.Browser.TryFind(DataTables.EveSystem, response.Data.SolarSystemId.Value, system) Then
+                        If _myCore.Browser.TryFind(DataTables.SolarSystems, response.Data.SolarSystemId.Value, system) Then
 
                             ' Only the active character changes the local system. Every found
                             ' character still gets a position update.

@@ -114,6 +114,31 @@ Partial Public Class ChatLogsManager
     End Sub
 
 
+    ''' <summary>
+    ''' Searches the logs of all listeners.
+    ''' </summary>
+    Private Sub XSearchLogs()
+        FindChannelLogs(_listeners.Listeners.ToList())
+    End Sub
+
+    ''' <summary>
+    ''' Blocks until the running log search has stopped.
+    ''' </summary>
+    Private Sub WaitForCancel()
+        While _logSearchInProgress
+            Thread.Sleep(10)
+        End While
+    End Sub
+
+    ''' <summary>
+    ''' Waits for the cancelled log search to stop and clears the cancel request, so the next
+    ''' search runs in full.
+    ''' </summary>
+    Private Sub ResetLogSearchQueued()
+        WaitForCancel()
+        _cancelLogSearch = False
+    End Sub
+
     Private Sub FindChannelLogs(listeners As List(Of Listener))
         For Each channelDataPair In CreateChannelDictionary(listeners)
             GetChannelLogs(channelDataPair.Key, channelDataPair.Value)
@@ -218,10 +243,9 @@ Partial Public Class ChatLogsManager
                             ' on the application dispatcher. They are added later, possibly after
                             ' this search has moved on. The file info is passed as an argument, so
                             ' each queued call gets its own value.
-                            Application.Current.Dispatcher.BeginInvoke(Sub(lfi As LogFileInfo)
-                                Dim item = (From t In oneListener.ValidCharacters Where t.CharacterName.EqualsOic(lfi.ListenerName)).FirstOrDefault
-                                item?.ILogs.Add(lfi)
-                            End Sub, msgFileInfo)
+                            Application.Current.Dispatcher.BeginInvoke(New Action(Of LogFileInfo)(Sub(lfi As LogFileInfo)
+                                oneListener.AddChannelLog(lfi)
+                            End Sub), msgFileInfo)
                         End If
                     End If
                 Else
@@ -385,7 +409,7 @@ Partial Public Class ChatLogsManager
     ''' </summary>
     Private Sub Log(msg As String)
         If _logger IsNot Nothing Then
-            _logger.Log(msg, {LogCategory.Chat, LogCategory.Debug})
+            _logger.Log(msg, {9, 3})
         End If
     End Sub
 End Class

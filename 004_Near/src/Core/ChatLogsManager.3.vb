@@ -16,10 +16,7 @@ Partial Public Class ChatLogsManager
     Private Const _appName As String = "N.E.A.R. 2"
 #End Region
 
-#Region "Properties"
-    Private Property _listeners As ListenerManager
-    Private Property _intelMngr As IntelManager
-#End Region
+
 #End Region
 
 #Region "Methods"

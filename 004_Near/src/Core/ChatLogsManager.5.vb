@@ -190,7 +190,7 @@ Partial Public Class ChatLogsManager
             For Each knownName As KnownName In _nis.GetKnownNamesList()
                 If knownName.Ignore Then
                     ' Name comparison here is exact and case-sensitive.
-                    Dim ignoreEnemy As NigsCharacter = intelInstance.Enemies.FirstOrDefault(Function(e) e.CharacterName = knownName.CharacterName)
+                    Dim ignoreEnemy As NigsCharacter = intelInstance.Enemies.FirstOrDefault(Function(e) e.Name = knownName.CharacterName)
                     If ignoreEnemy IsNot Nothing Then
                         ignoreEnemy.Ignore = True
                     End If

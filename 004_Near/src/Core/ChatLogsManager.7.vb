@@ -18,7 +18,6 @@ Namespace Core
 Partial Public Class ChatLogsManager
     Inherits NotifyPropertyChangedExtObject
 
-    Private Property _listeners As ListenerManager
 
 
     ''' <summary>
@@ -465,7 +464,7 @@ Partial Public Class ChatLogsManager
             ' RemoveEmptyEntries drops the gaps left by longer runs of spaces. Trim then strips
             ' the leading space left on a chunk when a run has an odd length.
             Dim namesString As String() = msg.Split(New String() {"  "}, StringSplitOptions.RemoveEmptyEntries)
-            For Each str In namesString
+            For Each str As String In namesString
                 names.Add(New NigsCharacter(ApplicationConstants.ToProper(str.Trim)))
                 ' Each found name is removed from msg, which is lowercased in the process, so
                 ' later steps do not read it again.

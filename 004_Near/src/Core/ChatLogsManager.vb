@@ -40,6 +40,10 @@ Partial Public Class ChatLogsManager
 
     Private _cancelLogSearch As Boolean
     Private _disableLogSearch As Boolean
+    ''' <summary>
+    ''' Held for writing while the log files are searched.
+    ''' </summary>
+    Private ReadOnly _threadLock As New System.Threading.ReaderWriterLockSlim()
 
     Private _logSearchInProgress As Boolean
     Public Property LogSearchInProgress() As Boolean

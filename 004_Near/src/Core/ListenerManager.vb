@@ -312,8 +312,7 @@ Namespace Core
 
         Private Sub Log(msg As String)
             If Not _logger Is Nothing Then
-                ' Each message is logged at both Info and Debug verbosity.
-                _logger.Log(msg, {LoggerVerbosity.Info, LoggerVerbosity.Debug})
+                _logger.Log(msg, {12, 3})
             End If
         End Sub
 
@@ -337,7 +336,7 @@ Namespace Core
                     Exit Sub
                 End Try
 
-                Dim client As New LocalSsoClient
+                Dim client As New Near.Services.SsoClient
                 ' The one-time auth code is exchanged for an access token. A Nothing result is
                 ' treated as a server-side failure.
                 Dim response As AccessTokenResponse = Await client.CreateAccesTokenFromAuthCodeRequestAsync(authCode)
@@ -618,7 +617,7 @@ Namespace Core
 
             For Each item As Listener In validListeners
                 Log(String.Format("Character image retrieval for '{0}' - '{1}' started.", item.CharacterId, item.CharacterName))
-                Dim character As ImageResponse = Await _images.GetCharacterPortraitResponseAsync(CInt(item.CharacterId), CharacterPortraitSizes.sz1024, False, "/Images")
+                Dim character As ImageResponse = Await _images.GetCharacterPortraitResponseAsync(CInt(item.CharacterId), CharacterPortraitSizes.S1024, False, "/Images")
 
                 ' A non-zero error count converts to True.
                 If character.Errors.Count Then
@@ -637,7 +636,7 @@ Namespace Core
                 ' corporation, and its logo is not requested.
                 If item.CorporationId Then
                     Log(String.Format("Corporation image retrieval for '{0}' - '{1}' started.", item.CorporationId, item.CorporationName))
-                    Dim corporation As ImageResponse = Await _images.GetCorporationLogoResponseAsync(CInt(item.CorporationId), CorporationLogoSizes.sz256, False, "/Images")
+                    Dim corporation As ImageResponse = Await _images.GetCorporationLogoResponseAsync(CInt(item.CorporationId), CorporationLogoSizes.S256, False, "/Images")
 
                     If corporation.Errors.Count Then
                         Log(String.Format("Character image retrieval for '{0}' - '{1}' failed:", item.CorporationId, item.CorporationId))
@@ -652,7 +651,7 @@ Namespace Core
 
                 If item.AllianceId Then
                     Log(String.Format("Alliance image retrieval for '{0}' - '{1}' started", item.AllianceId, item.AllianceName))
-                    Dim alliance As ImageResponse = Await _images.GetAllianceLogoResponseAsync(CInt(item.AllianceId), AllianceLogoSizes.sz128, False, "/Images")
+                    Dim alliance As ImageResponse = Await _images.GetAllianceLogoResponseAsync(CInt(item.AllianceId), AllianceLogoSizes.S128, False, "/Images")
 
                     If alliance.Errors.Count Then
                         Log(String.Format("Alliance image retrieval for '{0}' - '{1}' failed:", item.AllianceId, item.AllianceName))
@@ -732,7 +731,7 @@ Namespace Core
                 _appSettings.ImageBeingAccessed = True
 
                 Log(String.Format("Character image retrieval for '{0}' - '{1}' started.", _activeListener.CharacterId, _activeListener.CharacterName))
-                Dim imgChar As ImageResponse = Await _images.GetCharacterPortraitResponseAsync(CInt(_activeListener.CharacterId), CharacterPortraitSizes.sz1024, False, "/Images")
+                Dim imgChar As ImageResponse = Await _images.GetCharacterPortraitResponseAsync(CInt(_activeListener.CharacterId), CharacterPortraitSizes.S1024, False, "/Images")
 
                 ' If imgChar is Nothing, the condition is Nothing and therefore False, and the
                 ' portrait becomes Nothing.
@@ -749,7 +748,7 @@ Namespace Core
                 ' Unlike the other image loaders, this one requests the corporation logo without
                 ' checking for a non-zero CorporationId.
                 Log(String.Format("Corporation image retrieval for '{0}' - '{1}' started.", _activeListener.CorporationId, _activeListener.CorporationName))
-                Dim imgCorp As ImageResponse = Await _images.GetCorporationLogoResponseAsync(CInt(_activeListener.CorporationId), CorporationLogoSizes.sz256, False, "/Images")
+                Dim imgCorp As ImageResponse = Await _images.GetCorporationLogoResponseAsync(CInt(_activeListener.CorporationId), CorporationLogoSizes.S256, False, "/Images")
 
                 If imgCorp?.Errors.Count Then
                     Log(String.Format("Character image retrieval for '{0}' - '{1}' failed:", _activeListener.CorporationId, _activeListener.CorporationId))
@@ -764,7 +763,7 @@ Namespace Core
                 ' The alliance logo is requested only for a non-zero AllianceId.
                 If _activeListener.AllianceId Then
                     Log(String.Format("Alliance image retrieval for '{0}' - '{1}' started", _activeListener.AllianceId, _activeListener.AllianceName))
-                    Dim imgAll As ImageResponse = Await _images.GetAllianceLogoResponseAsync(CInt(_activeListener.AllianceId), AllianceLogoSizes.sz128, False, "/Images")
+                    Dim imgAll As ImageResponse = Await _images.GetAllianceLogoResponseAsync(CInt(_activeListener.AllianceId), AllianceLogoSizes.S128, False, "/Images")
 
                     If imgAll.Errors.Count Then
                         Log(String.Format("Alliance image retrieval for '{0}' - '{1}' failed:", _activeListener.AllianceId, _activeListener.AllianceName))
@@ -873,7 +872,7 @@ Namespace Core
                     Log(String.Format("Public data retrieved for listener {0} - {1}...", item.CharacterId, item.CharacterName))
 
                     Log(String.Format("Character image retrieval for '{0}' - '{1}' started.", item.CharacterId, item.CharacterName))
-                    Dim imgChar As ImageResponse = Await _images.GetCharacterPortraitResponseAsync(CInt(item.CharacterId), CharacterPortraitSizes.sz1024, False, "/Images")
+                    Dim imgChar As ImageResponse = Await _images.GetCharacterPortraitResponseAsync(CInt(item.CharacterId), CharacterPortraitSizes.S1024, False, "/Images")
 
                     If imgChar.Errors.Count Then
                         Log(String.Format("Character image retrieval for '{0}' - '{1}' failed:", item.CharacterId, item.CharacterName))
@@ -887,7 +886,7 @@ Namespace Core
 
                     If item.CorporationId Then
                         Log(String.Format("Corporation image retrieval for '{0}' - '{1}' started.", item.CorporationId, item.CorporationName))
-                        Dim imgCorp As ImageResponse = Await _images.GetCorporationLogoResponseAsync(CInt(item.CorporationId), CorporationLogoSizes.sz256, False, "/Images")
+                        Dim imgCorp As ImageResponse = Await _images.GetCorporationLogoResponseAsync(CInt(item.CorporationId), CorporationLogoSizes.S256, False, "/Images")
 
                         If imgCorp.Errors.Count Then
                             Log(String.Format("Character image retrieval for '{0}' - '{1}' failed:", item.CorporationId, item.CorporationId))
@@ -902,7 +901,7 @@ Namespace Core
 
                     If item.AllianceId Then
                         Log(String.Format("Alliance image retrieval for '{0}' - '{1}' started", item.AllianceId, item.AllianceName))
-                        Dim imgAll As ImageResponse = Await _images.GetAllianceLogoResponseAsync(CInt(item.AllianceId), AllianceLogoSizes.sz128, False, "/Images")
+                        Dim imgAll As ImageResponse = Await _images.GetAllianceLogoResponseAsync(CInt(item.AllianceId), AllianceLogoSizes.S128, False, "/Images")
 
                         If imgAll.Errors.Count Then
                             Log(String.Format("Alliance image retrieval for '{0}' - '{1}' failed:", item.AllianceId, item.AllianceName))

@@ -69,7 +69,7 @@ Partial Public Class NearManager
     ''' dispatcher loop. Creating the timer does not start it; the interval only takes effect once
     ''' it is started.
     ''' </summary>
-    Private _lohCompactionTimer As New DispatcherTimer With {.Interval = TimeSpan.FromHours(1)}
+    Private WithEvents _lohCompactionTimer As New DispatcherTimer With {.Interval = TimeSpan.FromHours(1)}
 
     ''' <summary>
     ''' Unlike the install paths above, this one is mutable; it starts as the "Updates" folder
@@ -144,7 +144,7 @@ Partial Public Class NearManager
     ''' Application wide cache directories.
     ''' </summary>
     Private ReadOnly _cacheDirectories As New List(Of CacheDirectory) From {
-        New CacheDirectory(_cacheCore, CacheDirectoryTypes.Cfxml)
+        New CacheDirectory(_cacheCore, CacheDirectoryTypes.FullyManaged)
     }
 
 #End Region
@@ -213,165 +213,165 @@ Partial Public Class NearManager
             "UserSettings",
             New CacheFileInformation(_cacheCore + "\UserSettings.cfxml",
                                      New Integer() {3, 5},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfxml, 1)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Xml, 1)
         },
         {
             "KnownNames",
             New CacheFileInformation(_cacheCore + "\KnownNames.cfxml",
                                      New Integer() {3, 5},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfxml, 6)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Xml, 6)
         },
         {
             "PublicStructures",
             New CacheFileInformation(_cacheCore + "\PublicStructures.cfxml",
                                      New Integer() {3, 5},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfxml, 9)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Xml, 9)
         },
         {
             "PrivateStructures",
             New CacheFileInformation(_cacheCore + "\PrivateStructures.cfxml",
                                      New Integer() {3, 5},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfxml, 9)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Xml, 9)
         },
         {
             "StarGateInformations",
             New CacheFileInformation(_cacheCore + "\StarGateInformations.cfxml",
                                      New Integer() {3, 5},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfxml, 12)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Xml, 12)
         },
         {
             "ApplicationSettings",
             New CacheFileInformation(_cacheCore + "\ApplicationSettings.cfdat",
                                      New Integer() {3, 6},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfdat, 0)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Binary, 0)
         },
         {
             "ApiData",
             New CacheFileInformation(_cacheCore + "\ApiData.cfdat",
                                      New Integer() {11, 6},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfdat, 0)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Binary, 0)
         },
         {
             "ListenerData",
             New CacheFileInformation(_cacheCore + "\ListenerData.cfdat",
                                      New Integer() {12, 6},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfdat, 0)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Binary, 0)
         },
         {
             "UpdateInstructions",
             New CacheFileInformation(_cacheCore + "\Updates.cfdat",
                                      New Integer() {13, 6},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfdat, 0)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Binary, 0)
         },
         {
             "UpdateVersion",
             New CacheFileInformation(_cacheCore + "\UpdatesVersion.cfxml",
                                      New Integer() {13, 6},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfxml, 7)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Xml, 7)
         },
         {
             "NearPatcher",
             New CacheFileInformation(_currentLocation + "\NearPatcher.exe",
                                      New Integer() {14},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.NoSerialization, 0)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.External, 0)
         },
         {
             "ApplicationStyleManager",
             New CacheFileInformation(_cacheCore + "\ApplicationStyle.cfdat",
                                      New Integer() {3, 6, 7},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfdat, 0)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Binary, 0)
         },
         {
             "RadarStyleManager",
             New CacheFileInformation(_cacheCore + "\RadarStyle.cfdat",
                                      New Integer() {3, 6, 16},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfdat, 0)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Binary, 0)
         },
         {
             "RadarStateResourceManager",
             New CacheFileInformation(_cacheCore + "\RadarState.cfdat",
                                      New Integer() {3, 6, 17},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfdat, 0)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Binary, 0)
         },
         {
             "LanguageResourceManager",
             New CacheFileInformation(_cacheCore + "\Languages.cfdat",
                                      New Integer() {3, 6, 18},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfdat, 0)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Binary, 0)
         },
         {
             "ShipTypeProfileManager",
             New CacheFileInformation(_cacheCore + "\Stpm.cfdat",
                                      New Integer() {3, 6, 19},
-                                     CacheExpirationTypes.Default,
-                                     CacheTypes.Cfdat, 0)
+                                     CacheExpirationTypes.None,
+                                     CacheTypes.Binary, 0)
         },
         {
             "DefaultStp",
             New CacheFileInformation(_currentLocation + "\Stp\Default.stp",
                                      New Integer() {20},
-                                     CacheExpirationTypes.Default,
-                                     CacheTypes.NoSerialization, 0)
+                                     CacheExpirationTypes.None,
+                                     CacheTypes.External, 0)
         },
         {
             "ExampleLanguage",
             New CacheFileInformation(_currentLocation + "\Languages\en-US example.xaml",
                                      New Integer() {21},
-                                     CacheExpirationTypes.Default,
-                                     CacheTypes.NoSerialization, 0)
+                                     CacheExpirationTypes.None,
+                                     CacheTypes.External, 0)
         },
         {
             "ExampleRadarTheme",
             New CacheFileInformation(_currentLocation + "\Styles\Radar\ColorSchemes\Radar - Example.xaml",
                                      New Integer() {21},
-                                     CacheExpirationTypes.Default,
-                                     CacheTypes.NoSerialization, 0)
+                                     CacheExpirationTypes.None,
+                                     CacheTypes.External, 0)
         },
         {
             "ExampleApplicationTheme",
             New CacheFileInformation(
                 _currentLocation + "\Styles\Default\ColorSchemes\Application - Example.xaml",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Database",
             New CacheFileInformation(
                 _currentLocation + "\Cache\Core\NearRecords.mdf",
                 New Integer() {24},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "DatabaseLog",
             New CacheFileInformation(
                 _currentLocation + "\Cache\Core\NearRecords_log.ldf",
                 New Integer() {24},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "AudioManager",
             New CacheFileInformation(_cacheCore + "\Audio.cfdat",
                                      New Integer() {3, 6, 22},
-                                     CacheExpirationTypes.Default,
-                                     Talmedor.MemoryManagement.Enums.CacheTypes.Cfdat, 0)
+                                     CacheExpirationTypes.None,
+                                     Talmedor.MemoryManagement.Enums.CacheTypes.Binary, 0)
         }
     }
 
@@ -385,328 +385,328 @@ Partial Public Class NearManager
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Branch.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Cache",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Cache.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Catch",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Catch.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Cloud Ring",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Cloud Ring.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Cobalt Edge",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Cobalt Edge.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Curse",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Curse.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Deklein",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Deklein.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Delrious",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Delrious (Delve + Querious).ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Delve",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Delve.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Detorid",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Detorid.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Esoteria",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Esoteria.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Etherium Reach",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Etherium Reach.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Fade",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Fade.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Feythabolis",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Feythabolis.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Fountain",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Fountain.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Geminate",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Geminate.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Immensea",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Immensea.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Impass",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Impass.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Insmother",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Insmother.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Malpais",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Malpais.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "North",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\North (Brach + Deklein + Pure Blind + Tribute + Venal).ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Oasa",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Oasa.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Omist",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Omist.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Outer Passage",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Outer Passage.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Outer Ring",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Outer Ring.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Paragon Soul",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Paragon Soul.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Period Basis",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Period Basis.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Perrigen Falls",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Perrigen Falls.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Providence",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Providence.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Pure Blind",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Pure Blind.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Querious",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Querious.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Scalding Pass",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Scalding Pass.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Stain",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Stain.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Tenal",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Tenal.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Tenerifis",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Tenerifis.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "The Kalevala Expanse",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\The Kalevala Expanse.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "The Spire",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\The Spire.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Tribute",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Tribute.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Vale of the Silent",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Vale of the Silent.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Venal",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Venal.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         },
         {
             "Wicked Creek",
             New CacheFileInformation(
                 _currentLocation + "\TacticalMaps\Wicked Creek.ntm",
                 New Integer() {21},
-                CacheExpirationTypes.Default,
-                CacheTypes.NoSerialization, 0)
+                CacheExpirationTypes.None,
+                CacheTypes.External, 0)
         }
     }
 

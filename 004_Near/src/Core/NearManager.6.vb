@@ -52,9 +52,9 @@ Namespace Core
                     If (Me._patchedFrom < Me._patcher.UpdateInstructions(count).ApplicationVersion) Then
                         For Each _instruction As Talmedor.Deployment.Instruction In _patcher.UpdateInstructions(count).Instructions
                             Select Case _instruction.InstructionType
-                                Case Talmedor.Deployment.Enums.UpdateInstructions.Delete
+                                Case Talmedor.Deployment.Enums.UpdateInstructions.Remove
                                     Me._cacheStore.Delete(Me.KnownCfis(_instruction.Id))
-                                Case Talmedor.Deployment.Enums.UpdateInstructions.RequireNewAuth
+                                Case Talmedor.Deployment.Enums.UpdateInstructions.LogOut
                                     Me._logout = True
                             End Select
                         Next
@@ -210,7 +210,7 @@ Namespace Core
         Private Sub LoadSystems()
 
             If Not Me._cacheStore.TryLoad(KnownCfis("UserSettings").Identifier, Me.Settings) Then
-                Me.Settings = New Entities.UserSettings()
+                Me.Settings = New UserSettings()
             End If
             RaiseEvent UserSettingsLoaded(Me, _userSettings)
 
@@ -218,7 +218,7 @@ Namespace Core
             Me.Settings.CurrentNamesFilterStrCharacterName = String.Empty
             'Load the last save of the application settings
             If Not Me._cacheStore.TryLoad(KnownCfis("ApplicationSettings").Identifier, Me.AppSettings) Then
-                Me.AppSettings = New Entities.ApplicationSettings()
+                Me.AppSettings = New ApplicationSettings()
             End If
 
             ' Reset on every start, so a true value saved while an image was in use does not
@@ -227,12 +227,12 @@ Namespace Core
 
             'Loas the last save of the listeners
             If Not Me._cacheStore.TryLoad(KnownCfis("ListenerData").Identifier, Me.Listeners) Then
-                Me.Listeners = New Models.ListenerManager(_logger)
+                Me.Listeners = New ListenerManager(_logger)
             End If
 
             'Load the last save of the ship type profile manager
             If Not Me._cacheStore.TryLoad(KnownCfis("ShipTypeProfileManager").Identifier, Me.StProfileMngr) Then
-                Me.StProfileMngr = New ShipTypeProfiles.ShipTypeProfileManager(_currentLocation + _stpRoot, _stpExt, _stpType)
+                Me.StProfileMngr = New ShipTypeProfileManager(_currentLocation + _stpRoot, _stpExt, _stpType)
             End If
             ' Called for both a loaded and a new manager. A loaded one only gets core and settings
             ' through this call.
@@ -249,7 +249,7 @@ Namespace Core
                 Dim tmpRadarGuiStyles As New List(Of Talmedor.Styling.GuiStyle)
 
 
-                Dim tmpRadarGuiStyle As New Talmedor.Styling.GuiStyle(New Talmedor.Styling.ResourceFile("/Resources/Themes/ControlSet/Radar.xaml", Talmedor.Styling.Enums.ResourceFileTypes.XamlResourceFile, Talmedor.Styling.Enums.ResourceTypes.ControlSet))
+                Dim tmpRadarGuiStyle As New Talmedor.Styling.GuiStyle(New Talmedor.Styling.ResourceFile("/Resources/Themes/ControlSet/Radar.xaml", Talmedor.Styling.Enums.ResourceFileTypes.Page, Talmedor.Styling.Enums.ResourceTypes.ControlStyleSet))
                 tmpRadarGuiStyles.Add(tmpRadarGuiStyle)
                 Me.RadarStyleManager = New Talmedor.Styling.GuiStyleManager(_defaultRadarGuiStyleName, Me._defaultRadarColorSchemeName, Me._currentLocation & _stylesRoot, tmpRadarGuiStyles)
             Else
@@ -262,11 +262,11 @@ Namespace Core
             If Not Me._cacheStore.TryLoad(KnownCfis("RadarStateResourceManager").Identifier, Me.RadarStateResourceManager) Then
                 Dim tmpRadarStateResources As List(Of Talmedor.Styling.ResourceFile) = New List(Of Talmedor.Styling.ResourceFile)
 
-                tmpRadarStateResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Themes/ColorSchemes/Radar - Gallente.xaml", Talmedor.Styling.Enums.ResourceFileTypes.XamlResourceFile, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
-                tmpRadarStateResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Themes/ColorSchemes/Radar - Green.xaml", Talmedor.Styling.Enums.ResourceFileTypes.XamlResourceFile, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
-                tmpRadarStateResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Themes/ColorSchemes/Radar - DarkSky.xaml", Talmedor.Styling.Enums.ResourceFileTypes.XamlResourceFile, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
-                tmpRadarStateResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Themes/ColorSchemes/Radar - Caldari.xaml", Talmedor.Styling.Enums.ResourceFileTypes.XamlResourceFile, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
-                tmpRadarStateResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Themes/ColorSchemes/Radar - Nyx's Purple.xaml", Talmedor.Styling.Enums.ResourceFileTypes.XamlResourceFile, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
+                tmpRadarStateResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Themes/ColorSchemes/Radar - Gallente.xaml", Talmedor.Styling.Enums.ResourceFileTypes.Page, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
+                tmpRadarStateResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Themes/ColorSchemes/Radar - Green.xaml", Talmedor.Styling.Enums.ResourceFileTypes.Page, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
+                tmpRadarStateResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Themes/ColorSchemes/Radar - DarkSky.xaml", Talmedor.Styling.Enums.ResourceFileTypes.Page, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
+                tmpRadarStateResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Themes/ColorSchemes/Radar - Caldari.xaml", Talmedor.Styling.Enums.ResourceFileTypes.Page, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
+                tmpRadarStateResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Themes/ColorSchemes/Radar - Nyx's Purple.xaml", Talmedor.Styling.Enums.ResourceFileTypes.Page, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
 
                 Me.RadarStateResourceManager = New Talmedor.Styling.DynamicResourceLoader(_defaultRadarColorSchemeName, Me._currentLocation & _intelStatesRoot, tmpRadarStateResources)
             Else
@@ -278,9 +278,9 @@ Namespace Core
             'LanguageResourceManager
             If Not Me._cacheStore.TryLoad(KnownCfis("LanguageResourceManager").Identifier, Me.LanguageResourceManager) Then
                 Dim tmpLanguageResources As List(Of Talmedor.Styling.ResourceFile) = New List(Of Talmedor.Styling.ResourceFile)
-                tmpLanguageResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Languages/en-US.xaml", Talmedor.Styling.Enums.ResourceFileTypes.XamlResourceFile, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
-                tmpLanguageResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Languages/nl-NL.xaml", Talmedor.Styling.Enums.ResourceFileTypes.XamlResourceFile, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
-                tmpLanguageResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Languages/zh-CN.xaml", Talmedor.Styling.Enums.ResourceFileTypes.XamlResourceFile, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
+                tmpLanguageResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Languages/en-US.xaml", Talmedor.Styling.Enums.ResourceFileTypes.Page, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
+                tmpLanguageResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Languages/nl-NL.xaml", Talmedor.Styling.Enums.ResourceFileTypes.Page, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
+                tmpLanguageResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Languages/zh-CN.xaml", Talmedor.Styling.Enums.ResourceFileTypes.Page, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
                 Me.LanguageResourceManager = New Talmedor.Styling.DynamicResourceLoader(_defaultLanguage, Me._currentLocation & _languagesRoot, tmpLanguageResources)
             Else
                 Me._languageResourceManager.InitializeLoader(Me._languageResourceManager.CurrentResource.Name, Me._languageResourceManager.ApplicationResources)
@@ -296,8 +296,8 @@ Namespace Core
             If Me._languageResourceManager Is Nothing Then
                 ' If everything went wrong, set en as default dictionary
                 Dim tmpLanguageResources As List(Of Talmedor.Styling.ResourceFile) = New List(Of Talmedor.Styling.ResourceFile)
-                tmpLanguageResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Languages/en-US.xaml", Talmedor.Styling.Enums.ResourceFileTypes.XamlResourceFile, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
-                tmpLanguageResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Languages/nl-NL.xaml", Talmedor.Styling.Enums.ResourceFileTypes.XamlResourceFile, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
+                tmpLanguageResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Languages/en-US.xaml", Talmedor.Styling.Enums.ResourceFileTypes.Page, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
+                tmpLanguageResources.Add(New Talmedor.Styling.ResourceFile("/Resources/Languages/nl-NL.xaml", Talmedor.Styling.Enums.ResourceFileTypes.Page, Talmedor.Styling.Enums.ResourceTypes.ColorScheme))
                 Me.LanguageResourceManager = New Talmedor.Styling.DynamicResourceLoader(_defaultLanguage, Me._currentLocation & _languagesRoot, tmpLanguageResources)
             End If
         End Sub

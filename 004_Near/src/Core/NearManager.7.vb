@@ -40,10 +40,6 @@ Imports Talmedor.Util.EventArguments
 Namespace Core
     Partial Public Class NearManager : Inherits Talmedor.Util.NotifyPropertyChangedExtObject
 
-        Private Property _applicationSettings As ApplicationSettings
-
-
-        Private Property _intelMngr As IntelManager
 
 
 
@@ -169,9 +165,9 @@ Namespace Core
         Private Sub _languageResourceManager_ResourceChanged(sender As Object, e As ResourceChangeEventArgs) Handles _languageResourceManager.ResourceChanged
             ' Added appends without checking for duplicates. If a name is added twice, one Removed
             ' event deletes only the first entry.
-            If e.Change = ResourceChanges.Added Then
+            If e.Change = ResourceChanges.Add Then
                 _userSettings.Languages.Add(e.ResourceName)
-            ElseIf e.Change = ResourceChanges.Removed Then
+            ElseIf e.Change = ResourceChanges.Remove Then
                 For Each language In _userSettings.Languages
                     If language = e.ResourceName Then
                         _userSettings.Languages.Remove(language)
@@ -306,9 +302,9 @@ Namespace Core
 
             ' Permission is checked first, so a refused write produces the message below instead
             ' of an exception.
-            Dim ret = SecurityHelper.AccessCheck("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", CheckType.Write, True, True, RegistryHive.CurrentUser)
+            Dim ret = SecurityHelper.AccessCheck("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", CheckType.Registry, True, True, RegistryHive.CurrentUser)
 
-            If ret.HasFlag(AccessReturn.Permitted) Then
+            If ret.HasFlag(AccessReturn.WriteAccess) Then
                 Try
                     If e.NewValue Then
                         ' OpenSubKey gives Nothing for a missing key. The resulting exception
@@ -362,9 +358,9 @@ Namespace Core
                 Return
             End If
 
-            Dim ret = SecurityHelper.AccessCheck("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", CheckType.Write, True, True, RegistryHive.LocalMachine)
+            Dim ret = SecurityHelper.AccessCheck("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", CheckType.Registry, True, True, RegistryHive.LocalMachine)
 
-            If ret.HasFlag(AccessReturn.Permitted) Then
+            If ret.HasFlag(AccessReturn.WriteAccess) Then
                 Try
                     If e.NewValue Then
                         Dim rk As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
@@ -420,9 +416,9 @@ Namespace Core
                     ' An entry exists while the setting is off. If it points elsewhere, it is
                     ' rewritten to this executable's path before the setting is turned on.
                     If regVal <> _currentLocation & "\Near.exe" Then
-                        Dim ret = SecurityHelper.AccessCheck("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", CheckType.Write, True, True, RegistryHive.CurrentUser)
+                        Dim ret = SecurityHelper.AccessCheck("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", CheckType.Registry, True, True, RegistryHive.CurrentUser)
 
-                        If ret.HasFlag(AccessReturn.Permitted) Then
+                        If ret.HasFlag(AccessReturn.WriteAccess) Then
                             rk = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
                             rk.SetValue(_appName, _currentLocation & "\Near.exe")
                             rk.Close()
@@ -453,9 +449,9 @@ Namespace Core
                     Log("Fixed setting RunOnStartUpAll.")
                 ElseIf regVal IsNot Nothing AndAlso Not _userSettings.RunOnStartUpAll Then
                     If regVal <> _currentLocation & "\Near.exe" Then
-                        Dim ret = SecurityHelper.AccessCheck("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", CheckType.Write, True, True, RegistryHive.LocalMachine)
+                        Dim ret = SecurityHelper.AccessCheck("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", CheckType.Registry, True, True, RegistryHive.LocalMachine)
 
-                        If ret.HasFlag(AccessReturn.Permitted) Then
+                        If ret.HasFlag(AccessReturn.WriteAccess) Then
                             rk = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
                             rk.SetValue(_appName, _currentLocation & "\Near.exe")
                             rk.Close()
@@ -497,7 +493,6 @@ Namespace Core
             SaveListenerData()
         End Sub
 
-        Public Property ChangeForAllListenersCommand As VoidRelayCommand
 
         Private Sub ChangeForAllListenersCommand_Execute()
             For Each listener In _listeners.Listeners
@@ -537,7 +532,7 @@ Namespace Core
         End Property
 
         Private Sub Log(ByVal msg As String)
-            _logger?.Log(msg, 8, 3)
+            _logger?.Log(msg, {8, 3})
         End Sub
 
         Private Sub _clipBoardMonitor_OnClipboardContentChanged(ByVal sender As Object, ByVal e As EventArgs) Handles _clipBoardMonitor.OnClipboardContentChanged

@@ -93,11 +93,6 @@ Partial Public Class NearManager
 
     Public Property RadarCanvas As Canvas
     Private _patchedFrom As Version
-    ''' <summary>
-    ''' A DispatcherTimer raises Tick on the dispatcher thread that owns it, so work done in its
-    ''' handler blocks that thread.
-    ''' </summary>
-    Private WithEvents _lohCompactionTimer As DispatcherTimer
 
     Private WithEvents _clipBoardMonitor As ClipboardMonitor
 
@@ -124,12 +119,6 @@ Partial Public Class NearManager
     End Property
 
 
-    ''' <summary>
-    ''' ReadOnly only fixes the dictionary reference. Friend code can still add and remove entries,
-    ''' and the string keys must be unique.
-    ''' </summary>
-    Friend ReadOnly KnownCfis As Dictionary(Of String, CacheFileInformation)
-    Friend ReadOnly TacticalMapCfis As Dictionary(Of String, CacheFileInformation)
 
     Public Property UpdateMessage() As String
 

@@ -10,7 +10,7 @@ Partial Public Class Nigs
     Inherits Talmedor.Util.NotifyPropertyChangedExtObject
 
 
-    Public Function GetKnownNames(olderThanDays As TimeSpan) As List(Of NigsCharacter)
+    Public Function GetKnownNamesAsNisCharacters(olderThanDays As TimeSpan) As List(Of NigsCharacter)
 
         Dim wait As Boolean
         Dim knownCharacters As New List(Of NigsCharacter)
@@ -50,7 +50,7 @@ Partial Public Class Nigs
                     query =
                     (From c In db.Characters
                      Where
-                     c.LastKnownLocationDate <> Nothing AndAlso
+                     c.LastKnownLocationDate IsNot Nothing AndAlso
                      SqlFunctions.DateDiff("minute", c.LastKnownLocationDate, Date.Now) < difference).AsNoTracking
 
                 Else

@@ -153,10 +153,10 @@ Namespace Core
                         ctx.SaveChanges()
                     End If
 
-                    For Each System In _systemStatistics
+                    For Each System As TacticalSystemStatisticsFull In _systemStatistics
                         Dim TacticalSystemStatisticsKills As New List(Of TacticalSystemStatisticsKills)
 
-                        For Each Kill In System.Kills
+                        For Each Kill As TacticalSystemStatisticsKills In System.Kills
                             ' The cutoff here is StatisticsRetention hours before now.
                             If Kill.DataTime < (Date.Now - TimeSpan.FromHours(_userSettings.StatisticsRetention)) Then
                                 TacticalSystemStatisticsKills.Add(Kill)
@@ -164,7 +164,7 @@ Namespace Core
                         Next
                         ' Removal happens in a second pass so the collection is not changed while
                         ' it is being enumerated.
-                        For Each Kill In TacticalSystemStatisticsKills
+                        For Each Kill As TacticalSystemStatisticsKills In TacticalSystemStatisticsKills
                             System.Kills.Remove(Kill)
                         Next
 

@@ -26,23 +26,23 @@ Namespace Core
         ''' <summary>
         ''' The queue is polled every 500 ms.
         ''' </summary>
-        Private ReadOnly _queueProcessTimer As DispatcherTimer = New DispatcherTimer() With {.Interval = New TimeSpan(0, 0, 0, 0, 500)}
+        Private WithEvents _queueProcessTimer As DispatcherTimer = New DispatcherTimer() With {.Interval = New TimeSpan(0, 0, 0, 0, 500)}
         ''' <summary>
         ''' Retries loading a character every 2 s.
         ''' </summary>
-        Private ReadOnly _retryCharacterLoadTimer As DispatcherTimer = New DispatcherTimer() With {.Interval = New TimeSpan(0, 0, 2)}
+        Private WithEvents _retryCharacterLoadTimer As DispatcherTimer = New DispatcherTimer() With {.Interval = New TimeSpan(0, 0, 2)}
         ''' <summary>
         ''' TimeSpan(1, 0, 5) is 1 hour 0 minutes 5 seconds between stat clean-ups.
         ''' </summary>
-        Private ReadOnly _statCleanUpTimer As DispatcherTimer = New DispatcherTimer() With {.Interval = New TimeSpan(1, 0, 5)}
+        Private WithEvents _statCleanUpTimer As DispatcherTimer = New DispatcherTimer() With {.Interval = New TimeSpan(1, 0, 5)}
         ''' <summary>
         ''' 1 hour 0 minutes 2 seconds between kill stat retrievals.
         ''' </summary>
-        Private ReadOnly _statRetrieveKillsTimer As DispatcherTimer = New DispatcherTimer() With {.Interval = New TimeSpan(1, 0, 2)}
+        Private WithEvents _statRetrieveKillsTimer As DispatcherTimer = New DispatcherTimer() With {.Interval = New TimeSpan(1, 0, 2)}
         ''' <summary>
         ''' Same 1 h 0 min 2 s interval as the kill retrieval timer.
         ''' </summary>
-        Private ReadOnly _statRetrieveJumpsTimer As DispatcherTimer = New DispatcherTimer() With {.Interval = New TimeSpan(1, 0, 2)}
+        Private WithEvents _statRetrieveJumpsTimer As DispatcherTimer = New DispatcherTimer() With {.Interval = New TimeSpan(1, 0, 2)}
 
         Private ReadOnly _myAssembly As Assembly = Assembly.GetExecutingAssembly
 
@@ -283,7 +283,7 @@ Namespace Core
                     Case ZkbFilterEntityTypes.MarketGroup
                         ' Market group entries match when the victim's ship type is in that market
                         ' group, counting ships only.
-                        If _myCore.Browser.ProductTypeBelongsToMarketGroup(zkb.Victim.ShipTypeId, CInt(entity.MarketGroupId), Essence.Core.Enums.MarketGroupItemsFilter.ShipsOnly) Then
+                        If _myCore.Browser.ProductTypeBelongsToMarketGroup(zkb.Victim.ShipTypeId, CInt(entity.MarketGroupId), Essence.Core.Enums.MarketGroupItemsFilter.Items) Then
                             Return True
                         End If
                     ' An unrecognised entity type ends the scan with False at once, so filter

@@ -211,25 +211,25 @@ Namespace Core
 
         Private Function FindCharacterByNameAsync(name As String) As Task(Of NigsCharacter)
             Return Task.Run(Of NigsCharacter)(Function()
-                                                  Return FindCharacterByName(name)
+                                                  Return FindEveEntityAsync(name).Result
                                               End Function)
         End Function
 
         Private Function StoreCharacterAsync(c As NigsCharacter) As Task(Of Boolean)
             Return Task.Run(Of Boolean)(Function()
-                                            Return StoreCharacter(c)
+                                            Return StoreEveEntityAsync(c).Result
                                         End Function)
         End Function
 
         Private Function UpdateCharacterAsync(c As NigsCharacter) As Task(Of Boolean)
             Return Task.Run(Of Boolean)(Function()
-                                            Return UpdateCharacter(c)
+                                            Return UpdateEveEntityAsync(c).Result
                                         End Function)
         End Function
 
         Private Function GetKnownNamesFromDb(nameExpiration As TimeSpan) As Task(Of List(Of KnownName))
             Return Task.Run(Of List(Of KnownName))(Function()
-                                                       Return GetKnownNames(nameExpiration)
+                                                       Return GetKnownNames(nameExpiration).Result
                                                    End Function)
         End Function
 
@@ -280,19 +280,19 @@ Namespace Core
 
         Private Function StoreStatJumpsAsync(js As List(Of TacticalSystemStatisticsJumps)) As Task(Of Boolean)
             Return Task.Run(Of Boolean)(Function()
-                                            Return StoreJumps(js)
+                                            Return StoreJumpsInDatabase(js)
                                         End Function)
         End Function
 
         Private Function StoreStatKillsAsync(ks As List(Of TacticalSystemStatisticsKills)) As Task(Of Boolean)
             Return Task.Run(Of Boolean)(Function()
-                                            Return StoreKills(ks)
+                                            Return StoreRecords(ks)
                                         End Function)
         End Function
 
         Private Function CleanUpSystemStatisticsInDb(statExpiration As TimeSpan) As Task(Of Boolean)
             Return Task.Run(Of Boolean)(Function()
-                                            Return CleanupSystemStatistics(statExpiration)
+                                            Return CleanupKillStatisticsDb()
                                         End Function)
         End Function
 
@@ -617,13 +617,15 @@ Namespace Core
                     Using ctx As New RecordKeepingContext(DatabaseHelper.CreateConnection())
                         For Each k In ks
                             ' Local holds only entities this new context already tracks, that is,
-                            ' those added earlier in this loop. Entries with the same KillTime and
-                            ' SystemId are merged, and the last Kills value wins.
-                            Dim x = ctx.TempStatsKills.Local.FirstOrDefault(Function(s) s.KillTime = k.KillTime AndAlso s.SystemId = k.SystemId)
+                            ' those added earlier in this loop. Entries with the same DataTime and
+                            ' SystemId are merged, and the last kill counts win.
+                            Dim x = ctx.SystemStatsKills.Local.FirstOrDefault(Function(s) s.DataTime = k.DataTime AndAlso s.SystemId = k.SystemId)
                             If x Is Nothing Then
-                                ctx.TempStatsKills.Add(k)
+                                ctx.SystemStatsKills.Add(k)
                             Else
-                                x.Kills = k.Kills
+                                x.NpcKills = k.NpcKills
+                                x.PodKills = k.PodKills
+                                x.ShipKills = k.ShipKills
                             End If
                         Next
                         Dim count As Integer = ctx.SaveChanges()

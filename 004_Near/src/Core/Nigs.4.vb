@@ -54,7 +54,7 @@ Partial Public Class Nigs
 
     Private Sub Log(msg As String)
         ' Does nothing while no logger is set.
-        _logger?.Log(msg, Enums.Category.Nigs, Enums.Severity.Info)
+        _logger?.Log(msg, {23, 3})
     End Sub
 
     Public Sub OnClipBoardChange()

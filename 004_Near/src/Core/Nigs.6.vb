@@ -119,7 +119,7 @@ Partial Public Class Nigs
         Dim ie = New ImageEndPoint()
         'if we already have a portrait then leave this, otherwise try and get it
         If c.Portrait Is Nothing Then
-            Dim imageResp As ImageResponse = Await ie.GetCharacterPortraitResponseAsync(CInt(c.Id), CharacterPortraitSizes.Size1024, False, "/Images")
+            Dim imageResp As ImageResponse = Await ie.GetCharacterPortraitResponseAsync(CInt(c.Id), CharacterPortraitSizes.S1024, False, "/Images")
             ' Only error id 9 is logged. ResponseData is assigned whatever the errors were.
             If imageResp.Errors.Count <> 0 AndAlso imageResp.Errors(0).ErrorId = 9 Then
                 Log($"Error retrieving image for character '{c.Name}': {imageResp.Errors(0).ErrorMessage}")

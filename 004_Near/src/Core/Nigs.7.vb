@@ -218,5 +218,57 @@ Partial Public Class Nigs
         End If
     End Sub
 
+    ''' <summary>
+    ''' Adds the characters of the database seen within the last <paramref name="activityInterval"/>
+    ''' minutes to the character list, then raises LastActivityDbQueryCompleted.
+    ''' </summary>
+    Private Sub QueryLastActivity(activityInterval As String)
+        Try
+            Dim found = GetKnownNamesAsNisCharacters(New TimeSpan(0, CInt(activityInterval), 0))
+            Application.Current.Dispatcher.Invoke(Sub()
+                                                      For Each c In found
+                                                          If Not _characters.Any(Function(x) x.Name = c.Name) Then _characters.Add(c)
+                                                      Next
+                                                  End Sub)
+            Log($"Last activity query found {found.Count} characters within {activityInterval} minute(s).")
+        Catch ex As Exception
+            Log($"Last activity query failed: {ex.Message}")
+        End Try
+        Application.Current.Dispatcher.BeginInvoke(Sub() RaiseEvent LastActivityDbQueryCompleted(Me, EventArgs.Empty))
+    End Sub
+
+    ''' <summary>
+    ''' Validates the name and adds it to the known names (kept from expiring), then raises
+    ''' AddKnownNameCompleted.
+    ''' </summary>
+    Private Sub AddKnownName(character As String)
+        Try
+            Dim results = Models.EsiHelper.ValidateNames(New List(Of String) From {character}).Result
+            If results Is Nothing OrElse results(0).CharacterId = 0 Then
+                Log($"Cannot add known name '{character}': not validated.")
+            Else
+                Dim result = results(0)
+                Dim kName As New KnownName With {.CharacterName = result.CharacterName, .CharacterId = result.CharacterId, .IsValid = True, .RetrievalTime = Now, .ExcludeFromExpiration = True}
+                Application.Current.Dispatcher.Invoke(Sub() _knownNames.Add(kName))
+                _concurrentKnownNames.AddOrUpdate(kName.CharacterName, kName, Function(k, v)
+                                                                                  v.RetrievalTime = Now
+                                                                                  v.ExcludeFromExpiration = True
+                                                                                  Return v
+                                                                              End Function)
+                Log($"Added known name '{kName.CharacterName}'.")
+            End If
+        Catch ex As Exception
+            Log($"Cannot add known name '{character}': {ex.Message}")
+        End Try
+        Application.Current.Dispatcher.BeginInvoke(Sub() RaiseEvent AddKnownNameCompleted(Me, EventArgs.Empty))
+    End Sub
+
+    ''' <summary>
+    ''' Asks for the N.I.S. window to be shown.
+    ''' </summary>
+    Private Sub MakeNisVisible()
+        RaiseEvent ShowNis(Me, EventArgs.Empty)
+    End Sub
+
 End Class
 End Namespace

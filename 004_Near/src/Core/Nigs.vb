@@ -43,15 +43,6 @@ Namespace Core
 #Region "Member Variables"
 #Region "Timers"
 
-        ''' <summary>
-        ''' DispatcherTimer ticks run on the dispatcher thread, so their handlers can touch bound
-        ''' collections directly.
-        ''' </summary>
-        Private WithEvents _queueProcessTimer As DispatcherTimer
-        Private WithEvents _retryCharacterLoadTimer As DispatcherTimer
-        Private WithEvents _statCleanUpTimer As DispatcherTimer
-        Private WithEvents _statRetrieveKillsTimer As DispatcherTimer
-        Private WithEvents _statRetrieveJumpsTimer As DispatcherTimer
 
 #End Region
 

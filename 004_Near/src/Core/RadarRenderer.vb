@@ -139,7 +139,7 @@ Namespace Core
 
             ' The loop bound is inclusive, giving radius + 1 iso lines, numbered from 0 at the
             ' bottom.
-            For i = 0 To _currentJumpRadius
+            For i As Integer = 0 To _currentJumpRadius
 
                 _components.TryAdd("isoLine_" & i, New RadarLine("isoLine_" & i, "NormalLine", New PointF(14, CSng(radarHeight - ((i + 1) * boxHeight))), New PointF(CSng(radarWidth - 14), CSng(radarHeight - ((i + 1) * boxHeight)))))
 
@@ -211,7 +211,7 @@ Namespace Core
                 If Not systems.ContainsKey(i) Then
                     Exit For
                 End If
-                For Each system In systems.Item(i)
+                For Each system As SolarSystem In systems.Item(i)
                     For Each outgoingConnection In system.AdjacentSolarSystems
                         Dim connectionExists = False
 
@@ -261,7 +261,7 @@ Namespace Core
                 If Not systems.ContainsKey(i) Then
                     Exit For
                 End If
-                For Each system In systems.Item(i)
+                For Each system As SolarSystem In systems.Item(i)
                     For Each potentialConnection In systems(i)
                         If potentialConnection.Name = system.Name Then
                             Continue For
@@ -433,7 +433,7 @@ Namespace Core
 
         Private Sub Log(msg As String)
             If _logger IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(msg) Then
-                _logger.Log(msg, LogOptions.Time, LogOptions.LogMessage)
+                _logger.Log(msg, {26, 3})
             End If
         End Sub
 
@@ -447,7 +447,7 @@ Namespace Core
                 Catch ex As Exception
                     ' Clipboard.SetText fails while another process holds the clipboard open. The
                     ' holder is logged when it can be found.
-                    Dim p = Talmedor.Util.ClipboardHelper.ProcessHoldingClipboard()
+                    Dim p = Util.ClipboardHelper.ProcessHoldingClipboard()
                     If p IsNot Nothing Then
                         Log(String.Format("Couldn't open the clipboard since it's being held open by: {0}", p.ProcessName))
                     Else

@@ -242,7 +242,7 @@ Namespace Core
                     Return index
                 ElseIf sh.ShipId = Nothing AndAlso sh.MarketGroupId <> Nothing AndAlso s.TypeId <> Nothing AndAlso
                     _MyCore.Browser.ProductTypeBelongsToMarketGroup(CInt(s.TypeId), CInt(sh.MarketGroupId),
-                                                                       MarketGroupItemsFilter.AllItems) Then
+                                                                       MarketGroupItemsFilter.None) Then
                     Return index
                 End If
                 index = index + 1

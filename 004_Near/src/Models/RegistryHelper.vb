@@ -30,11 +30,11 @@ Public Class RegistryHelper
     ''' </summary>
     ''' <returns></returns>
     Public Shared Function EveAuthCorrectPath() As Boolean
-        Dim ac = SecurityHelper.AccessCheck("eveauth-near\shell\open\command", CheckType.Subkeys, True, _
+        Dim ac = SecurityHelper.AccessCheck("eveauth-near\shell\open\command", CheckType.Registry, True, _
                                             False, RegistryHive.ClassesRoot)
 
         ' Without read access, the method reports False instead of opening the key.
-        If Not ac.HasFlag(AccessReturn.Read) Then Return False
+        If Not ac.HasFlag(AccessReturn.ReadAccess) Then Return False
 
         Dim commandRootPath As RegistryKey = Registry.ClassesRoot.OpenSubKey("eveauth-near\shell\open\command", RegistryRights.ExecuteKey)
         If commandRootPath Is Nothing Then Return False
@@ -57,7 +57,7 @@ Public Class RegistryHelper
     ''' <returns></returns>
     Public Shared Function HasAccessToRegistry() As Boolean
         ' An empty path checks the root of ClassesRoot, where the protocol key would be created.
-        Return SecurityHelper.AccessCheck("", CheckType.Subkeys, True, True, RegistryHive.ClassesRoot).HasFlag(AccessReturn.Setable)
+        Return SecurityHelper.AccessCheck("", CheckType.Registry, True, True, RegistryHive.ClassesRoot).HasFlag(AccessReturn.WriteAccess)
     End Function
 
     ''' <summary>
@@ -65,8 +65,8 @@ Public Class RegistryHelper
     ''' </summary>
     ''' <returns></returns>
     Public Shared Function CreateEveAuth() As Boolean
-        Dim ac = SecurityHelper.AccessCheck("", CheckType.Subkeys, True, True, RegistryHive.ClassesRoot)
-        If Not ac.HasFlag(AccessReturn.Setable) Then Return False
+        Dim ac = SecurityHelper.AccessCheck("", CheckType.Registry, True, True, RegistryHive.ClassesRoot)
+        If Not ac.HasFlag(AccessReturn.WriteAccess) Then Return False
 
         ' CreateSubKey also opens an existing key, so calling this again overwrites the values
         ' below.
@@ -88,9 +88,9 @@ Public Class RegistryHelper
     ''' </summary>
     ''' <returns></returns>
     Public Shared Function FixEveAuth() As Boolean
-        Dim ac = SecurityHelper.AccessCheck("eveauth-near\shell\open\command", CheckType.Subkeys, True, False, _
+        Dim ac = SecurityHelper.AccessCheck("eveauth-near\shell\open\command", CheckType.Registry, True, False, _
                                             RegistryHive.ClassesRoot)
-        If Not ac.HasFlag(AccessReturn.Read) Then Return False
+        If Not ac.HasFlag(AccessReturn.ReadAccess) Then Return False
 
         ' Only the command value is rewritten. The display name and icon keep whatever
         ' CreateEveAuth stored.

@@ -1250,7 +1250,7 @@ Public Class TacticalMapViewModel
     End Sub
 
     Private Function FindSystem(name As String) As IntelSolarSystem
-        For Each system In _userSettings.Systems
+        For Each system As IntelSolarSystem In _userSettings.Systems
             ' This is an exact, case-insensitive name match, and the first match is returned.
             If system.Name.ToLowerInvariant() = name.ToLowerInvariant() Then Return system
         Next
@@ -1278,7 +1278,7 @@ Public Class TacticalMapViewModel
 
     Private Sub Log(msg As String)
         If _nearManager IsNot Nothing AndAlso _nearManager.LogManager IsNot Nothing Then
-            _nearManager.LogManager.Log(msg, 27, 3)
+            _nearManager.LogManager.Log(msg, {27, 3})
         End If
     End Sub
 

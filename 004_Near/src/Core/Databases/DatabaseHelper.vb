@@ -14,13 +14,13 @@ Namespace Core.Databases
         Public Shared Function CreateConnection() As DbConnection
             Dim b = New SqlConnectionStringBuilder()
             Select Case CheckLocalDbVersion()
-                Case Enums.DbVersions.None
+                Case Entities.Enums.DbVersions.None
                     b.DataSource = "(LocalDb)\v11.0"
-                Case Enums.DbVersions.Eleven
+                Case Entities.Enums.DbVersions.Eleven
                     b.DataSource = "(LocalDb)\v11.0"
-                Case Enums.DbVersions.Twelve
+                Case Entities.Enums.DbVersions.Twelve
                     b.DataSource = "(LocalDb)\MSSQLLocalDB"
-                Case Enums.DbVersions.ElevenAndTwelve
+                Case Entities.Enums.DbVersions.ElevenAndTwelve
                     b.DataSource = "(LocalDb)\v11.0"
                 Case Else
                     b.DataSource = "(LocalDb)\v11.0"
@@ -80,7 +80,7 @@ Namespace Core.Databases
             Return False
         End Function
 
-        Public Shared Function CheckLocalDbVersion() As Enums.DbVersions
+        Public Shared Function CheckLocalDbVersion() As Entities.Enums.DbVersions
             Dim dbName As String = String.Empty
 
             Dim regKey As RegistryKey
@@ -116,16 +116,16 @@ Namespace Core.Databases
                 v12 = True
             End If
 
-            Dim result As Enums.DbVersions
+            Dim result As Entities.Enums.DbVersions
 
             If v11 And v12 Then
-                result = Enums.DbVersions.ElevenAndTwelve
+                result = Entities.Enums.DbVersions.ElevenAndTwelve
             ElseIf v11 Then
-                result = Enums.DbVersions.Eleven
+                result = Entities.Enums.DbVersions.Eleven
             ElseIf v12 Then
-                result = Enums.DbVersions.Twelve
+                result = Entities.Enums.DbVersions.Twelve
             Else
-                result = Enums.DbVersions.None
+                result = Entities.Enums.DbVersions.None
             End If
 
             Return result

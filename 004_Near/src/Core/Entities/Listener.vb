@@ -537,7 +537,7 @@ Namespace Core.Entities
 
             If _authorization Is Nothing OrElse _authorization.AccessToken Is Nothing Then Return False
             Try
-                Dim client = New Near.Models.LocalSsoClient
+                Dim client = New Near.Services.SsoClient
                 Dim tokenResp As AccessTokenResponse = Await client.CreateAccesTokenFromRefreshTokenRequestAsync(_authorization.AccessToken.RefreshToken)
                 If tokenResp Is Nothing Then Return False
                 If String.IsNullOrWhiteSpace(tokenResp.AccessToken) Then Return False

@@ -1,7 +1,7 @@
 Imports System.Xml.Serialization
 Imports Near.Core.Entities.Enums
 
-Namespace Core.Entities
+Namespace Core.Entities.KillBoardEntities
     ''' <summary>
     ''' Filter entry for either a product type (ship or structure) or a market group. Name shows
     ''' whichever of the two is filled in.

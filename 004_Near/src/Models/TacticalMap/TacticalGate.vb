@@ -182,7 +182,7 @@ Namespace Models.TacticalMap
             ElseIf (IsPartiallyContainedIn(r)) Then
                 cp = ContainmentTypes.Partial
             Else
-                cp = ContainmentTypes.NoIntersect
+                cp = ContainmentTypes.None
             End If
 
             Return cp

@@ -113,7 +113,7 @@ Namespace Models.TacticalMap
                 StructuresProgressMessage = $"Added '{addedItems}' for a total of {_publicStructures.Count} public structures in: {Math.Round(swx.ElapsedMilliseconds / 1000, 2)}s."
             End If
 
-            Dim deletedItems = Await RemoveOldItems(inr.Data, ct)
+            Dim deletedItems = Await RemoveOldStructures(inr.Data, ct)
             ' The timer is not restarted after adding, so this time covers adding and removing
             ' together.
             Log($"Removed {deletedItems} and added {addedItems} for a total of {_publicStructures.Count} public structures in: {Math.Round(swx.ElapsedMilliseconds / 1000, 2)}s.")
@@ -126,7 +126,7 @@ Namespace Models.TacticalMap
             End If
 
             PublicStructureOperationInProgress = False
-            Await Task.Run(AddressOf SetupPublicStructureList)
+            Await Task.Run(AddressOf RunTacticalMapStructuresUpdate)
             Return True
         End Function
     End Class

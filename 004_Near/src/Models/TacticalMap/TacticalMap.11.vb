@@ -188,13 +188,13 @@ Partial Public Class TacticalMap
                         Dim typeName As String = String.Empty
                         ' If a lookup fails, the name stays empty and the structure is still
                         ' added.
-                        If _nearManager.Core.Browser.TryFind(Enums.DataTables.SolarSystems,
+                        If _nearManager.Core.Browser.TryFind(Essence.Core.Enums.DataTables.SolarSystems,
                                                              response.Data.SolarSystemId, solarSystemSource) Then
                             solarSystemName = solarSystemSource.Name
                         Else
                             Log($"Could not find solar system with id '{response.Data.SolarSystemId}'.")
                         End If
-                        If _nearManager.Core.Browser.TryFind(Enums.DataTables.ProductTypes, response.Data.TypeId,
+                        If _nearManager.Core.Browser.TryFind(Essence.Core.Enums.DataTables.ProductTypes, response.Data.TypeId,
                                                              type) Then
                             typeName = type.Name
                         Else

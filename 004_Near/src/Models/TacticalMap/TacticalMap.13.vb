@@ -73,7 +73,7 @@ Namespace Models.TacticalMap
                     $"Retrieving star gates of system ({solarSystem.Name}): {SgCurrentValue} / {_myCore.SolarSystems.Count}"
 
                 'Only pochven gate info is iffy (otherwise it is always constant), so we can skip those systems - however, let's keep the count intact for display purposes.
-                If solarSystem.SecurityStatus = SecurityStatuses.Unreachable Then
+                If solarSystem.SecurityStatus = SecurityStatuses.Wormhole Then
                     Continue For
                 End If
 
@@ -154,7 +154,7 @@ Namespace Models.TacticalMap
                             Else
                                 Dim system = CType(Nothing, SolarSystem)
                                 If _
-                                    _myCore.Browser.TryFind(Essence.Core.Enums.DataTables.SolarSystem, gate.SystemId1, system) _
+                                    _myCore.Browser.TryFind(Essence.Core.Enums.DataTables.SolarSystems, gate.SystemId1, system) _
                                     Then
                                     gate.SystemName1 = system.Name
                                 Else
@@ -167,7 +167,7 @@ Namespace Models.TacticalMap
                             Else
                                 Dim system = CType(Nothing, SolarSystem)
                                 If _
-                                    _myCore.Browser.TryFind(Essence.Core.Enums.DataTables.SolarSystem, gate.SystemId2, system) _
+                                    _myCore.Browser.TryFind(Essence.Core.Enums.DataTables.SolarSystems, gate.SystemId2, system) _
                                     Then
                                     gate.SystemName2 = system.Name
                                 Else
@@ -220,7 +220,7 @@ Namespace Models.TacticalMap
             ' Gate data is written only after both passes finish, so a cancelled run returns
             ' earlier and persists nothing. Serialization runs on the thread pool so the awaiting
             ' caller is not held up meanwhile.
-            Await Task.Run(Sub() SerializeGateData())
+            Await Task.Run(Sub() SaveStargates())
 
             StargateOperationInProgress = False
             Return True

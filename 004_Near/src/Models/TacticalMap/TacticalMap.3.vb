@@ -201,9 +201,9 @@ Namespace Models.TacticalMap
                 Dim tacSystem As TacticalSystem = TryCast(objs(1), TacticalSystem)
                 If systemBorder IsNot Nothing AndAlso tacSystem IsNot Nothing Then
                     ' Only one structure popup is allowed per system, matched by the system's
-                    ' ItemId.
+                    ' Id.
                     Dim exists = _tacticalMapItems.FirstOrDefault(
-                        Function(i) TypeOf i Is TacticalStructurePopup AndAlso CType(i, TacticalStructurePopup).TacticalSystemId = tacSystem.ItemId)
+                        Function(i) TypeOf i Is TacticalStructurePopup AndAlso CType(i, TacticalStructurePopup).TacticalSystem.Id = tacSystem.Id)
 
                     If exists Is Nothing Then
                         ' This is the border's offset inside the system item, and adding it to the
@@ -265,7 +265,7 @@ Namespace Models.TacticalMap
 
                     'Check if the popup already exists, if so, do not open a new one.
                     Dim exists = TacticalMapItems.FirstOrDefault(
-                        Function(i) TypeOf i Is TacticalGateCampPopup AndAlso CType(i, TacticalGateCampPopup).GateId = tacGate.ItemId)
+                        Function(i) TypeOf i Is TacticalGateCampPopup AndAlso CType(i, TacticalGateCampPopup).TacticalGate.Id = tacGate.Id)
 
                     If exists Is Nothing Then
                         Dim oppositeScale As Double = 1 / Ws.ContentScale

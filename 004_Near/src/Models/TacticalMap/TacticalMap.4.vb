@@ -219,7 +219,7 @@ Namespace Models.TacticalMap
             For Each workSpaceItem As WorkSpaceItem In _tacticalMapItems
                 Dim item As TacticalSystem = TryCast(workSpaceItem, TacticalSystem)
                 If item IsNot Nothing AndAlso item.SystemStatistics IsNot Nothing Then
-                    Dim stats As TacticalSystemStatisticsFull = systemStatistics.FirstOrDefault(Function(a) a.SolarSystemId = item.SystemStatistics.SolarSystemId)
+                    Dim stats As TacticalSystemStatisticsFull = systemStatistics.FirstOrDefault(Function(a) a.SystemId = item.SystemStatistics.SystemId)
 
                     ' When a system has no entry in the new list, it keeps its previous
                     ' statistics.

@@ -264,7 +264,7 @@ Namespace Models.TacticalMap
 
             ' The view follows intel only for live changes. It does not follow on item load, path
             ' visualization or rerender, so bulk updates do not jump the view around.
-            If _userSettings.CurrentFollowIntelOnTacticalMapBehavior <> IntelligenceFollowBehaviors.DonTFollow AndAlso _userSettings.TacticalMapBehavioursEnabled AndAlso StateChangeBringsIntoView(stateChanges) AndAlso Not onItemLoad AndAlso Not onPathVisualizing AndAlso Not isRerender Then
+            If _userSettings.CurrentFollowIntelOnTacticalMapBehavior <> IntelligenceFollowBehaviors.DoNotFollow AndAlso _userSettings.TacticalMapBehavioursEnabled AndAlso StateChangeBringsIntoView(stateChanges) AndAlso Not onItemLoad AndAlso Not onPathVisualizing AndAlso Not isRerender Then
                 'Scroll to position
                 Select Case _userSettings.CurrentFollowIntelOnTacticalMapBehavior
                     Case IntelligenceFollowBehaviors.BringToCentre
@@ -286,7 +286,7 @@ Namespace Models.TacticalMap
                         End If
                 End Select
 
-                If _userSettings.TacticalMapBehavioursEnabled AndAlso _userSettings.CurrentReturnAfterFollowTacticalMapBehavior <> IntelligenceFollowReturnBehaviors.DonTReturn Then
+                If _userSettings.TacticalMapBehavioursEnabled AndAlso _userSettings.CurrentReturnAfterFollowTacticalMapBehavior <> IntelligenceFollowReturnBehaviors.DoNotReturn Then
                     ' (0,0) marks that no return position has been stored. Only the first follow
                     ' stores the position, so a chain of follows returns to where the user was
                     ' before the chain began.
@@ -526,7 +526,7 @@ Namespace Models.TacticalMap
                         Case ZkbFilterEntityTypes.MarketGroup
                             ' Subgroups count, so a filter on a parent market group also hides
                             ' ships from its child groups.
-                            If _myCore.Browser.ProductTypeBelongsToMarketGroup(zkb.Victim.ShipTypeId, CInt(ent.MarketGroupId), Essence.Core.Enums.MarketGroupItemsFilter.MatchSubgroups) Then Return True
+                            If _myCore.Browser.ProductTypeBelongsToMarketGroup(zkb.Victim.ShipTypeId, CInt(ent.MarketGroupId), Essence.Core.Enums.MarketGroupItemsFilter.None) Then Return True
                         Case Else
                             ' An entity of any other type ends the check with False. Entities
                             ' after it are not examined.

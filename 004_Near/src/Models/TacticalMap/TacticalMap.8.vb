@@ -384,7 +384,7 @@ Partial Public Class TacticalMap
         Try
             Clipboard.SetText(msg)
         Catch ex As Exception
-            Dim p = ClipboardHelper.ProcessHoldingClipboard()
+            Dim p = Util.ClipboardHelper.ProcessHoldingClipboard()
 
             If p IsNot Nothing Then
                 Log($"Couldn't open the clipboard since it's being held open by: {p.ProcessName}")
@@ -401,7 +401,7 @@ Partial Public Class TacticalMap
             ' IIf evaluates both URLs, so RegionName and ItemName are both read whichever page is
             ' opened, and a failure in either lands in the catch. Spaces become underscores, so
             ' region "The Forge" opens /map/The_Forge.
-            Diagnostics.Process.Start(New ProcessStartInfo(IIf(region, $"{_dotlan}/map/{ts.Settings.RegionName.Replace(" ", "_")}", $"{_dotlan}/system/{ts.ItemName.Replace(" ", "_")}")))
+            Process.Start(New ProcessStartInfo(IIf(region, $"{_dotlan}/map/{ts.Settings.RegionName.Replace(" ", "_")}", $"{_dotlan}/system/{ts.ItemName.Replace(" ", "_")}")))
         Catch ex As Exception
             Log($"Didn't goto dotlan: {ex.Message}.")
         End Try

@@ -42,7 +42,7 @@ Partial Public Class TacticalMap
 
 #Region "Fields"
 
-    Private ReadOnly _gates As ConcurrentDictionary(Of Long, TacticalGateInformation)
+
 
 #End Region
 
@@ -148,7 +148,7 @@ Partial Public Class TacticalMap
 
             Dim solarSystem As SolarSystem = Nothing
 
-            If _myCore.Browser.TryFind(Essence.Core.Enums.DataTables.SolarSystem,
+            If _myCore.Browser.TryFind(Essence.Core.Enums.DataTables.SolarSystems,
                                        location.Data.SolarSystemId,
                                        solarSystem) = False Then
 
@@ -192,7 +192,7 @@ Partial Public Class TacticalMap
 
             Dim myType As ProductType = Nothing
 
-            If _myCore.Browser.TryFind(Essence.Core.Enums.DataTables.InventoryType,
+            If _myCore.Browser.TryFind(Essence.Core.Enums.DataTables.ProductTypes,
                                        universeStructure.Data.TypeId,
                                        myType) = False Then
 
@@ -267,7 +267,7 @@ Partial Public Class TacticalMap
 
     End Sub
 
-    Public Async Sub Initialize(intelMngr As IntelManager, nearManager As NearManager)
+    Public Async Sub Initialize(intelMngr As Core.IntelManager, nearManager As Core.NearManager)
 
         _intelMngr = intelMngr
         _nearManager = nearManager

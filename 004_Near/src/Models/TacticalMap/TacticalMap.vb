@@ -920,6 +920,15 @@ Namespace Models.TacticalMap
 #End Region
 
 #Region "Clean Up"
+        ''' <summary>
+        ''' Executed when a kill check ends, so a view can reset what it shows of it.
+        ''' </summary>
+        Public Shared ReadOnly Property StopKillCheck As New RoutedCommand(NameOf(StopKillCheck), GetType(TacticalMap))
+
+        ''' <summary>
+        ''' Executed when a gate camp check ends, so a view can reset what it shows of it.
+        ''' </summary>
+        Public Shared ReadOnly Property StopGateCampCheck As New RoutedCommand(NameOf(StopGateCampCheck), GetType(TacticalMap))
 #End Region
 
 

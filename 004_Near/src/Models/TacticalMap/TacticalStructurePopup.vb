@@ -66,11 +66,11 @@ Namespace Models.TacticalMap
             ' Containment is checked before intersection because any contained rectangle also
             ' intersects.
             If IsContainedIn(r) Then
-                Return Talmedor.Controls.Enums.ContainmentTypes.Contains
+                Return Talmedor.Controls.Enums.ContainmentTypes.Full
             ElseIf IsPartiallyContainedIn(r) Then
-                Return Talmedor.Controls.Enums.ContainmentTypes.Intersects
+                Return Talmedor.Controls.Enums.ContainmentTypes.Partial
             End If
-            Return Talmedor.Controls.Enums.ContainmentTypes.NotContained
+            Return Talmedor.Controls.Enums.ContainmentTypes.None
         End Function
 
         Public Overrides Function GetSaveData() As Object

@@ -228,11 +228,11 @@ Public Class TacticalSystem
     Public Overrides Function CheckContainment(r As Rect) As ContainmentTypes
         ' Containment is tested first because a contained item also intersects.
         If IsContainedIn(r) Then
-            Return ContainmentTypes.Contained
+            Return ContainmentTypes.Full
         ElseIf IsPartiallyContainedIn(r) Then
-            Return ContainmentTypes.Intersecting
+            Return ContainmentTypes.Partial
         Else
-            Return ContainmentTypes.Outside
+            Return ContainmentTypes.None
         End If
     End Function
 

@@ -214,7 +214,7 @@ Namespace Core.Entities.ApiEntities
       ' One ImageEndPoint serves all three image requests. A failure on the corporation or
       ' alliance logo still leaves the images fetched before it assigned.
       With New ImageEndPoint()
-        With Await .GetCharacterPortraitResponseAsync(_Id, CharacterPortraitSizes.Size1024, False, "/Images")
+        With Await .GetCharacterPortraitResponseAsync(_Id, CharacterPortraitSizes.S1024, False, "/Images")
           If .Errors.Count <> 0 Then
             Return False
           Else
@@ -222,7 +222,7 @@ Namespace Core.Entities.ApiEntities
           End If
         End With
 
-        With Await .GetCorporationLogoResponseAsync(CInt(CharSheet.CorporationId), CorporationLogoSizes.Size256, False, "/Images")
+        With Await .GetCorporationLogoResponseAsync(CInt(CharSheet.CorporationId), CorporationLogoSizes.S256, False, "/Images")
           If .Errors.Count <> 0 Then
             Return False
           Else
@@ -230,7 +230,7 @@ Namespace Core.Entities.ApiEntities
           End If
         End With
 
-        With Await .GetAllianceLogoResponseAsync(CInt(CharSheet.AllianceId), AllianceLogoSizes.Size128, False, "/Images")
+        With Await .GetAllianceLogoResponseAsync(CInt(CharSheet.AllianceId), AllianceLogoSizes.S128, False, "/Images")
           If .Errors.Count <> 0 Then
             Return False
           Else

@@ -79,7 +79,7 @@ Namespace Core.Entities.ApiEntities
     Public Async Function GetCorporationInfoAsync() As Task(Of Boolean)
 
       ' On error this returns False and leaves the previous logo in place.
-      With Await New ImageEndPoint().GetCorporationLogoResponseAsync(_Id, CorporationLogoSizes.Size256, False, "/Images")
+      With Await New ImageEndPoint().GetCorporationLogoResponseAsync(_Id, CorporationLogoSizes.S256, False, "/Images")
         If .Errors.Count <> 0 Then
           Return False
         Else

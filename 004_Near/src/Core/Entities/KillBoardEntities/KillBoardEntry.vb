@@ -433,7 +433,7 @@ Namespace Core.Entities.KillBoardEntities
         ''' ship fields stay at their defaults until a derived constructor such as KillMail fills
         ''' them after this one returns.
         ''' </summary>
-        Public Sub New(zKill As Services.zKillBoard.DataEntities.ZkbKill, dataCore As DataCore)
+        Public Sub New(zKill As Global.Services.zKillBoard.DataEntities.ZkbKill, dataCore As DataCore)
             _KillId = zKill.KillId
             Me.KillMailLink = $"https://zkillboard.com/kill/{_KillId}/"
             Me.KillDate = zKill.KillTime
@@ -448,7 +448,7 @@ Namespace Core.Entities.KillBoardEntities
                 ' lookup fails, the solar-system lookup is not tried, so SecurityStatus, Location,
                 ' SolarSystemName and RegionName stay unset.
                 Dim celestial As Celestial = Nothing
-                If dataCore.Browser.TryFind(DataTables.Celestials, _MoonId, celestial) Then
+                If dataCore.Browser.TryFind(DataTables.Moons, _MoonId, celestial) Then
                     If celestial IsNot Nothing Then
                         ' Security is kept to two decimals for display, e.g. 0.4567 becomes 0.46.
                         Me.SecurityStatus = Math.Round(celestial.SolarSystem.Security, 2)
@@ -495,48 +495,48 @@ Namespace Core.Entities.KillBoardEntities
                 ' The attacker portrait is requested only inside this branch. A kill without a
                 ' victim character therefore gets no attacker portrait either, even when the
                 ' attacker is a character.
-                Dim imageResponseVictim = Await images.GetCharacterPortraitResponseAsync(Me._CharacterIdVictim, CharacterPortraitSizes._256, False, "/Images")
+                Dim imageResponseVictim = Await images.GetCharacterPortraitResponseAsync(Me._CharacterIdVictim, CharacterPortraitSizes.S256, False, "/Images")
                 Dim errorCount = imageResponseVictim.Errors.Count
                 PortraitVictim = imageResponseVictim.ResponseData
                 If _CharacterIdAttacker <> Nothing Then 'A PERSON WAS THE ATTACKER
-                    Dim imageResponseAttacker = Await images.GetCharacterPortraitResponseAsync(Me._CharacterIdAttacker, CharacterPortraitSizes._256, False, "/Images")
+                    Dim imageResponseAttacker = Await images.GetCharacterPortraitResponseAsync(Me._CharacterIdAttacker, CharacterPortraitSizes.S256, False, "/Images")
                     Dim errorCountAttacker = imageResponseAttacker.Errors.Count
                     PortraitAttacker = imageResponseAttacker.ResponseData
                 End If
             End If
 
             'CORPORATION
-            Dim imageResponseCorporationVictim = Await images.GetCorporationLogoResponseAsync(Me._CorporationIdVictim, CorporationLogoSizes._256, False, "/Images")
+            Dim imageResponseCorporationVictim = Await images.GetCorporationLogoResponseAsync(Me._CorporationIdVictim, CorporationLogoSizes.S256, False, "/Images")
             ' Corporation logos are requested even when the corporation id is 0. Alliance and
             ' character images are skipped for id 0.
             Dim errorCount1 = imageResponseCorporationVictim.Errors.Count
             CorporationLogoVictim = imageResponseCorporationVictim.ResponseData
 
-            Dim imageResponseCorporationAttacker = Await images.GetCorporationLogoResponseAsync(Me._CorporationIdAttacker, CorporationLogoSizes._256, False, "/Images")
+            Dim imageResponseCorporationAttacker = Await images.GetCorporationLogoResponseAsync(Me._CorporationIdAttacker, CorporationLogoSizes.S256, False, "/Images")
             Dim errorCount2 = imageResponseCorporationAttacker.Errors.Count
             CorporationLogoAttacker = imageResponseCorporationAttacker.ResponseData
 
             'ALLIANCE
             If _AllianceIdVictim <> Nothing Then
-                Dim imageResponseAllianceVictim = Await images.GetAllianceLogoResponseAsync(Me._AllianceIdVictim, AllianceLogoSizes._128, False, "/Images")
+                Dim imageResponseAllianceVictim = Await images.GetAllianceLogoResponseAsync(Me._AllianceIdVictim, AllianceLogoSizes.S128, False, "/Images")
                 Dim errorCount = imageResponseAllianceVictim.Errors.Count
                 AllianceLogoVictim = imageResponseAllianceVictim.ResponseData
             End If
 
             If _AllianceIdAttacker <> Nothing Then
-                Dim imageResponseAllianceAttacker = Await images.GetAllianceLogoResponseAsync(Me._AllianceIdAttacker, AllianceLogoSizes._128, False, "/Images")
+                Dim imageResponseAllianceAttacker = Await images.GetAllianceLogoResponseAsync(Me._AllianceIdAttacker, AllianceLogoSizes.S128, False, "/Images")
                 Dim errorCount = imageResponseAllianceAttacker.Errors.Count
                 AllianceLogoAttacker = imageResponseAllianceAttacker.ResponseData
             End If
 
             'SHIPS
-            Dim renderResponseVictim = Await images.GetRenderResponseAsync(Me._ShipTypeIdVictim, RenderSizes._64, False, "/Images")
+            Dim renderResponseVictim = Await images.GetRenderResponseAsync(Me._ShipTypeIdVictim, RenderSizes.S64, False, "/Images")
             ' Ship renders use size 64, unlike the 256 portraits and corporation logos and the 128
             ' alliance logos.
             Dim errorCount3 = renderResponseVictim.Errors.Count
             ShipVictimImage = renderResponseVictim.ResponseData
 
-            Dim renderResponseAttacker = Await images.GetRenderResponseAsync(Me._ShipTypeIdAttacker, RenderSizes._64, False, "/Images")
+            Dim renderResponseAttacker = Await images.GetRenderResponseAsync(Me._ShipTypeIdAttacker, RenderSizes.S64, False, "/Images")
             Dim errorCount4 = renderResponseAttacker.Errors.Count
             ShipAttackerImage = renderResponseAttacker.ResponseData
 
@@ -569,12 +569,12 @@ Namespace Core.Entities.KillBoardEntities
             End If
         End Function
 
-        Public Sub New(zKill As Services.zKillBoard.DataEntities.ZkbKill, dataCore As DataCore, killBoardOwnerId As Long)
+        Public Sub New(zKill As Global.Services.zKillBoard.DataEntities.ZkbKill, dataCore As DataCore, killBoardOwnerId As Long)
             MyBase.New(zKill, dataCore)
 
             ' The shown attacker is the one whose CharacterId equals killBoardOwnerId. The loop
             ' does not stop early, so if several attackers match, the last one wins.
-            Dim attackerLooted As Services.zKillBoard.DataEntities.ZkbAttacker = Nothing
+            Dim attackerLooted As Global.Services.zKillBoard.DataEntities.ZkbAttacker = Nothing
             For Each killer In zKill.Attackers
                 If killer.CharacterId = killBoardOwnerId Then
                     attackerLooted = killer

@@ -67,7 +67,7 @@ Namespace Core.Entities.NigsEntities
 
         '' Summary:
         ''     Creates a new instance of a NigsTask
-        Public Sub New(ByVal target As Object, ByVal task As NigsTasks, Optional ByVal args As Object() = Nothing)
+        Public Sub New(ByVal target As Object, ByVal task As NigsTasks, ByVal ParamArray args As Object())
             Me._target = target
             Me._task = task
             Me._args = args
