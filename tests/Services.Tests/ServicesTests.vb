@@ -10,6 +10,9 @@ Imports Services.EveOnline.ErrorEntities
 Imports Services.EveOnline.Responses
 Imports Services.zKillBoard
 Imports Services.zKillBoard.Enums
+Imports Newtonsoft.Json.Linq
+Imports Services.Crest.CrestModels
+Imports Stubs
 Imports Xunit
 
 Public Class RequestBuildingTests
@@ -74,49 +77,61 @@ Public Class XmlReadingTests
 End Class
 
 Public Class CrestTests
-    <Fact>
-    Public Sub MarketPricesFollowTheRootLinkAndAreCached()
+    Implements IDisposable
+
+    Private ReadOnly _crest As New CrestServer With {.UserCount = 25000}
+
+    Public Sub New()
         Dim cacheDir = Path.Combine(Path.GetDirectoryName(GetType(CrestEndpoint).Assembly.Location), "Cache")
         If Directory.Exists(cacheDir) Then Directory.Delete(cacheDir, True)
+        _crest.Prices.Add(JObject.FromObject(New With {.typeID = 34, .typeName = "Tritanium", .averagePrice = 5.5, .adjustedPrice = 5.25}))
+        For Each row In {(1, "Manufacturing", 0.05), (8, "Invention", 0.07)}
+            _crest.CostIndices.Add(JObject.FromObject(New With {.solarSystemID = 30000142, .solarSystemName = "Jita", .activityID = row.Item1, .activityName = row.Item2, .costIndex = row.Item3}))
+        Next
+        For Each row In {(34, "2026-01-02T00:00:00", 5.5), (34, "2026-01-01T00:00:00", 5.0), (35, "2026-01-01T00:00:00", 9.0)}
+            _crest.History.Add(JObject.FromObject(New With {.regionID = 10000002, .typeID = row.Item1, .date = row.Item2, .volume = 100, .orderCount = 5, .lowPrice = row.Item3, .highPrice = row.Item3, .avgPrice = row.Item3}))
+        Next
+    End Sub
 
-        Dim port = New Random().Next(20000, 40000)
-        Dim root = $"http://127.0.0.1:{port}/"
-        Dim paths As New List(Of String)
-        Using listener As New HttpListener()
-            listener.Prefixes.Add(root)
-            listener.Start()
-            Dim serving = Task.Run(Sub()
-                                       While listener.IsListening
-                                           Dim ctx As HttpListenerContext
-                                           Try
-                                               ctx = listener.GetContext()
-                                           Catch ex As Exception
-                                               Exit While
-                                           End Try
-                                           SyncLock paths
-                                               paths.Add(ctx.Request.Url.AbsolutePath)
-                                           End SyncLock
-                                           Dim body = If(ctx.Request.Url.AbsolutePath = "/",
-                                               $"{{""marketPrices"":{{""href"":""{root}market/prices/""}}}}",
-                                               "{""totalCount"":1,""pageCount"":1,""items"":[{""type"":{""name"":""Tritanium""},""averagePrice"":5.5,""adjustedPrice"":5.25}]}")
-                                           Dim bytes = Encoding.UTF8.GetBytes(body)
-                                           ctx.Response.Headers.Add("Cache-Control", "public, max-age=300")
-                                           ctx.Response.ContentType = "application/json; charset=utf-8"
-                                           ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
-                                           ctx.Response.Close()
-                                       End While
-                                   End Sub)
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _crest.Dispose()
+    End Sub
 
-            Dim crest As New CrestEndpoint(root)
-            Dim prices = crest.GetMarketPricesResponseAsync().Result
-            Assert.Empty(prices.Errors)
-            Assert.Equal(5.25D, prices.ResponseData.Entries.Single().AdjustedPrice)
-            Assert.Equal(300, CInt(prices.CacheLength.TotalSeconds))
+    <Fact>
+    Public Sub RootIndustrySystemsAndHistoryAreReadAsTheirMediaTypes()
+        Dim crest As New CrestEndpoint(_crest.BaseAddress & "/")
+        Dim root = crest.GetCrestRootAsync().Result
+        Assert.Equal("TRANQUILITY", root.ServerName)
+        Assert.Equal(25000, root.UserCounts.Eve)
 
-            Dim again = crest.GetMarketPricesResponseAsync().Result
-            Assert.Equal("Tritanium", again.ResponseData.Entries.Single().Type.Name)
-            Assert.Equal({"/", "/market/prices/"}, paths.ToArray())
-            listener.Stop()
-        End Using
+        Dim jita = crest.GetIndustrySystemsAsync().Result.SolarSystems.Single()
+        Assert.Equal("Jita", jita.SolarSystem.Name)
+        Assert.Equal({1, 8}, jita.SystemCostIndices.Select(Function(c) c.ActivityId))
+
+        Dim history = crest.GetMarketHistoryAsync(10000002, 34).Result.Entries
+        Assert.Equal({5.0D, 5.5D}, history.Select(Function(h) h.AveragePrice))
+    End Sub
+
+    <Fact>
+    Public Sub MarketPricesFollowTheRootLinkAndAreCached()
+        Dim crest As New CrestEndpoint(_crest.BaseAddress & "/")
+        Dim prices = crest.GetMarketPricesResponseAsync().Result
+        Assert.Empty(prices.Errors)
+        Assert.Equal(5.25D, prices.ResponseData.Entries.Single().AdjustedPrice)
+        Assert.Equal(300, CInt(prices.CacheLength.TotalSeconds))
+
+        Dim again = crest.GetMarketPricesResponseAsync().Result
+        Assert.Equal("Tritanium", again.ResponseData.Entries.Single().Type.Name)
+        Assert.Equal({"/", "/market/prices/"}, _crest.Requests.ToArray())
+
+        ' History cached for no time is asked for again; with the service down the cached copy comes back with the error.
+        _crest.CacheSeconds = 0
+        Assert.Equal(2, crest.GetMarketHistoryAsync(10000002, 34).Result.Entries.Count)
+        _crest.History.RemoveAt(0)
+        Assert.Single(crest.GetMarketHistoryAsync(10000002, 34).Result.Entries)
+        _crest.Online = False
+        Dim offline = crest.GetMarketHistoryResponseAsync(10000002, 34).Result
+        Assert.Single(offline.ResponseData.Entries)
+        Assert.Equal("serviceUnavailable", DirectCast(offline.Errors.Single(), CrestError).Key)
     End Sub
 End Class

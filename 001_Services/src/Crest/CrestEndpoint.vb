@@ -84,7 +84,7 @@ Namespace Crest
                     If parameters Is Nothing Then Return Nothing
                     ' The address comes from the parameter object's ids. For example, region
                     ' 10000002 and type 34 give .../market/10000002/types/34/history/.
-                    Return New Uri($"https://public-crest.eveonline.com/market/{parameters.RegionId}/types/{parameters.TypeId}/history/")
+                    Return New Uri(_crestRootUri, $"market/{parameters.RegionId}/types/{parameters.TypeId}/history/")
                 Case Else
                     Return Nothing
             End Select

@@ -48,11 +48,11 @@ Partial Public Class EveCentralEndPoint
 
             Dim relativeStr As String = String.Empty
             Me._relativeUrlDictionary.TryGetValue(DataEntityTypes.MarketStatisticsList, relativeStr)
-            Dim uri As Uri = New Uri(String.Concat("http://api.eve-central.com/api", relativeStr, queryString))
+            Dim uri As Uri = New Uri(String.Concat(MarketStatisticsBaseUrl, relativeStr, queryString))
 
             ' Because of ConfigureAwait(False), the code below may run off the caller's
             ' synchronization context, and that includes raising the error event.
-            Dim response = Await GenericRequestAsync(Of EveCentralResponse(Of DataEntities.MarketStatisticsList), DataEntities.MarketStatisticsList)(uri).ConfigureAwait(False)
+            Dim response = Await GenericRequestAsync(Of EveCentralResponse(Of DataEntities.MarketStatisticsList), DataEntities.MarketStatisticsList)(uri, True, "/EveCentral", Nothing, $"/{ComputeHash(uri.ToString())}.dat").ConfigureAwait(False)
             If prog IsNot Nothing Then
                 ' Reports the size of this batch, not a running total. For 320 ids the reports are
                 ' 150, 150 and 20.
@@ -130,9 +130,9 @@ Partial Public Class EveCentralEndPoint
 
             Dim relativeStr As String = String.Empty
             Me._relativeUrlDictionary.TryGetValue(DataEntityTypes.MarketStatisticsList, relativeStr)
-            Dim uri As Uri = New Uri(String.Concat("http://api.eve-central.com/api", relativeStr, queryString))
+            Dim uri As Uri = New Uri(String.Concat(MarketStatisticsBaseUrl, relativeStr, queryString))
 
-            Dim response = Await GenericRequestAsync(Of EveCentralResponse(Of DataEntities.MarketStatisticsList), DataEntities.MarketStatisticsList)(uri).ConfigureAwait(False)
+            Dim response = Await GenericRequestAsync(Of EveCentralResponse(Of DataEntities.MarketStatisticsList), DataEntities.MarketStatisticsList)(uri, True, "/EveCentral", Nothing, $"/{ComputeHash(uri.ToString())}.dat").ConfigureAwait(False)
             If prog IsNot Nothing Then
                 prog.Report(endIndex + 1 - startIndex)
             End If
@@ -210,9 +210,9 @@ Partial Public Class EveCentralEndPoint
 
             Dim relativeStr As String = String.Empty
             Me._relativeUrlDictionary.TryGetValue(DataEntityTypes.MarketStatisticsList, relativeStr)
-            Dim uri As Uri = New Uri(String.Concat("http://api.eve-central.com/api", relativeStr, queryString))
+            Dim uri As Uri = New Uri(String.Concat(MarketStatisticsBaseUrl, relativeStr, queryString))
 
-            Dim response = Await GenericRequestAsync(Of EveCentralResponse(Of DataEntities.MarketStatisticsList), DataEntities.MarketStatisticsList)(uri).ConfigureAwait(False)
+            Dim response = Await GenericRequestAsync(Of EveCentralResponse(Of DataEntities.MarketStatisticsList), DataEntities.MarketStatisticsList)(uri, True, "/EveCentral", Nothing, $"/{ComputeHash(uri.ToString())}.dat").ConfigureAwait(False)
             If prog IsNot Nothing Then
                 prog.Report(endIndex + 1 - startIndex)
             End If
@@ -287,9 +287,9 @@ Partial Public Class EveCentralEndPoint
 
             Dim relativeStr As String = String.Empty
             Me._relativeUrlDictionary.TryGetValue(DataEntityTypes.MarketStatisticsList, relativeStr)
-            Dim uri As Uri = New Uri(String.Concat("http://api.eve-central.com/api", relativeStr, queryString))
+            Dim uri As Uri = New Uri(String.Concat(MarketStatisticsBaseUrl, relativeStr, queryString))
 
-            Dim response = Await GenericRequestAsync(Of EveCentralResponse(Of DataEntities.MarketStatisticsList), DataEntities.MarketStatisticsList)(uri).ConfigureAwait(False)
+            Dim response = Await GenericRequestAsync(Of EveCentralResponse(Of DataEntities.MarketStatisticsList), DataEntities.MarketStatisticsList)(uri, True, "/EveCentral", Nothing, $"/{ComputeHash(uri.ToString())}.dat").ConfigureAwait(False)
             If prog IsNot Nothing Then
                 prog.Report(endIndex + 1 - startIndex)
             End If

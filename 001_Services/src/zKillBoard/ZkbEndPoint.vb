@@ -15,9 +15,7 @@ Namespace zKillBoard
     Public Class ZkbEndPoint
         Inherits EndPointEntity
 
-        Private ReadOnly _appDir As String = System.Reflection.Assembly.GetExecutingAssembly().Location.Substring(0, _
-                                                                                                                  System.Reflection.Assembly.GetExecutingAssembly().Location.LastIndexOf(
-                                                                                                                      "\", StringComparison.Ordinal))
+        Private ReadOnly _appDir As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         Private ReadOnly _cacheDir As String = "/Cache"
         Private ReadOnly _cacheSubDir As String = "/zKillBoard"
 
@@ -112,6 +110,7 @@ Namespace zKillBoard
             Else
                 appPath &= cacheRoot & _cacheSubDir
             End If
+            Directory.CreateDirectory(appPath)
 
             Dim checksum As String = Await Task.Run(Function() ComputeHash(uri.ToString))
             Dim cacheFile As String = $"{appPath}\{checksum}.dat"
@@ -177,7 +176,7 @@ Namespace zKillBoard
                     Dim maxReqests As Integer
 
                     If Not String.IsNullOrWhiteSpace(expiresHeader) Then _
-                        expires = DateTime.Now + New TimeSpan(1, 0, 0)
+                        expires = DateTime.Parse(expiresHeader)
 
                     If Not String.IsNullOrWhiteSpace(dateHeader) Then _
                         currentNow = DateTime.Parse(dateHeader)

@@ -10,6 +10,12 @@ Namespace zKillBoard
         Private Const _zKillBoardBaseUrl As String = "https://zkillboard.com/api"
 
         ''' <summary>
+        ''' Base address of the killboard API, the real one unless a run points it elsewhere. Like
+        ''' the constant, it must not end with a slash.
+        ''' </summary>
+        Public Shared Property BaseUrl As String = _zKillBoardBaseUrl
+
+        ''' <summary>
         ''' Lists start empty, and an empty list adds no segment.
         ''' </summary>
         Private _characterIds As New List(Of Long)
@@ -290,7 +296,7 @@ Namespace zKillBoard
         ''' the base followed by /characterID/1,2/limit/5/.
         ''' </summary>
         Public Function CreateUri() As Uri
-            Dim url As String = _zKillBoardBaseUrl
+            Dim url As String = BaseUrl
 
             ' The limit is checked before any segment is built. Eleven ids in any single list
             ' throw, even when every other list is empty.

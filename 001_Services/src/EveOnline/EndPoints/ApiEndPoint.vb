@@ -50,7 +50,7 @@ Namespace EveOnline.EndPoints
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.AccountStatus, accountStatusRelativeUrl)
             ' The host is the same for every call; only the path from the dictionary and the query
             ' string vary.
-            Dim accountStatusUri As New Uri("https://api.eveonline.com" & accountStatusRelativeUrl & queryString)
+            Dim accountStatusUri As New Uri(XmlApiBaseUrl & accountStatusRelativeUrl & queryString)
             ' "/" & KeyId turns key 12345 into "/12345". ConfigureAwait(False) lets the rest of
             ' this method, including the error event, run on a thread-pool thread, so listeners
             ' that touch UI must marshal themselves.
@@ -77,7 +77,7 @@ Namespace EveOnline.EndPoints
             Dim queryString As String = GenerateQueryString(_apiKey, Nothing)
             Dim accountStatusRelativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.AccountStatus, accountStatusRelativeUrl)
-            Dim accountStatusUri As New Uri("https://api.eveonline.com" & accountStatusRelativeUrl & queryString)
+            Dim accountStatusUri As New Uri(XmlApiBaseUrl & accountStatusRelativeUrl & queryString)
             accountStatusResponse =
                 Await _
                     GenericRequestAsync(Of EveResponse(Of AccountStatus), AccountStatus)(accountStatusUri, True,
@@ -106,7 +106,7 @@ Namespace EveOnline.EndPoints
             Dim queryString As String = GenerateQueryString(_apiKey, Nothing)
             Dim apiKeyInfoRelativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.ApiKeyInfo, apiKeyInfoRelativeUrl)
-            Dim apiKeyInfoUri As New Uri("https://api.eveonline.com" & apiKeyInfoRelativeUrl & queryString)
+            Dim apiKeyInfoUri As New Uri(XmlApiBaseUrl & apiKeyInfoRelativeUrl & queryString)
             apiKeyInfoResponse =
                 Await _
                     GenericRequestAsync(Of EveResponse(Of ApiKeyInfo), ApiKeyInfo)(apiKeyInfoUri, True,
@@ -128,7 +128,7 @@ Namespace EveOnline.EndPoints
             Dim queryString As String = GenerateQueryString(_apiKey, Nothing)
             Dim apiKeyInfoRelativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.ApiKeyInfo, apiKeyInfoRelativeUrl)
-            Dim apiKeyInfoUri As New Uri("https://api.eveonline.com" & apiKeyInfoRelativeUrl & queryString)
+            Dim apiKeyInfoUri As New Uri(XmlApiBaseUrl & apiKeyInfoRelativeUrl & queryString)
             apiKeyInfoResponse =
                 Await _
                     GenericRequestAsync(Of EveResponse(Of ApiKeyInfo), ApiKeyInfo)(apiKeyInfoUri, True,
@@ -153,7 +153,7 @@ Namespace EveOnline.EndPoints
             Dim queryString As String = GenerateQueryString(_apiKey, Nothing)
             Dim characterListRelativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.ApiCharacterList, characterListRelativeUrl)
-            Dim characterListUri As New Uri("https://api.eveonline.com" & characterListRelativeUrl & queryString)
+            Dim characterListUri As New Uri(XmlApiBaseUrl & characterListRelativeUrl & queryString)
             characterListResponse =
                 Await _
                     GenericRequestAsync(Of EveResponse(Of ApiCharacterList), ApiCharacterList)(characterListUri, True,
@@ -176,7 +176,7 @@ Namespace EveOnline.EndPoints
             Dim queryString As String = GenerateQueryString(_apiKey, Nothing)
             Dim characterListRelativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.ApiCharacterList, characterListRelativeUrl)
-            Dim characterListUri As New Uri("https://api.eveonline.com" & characterListRelativeUrl & queryString)
+            Dim characterListUri As New Uri(XmlApiBaseUrl & characterListRelativeUrl & queryString)
             characterListResponse =
                 Await _
                     GenericRequestAsync(Of EveResponse(Of ApiCharacterList), ApiCharacterList)(characterListUri, True,

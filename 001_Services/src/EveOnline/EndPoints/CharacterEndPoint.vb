@@ -59,7 +59,7 @@ Namespace EveOnline.EndPoints
             ' If the type has no entry, TryGetValue sets relativeUrl to Nothing. VB concatenation
             ' treats that as empty, so the request goes to the bare host plus query.
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterSheet, relativeUrl)
-            Dim uri As New Uri("https://api.eveonline.com" & relativeUrl & path)
+            Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
             ' Cache location is per key and character. For example, KeyId 123 and character 456
             ' give "/123/456".
             Dim rootPath As String = $"/{ApiKey.KeyId.ToString()}/{_characterId.ToString()}"
@@ -84,7 +84,7 @@ Namespace EveOnline.EndPoints
             Dim path As String = GenerateQueryString(_apiKey, $"characterID={_characterId}")
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterSheet, relativeUrl)
-            Dim uri As New Uri("https://api.eveonline.com" & relativeUrl & path)
+            Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
             Dim rootPath As String = $"/{ApiKey.KeyId.ToString()}/{_characterId.ToString()}"
 
             Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterSheet), CharacterSheet)(uri, True, rootPath, cacheRoot, Nothing).ConfigureAwait(False)
@@ -111,7 +111,7 @@ Namespace EveOnline.EndPoints
             Dim path As String = GenerateQueryString(_apiKey, $"characterID={_characterId}")
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.MarketOrders, relativeUrl)
-            Dim uri As New Uri("https://api.eveonline.com" & relativeUrl & path)
+            Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
             Dim rootPath As String = $"/{ApiKey.KeyId.ToString()}/{_characterId.ToString()}"
 
             Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of MarketOrders), MarketOrders)(uri, True, rootPath, cacheRoot, Nothing).ConfigureAwait(False)
@@ -132,7 +132,7 @@ Namespace EveOnline.EndPoints
             Dim path As String = GenerateQueryString(_apiKey, $"characterID={_characterId}")
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.MarketOrders, relativeUrl)
-            Dim uri As New Uri("https://api.eveonline.com" & relativeUrl & path)
+            Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
             Dim rootPath As String = $"/{ApiKey.KeyId.ToString()}/{_characterId.ToString()}"
 
             Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of MarketOrders), MarketOrders)(uri, True, rootPath, cacheRoot, Nothing).ConfigureAwait(False)
@@ -155,7 +155,7 @@ Namespace EveOnline.EndPoints
             Dim path As String = GenerateQueryString(_apiKey, $"characterID={_characterId}")
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterInfo, relativeUrl)
-            Dim uri As New Uri("https://api.eveonline.com" & relativeUrl & path)
+            Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
 
             ' The cache file name is a hash of the full URI, query string included, so each
             ' distinct request gets its own .dat file. The hashing runs on the thread pool.
@@ -177,7 +177,7 @@ Namespace EveOnline.EndPoints
             Dim path As String = GenerateQueryString(_apiKey, $"characterID={_characterId}")
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterInfo, relativeUrl)
-            Dim uri As New Uri("https://api.eveonline.com" & relativeUrl & path)
+            Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
 
             ' The cacheRoot parameter is not passed on. The cache location comes only from the URI
             ' hash and the fixed root.
@@ -214,7 +214,7 @@ Namespace EveOnline.EndPoints
             Dim path As String = GenerateQueryString(_apiKey, $"characterID={_characterId}", CStr(IIf(contractId = 0, String.Empty, $"contractID={contractId}")))
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterContracts, relativeUrl)
-            Dim uri As New Uri("https://api.eveonline.com" & relativeUrl & path)
+            Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
             ' The cache path is per key and character only, with no contractId part.
             Dim rootPath As String = $"/{ApiKey.KeyId}/{_characterId}"
 
@@ -236,7 +236,7 @@ Namespace EveOnline.EndPoints
             Dim path As String = GenerateQueryString(_apiKey, $"characterID={_characterId}", CStr(IIf(contractId = 0, String.Empty, $"contractID={contractId}")))
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterContracts, relativeUrl)
-            Dim uri As New Uri("https://api.eveonline.com" & relativeUrl & path)
+            Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
             Dim rootPath As String = $"/{ApiKey.KeyId}/{_characterId}"
 
             Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterContracts), CharacterContracts)(uri, True, rootPath, cacheRoot, Nothing).ConfigureAwait(False)
@@ -262,7 +262,7 @@ Namespace EveOnline.EndPoints
             Dim path As String = GenerateQueryString(_apiKey, $"characterID={_characterId}", $"contractID={contractId}")
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterContractItems, relativeUrl)
-            Dim uri As New Uri("https://api.eveonline.com" & relativeUrl & path)
+            Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
             ' contractId is a third path level, so each contract's items are cached separately.
             ' For example, key 123, character 456 and contract 789 give "/123/456/789".
             Dim rootPath As String = $"/{ApiKey.KeyId}/{_characterId}/{contractId}"
@@ -285,7 +285,7 @@ Namespace EveOnline.EndPoints
             Dim path As String = GenerateQueryString(_apiKey, $"characterID={_characterId}", $"contractID={contractId}")
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterContractItems, relativeUrl)
-            Dim uri As New Uri("https://api.eveonline.com" & relativeUrl & path)
+            Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
             Dim rootPath As String = $"/{ApiKey.KeyId}/{_characterId}/{contractId}"
 
             Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterContractItems), CharacterContractItems)(uri, True, rootPath, cacheRoot, Nothing).ConfigureAwait(False)
@@ -313,7 +313,7 @@ Namespace EveOnline.EndPoints
             Dim path As String = GenerateQueryString(_apiKey, $"characterID={_characterId}")
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterContractBids, relativeUrl)
-            Dim uri As New Uri("https://api.eveonline.com" & relativeUrl & path)
+            Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
             Dim rootPath As String = $"/{ApiKey.KeyId}/{_characterId}"
 
             Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterContractBids), CharacterContractBids)(uri, True, rootPath, cacheRoot, Nothing).ConfigureAwait(False)
@@ -334,7 +334,7 @@ Namespace EveOnline.EndPoints
             Dim path As String = GenerateQueryString(_apiKey, $"characterID={_characterId}")
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterContractBids, relativeUrl)
-            Dim uri As New Uri("https://api.eveonline.com" & relativeUrl & path)
+            Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
             Dim rootPath As String = $"/{ApiKey.KeyId}/{_characterId}"
 
             Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterContractBids), CharacterContractBids)(uri, True, rootPath, cacheRoot, Nothing).ConfigureAwait(False)

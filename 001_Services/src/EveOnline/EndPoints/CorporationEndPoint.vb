@@ -42,7 +42,7 @@ Namespace EveOnline.EndPoints
             ' The & operator treats that as empty, so the request then goes to the bare host with
             ' only the query string.
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.ContainerLogs, subUrl)
-            Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
+            Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
 
             ' This yields a cache key such as "/12345/98000001" for key id 12345 and corporation
@@ -65,7 +65,7 @@ Namespace EveOnline.EndPoints
             Dim parameterString As String = GenerateQueryString(_apiKey, {String.Format("characterID={0}", _characterId)})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.ContainerLogs, subUrl)
-            Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
+            Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
             Dim cacheSubKey As String = String.Format("/{0}/{1}", ApiKey.KeyId.ToString, _characterId.ToString)
             Dim result As EveResponse(Of ContainerLogs) = Await GenericRequestAsync(Of EveResponse(Of ContainerLogs), ContainerLogs)(requestUrl, True, cacheSubKey, cacheRoot).ConfigureAwait(False)
@@ -96,7 +96,7 @@ Namespace EveOnline.EndPoints
                                                     String.Format("IDs={0}", ids)})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationLocations, subUrl)
-            Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
+            Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
             ' The cache key holds only the key id and corporation id. It does not include the
             ' requested item ids.
@@ -126,7 +126,7 @@ Namespace EveOnline.EndPoints
                                                     String.Format("IDs={0}", ids)})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationLocations, subUrl)
-            Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
+            Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
             Dim cacheSubKey As String = String.Format("/{0}/{1}", ApiKey.KeyId.ToString, _characterId.ToString)
             Dim result As EveResponse(Of CorporationLocations) = Await GenericRequestAsync(Of EveResponse(Of CorporationLocations), CorporationLocations)(requestUrl, Not ignoreCache, cacheSubKey, cacheRoot).ConfigureAwait(False)
@@ -145,7 +145,7 @@ Namespace EveOnline.EndPoints
             Dim parameterString As String = GenerateQueryString(_apiKey, {String.Format("characterID={0}", _characterId)})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationAssets, subUrl)
-            Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
+            Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
 
             Dim cacheSubKey As String = String.Format("/{0}/{1}", ApiKey.KeyId.ToString, _characterId.ToString)
@@ -163,7 +163,7 @@ Namespace EveOnline.EndPoints
             Dim parameterString As String = GenerateQueryString(_apiKey, {String.Format("characterID={0}", _characterId)})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationAssets, subUrl)
-            Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
+            Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
             Dim cacheSubKey As String = String.Format("/{0}/{1}", ApiKey.KeyId.ToString, _characterId.ToString)
             Dim result As EveResponse(Of CorporationAssets) = Await GenericRequestAsync(Of EveResponse(Of CorporationAssets), CorporationAssets)(requestUrl, True, cacheSubKey, cacheRoot).ConfigureAwait(False)
@@ -182,7 +182,7 @@ Namespace EveOnline.EndPoints
                                                                           CStr(IIf(contractId = 0, String.Empty, String.Format("contractID={0}", contractId)))})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationContracts, subUrl)
-            Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
+            Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
 
             ' The contract id is not part of this cache key. Unlike the contract items key, it is
@@ -203,7 +203,7 @@ Namespace EveOnline.EndPoints
                                                                           CStr(IIf(contractId = 0, String.Empty, String.Format("contractID={0}", contractId)))})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationContracts, subUrl)
-            Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
+            Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
             Dim cacheSubKey As String = String.Format("/{0}/{1}", ApiKey.KeyId, _characterId)
             Dim result As EveResponse(Of CorporationContracts) = Await GenericRequestAsync(Of EveResponse(Of CorporationContracts), CorporationContracts)(requestUrl, True, cacheSubKey, cacheRoot).ConfigureAwait(False)
@@ -222,7 +222,7 @@ Namespace EveOnline.EndPoints
                                                                           String.Format("contractID={0}", contractId)})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationContractItems, subUrl)
-            Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
+            Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
 
             ' The contract id is a third cache key segment, so each contract's items are cached
@@ -243,7 +243,7 @@ Namespace EveOnline.EndPoints
                                                                           String.Format("contractID={0}", contractId)})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationContractItems, subUrl)
-            Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
+            Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
             Dim cacheSubKey As String = String.Format("/{0}/{1}/{2}", ApiKey.KeyId, _characterId, contractId)
             Dim result As EveResponse(Of CorporationContractItems) = Await GenericRequestAsync(Of EveResponse(Of CorporationContractItems), CorporationContractItems)(requestUrl, True, cacheSubKey, cacheRoot).ConfigureAwait(False)
@@ -262,7 +262,7 @@ Namespace EveOnline.EndPoints
             Dim parameterString As String = GenerateQueryString(_apiKey, {String.Format("characterID={0}", _characterId)})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationContractBids, subUrl)
-            Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
+            Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
             Dim cacheSubKey As String = String.Format("/{0}/{1}", ApiKey.KeyId, _characterId)
             Dim result As EveResponse(Of CorporationContractBids) = Await GenericRequestAsync(Of EveResponse(Of CorporationContractBids), CorporationContractBids)(requestUrl, True, cacheSubKey, cacheRoot).ConfigureAwait(False)
@@ -279,7 +279,7 @@ Namespace EveOnline.EndPoints
             Dim parameterString As String = GenerateQueryString(_apiKey, {String.Format("characterID={0}", _characterId)})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationContractBids, subUrl)
-            Dim requestUrl As New Uri("https://api.eveonline.com" & subUrl & parameterString)
+            Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
             Dim cacheSubKey As String = String.Format("/{0}/{1}", ApiKey.KeyId, _characterId)
             Dim result As EveResponse(Of CorporationContractBids) = Await GenericRequestAsync(Of EveResponse(Of CorporationContractBids), CorporationContractBids)(requestUrl, True, cacheSubKey, cacheRoot).ConfigureAwait(False)

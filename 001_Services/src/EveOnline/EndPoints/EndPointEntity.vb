@@ -26,6 +26,22 @@ Namespace EveOnline.EndPoints
         Protected Const _zKillBoardBaseUrl = "https://zkillboard.com/api"
 #End Region
 
+#Region "Settings"
+        ''' <summary>
+        ''' Base address of the XML API, used by every XML API call. The real one unless a run points
+        ''' it elsewhere.
+        ''' </summary>
+        Public Shared Property XmlApiBaseUrl As String = _baseUrl
+        ''' <summary>
+        ''' Base address of the market statistics service.
+        ''' </summary>
+        Public Shared Property MarketStatisticsBaseUrl As String = _eveCentralBaseUrl
+        ''' <summary>
+        ''' Base address of the image server.
+        ''' </summary>
+        Public Shared Property ImageServerBaseUrl As String = _imagesBaseUrl
+#End Region
+
 #Region "Data"
         ''' <summary>
         ''' The paths are relative. Each request method is given a full Uri, so the caller chooses
@@ -229,9 +245,9 @@ proceed:
                 'No response, throw respective error
                 errorList.Add(New SystemError(5, "The returned response is empty."))
 
-                ' Try load entity from cache if choose
+                ' Load entity from cache if chosen, else store the error response
                 If useCache Then
-                    Return cache.StoreToCache(errorList)
+                    Return If(cache.LoadStaleData(errorList), cache.StoreToCache(errorList))
                 End If
 
                 'Initialize new entity
@@ -251,9 +267,9 @@ proceed:
             Catch xmlHelperEx As Exception
                 ' Invalid Xml, so return default EveEntity
                 errorList.Add(New SystemError(5, "The returned response is invalid xml and couldn't be parsed."))
-                ' Try load entity from cache if chosen
+                ' Load entity from cache if chosen, else store the error response
                 If useCache Then
-                    Return cache.StoreToCache(errorList)
+                    Return If(cache.LoadStaleData(errorList), cache.StoreToCache(errorList))
                 End If
 
                 'Initialize new entity
@@ -268,11 +284,10 @@ proceed:
             If errorList.Count <> 0 Then
                 ' Cached data is reused only when an entry exists, carries no system errors and
                 ' loads. Otherwise the error path below runs.
-                If cache IsNot Nothing AndAlso cache.IsDataEntityCached AndAlso Not cache.ContainsSystemErrors AndAlso cache.LoadFromCache(5) Then
-                    cache.CurrentCacheData._ErrorList = errorList
-                    Return cache.StoreToCache(data, ResponseSource.CacheInValid)
+                If cache IsNot Nothing AndAlso cache.LoadStaleData(errorList) IsNot Nothing Then
+                    Return cache.CurrentCacheData
                 Else
-                    ' Try load entity from cache if chosen
+                    ' Store the error response if chosen
                     If useCache Then
                         Return cache.StoreToCache(errorList)
                     End If
@@ -340,11 +355,9 @@ proceed:
             '****GET FROM CREST****
             Dim req = WebRequest.CreateHttp(uri)
             req.Proxy = Nothing
-            ' The same representationVersion value is sent as both Content-Type and
-            ' Accept-Encoding.
-            req.ContentType = representationVersion
+            ' The representation version is the media type asked for.
+            req.Accept = representationVersion
             req.UserAgent = _usrAgent
-            req.Headers.Add("Accept-Encoding", representationVersion)
 
             'Prepare variables to store WebResponse data
             Dim data As String = String.Empty

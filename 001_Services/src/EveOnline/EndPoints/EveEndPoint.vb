@@ -31,7 +31,7 @@ Namespace EveOnline.EndPoints
 
             ' The stations call has no parameters, so the URI is just the host plus the relative
             ' path. It passes no cache file name and forwards the caller's cacheRoot instead.
-            Dim requestUri As Uri = New Uri("https://api.eveonline.com" & relativeUrl & queryString)
+            Dim requestUri As Uri = New Uri(XmlApiBaseUrl & relativeUrl & queryString)
             Dim response As EveResponse(Of ConquerableStations) =
                     Await GenericRequestAsync(Of EveResponse(Of ConquerableStations), ConquerableStations)(requestUri, True, Nothing, cacheRoot, Nothing).ConfigureAwait(False)
 
@@ -49,7 +49,7 @@ Namespace EveOnline.EndPoints
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.ConquerableStations, relativeUrl)
 
-            Dim requestUri As Uri = New Uri("https://api.eveonline.com" & relativeUrl & queryString)
+            Dim requestUri As Uri = New Uri(XmlApiBaseUrl & relativeUrl & queryString)
             Dim response As EveResponse(Of ConquerableStations) =
                     Await GenericRequestAsync(Of EveResponse(Of ConquerableStations), ConquerableStations)(requestUri, True, Nothing, cacheRoot, Nothing).ConfigureAwait(False)
 
@@ -73,7 +73,7 @@ Namespace EveOnline.EndPoints
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterIds, relativeUrl)
 
-            Dim requestUri As Uri = New Uri("https://api.eveonline.com" & relativeUrl & queryString)
+            Dim requestUri As Uri = New Uri(XmlApiBaseUrl & relativeUrl & queryString)
             ' The hash covers the whole URI, query string included, so each distinct name list
             ' gets its own cache file. The same names in another order make a different URI and
             ' therefore a separate cache entry.
@@ -97,7 +97,7 @@ Namespace EveOnline.EndPoints
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterIds, relativeUrl)
 
-            Dim requestUri As Uri = New Uri("https://api.eveonline.com" & relativeUrl & queryString)
+            Dim requestUri As Uri = New Uri(XmlApiBaseUrl & relativeUrl & queryString)
             Dim hash As String = Await Task.Run(Function() ComputeHash(requestUri.ToString)).ConfigureAwait(False)
             Dim fileName As String = $"/{hash}.dat"
 
@@ -120,7 +120,7 @@ Namespace EveOnline.EndPoints
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterNames, relativeUrl)
 
-            Dim requestUri As Uri = New Uri("https://api.eveonline.com" & relativeUrl & queryString)
+            Dim requestUri As Uri = New Uri(XmlApiBaseUrl & relativeUrl & queryString)
 
             Dim hash As String = Await Task.Run(Function() ComputeHash(requestUri.ToString)).ConfigureAwait(False)
 
@@ -142,7 +142,7 @@ Namespace EveOnline.EndPoints
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterNames, relativeUrl)
 
-            Dim requestUri As Uri = New Uri("https://api.eveonline.com" & relativeUrl & queryString)
+            Dim requestUri As Uri = New Uri(XmlApiBaseUrl & relativeUrl & queryString)
             Dim hash As String = Await Task.Run(Function() ComputeHash(requestUri.ToString)).ConfigureAwait(False)
             Dim fileName As String = $"/{hash}.dat"
 
@@ -165,7 +165,7 @@ Namespace EveOnline.EndPoints
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterInfo, relativeUrl)
 
-            Dim requestUri As Uri = New Uri("https://api.eveonline.com" & relativeUrl & queryString)
+            Dim requestUri As Uri = New Uri(XmlApiBaseUrl & relativeUrl & queryString)
             Dim hash As String = Await Task.Run(Function() ComputeHash(requestUri.ToString)).ConfigureAwait(False)
             Dim fileName As String = $"/{hash}.dat"
 
@@ -189,7 +189,7 @@ Namespace EveOnline.EndPoints
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterInfo, relativeUrl)
 
-            Dim requestUri As Uri = New Uri("https://api.eveonline.com" & relativeUrl & queryString)
+            Dim requestUri As Uri = New Uri(XmlApiBaseUrl & relativeUrl & queryString)
             Dim hash As String = Await Task.Run(Function() ComputeHash(requestUri.ToString)).ConfigureAwait(False)
             Dim fileName As String = $"/{hash}.dat"
 
@@ -211,7 +211,7 @@ Namespace EveOnline.EndPoints
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.OwnerIds, relativeUrl)
 
-            Dim requestUri As Uri = New Uri("https://api.eveonline.com" & relativeUrl & queryString)
+            Dim requestUri As Uri = New Uri(XmlApiBaseUrl & relativeUrl & queryString)
             Dim hash As String = Await Task.Run(Function() ComputeHash(requestUri.ToString)).ConfigureAwait(False)
             Dim fileName As String = $"/{hash}.dat"
 
@@ -230,7 +230,7 @@ Namespace EveOnline.EndPoints
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.OwnerIds, relativeUrl)
 
-            Dim requestUri As Uri = New Uri("https://api.eveonline.com" & relativeUrl & queryString)
+            Dim requestUri As Uri = New Uri(XmlApiBaseUrl & relativeUrl & queryString)
             Dim hash As String = Await Task.Run(Function() ComputeHash(requestUri.ToString)).ConfigureAwait(False)
             Dim fileName As String = $"/{hash}.dat"
 

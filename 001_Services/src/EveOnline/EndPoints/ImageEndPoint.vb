@@ -18,16 +18,9 @@ Namespace EveOnline.EndPoints
 #Region "Constructors & Destructors"
 
         Public Sub New()
-            ' The folder is everything before the last backslash of the assembly location, with no
-            ' trailing separator; "C:\Tools\App\Lib.dll" gives "C:\Tools\App". If Location holds
-            ' no backslash (an empty Location, for example), LastIndexOf returns -1 and Substring
-            ' throws, so construction fails.
-            _appDir = System.Reflection.Assembly.GetExecutingAssembly().Location.Substring(0,
-                                                                                           System.Reflection.Assembly _
-                                                                                              .GetExecutingAssembly() _
-                                                                                              .Location.LastIndexOf(
-                                                                                                  "\",
-                                                                                                  StringComparison.Ordinal))
+            ' The folder of the assembly, with no trailing separator; "C:\Tools\App\Lib.dll" gives
+            ' "C:\Tools\App".
+            _appDir = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         End Sub
 
 #End Region
@@ -83,7 +76,7 @@ Namespace EveOnline.EndPoints
                                                                                                                 ImageResponse)
             Dim relativeUri As String = CreateRelativeImageFilePath(imageSize, ImageTypes.CharacterPortrait,
                                                                     characterId)
-            Dim imageUri As New Uri("https://imageserver.eveonline.com" & relativeUri)
+            Dim imageUri As New Uri(ImageServerBaseUrl & relativeUri)
             ' imageRoot is joined as-is between the application folder and a path that already
             ' starts with "/", so it should start with "/" and not end with one. The result mixes
             ' separators, e.g. "C:\Tools\App/Images/Character/90000001_512.jpg", which Windows
@@ -110,7 +103,7 @@ Namespace EveOnline.EndPoints
                                                                                                                 BitmapImage)
             Dim relativeUri As String = CreateRelativeImageFilePath(imageSize, ImageTypes.CharacterPortrait,
                                                                     characterId)
-            Dim imageUri As New Uri("https://imageserver.eveonline.com" & relativeUri)
+            Dim imageUri As New Uri(ImageServerBaseUrl & relativeUri)
             Dim filePath As String = _appDir & imageRoot & relativeUri
             Dim response = Await RequestImageAsync(imageUri, filePath, True).ConfigureAwait(False)
             ' No raiseEvents switch here, unlike the response variant, because the errors are not
@@ -134,7 +127,7 @@ Namespace EveOnline.EndPoints
                                                                                                               ImageResponse)
             Dim relativeUri As String = CreateRelativeImageFilePath(imageSize, ImageTypes.CorporationLogo,
                                                                     corporationId)
-            Dim imageUri As New Uri("https://imageserver.eveonline.com" & relativeUri)
+            Dim imageUri As New Uri(ImageServerBaseUrl & relativeUri)
             Dim filePath As String = _appDir & imageRoot & relativeUri
             Dim response = Await RequestImageAsync(imageUri, filePath, True).ConfigureAwait(False)
             If response.Errors.Count <> 0 AndAlso raiseEvents Then
@@ -153,7 +146,7 @@ Namespace EveOnline.EndPoints
                                                                                                               BitmapImage)
             Dim relativeUri As String = CreateRelativeImageFilePath(imageSize, ImageTypes.CorporationLogo,
                                                                     corporationId)
-            Dim imageUri As New Uri("https://imageserver.eveonline.com" & relativeUri)
+            Dim imageUri As New Uri(ImageServerBaseUrl & relativeUri)
             Dim filePath As String = _appDir & imageRoot & relativeUri
             Dim response = Await RequestImageAsync(imageUri, filePath, True).ConfigureAwait(False)
             If response.Errors.Count <> 0 Then
@@ -176,7 +169,7 @@ Namespace EveOnline.EndPoints
                                                      Optional imageRoot As String = "/Images") As Task(Of _
                                                                                                            ImageResponse)
             Dim relativeUri As String = CreateRelativeImageFilePath(imageSize, ImageTypes.AllianceLogo, allianceId)
-            Dim imageUri As New Uri("https://imageserver.eveonline.com" & relativeUri)
+            Dim imageUri As New Uri(ImageServerBaseUrl & relativeUri)
             Dim filePath As String = _appDir & imageRoot & relativeUri
             Dim response = Await RequestImageAsync(imageUri, filePath, True).ConfigureAwait(False)
             If response.Errors.Count <> 0 AndAlso raiseEvents Then
@@ -194,7 +187,7 @@ Namespace EveOnline.EndPoints
                                                                                                               BitmapImage)
             Dim relativeUri As String = CreateRelativeImageFilePath(imageSize, ImageTypes.AllianceLogo,
                                                                     allianceId)
-            Dim imageUri As New Uri("https://imageserver.eveonline.com" & relativeUri)
+            Dim imageUri As New Uri(ImageServerBaseUrl & relativeUri)
             Dim filePath As String = _appDir & imageRoot & relativeUri
             Dim response = Await RequestImageAsync(imageUri, filePath, True).ConfigureAwait(False)
             If response.Errors.Count <> 0 Then
@@ -215,7 +208,7 @@ Namespace EveOnline.EndPoints
                                      Optional imageRoot As String = "/Images") As Task(Of _
                                                                                            ImageResponse)
             Dim relativeUri As String = CreateRelativeImageFilePath(imageSize, ImageTypes.TypeIcon, typeId)
-            Dim imageUri As New Uri("https://imageserver.eveonline.com" & relativeUri)
+            Dim imageUri As New Uri(ImageServerBaseUrl & relativeUri)
             Dim filePath As String = _appDir & imageRoot & relativeUri
             Dim response = Await RequestImageAsync(imageUri, filePath, True).ConfigureAwait(False)
             If response.Errors.Count <> 0 AndAlso raiseEvents Then
@@ -233,7 +226,7 @@ Namespace EveOnline.EndPoints
                                                                                                               BitmapImage)
             Dim relativeUri As String = CreateRelativeImageFilePath(imageSize, ImageTypes.TypeIcon,
                                                                     typeId)
-            Dim imageUri As New Uri("https://imageserver.eveonline.com" & relativeUri)
+            Dim imageUri As New Uri(ImageServerBaseUrl & relativeUri)
             Dim filePath As String = _appDir & imageRoot & relativeUri
             Dim response = Await RequestImageAsync(imageUri, filePath, True).ConfigureAwait(False)
             If response.Errors.Count <> 0 Then
@@ -255,7 +248,7 @@ Namespace EveOnline.EndPoints
                                      Optional imageRoot As String = "/Images") As Task(Of _
                                                                                            ImageResponse)
             Dim relativeUri As String = CreateRelativeImageFilePath(imageSize, ImageTypes.Render, renderId)
-            Dim imageUri As New Uri("https://imageserver.eveonline.com" & relativeUri)
+            Dim imageUri As New Uri(ImageServerBaseUrl & relativeUri)
             Dim filePath As String = _appDir & imageRoot & relativeUri
             Dim response = Await RequestImageAsync(imageUri, filePath, True).ConfigureAwait(False)
             If response.Errors.Count <> 0 AndAlso raiseEvents Then
@@ -274,7 +267,7 @@ Namespace EveOnline.EndPoints
                                                                                                               BitmapImage)
             Dim relativeUri As String = CreateRelativeImageFilePath(imageSize, ImageTypes.Render,
                                                                     renderId)
-            Dim imageUri As New Uri("https://imageserver.eveonline.com" & relativeUri)
+            Dim imageUri As New Uri(ImageServerBaseUrl & relativeUri)
             Dim filePath As String = _appDir & imageRoot & relativeUri
             Dim response = Await RequestImageAsync(imageUri, filePath, True).ConfigureAwait(False)
             If response.Errors.Count <> 0 Then

@@ -17,7 +17,7 @@ Namespace EveOnline.EndPoints
             Dim s As String = String.Empty
             Dim shortUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.ServerStatus, shortUrl)
-            Dim requestUri = New Uri("https://api.eveonline.com" & shortUrl & s)
+            Dim requestUri = New Uri(XmlApiBaseUrl & shortUrl & s)
             Dim response = Await GenericRequestAsync(Of EveResponse(Of ServerStatus), ServerStatus)(requestUri, True, Nothing, cacheRoot, Nothing).ConfigureAwait(False)
             If response.Errors.Count <> 0 Then
                 If raiseEvents Then
@@ -35,7 +35,7 @@ Namespace EveOnline.EndPoints
             Dim s As String = String.Empty
             Dim shortUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.ServerStatus, shortUrl)
-            Dim requestUri = New Uri("https://api.eveonline.com" & shortUrl & s)
+            Dim requestUri = New Uri(XmlApiBaseUrl & shortUrl & s)
             Dim response = Await GenericRequestAsync(Of EveResponse(Of ServerStatus), ServerStatus)(requestUri, True, Nothing, cacheRoot, Nothing).ConfigureAwait(False)
 
             If response.Errors.Count <> 0 Then

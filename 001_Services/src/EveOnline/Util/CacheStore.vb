@@ -13,7 +13,7 @@ Namespace EveOnline.Util
 
     Public Class CacheStore(Of TU As {Responses.ResponseBase(Of T), New}, T As {DataEntities.DataEntity, New})
 
-        Private ReadOnly _appDir As String = Reflection.Assembly.GetExecutingAssembly.Location.Substring(0, Reflection.Assembly.GetExecutingAssembly.Location.LastIndexOf("\", StringComparison.Ordinal))
+        Private ReadOnly _appDir As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
         Private ReadOnly _cacheDir As String = "/Cache"
         Private ReadOnly _cacheSubDir As String = String.Empty
         Private ReadOnly _cacheFileName As String = String.Empty
@@ -187,6 +187,17 @@ Namespace EveOnline.Util
             Loop While retryCount <> 0
 
             Return True
+        End Function
+
+        ''' <summary>
+        ''' Loads the cached data when a copy without system errors is cached, and attaches the errors
+        ''' of the failed request to it. Returns Nothing when there is no such copy.
+        ''' </summary>
+        Friend Function LoadStaleData(errorList As Generic.List(Of ErrorEntity)) As TU
+            If Not IsDataEntityCached OrElse Not LoadFromCache(5) OrElse ContainsSystemErrors Then Return Nothing
+            _currentCacheData._ErrorList = errorList
+            _currentCacheData._Source = ResponseSource.CacheInValid
+            Return _currentCacheData
         End Function
 
         Friend Function StoreToCache(ByVal xmlData As String, ByVal source As ResponseSource) As TU
