@@ -97,20 +97,20 @@ Namespace Core
 
             ' When the directory is a junction point, the watcher is given its target and not the
             ' link path.
-            If Not Util.JunctionPoint.Exists(_userSettings.ChatLogsDirectory) Then
+            If Not Talmedor.Util.JunctionPoint.Exists(_userSettings.ChatLogsDirectory) Then
                 _chatLogDirectoryWatcher = New Talmedor.FileSystem.FileSysWatcher(_userSettings.ChatLogsDirectory, "*.*", NotifyFilters.FileName Or NotifyFilters.DirectoryName Or NotifyFilters.LastWrite, True, Nothing, Nothing, False)
             Else
-                _chatLogDirectoryWatcher = New Talmedor.FileSystem.FileSysWatcher(Util.JunctionPoint.GetTarget(_userSettings.ChatLogsDirectory), "*.*", NotifyFilters.FileName Or NotifyFilters.DirectoryName Or NotifyFilters.LastWrite, True, Nothing, Nothing, False)
-                Log($"Watching target of junction point - Chat logs directory supplied is a junction point with target: '{Util.JunctionPoint.GetTarget(_userSettings.ChatLogsDirectory)}'!")
+                _chatLogDirectoryWatcher = New Talmedor.FileSystem.FileSysWatcher(Talmedor.Util.JunctionPoint.GetTarget(_userSettings.ChatLogsDirectory), "*.*", NotifyFilters.FileName Or NotifyFilters.DirectoryName Or NotifyFilters.LastWrite, True, Nothing, Nothing, False)
+                Log($"Watching target of junction point - Chat logs directory supplied is a junction point with target: '{Talmedor.Util.JunctionPoint.GetTarget(_userSettings.ChatLogsDirectory)}'!")
             End If
 
             _chatLogDirectoryWatcher.StartWatch()
 
-            If Not Util.JunctionPoint.Exists(_userSettings.GameLogsDirectory) Then
+            If Not Talmedor.Util.JunctionPoint.Exists(_userSettings.GameLogsDirectory) Then
                 _gameLogDirectoryWatcher = New Talmedor.FileSystem.FileSysWatcher(_userSettings.GameLogsDirectory, "*.*", NotifyFilters.FileName Or NotifyFilters.DirectoryName Or NotifyFilters.LastWrite, True, Nothing, Nothing, False)
             Else
-                _gameLogDirectoryWatcher = New Talmedor.FileSystem.FileSysWatcher(Util.JunctionPoint.GetTarget(_userSettings.GameLogsDirectory), "*.*", NotifyFilters.FileName Or NotifyFilters.DirectoryName Or NotifyFilters.LastWrite, True, Nothing, Nothing, False)
-                Log($"Watching target of junction point - Game logs directory supplied is a junction point with target: '{Util.JunctionPoint.GetTarget(_userSettings.GameLogsDirectory)}'!")
+                _gameLogDirectoryWatcher = New Talmedor.FileSystem.FileSysWatcher(Talmedor.Util.JunctionPoint.GetTarget(_userSettings.GameLogsDirectory), "*.*", NotifyFilters.FileName Or NotifyFilters.DirectoryName Or NotifyFilters.LastWrite, True, Nothing, Nothing, False)
+                Log($"Watching target of junction point - Game logs directory supplied is a junction point with target: '{Talmedor.Util.JunctionPoint.GetTarget(_userSettings.GameLogsDirectory)}'!")
             End If
 
             _gameLogDirectoryWatcher.StartWatch()

@@ -447,7 +447,7 @@ Namespace Core
                 Catch ex As Exception
                     ' Clipboard.SetText fails while another process holds the clipboard open. The
                     ' holder is logged when it can be found.
-                    Dim p = Util.ClipboardHelper.ProcessHoldingClipboard()
+                    Dim p = Talmedor.Util.ClipboardHelper.ProcessHoldingClipboard()
                     If p IsNot Nothing Then
                         Log(String.Format("Couldn't open the clipboard since it's being held open by: {0}", p.ProcessName))
                     Else

@@ -384,7 +384,7 @@ Partial Public Class TacticalMap
         Try
             Clipboard.SetText(msg)
         Catch ex As Exception
-            Dim p = Util.ClipboardHelper.ProcessHoldingClipboard()
+            Dim p = ClipboardHelper.ProcessHoldingClipboard()
 
             If p IsNot Nothing Then
                 Log($"Couldn't open the clipboard since it's being held open by: {p.ProcessName}")
