@@ -184,14 +184,7 @@ Namespace Deployment
             If String.IsNullOrWhiteSpace(clientSavePath) Then
                 ' The default target is the folder that contains the executing assembly, without a
                 ' trailing backslash.
-                clientSavePath = _
-                    Reflection.Assembly.GetExecutingAssembly.Location.Substring(0, _
-                                                                                _
-                                                                                Reflection.Assembly.GetExecutingAssembly _
-                                                                                . _
-                                                                                    Location.LastIndexOf( _
-                                                                                        "\", StringComparison. _
-                                                                                             InvariantCulture))
+                clientSavePath = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
             End If
             If clientSavePath.EndsWith("\") Then
                 clientSavePath.Remove(clientSavePath.LastIndexOf("\", StringComparison.Ordinal))

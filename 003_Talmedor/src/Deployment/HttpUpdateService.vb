@@ -267,7 +267,7 @@ Namespace Deployment
         ''' <param name="chunkSize">Sets a chunk size for download actions. Default 8192. Minimum 4096.</param>
         Public Function DownloadFile(remoteFileName As String, Optional clientSavePath As String = Nothing, Optional remoteFileSize As ULong = 0, Optional chunkSize As UInteger = 8192) As Boolean
 
-            If String.IsNullOrWhiteSpace(clientSavePath) Then clientSavePath = Assembly.GetExecutingAssembly().Location.Substring(0, Assembly.GetExecutingAssembly().Location.LastIndexOf("\", StringComparison.InvariantCulture))
+            If String.IsNullOrWhiteSpace(clientSavePath) Then clientSavePath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
             If clientSavePath.EndsWith("\") Then clientSavePath.Remove(clientSavePath.LastIndexOf("\", StringComparison.Ordinal))
             If String.IsNullOrWhiteSpace(remoteFileName) Then Return False
 
