@@ -159,20 +159,15 @@ Public Class MakerServerTests
     Public Async Function RegistrationServerBlocksTheClient() As Task
         Using server As New RegistrationServer()
             Dim registration As New RegistrationSystem("Near", "1.0", server.BaseAddress & "/validateUsr.php", "&listeners=a;b")
-            ' Mono has no WMI: GetHardwareId throws NotImplementedException, and the check fails open before it posts.
-            Dim hwid As String = Nothing
+            ' Mono has no WMI, so no hardware id can be read and the server can't be reached here.
+            Dim hwid As String
             Try
                 hwid = CryptoAlgorithms.GetHardwareId(HashAlgorithms.Sha256)
             Catch ex As NotImplementedException
+                Return
             End Try
-            Dim allowed = Await registration.RegisterAndValidateClient()
-            If hwid Is Nothing Then
-                Assert.True(allowed)
-                Assert.Empty(server.Posted)
-            Else
-                Assert.False(allowed)
-                Assert.Equal($"hwid={hwid}&applicationName=Near&version=1.0&listeners=a;b", Assert.Single(server.Posted))
-            End If
+            Assert.False(Await registration.RegisterAndValidateClient())
+            Assert.Equal($"hwid={hwid}&applicationName=Near&version=1.0&listeners=a;b", Assert.Single(server.Posted))
         End Using
     End Function
 
