@@ -195,23 +195,23 @@ Partial Public Class ChatLogsManager
                 listenersToCheck.Add(listener)
             Next
 
-            Dim responses As IEnumerable(Of ApiResponse(Of Boolean?)) = Await Task.WhenAll(t)
+            Dim responses As IEnumerable(Of ApiResponse(Of GetCharactersCharacterIdOnlineOk)) = Await Task.WhenAll(t)
 
             For i As Integer = 0 To responses.Count - 1
-                Dim response As ApiResponse(Of Boolean?) = responses(i)
+                Dim response As ApiResponse(Of GetCharactersCharacterIdOnlineOk) = responses(i)
                 If response.StatusCode <> 200 Then
                     Log($"Online check completed with error status {response.StatusCode} for '{listenersToCheck(
                            i).CharacterName}'.")
                     hasError = True
                 Else
                     Dim thisListener As Entities.Listener
-                    If Not response.Data.HasValue OrElse Not response.Data.HasValue Then
+                    If response.Data Is Nothing OrElse Not response.Data.Online.HasValue Then
                         Log($"Online check didn't find a status for '{listenersToCheck(
                                i).CharacterName}'.")
                         hasError = True
                     Else
                         thisListener = listenersToCheck(i)
-                        If response.Data.Value = False Then
+                        If response.Data.Online.Value = False Then
                             ' TryAdd leaves the existing entry in place if the same character name
                             ' is recorded twice.
                             _offlineMembers.TryAdd(thisListener.CharacterName, thisListener)

@@ -35,9 +35,9 @@ Namespace Core
 
         ''' <summary>
         ''' The verify endpoint returns the character behind an access token, so a login is matched
-        ''' to a listener by id.
+        ''' to a listener by id. Settable to point the program at another server.
         ''' </summary>
-        Private Const _verify As String = "https://login.eveonline.com/oauth/verify/"
+        Public Shared Property VerifyAddress As String = "https://login.eveonline.com/oauth/verify/"
         ''' <summary>
         ''' This value serves as both the named pipe name and the source name for Exceptionless
         ''' logs.
@@ -385,12 +385,12 @@ Namespace Core
 
         Private Async Function CreateVerifyRequest(accessToken As String) As Task(Of VerifyResponse)
             Dim httpHandler As New HttpClient
-            httpHandler.BaseAddress = New Uri(_verify)
+            httpHandler.BaseAddress = New Uri(VerifyAddress)
             ' The Host header is set to the verify endpoint's host, and the token is sent as a
             ' Bearer credential.
-            httpHandler.DefaultRequestHeaders.Host = New Uri(_verify).Host
+            httpHandler.DefaultRequestHeaders.Host = New Uri(VerifyAddress).Host
             httpHandler.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", accessToken)
-            Dim response As HttpResponseMessage = Await httpHandler.GetAsync(New Uri(_verify))
+            Dim response As HttpResponseMessage = Await httpHandler.GetAsync(New Uri(VerifyAddress))
 
             ' Any non-success status returns Nothing, which the caller reports as a server error.
             If response.IsSuccessStatusCode Then
