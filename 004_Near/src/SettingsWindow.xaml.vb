@@ -836,7 +836,7 @@ Handles ListenerDataGrid.PreviewMouseUp
         Catch ex As Exception
             txt = "Download size:"
         End Try
-        PatcherTextBlock.Text = $"{txt} {ByteConvertHelper.ByteValueConverter(e.TotalDownloadSize, 0UL)}..."
+        PatcherTextBlock.Text = $"{txt} {Talmedor.Web.WebHelper.ByteValueConverter(e.TotalDownloadSize, 0UL)}..."
         PatcherTextBlock.Visibility = Windows.Visibility.Visible
         PatcherProgressBar.IsIndeterminate = False
         PatcherProgressBar.Value = 0
@@ -862,7 +862,7 @@ Handles ListenerDataGrid.PreviewMouseUp
         End Try
         ' ProgressBar.Value is a Double, so it is converted to ULong before being formatted
         ' together with the stored total.
-        PatcherTextBlock.Text = $"{txt} {e.FileName} -- {ByteConvertHelper.ByteValueConverter(CULng(PatcherProgressBar.Value), _totalDownloadSize)} @ {e.BandWidth}"
+        PatcherTextBlock.Text = $"{txt} {e.FileName} -- {Talmedor.Web.WebHelper.ByteValueConverter(CULng(PatcherProgressBar.Value), _totalDownloadSize)} @ {e.BandWidth}"
     End Sub
 
     Private Sub CheckNowButton_Click(sender As Object, e As RoutedEventArgs) Handles CheckNowButton.Click
@@ -1249,7 +1249,7 @@ Handles ListenerDataGrid.PreviewMouseUp
         If Not String.IsNullOrEmpty(_nearManager.NigSystem.NigsAddKnownName) Then
             KnownNameStatusTextBlock.Visibility = Windows.Visibility.Visible
             KnownNameTextBox.IsEnabled = False
-            _nearManager.NigSystem.AddKnownName(True)
+            _nearManager.NigSystem.AddKnownNameAsync(_nearManager.NigSystem.NigsAddKnownName, True)
         End If
     End Sub
 
@@ -1349,6 +1349,6 @@ Handles ListenerDataGrid.PreviewMouseUp
 #End Region
 
     Private Sub Tactical_UserSettings_Loaded(sender As Object, e As RoutedEventArgs)
-
+        CType(sender, FrameworkElement).DataContext = Core.ViewModelLocator.TacticalMapViewModel
     End Sub
 End Class

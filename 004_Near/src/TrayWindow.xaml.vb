@@ -49,7 +49,7 @@ Public Class TrayWindow
     ''' <summary>
     ''' Extended information popup window
     ''' </summary>
-    Private WithEvents _nisWindow As NisView
+    Private WithEvents _nisWindow As NisWindow
     ''' <summary>
     ''' Window that holds the fleetmap
     ''' </summary>
@@ -109,7 +109,9 @@ Public Class TrayWindow
                 Dim caption As String = CStr(If(Application.Current.TryFindResource("Sm_18"), "N.E.A.R. 2 - insufficient access rights!"))
                 MessageBox.Show(message, caption, MessageBoxButton.OK, MessageBoxImage.Information)
                 Await Task.Delay(1500)
+                _normalClose = True
                 Me.Close()
+                Return
             End If
 
             ' The tray icon and windows are created only after the single-instance check has
@@ -129,7 +131,7 @@ Public Class TrayWindow
             _trayPopupWindow = New TrayPopupWindow(_nearManager)
             ' The radar window must exist before the setup and NIS windows, since both receive it.
             _setupWindow = New SetupWindow(_nearManager, _radarWindow)
-            _nisWindow = New NisView(New ViewModels.NisViewModel(_nearManager, _radarWindow))
+            _nisWindow = New NisWindow(New ViewModels.NisViewModel(_nearManager, _radarWindow))
             ' The view model is stored in the locator before the view that receives it is built.
             Core.ViewModelLocator.TacticalMapViewModel = New ViewModels.TacticalMapViewModel(_nearManager)
             _tacticalMapWindow = New TacticalMapView(Core.ViewModelLocator.TacticalMapViewModel)
@@ -195,6 +197,7 @@ Public Class TrayWindow
             End If
         Else
             Await Task.Delay(1500)
+            _normalClose = True
             Me.Close()
         End If
     End Sub
@@ -367,6 +370,7 @@ Public Class TrayWindow
 
     Private Sub TrayWindow_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         If _normalClose = False Then
+            CloseApplication(self:=True)
         End If
     End Sub
 

@@ -70,8 +70,8 @@ Public Class TacticalMapView
     End Sub
 
     Private Async Sub TacticalMapView_SourceInitialized(sender As Object, e As EventArgs) Handles Me.SourceInitialized
-        ViewModel.Ws = FindVisualChildren(Of WorkSpace)(TacticalWorkSpace).FirstOrDefault()
-        ViewModel.Ws.InitialPosition = Enums.InitialPositions.TopLeft
+        ViewModel.Ws = TacticalWorkSpace.PART_WorkSpace
+        ViewModel.Ws.InitialPosition = Enums.InitialPositions.Default
         Await ViewModel.InitializeAsync()
 
     End Sub

@@ -9,7 +9,7 @@ Public Class Tactical_AddJumpBridge
   ''' <summary>
   ''' One handler serves both system boxes; Handled turns off their built-in filtering.
   ''' </summary>
-  Private Sub SystemsSearchComboBox_SetFilter(sender As Object, e As EventArguments.SetFilterEventArgs) Handles SystemASearchComboBox.SetFilter, SystemBSearchComboBox.SetFilter
+  Private Sub SystemsSearchComboBox_SetFilter(sender As Object, e As Talmedor.Controls.EventArguments.SetFilterEventArgs) Handles SystemASearchComboBox.SetFilter, SystemBSearchComboBox.SetFilter
     e.Handled = True
   End Sub
 

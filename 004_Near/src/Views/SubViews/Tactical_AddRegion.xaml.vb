@@ -8,7 +8,7 @@ Public Class Tactical_AddRegion
   ''' <summary>
   ''' Setting Handled turns off the region box's built-in filtering of its items.
   ''' </summary>
-  Private Sub RegionSearchComboBox_SetFilter(sender As Object, e As EventArguments.SetFilterEventArgs) Handles RegionSearchComboBox.SetFilter
+  Private Sub RegionSearchComboBox_SetFilter(sender As Object, e As Talmedor.Controls.EventArguments.SetFilterEventArgs) Handles RegionSearchComboBox.SetFilter
     e.Handled = True
   End Sub
 End Class

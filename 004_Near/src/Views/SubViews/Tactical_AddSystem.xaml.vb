@@ -9,7 +9,7 @@ Public Class Tactical_AddSystem
   ''' <summary>
   ''' Setting Handled turns off the built-in filtering of the systems box.
   ''' </summary>
-  Private Sub SystemsSearchComboBox_SetFilter(sender As Object, e As EventArguments.SetFilterEventArgs) Handles SystemsSearchComboBox.SetFilter
+  Private Sub SystemsSearchComboBox_SetFilter(sender As Object, e As Talmedor.Controls.EventArguments.SetFilterEventArgs) Handles SystemsSearchComboBox.SetFilter
     e.Handled = True
   End Sub
 

@@ -9,7 +9,7 @@ Public Class Tactical_EditRoute
   ''' <summary>
   ''' Both route edit boxes share this handler; Handled turns off built-in filtering.
   ''' </summary>
-  Private Sub SystemsSearchComboBox_SetFilter(sender As Object, e As EventArguments.SetFilterEventArgs) Handles SystemAEditSearchComboBox.SetFilter, SystemBEditSearchComboBox.SetFilter
+  Private Sub SystemsSearchComboBox_SetFilter(sender As Object, e As Talmedor.Controls.EventArguments.SetFilterEventArgs) Handles SystemAEditSearchComboBox.SetFilter, SystemBEditSearchComboBox.SetFilter
     e.Handled = True
   End Sub
 
