@@ -33,26 +33,17 @@ Public Class TrackerServer
     Protected Overrides Function Answer(request As HttpListenerRequest) As Reply
         If request.Url.AbsolutePath <> "/scrape" Then Return New Reply(404, "text/plain", "unknown route")
         Dim raw = request.Url.Query.TrimStart("?"c).Split("&"c).FirstOrDefault(Function(p) p.StartsWith("info_hash="))
-        If raw Is Nothing Then Return Bencoded(Encoding.ASCII.GetBytes("d14:failure reason17:info_hash missinge"))
+        If raw Is Nothing Then Return New Reply(200, "text/plain", Encoding.ASCII.GetBytes("d14:failure reason17:info_hash missinge"))
         Dim encoded = Encoding.ASCII.GetBytes(raw.Substring("info_hash=".Length))
         Dim hash = WebUtility.UrlDecodeToBytes(encoded, 0, encoded.Length)
         Dim swarm As Tuple(Of String, Long, Long, Long) = Nothing
         SyncLock _torrents
-            If Not _torrents.TryGetValue(BitConverter.ToString(hash), swarm) Then Return Bencoded(Encoding.ASCII.GetBytes("d14:failure reason16:unknown torrente"))
+            If Not _torrents.TryGetValue(BitConverter.ToString(hash), swarm) Then Return New Reply(200, "text/plain", Encoding.ASCII.GetBytes("d14:failure reason16:unknown torrente"))
         End SyncLock
         Dim body As New List(Of Byte)(Encoding.ASCII.GetBytes($"d5:filesd{hash.Length}:"))
         body.AddRange(hash)
         body.AddRange(Encoding.UTF8.GetBytes($"d8:completei{swarm.Item2}e10:downloadedi{swarm.Item3}e10:incompletei{swarm.Item4}e4:name{Encoding.UTF8.GetByteCount(swarm.Item1)}:{swarm.Item1}eee"))
-        Return Bencoded(body.ToArray())
-    End Function
-
-    ''' <summary>
-    ''' Trackers send the length of their reply; Scrape reads only a reply with a positive Content-Length.
-    ''' </summary>
-    Private Shared Function Bencoded(body As Byte()) As Reply
-        Dim reply As New Reply(200, "text/plain", body)
-        reply.Headers("Content-Length") = body.Length.ToString()
-        Return reply
+        Return New Reply(200, "text/plain", body.ToArray())
     End Function
 
 End Class

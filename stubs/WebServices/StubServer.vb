@@ -76,6 +76,7 @@ Public MustInherit Class StubServer
                 For Each name As String In result.Headers
                     context.Response.Headers(name) = result.Headers(name)
                 Next
+                context.Response.ContentLength64 = result.Body.Length
                 context.Response.OutputStream.Write(result.Body, 0, result.Body.Length)
                 context.Response.Close()
             Catch ex As Exception
