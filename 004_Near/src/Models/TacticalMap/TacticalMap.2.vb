@@ -41,7 +41,7 @@ Namespace Models.TacticalMap
         'Tactical Map Commands
 #Region "Add Tactical System Command"
 
-        Public Property AddTacticalSystemCommand As VoidRelayCommand
+        Public Property AddTacticalSystemCommand As New VoidRelayCommand(AddressOf AddTacticalSystemCommand_Execute, AddressOf AddTacticalSystemCommand_CanExecute)
 
         Private Sub AddTacticalSystemCommand_Execute()
             ' CanExecute guarantees that _currentSystem is set here.
@@ -143,7 +143,7 @@ Namespace Models.TacticalMap
 
 #Region "Add Tactical Region Command"
 
-        Public Property AddRegionCommand As VoidRelayCommand
+        Public Property AddRegionCommand As New VoidRelayCommand(AddressOf AddRegionCommand_Execute, AddressOf AddRegionCommand_CanExecute)
 
         Private Sub AddRegionCommand_Execute()
 
@@ -171,7 +171,7 @@ Namespace Models.TacticalMap
 
 #Region "Add Tactical Jump Bridge Command"
 
-        Public Property AddTacticalJumpBridgeCommand As VoidRelayCommand
+        Public Property AddTacticalJumpBridgeCommand As New VoidRelayCommand(AddressOf AddTacticalJumpBridgeCommand_Execute, AddressOf AddTacticalJumpBridgeCommand_CanExecute)
 
         Private Sub AddTacticalJumpBridgeCommand_Execute()
             ' CanExecute guarantees that both ends are set and distinct. A system that is not on
@@ -223,7 +223,7 @@ Namespace Models.TacticalMap
 
 #Region "Edit Jump Bridge Command"
 
-        Public Property EditJumpBridgeCommand As VoidRelayCommand
+        Public Property EditJumpBridgeCommand As New VoidRelayCommand(AddressOf EditJumpBridgeCommand_Execute, AddressOf EditJumpBridgeCommand_CanExecute)
 
         Private Sub EditJumpBridgeCommand_Execute()
             ' Endpoint A is expected at ConnectedItems(0) and endpoint B at ConnectedItems(1),
@@ -298,7 +298,7 @@ Namespace Models.TacticalMap
 
 #Region "Add Tactical Route Command"
 
-        Public Property AddTacticalRouteCommand As VoidRelayCommand
+        Public Property AddTacticalRouteCommand As New VoidRelayCommand(AddressOf AddTacticalRouteCommand_Execute, AddressOf AddTacticalRouteCommand_CanExecute)
 
         Private Sub AddTacticalRouteCommand_Execute()
             Dim workSpaceItemA = FindTacticalMapItem(_currentSystemRouteA.Name)
@@ -349,7 +349,7 @@ Namespace Models.TacticalMap
 
 #Region "Edit Route Command"
 
-        Public Property EditRouteCommand As VoidRelayCommand
+        Public Property EditRouteCommand As New VoidRelayCommand(AddressOf EditRouteCommand_Execute, AddressOf EditRouteCommand_CanExecute)
 
         Private Sub EditRouteCommand_Execute()
             ' Endpoint A is read from slot 0 and endpoint B from slot 1, matching the slots used
@@ -422,7 +422,7 @@ Namespace Models.TacticalMap
 
 #Region "Align To Grid Command"
 
-        Public Property AlignToGridCommand As VoidRelayCommand
+        Public Property AlignToGridCommand As New VoidRelayCommand(AddressOf AlignToGridCommand_Execute, AddressOf AlignToGridCommand_CanExecute)
 
         Private Sub AlignToGridCommand_Execute()
 
@@ -457,7 +457,7 @@ Namespace Models.TacticalMap
 
 #Region "Disconnect Gates Command"
 
-        Public Property DisconnectGatesCommand As VoidRelayCommand
+        Public Property DisconnectGatesCommand As New VoidRelayCommand(AddressOf DisconnectGatesCommand_Execute, AddressOf DisconnectGatesCommand_CanExecute)
 
 #End Region
 

@@ -51,7 +51,7 @@ Namespace Models.TacticalMap
         ''' Holds one storyboard per state for each system. ReadOnly fixes the dictionary instance
         ''' for the object's life; entries may change but the reference does not.
         ''' </summary>
-        Private ReadOnly _animationDictionary As Dictionary(Of TacticalSystem, Dictionary(Of SystemStates, Storyboard))
+        Private ReadOnly _animationDictionary As New Dictionary(Of TacticalSystem, Dictionary(Of SystemStates, Storyboard))
 
         ''' <summary>
         ''' Dim at class level declares a Private field, the same as the Private fields around it.
@@ -69,7 +69,7 @@ Namespace Models.TacticalMap
         ''' <summary>
         ''' TacticalMapItems - Tactical Map Items
         ''' </summary>
-        Private WithEvents _tacticalMapItems As ThreadSafeObservableCollection(Of WorkSpaceItem)
+        Private WithEvents _tacticalMapItems As New ThreadSafeObservableCollection(Of WorkSpaceItem)
         ''' <summary>
         ''' TacticalMapItems - Tactical Map Items
         ''' </summary>
@@ -154,7 +154,7 @@ Namespace Models.TacticalMap
         ''' <summary>
         ''' LineThickness - Line thickness
         ''' </summary>
-        Protected _lineThickness As Double
+        Protected _lineThickness As Double = 4
         ''' <summary>
         ''' LineThickness - Line thickness
         ''' </summary>
@@ -170,7 +170,7 @@ Namespace Models.TacticalMap
         ''' <summary>
         ''' DashArray - Line pattern
         ''' </summary>
-        Protected _dashArray As DoubleCollection
+        Protected _dashArray As New DoubleCollection() From {4, 4}
         ''' <summary>
         ''' DashArray - Line pattern
         ''' </summary>
@@ -186,7 +186,7 @@ Namespace Models.TacticalMap
         ''' <summary>
         ''' Settings - Tactical Map Settings
         ''' </summary>
-        Private _settings As TacticalSystemSettings
+        Private _settings As New TacticalSystemSettings
         ''' <summary>
         ''' Settings - Tactical Map Settings
         ''' </summary>
@@ -270,7 +270,7 @@ Namespace Models.TacticalMap
         ''' <summary>
         ''' CharacterPositions - CharacterPositions
         ''' </summary>
-        Private _characterPositions As ThreadSafeObservableCollection(Of CharacterPosition)
+        Private _characterPositions As New ThreadSafeObservableCollection(Of CharacterPosition)
         ''' <summary>
         ''' CharacterPositions - CharacterPositions
         ''' </summary>
@@ -655,7 +655,7 @@ Namespace Models.TacticalMap
         ''' <summary>
         ''' NewPrivateStructure - NewPrivateStructure
         ''' </summary>
-        Private _newPrivateStructure As StructureInfo
+        Private _newPrivateStructure As New StructureInfo
         ''' <summary>
         ''' NewPrivateStructure - NewPrivateStructure
         ''' </summary>
@@ -982,7 +982,7 @@ Namespace Models.TacticalMap
         ''' </summary>
         Private _gateCampCheckInProgress As Boolean
 
-        Private ReadOnly _statsDic As Dictionary(Of Integer, Integer)
+        Private ReadOnly _statsDic As New Dictionary(Of Integer, Integer)
 
 #End Region
 
