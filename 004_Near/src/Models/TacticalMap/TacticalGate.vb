@@ -386,7 +386,7 @@ Namespace Models.TacticalMap
         End Function
 
         Public Overrides Function ToString() As String
-            Return _id & " - " & _itemName & ":  (" & Math.Round(_x, 2).ToString & ", " & Math.Round(_y, 2).ToString & ") - (" & Math.Round(_x2 + _x, 2).ToString & ", " & Math.Round(_y2 + _y, 2).ToString & ")"
+            Return _id & " - " & _itemName & ":  (" & Math.Round(_x, 2).ToString & ", " & Math.Round(_y, 2).ToString & ") - (" & Math.Round(_x2, 2).ToString & ", " & Math.Round(_y2, 2).ToString & ")"
         End Function
 
     End Class

@@ -294,6 +294,7 @@ Partial Public Class TacticalMap
                         Sub()
                             StopKillCheck.Execute(Nothing, Nothing)
                             StopGateCampCheck.Execute(Nothing, Nothing)
+                            ResetGateCampTimer()
                         End Sub)
                     Return success
                 End Function)

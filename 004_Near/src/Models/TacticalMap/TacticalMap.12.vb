@@ -76,7 +76,7 @@ Namespace Models.TacticalMap
 
                 ' File cannot be found
                 If Not _nearManager.KnownCfis("StarGateInformations").Exists Then
-                    ' Unpacks the bundled resource to its known path, so the ReadAllText below
+                    ' Unpacks the bundled resource to its known path, so the cache load below
                     ' finds a file.
                     _nearManager.ExtractResource(_nearManager.KnownCfis("StarGateInformations").NameAndExtension,
                                                  _nearManager.KnownCfis("StarGateInformations").FullPath)
@@ -90,11 +90,7 @@ Namespace Models.TacticalMap
 
                 ' Parsing runs on a worker thread. The Await then resumes on the calling context
                 ' before the progress properties are set again.
-                Dim gwiList As StargateInformationList = Await Task.Run(
-                    Function()
-                        Return JsonConvert.DeserializeObject(Of StargateInformationList)(
-                            File.ReadAllText(_nearManager.KnownCfis("StarGateInformations").FullPath))
-                    End Function)
+                Dim gwiList As StargateInformationList = If(Await Task.Run(AddressOf GetStarGates), New StargateInformationList)
 
                 ' Each entry is indexed under both gate ids and both system ids, so it can be
                 ' found from either end of the connection. The Contains checks keep a system's
@@ -172,8 +168,8 @@ Namespace Models.TacticalMap
                 If filledGate IsNot Nothing AndAlso Not TypeOf filledGate Is TacticalJumpBridge AndAlso
                    Not TypeOf filledGate Is TacticalRoute AndAlso filledGate.ConnectedItems.Count = 2 Then
 
-                    Dim system1Id = CType(filledGate.ConnectedItems(0).Item2(0), TacticalSystem)?.SystemStatistics.SystemId
-                    Dim system2Id = CType(filledGate.ConnectedItems(1).Item2(0), TacticalSystem)?.SystemStatistics.SystemId
+                    Dim system1Id = If(CType(filledGate.ConnectedItems(0).Item2(0), TacticalSystem)?.SystemStatistics?.SystemId, 0)
+                    Dim system2Id = If(CType(filledGate.ConnectedItems(1).Item2(0), TacticalSystem)?.SystemStatistics?.SystemId, 0)
 
                     If system1Id = 0 Then
                         Log($"Gate '{filledGate.ItemName}' misses the first system connection.")

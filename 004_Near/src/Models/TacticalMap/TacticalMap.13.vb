@@ -308,7 +308,7 @@ Namespace Models.TacticalMap
                             Exit Do
                         End If
 
-                        kills.Add(New KillMail(killmail, _myCore, gateId))
+                        kills.Add(New KillMail(killmail, _myCore, If(killmail.Attackers.FirstOrDefault(Function(a) a.FinalBlow)?.CharacterId, 0)))
 
                     Next
 

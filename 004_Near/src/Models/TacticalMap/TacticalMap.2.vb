@@ -340,8 +340,8 @@ Namespace Models.TacticalMap
         End Function
 
         Private Sub ClearRouteInfo()
-            CurrentSystemJbA = Nothing
-            CurrentSystemJbB = Nothing
+            CurrentSystemRouteA = Nothing
+            CurrentSystemRouteB = Nothing
             RaiseEvent ClearInfo(Me, "Route")
         End Sub
 

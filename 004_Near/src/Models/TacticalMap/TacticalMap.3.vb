@@ -209,7 +209,6 @@ Namespace Models.TacticalMap
                         ' This is the border's offset inside the system item, and adding it to the
                         ' item's X and Y gives the border's position on the map.
                         Dim borderpostion = systemBorder.TransformToAncestor(tacSystem).Transform(New Point(0, 0))
-                        If borderpostion <> Nothing Then
                             Dim p = New Point(tacSystem.X, tacSystem.Y)
                             Dim np = New Point(p.X + borderpostion.X, p.Y + borderpostion.Y)
                             ' Popups are scaled by the inverse of the zoom so they keep the same
@@ -231,7 +230,6 @@ Namespace Models.TacticalMap
                             Ws.SetExpansion(False)
                             _tacticalMapItems.Add(pop)
                             Ws.SetExpansion(True)
-                        End If
                     End If
                 End If
             End If

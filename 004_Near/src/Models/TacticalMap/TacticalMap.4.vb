@@ -374,7 +374,7 @@ Namespace Models.TacticalMap
             Try
                 items = XmlSerialization.ReadFromXmlFile(Of List(Of TacticalMapItemDataBase))(fullPath)
             Catch ex As Exception
-
+                _loadingMap = False
                 Return False
             End Try
 
@@ -394,6 +394,7 @@ Namespace Models.TacticalMap
 
             If _ws Is Nothing Then
                 Log("WorkSpace element not loaded yet!")
+                _loadingMap = False
                 Return False
             End If
 

@@ -8,7 +8,7 @@ Namespace Models.TacticalMap
     ''' name, and tickers for the last two. The key is (SystemId, DataTime), set by the caller.
     ''' </summary>
     <Serializable()>
-    <Table("SystemStatsJumps")>
+    <Table("SystemStatsSovereignty")>
     Public Class TacticalSystemStatisticsSovereignty
         Implements ICloneable
         Implements IComparable(Of TacticalSystemStatisticsSovereignty)
