@@ -26,8 +26,8 @@ Public Class RadarWindow
     Private WithEvents _blinkStoryBoard As Storyboard
     Private _blinkCompleted As Boolean
     ''' <summary>
-    ''' Default auto-hide delay of 30 seconds, used until RadarAutoHideTimeChanged replaces the
-    ''' timer.
+    ''' Auto-hide delay; each start takes it from the settings (TimeToCloseRadar, in ms), also
+    ''' when the value was loaded with them and no RadarAutoHideTimeChanged was raised.
     ''' </summary>
     Private WithEvents _radarVisibilityResetTimer As New DispatcherTimer With {.Interval = New TimeSpan(0, 0, 30)}
     Public Event CloseApplication(ByVal sender As Object, ByVal e As EventArgs)
@@ -183,6 +183,7 @@ Public Class RadarWindow
                 End If
             End If
             If _nearManager.Settings.AutomaticallyHideRadar = True Then
+                _radarVisibilityResetTimer.Interval = TimeSpan.FromMilliseconds(_nearManager.Settings.TimeToCloseRadar)
                 _radarVisibilityResetTimer.Start()
             End If
         End If
