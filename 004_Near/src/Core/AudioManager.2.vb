@@ -71,7 +71,7 @@ Namespace Core
                     'We can add new speech by MessageID. 
                     'Insert sentences such as "Knock Knock {Whos's Their?} it's a faction class!!
                     Try
-                        If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then 'Defaults to building statement with pre-recorded elements.
+                        If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then 'Defaults to building statement with pre-recorded elements.
                             If gamelogInstance.IsCapitalSpawnMsg Then
                                 ' The class-specific resource is appended first and A_45 after it,
                                 ' so A_45 must complete the sentence that each of A_46 to A_50
@@ -134,7 +134,7 @@ Namespace Core
                     End Try
                 Case 1
                     Try
-                        If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                        If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                             promptString.AppendText(CType(Application.Current.FindResource("A_41"), String))
                         Else
                             promptString.ClearContent()
@@ -150,7 +150,7 @@ Namespace Core
                     End Try
                 Case 2
                     Try
-                        If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                        If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                             promptString.AppendText(CType(Application.Current.FindResource("A_43"), String))
                         Else
                             promptString.ClearContent()
@@ -166,7 +166,7 @@ Namespace Core
                     End Try
                 Case 3
                     Try
-                        If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                        If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                             ' The classification is spoken first and A_44 follows it, so the
                             ' resource text must read as a continuation of the class name.
                             promptString.AppendText(gamelogInstance.SpawnClassificationStr)
@@ -220,7 +220,7 @@ Namespace Core
 
             If voiceOptionNumber = 0 Then 'We can add new speech by MessageID. "60"
                 Try
-                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then 'Defaults to building statement with pre-rec element.
+                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then 'Defaults to building statement with pre-rec element.
                         promptString.AppendText(CType(Application.Current.FindResource("A_51"), String))
                     Else 'Otherwise it should build the statement dynamically.
                         promptString.ClearContent()

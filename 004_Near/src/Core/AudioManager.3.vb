@@ -48,7 +48,7 @@ Partial Public Class AudioManager
             Select Case n
                 Case 0
                     Try
-                        If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                        If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                             ' FindResource throws when the key is not defined in the application
                             ' resources; the catch then appends the English phrase instead.
                             builder.AppendText(CType(Application.Current.FindResource("A_10"), String))
@@ -60,7 +60,7 @@ Partial Public Class AudioManager
                     End Try
                 Case 1
                     Try
-                        If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                        If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                             builder.AppendText(CType(Application.Current.FindResource("A_11"), String))
                         Else
                             builder.AppendText("Proceed with your business, the enemies are gone.")
@@ -70,7 +70,7 @@ Partial Public Class AudioManager
                     End Try
                 Case 2
                     Try
-                        If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                        If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                             builder.AppendText(CType(Application.Current.FindResource("A_14"), String))
                         Else
                             builder.AppendText("Your current location is now clear.")
@@ -93,11 +93,11 @@ Partial Public Class AudioManager
 
                 Select Case n
                     Case 0
-                        ' Names of Cluster systems are spelled out character by character rather
+                        ' Names of null-sec systems are spelled out character by character rather
                         ' than read as words.
                         If system.SecurityStatus = SecurityStatuses.NullSec Then
                             Try
-                                If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     builder.AppendTextWithHint(intelligence.SystemName, Synthesis.SayAs.SpellOut)
 
 
@@ -132,7 +132,7 @@ Partial Public Class AudioManager
                             End Try
                         Else
                             Try
-                                If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     ' The resource text is joined to the name with no separator,
                                     ' so the localized phrase must supply its own leading space.
                                     builder.AppendText(String.Format("{0}{1}", intelligence.SystemName, CType(Application.Current.FindResource("A_12"), String)))
@@ -148,7 +148,7 @@ Partial Public Class AudioManager
                     Case 1
                         If system.SecurityStatus = SecurityStatuses.NullSec Then
                             Try
-                                If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     builder.AppendTextWithHint(intelligence.SystemName, Synthesis.SayAs.SpellOut)
 
 
@@ -175,7 +175,7 @@ Partial Public Class AudioManager
                             End Try
                         Else
                             Try
-                                If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If ((audioRadius.CurrentVoice.Culture <> "en-US" AndAlso audioRadius.CurrentVoice.Culture <> "en-GB")) OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     builder.AppendText(String.Format("{0}{1}", intelligence.SystemName, CType(Application.Current.FindResource("A_13"), String)))
                                 Else
                                     builder.AppendText(String.Format("{0} has become clear.", intelligence.SystemName))

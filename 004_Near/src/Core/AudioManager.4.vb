@@ -47,7 +47,7 @@ Partial Public Class AudioManager
                     Select Case rand
                         Case 0 'Current system is hostile.
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     message.AppendText(DirectCast(Application.Current.FindResource("A_15"), String))
 
                                 Else
@@ -77,7 +77,7 @@ Partial Public Class AudioManager
                             End Try
                         Case 1 'n Enemy in system!
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     ' IIf evaluates both arms, so both A_Enemy and A_Enemies are
                                     ' looked up every time. If either key is missing, the Catch
                                     ' runs and the English fallback is used, even when only the
@@ -116,7 +116,7 @@ Partial Public Class AudioManager
                     Select Case rand
                         Case 0
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     ' The name is formatted into the string before AppendText
                                     ' runs, so a failed lookup appends nothing. The voice from the
                                     ' top is still open and no clearing is needed.
@@ -133,7 +133,7 @@ Partial Public Class AudioManager
                             End Try
                         Case 1
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     message.
                                     AppendText(String.Format("{0}{1}", name,
                                         DirectCast(Application.Current.FindResource("A_17"), String)))
@@ -162,7 +162,7 @@ Partial Public Class AudioManager
                         Select Case rand
                             Case 0 'n Enemies in x jumps!
                                 Try
-                                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                         message.AppendText(CStr(IIf((intelligence.RefCount <= 1),
                                             DirectCast(Application.Current.FindResource("A_Enemy"),
                                             String), DirectCast(Application.Current.FindResource("A_Enemies"), String))))
@@ -194,7 +194,7 @@ Partial Public Class AudioManager
                                 End Try
                             Case 1 'I've intercepted a hostile message x jumps out!
                                 Try
-                                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                         message.AppendText(DirectCast(Application.Current.FindResource("A_19"), String))
                                         message.AppendText(a.Radius.ToString)
                                         message.
@@ -223,11 +223,11 @@ Partial Public Class AudioManager
                                 End Try
                             Case 2 'n enemies in x jumps out in y!
                                 ' The spoken form of the system name depends on the looked-up
-                                ' security status. Hostile systems get the SpellOut hint, and all
+                                ' security status. Null-sec systems get the SpellOut hint, and all
                                 ' others are appended as plain text.
                                 If solarSystem.SecurityStatus = Essence.Tables.Enums.SecurityStatuses.NullSec Then
                                     Try
-                                        If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                        If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                             message.AppendText(CStr(IIf((intelligence.RefCount <= 1),
                                                 DirectCast(Application.Current.FindResource("A_Enemy"),
                                                 String), DirectCast(Application.Current.FindResource("A_Enemies"), String))))
@@ -265,7 +265,7 @@ Partial Public Class AudioManager
                                     End Try
                                 Else
                                     Try
-                                        If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                        If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                             message.AppendText(CStr(IIf((intelligence.RefCount <= 1),
                                                 DirectCast(Application.Current.FindResource("A_Enemy"),
                                                 String), DirectCast(Application.Current.FindResource("A_Enemies"), String))))
@@ -276,7 +276,7 @@ Partial Public Class AudioManager
                                                 DirectCast(Application.Current.FindResource("A_Jumps"),
                                                             String))))
                                             message.AppendText(DirectCast(Application.Current.FindResource("A_20"), String))
-                                            ' Non-hostile systems are appended as plain text, so
+                                            ' Other systems are appended as plain text, so
                                             ' the synthesizer reads the name as words.
                                             message.AppendText(intelligence.SystemName)
                                         Else
@@ -310,7 +310,7 @@ Partial Public Class AudioManager
                         If rand = 0 Then
                             If solarSystem.SecurityStatus = Essence.Tables.Enums.SecurityStatuses.NullSec Then
                                 Try
-                                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                         ' This path speaks the name, then the jump count, then the
                                         ' jump word, then the A_19 resource, then the system name.
                                         ' A_19 is the same key that opens the intercepted-message
@@ -347,7 +347,7 @@ Partial Public Class AudioManager
                                 End Try
                             Else
                                 Try
-                                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                         message.AppendText(name)
                                         message.AppendText(a.Radius.ToString)
                                         message.

@@ -56,10 +56,11 @@ Namespace Core
                             Try
                                 'check if a language is selected
                                 If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                           _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                           _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                     ' This branch runs for a voice culture other than en-US and
-                                    ' en-GB. An en-US or en-GB voice takes the Else branch with
-                                    ' the hard-coded English text.
+                                    ' en-GB, or for any voice while the language is English. An
+                                    ' en-US or en-GB voice under another language takes the Else
+                                    ' branch with the hard-coded English text.
                                     builder.AppendText(intelligence.RefCount)
                                     ' IIf evaluates both arguments, so both the singular and the
                                     ' plural key are looked up every time. If either key is
@@ -95,7 +96,7 @@ Namespace Core
                             Try
                                 'checkif a language is selected
                                 If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                           _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                           _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                     builder.AppendText(intelligence.RefCount)
                                     builder.AppendText(IIf(intelligence.RefCount <= 1, CType(Application.Current.FindResource("A_Enemy"), String), CType(Application.Current.FindResource("A_Enemies"), String)))
                                     builder.AppendText(IIf(intelligence.RefCount <= 1, CType(Application.Current.FindResource("A_17"), String), CType(Application.Current.FindResource("A_23"), String)))
@@ -127,7 +128,7 @@ Namespace Core
                         Try
                             'check if a language is selected
                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                       _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                       _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                 ' The name and A_16 are joined with no separator, so A_16 itself
                                 ' has to carry any leading space. The English counterpart is " in
                                 ' system!".
@@ -197,7 +198,7 @@ Namespace Core
                                 Try
                                     'check if a language is selected
                                     If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                               _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                               _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                         builder.AppendText(intelligence.RefCount)
                                         builder.AppendText(IIf(intelligence.RefCount <= 1, CType(Application.Current.FindResource("A_Enemy"), String), CType(Application.Current.FindResource("A_Enemies"), String)))
                                         ' A radius of 1 takes the singular jump word. Larger radii
@@ -236,7 +237,7 @@ Namespace Core
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                                       _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                                       _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                                 builder.AppendText(intelligence.RefCount)
                                                 builder.AppendText(IIf(intelligence.RefCount <= 1, CType(Application.Current.FindResource("A_Enemy"), String), CType(Application.Current.FindResource("A_Enemies"), String)))
                                                 builder.AppendText(a.Radius.ToString)
@@ -266,7 +267,7 @@ Namespace Core
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                                       _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                                       _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                                 ' The resource keys mirror the English fallback word
                                                 ' for word, so A_25, A_26 and A_27 must stay in this
                                                 ' order. The solo wording leaves out RefCount.
@@ -298,7 +299,7 @@ Namespace Core
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                                       _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                                       _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                                 ' For a group, the count sits between A_32 and A_27,
                                                 ' matching the English "A small gang of N has been
                                                 ' spotted".
@@ -336,7 +337,7 @@ Namespace Core
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                                       _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                                       _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                                 builder.AppendText(CType(Application.Current.FindResource("A_25"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_29"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_32"), String))
@@ -371,7 +372,7 @@ Namespace Core
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                                       _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                                       _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                                 ' The armada wording opens with A_30 instead of
                                                 ' A_25, matching the different opening word of the
                                                 ' English fallback ("An armada of").
@@ -417,7 +418,7 @@ Namespace Core
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                                       _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                                       _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                                 ' This is the same sentence as structure 0, but it
                                                 ' ends with A_20 instead of A_18 so the system name
                                                 ' can follow.
@@ -450,7 +451,7 @@ Namespace Core
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                                       _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                                       _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                                 builder.AppendText(CType(Application.Current.FindResource("A_25"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_26"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_27"), String))
@@ -479,7 +480,7 @@ Namespace Core
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                                       _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                                       _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                                 builder.AppendText(CType(Application.Current.FindResource("A_25"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_28"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_32"), String))
@@ -514,7 +515,7 @@ Namespace Core
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                                       _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                                       _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                                 builder.AppendText(CType(Application.Current.FindResource("A_25"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_29"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_32"), String))
@@ -549,7 +550,7 @@ Namespace Core
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                                       _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                                       _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                                 builder.AppendText(CType(Application.Current.FindResource("A_30"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_31"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_32"), String))
@@ -581,8 +582,8 @@ Namespace Core
                                             builder.AppendText("out in")
                                         End Try
                                 End Select
-                                'check if the system is highsec and add the necessary logic to read correctly the system name
-                                If sourceSystem.SecurityStatus = SecurityStatuses.HighSec Then
+                                'check if the system is nullsec and add the necessary logic to read correctly the system name
+                                If sourceSystem.SecurityStatus = SecurityStatuses.NullSec Then
                                     ' SayAs.SpellOut makes the synthesizer read the name character
                                     ' by character. Other security statuses let it be pronounced
                                     ' as a word. This step runs outside the Try blocks above, so
@@ -612,7 +613,7 @@ Namespace Core
                                 Try
                                     'check if a language is selected
                                     If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
-                               _userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB" Then
+                               _userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB" Then
                                         ' The named sentence is built as name, distance, A_20,
                                         ' system name, and then a fleet-size tail. Here the system
                                         ' name is inside the Try, so the Catch rebuilds it along
@@ -621,11 +622,11 @@ Namespace Core
                                         builder.AppendText(a.Radius.ToString)
                                         builder.AppendText(IIf(a.Radius <= 1, CType(Application.Current.FindResource("A_Jump"), String), CType(Application.Current.FindResource("A_Jumps"), String)))
                                         builder.AppendText(CType(Application.Current.FindResource("A_20"), String))
-                                        ' This is the same HighSec spell-out rule used for the
+                                        ' This is the same NullSec spell-out rule used for the
                                         ' unnamed message. It is repeated in each branch because
                                         ' the system name sits in the middle of this sentence, not
                                         ' at its end.
-                                        If sourceSystem.SecurityStatus = SecurityStatuses.HighSec Then
+                                        If sourceSystem.SecurityStatus = SecurityStatuses.NullSec Then
                                             builder.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
                                         Else
                                             builder.AppendText(intelligence.SystemName)
@@ -675,7 +676,7 @@ Namespace Core
                                         builder.AppendText(a.Radius.ToString)
                                         builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                         builder.AppendText("out in")
-                                        If sourceSystem.SecurityStatus = SecurityStatuses.HighSec Then
+                                        If sourceSystem.SecurityStatus = SecurityStatuses.NullSec Then
                                             builder.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
                                         Else
                                             builder.AppendText(intelligence.SystemName)
@@ -706,7 +707,7 @@ Namespace Core
                                     builder.AppendText(a.Radius.ToString)
                                     builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                     builder.AppendText("out in")
-                                    If sourceSystem.SecurityStatus = SecurityStatuses.HighSec Then
+                                    If sourceSystem.SecurityStatus = SecurityStatuses.NullSec Then
                                         builder.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
                                     Else
                                         builder.AppendText(intelligence.SystemName)

@@ -34,7 +34,7 @@ Namespace Core
                             ' Voices whose culture is neither en-US nor en-GB read the localized
                             ' resource strings. Any other voice goes to the Else branch and hears
                             ' the fixed English sentences.
-                            If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                            If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                 ' Counts of 0 and 1 both take the singular wording, since the test
                                 ' is RefCount <= 1.
                                 builder.AppendText(intelligence.RefCount)
@@ -121,7 +121,7 @@ Namespace Core
                     If Not _userSettings.VaryMessages Then randomMessageLast = 0
                     If randomMessageLast = 0 Then
                         Try
-                            If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                            If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                 ' The resource text is joined to the name with no separator, so
                                 ' any spacing has to come from the resource string itself.
                                 builder.AppendText($"{name}{CType(Application.Current.FindResource("A_16"), String)}")
@@ -235,7 +235,7 @@ Namespace Core
                         Select Case randomMessageLast
                             Case 0
                                 Try
-                                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                         builder.AppendText(intelligence.RefCount)
                                         builder.AppendText(IIf(intelligence.RefCount <= 1, CType(Application.Current.FindResource("A_Enemy"), String), CType(Application.Current.FindResource("A_Enemies"), String)))
                                         ' The jump count is spoken as its decimal text. A Radius
@@ -322,13 +322,13 @@ Namespace Core
                             ' adds the system name after the distance.
                             Case 1
                                 Try
-                                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                    If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                         builder.AppendText(intelligence.RefCount)
                                         builder.AppendText(IIf(intelligence.RefCount <= 1, CType(Application.Current.FindResource("A_Enemy"), String), CType(Application.Current.FindResource("A_Enemies"), String)))
                                         builder.AppendText($"{a.Radius.ToString()}")
                                         builder.AppendText(IIf(a.Radius <= 1, CType(Application.Current.FindResource("A_Jump"), String), CType(Application.Current.FindResource("A_Jumps"), String)))
                                         builder.AppendText(CType(Application.Current.FindResource("A_20"), String))
-                                        ' Systems whose SecurityStatus is V have their name
+                                        ' Null-sec systems have their name
                                         ' spelled out character by character instead of being read
                                         ' as a word.
                                         If ss.SecurityStatus = SecurityStatuses.NullSec Then
@@ -384,8 +384,8 @@ Namespace Core
                                     End If
                                 Catch ex As Exception
                                     ' Same reset as above. This rebuilt message also speaks the
-                                    ' system name, with the same SpellOut rule for systems whose
-                                    ' SecurityStatus is V.
+                                    ' system name, with the same SpellOut rule for null-sec
+                                    ' systems.
                                     builder.ClearContent()
                                     builder.StartVoice(a.CurrentVoice.Name)
                                     builder.Culture = New CultureInfo("en-US")
@@ -424,7 +424,7 @@ Namespace Core
                         If Not _userSettings.VaryMessages Then randomMessageLast = 0
                         If randomMessageLast = 0 Then
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     builder.AppendText($"{name}")
                                     ' No ship count precedes the distance here. The companions are
                                     ' reported afterwards from RefCount - 1, with the named ship

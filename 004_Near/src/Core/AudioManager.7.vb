@@ -57,10 +57,11 @@ Namespace Core
 
                     Case 0   ' Help has been requested.
                         Try
-                            ' Voices other than en-US and en-GB get the wording from application
-                            ' resources. An English voice gets the fixed English text in the Else
+                            ' Voices other than en-US and en-GB, and any voice while the language
+                            ' is English, get the wording from application resources. An English
+                            ' voice under another language gets the fixed English text in the Else
                             ' branch.
-                            If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                            If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                 pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_60"), String)) 'help has been requested in
                                 pb.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
                             Else
@@ -88,7 +89,7 @@ Namespace Core
                         ' system names are read as ordinary words.
                         If sys.SecurityStatus = SecurityStatuses.NullSec Then
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_60"), String)) 'help has been requested in
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_63"), String)) 'nullsec system
                                     pb.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
@@ -108,7 +109,7 @@ Namespace Core
                             End Try
                         Else
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_60"), String)) 'help has been requested in
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_63"), String)) 'system
                                     pb.AppendText(intelligence.SystemName)
@@ -132,7 +133,7 @@ Namespace Core
                     Case 2   ' someone has been tackled in
                         If sys.SecurityStatus = SecurityStatuses.NullSec Then
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_61"), String)) 'someone has been tackled in
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_63"), String)) 'nullsec system
                                     pb.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
@@ -152,7 +153,7 @@ Namespace Core
                             End Try
                         Else
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_61"), String)) 'someone has been tackled in
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_63"), String)) 'system
                                     pb.AppendText(intelligence.SystemName)
@@ -176,7 +177,7 @@ Namespace Core
                     Case 3  ' your awesomeness is needed in x
                         If sys.SecurityStatus = SecurityStatuses.NullSec Then
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_62"), String)) 'Your awesomeness is needed in
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_63"), String)) 'nullsec system
                                     pb.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
@@ -196,7 +197,7 @@ Namespace Core
                             End Try
                         Else
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_62"), String)) 'Your awesomeness is needed in
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_63"), String)) 'system
                                     pb.AppendText(intelligence.SystemName)
@@ -221,7 +222,7 @@ Namespace Core
                     Case 4   ' a newbie requires your help in
                         If sys.SecurityStatus = SecurityStatuses.NullSec Then
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_64"), String)) 'A newbie needs your help in
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_63"), String)) 'nullsec system
                                     pb.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
@@ -241,7 +242,7 @@ Namespace Core
                             End Try
                         Else
                             Try
-                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                                If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_60"), String)) 'help has been requested in
                                     pb.AppendText(DirectCast(System.Windows.Application.Current.FindResource("A_63"), String)) 'system
                                     pb.AppendText(intelligence.SystemName)

@@ -394,9 +394,10 @@ Partial Public Class AudioManager
             prompt.StartVoice(_appSetttings.PreviewVoice.Name)
 
             Try
-                ' Non-English voices speak the localized resources. en-US and en-GB voices fall
-                ' through to the fixed English line.
-                If (_appSetttings.PreviewVoice.Culture <> "en-US" AndAlso _appSetttings.PreviewVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" AndAlso _userSettings.CurrentLanguage = "en-GB") Then
+                ' Non-English voices, and any voice while the language is English, speak the
+                ' resources. en-US and en-GB voices under another language fall through to the
+                ' fixed English line.
+                If (_appSetttings.PreviewVoice.Culture <> "en-US" AndAlso _appSetttings.PreviewVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                     ' FindResource throws when a key is missing, which lands in the Catch and uses
                     ' the English fallback.
                     prompt.AppendText(DirectCast(Application.Current.FindResource("A_0"), String))

@@ -725,8 +725,9 @@ Partial Public Class ChatLogsManager
                     logFile.PreviousStreamLength = .BaseStream.Length
                     _partialRetry = 0
                 Else
-                    ' Resetting the stream position to the beginning point of the partial content.
-                    .BaseStream.Position -= index
+                    ' Resetting the stream position to the beginning point of the partial content,
+                    ' by its length in bytes (two per character in the UTF-16 chat logs).
+                    .BaseStream.Position -= .CurrentEncoding.GetByteCount([partial].ToString)
                     logFile.PreviousStreamLength = .BaseStream.Position
 
                     Log(String.Format("Partial chat log line encountered: '{0}' - {1}", [partial].ToString, logFile.ChannelName))

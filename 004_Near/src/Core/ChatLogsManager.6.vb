@@ -126,16 +126,17 @@ Partial Public Class ChatLogsManager
 
             If possibleSystems.Count > 1 Then
                 For Each possibleSystem As KeyValuePair(Of String, IntelSolarSystem) In possibleSystems
-                    If (_userSettings.HomeSystem IsNot Nothing AndAlso possibleSystem.Value.RegionName = _userSettings.HomeSystem.RegionName) OrElse (_intelMngr.CurrentLocalSystem IsNot Nothing AndAlso possibleSystem.Value.RegionName = _intelMngr.CurrentLocalSystem.Name) Then
+                    If (_userSettings.HomeSystem IsNot Nothing AndAlso possibleSystem.Value.RegionName = _userSettings.HomeSystem.RegionName) OrElse (_intelMngr.CurrentLocalSystem IsNot Nothing AndAlso possibleSystem.Value.RegionName = _intelMngr.CurrentLocalSystem.Region.Name) Then
                         fineFilteredPossibleSystems.Add(possibleSystem.Value.Name, possibleSystem.Value)
                     End If
                 Next possibleSystem
             End If
 
             ' The nearest-system fallback runs only when no candidate passed the region filter.
-            ' Without a current local system it gives up, and msg is not stripped.
+            ' Distances are taken from the current local system, else from the home system.
+            ' Without either it gives up, and msg is not stripped.
             If fineFilteredPossibleSystems.Count = 0 Then
-                If _intelMngr.CurrentLocalSystem Is Nothing Then
+                If _intelMngr.CurrentLocalSystem Is Nothing AndAlso _userSettings.HomeSystem Is Nothing Then
                     Return False
                 Else
                     Dim system1 As SolarSystem = Nothing
@@ -143,7 +144,9 @@ Partial Public Class ChatLogsManager
                     Dim range1 As Integer
 
                     ' -1 means no range has been recorded yet. Because only a strictly smaller
-                    ' range replaces the best, the first candidate found wins a tie.
+                    ' range replaces the best, the first candidate found wins a tie. A negative
+                    ' range (unreachable or beyond 100 jumps) is kept only until a candidate
+                    ' with a jump count is found.
                     Dim range = -1
 
                     For Each possibleSystem As KeyValuePair(Of String, IntelSolarSystem) In possibleSystems
@@ -155,13 +158,15 @@ Partial Public Class ChatLogsManager
                                 If _intelMngr.CurrentLocalSystem IsNot Nothing Then
                                     range1 = _intelMngr.CurrentLocalSystem.RangeTo(system1)
                                 ElseIf _userSettings.HomeSystem IsNot Nothing Then
-                                    range1 = _intelMngr.CurrentLocalSystem.RangeTo(system1)
+                                    Dim homeSystem As SolarSystem = Nothing
+                                    _myCore.Browser.TryFindSolarSystemByName(_userSettings.HomeSystem.Name, homeSystem)
+                                    range1 = system1.RangeTo(homeSystem)
                                 End If
 
                                 If range = -1 Then
                                     range = range1
                                     system2 = system1
-                                ElseIf range1 < range Then
+                                ElseIf range1 >= 0 AndAlso (range < 0 OrElse range1 < range) Then
                                     range = range1
                                     system2 = system1
                                 End If

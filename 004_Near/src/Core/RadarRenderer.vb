@@ -93,9 +93,9 @@ Namespace Core
 
         Public Function RadarContainsSystem(systemName As String) As Boolean
             For Each component In _components
-                ' This is a case-insensitive substring match over every component key, including
-                ' iso lines, texts, connections and path visualizers, not only system names.
-                If component.Key.ToLowerInvariant().Contains(systemName.ToLowerInvariant()) Then
+                ' System nodes are keyed by the system's name; no other key (iso lines, texts,
+                ' connections "A_to_B") equals a system name.
+                If component.Key.ToLowerInvariant() = systemName.ToLowerInvariant() Then
                     Return True
                 End If
             Next

@@ -123,6 +123,10 @@ Namespace Core.Entities
                 ' File.Open is not guarded, so a missing file throws to the caller.
                 _logFileStreamReader = New StreamReader(
 File.Open(_fileInfo.FullPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                ' The reader finds the encoding from the byte order mark at the start (the game
+                ' writes chat logs in UTF-16), before the tail reads on from the end.
+                _logFileStreamReader.Peek()
+                _logFileStreamReader.DiscardBufferedData()
                 ' Recording the length at open treats content already present as seen.
                 ' HasLengthChanged stays False until the file grows past this length.
                 _previousStreamLength = _logFileStreamReader.BaseStream.Length
