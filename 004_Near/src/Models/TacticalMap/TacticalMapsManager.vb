@@ -48,7 +48,7 @@ Namespace Models.TacticalMap
 
         Private _createProfile As Boolean = False
         Private _deleteProfile As Boolean = False
-        Private ReadOnly _rootDirectory As String = Reflection.Assembly.GetExecutingAssembly().Location.Substring(0, Reflection.Assembly.GetExecutingAssembly().Location.LastIndexOf("\", StringComparison.CurrentCulture))
+        Private ReadOnly _rootDirectory As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
         Private ReadOnly _tacticalMapsFolder As String = String.Empty
         Private ReadOnly _tacticalMapExtension As String = ".ntm"
         Private _fileSystemWatcher As FileSysWatcher
