@@ -85,9 +85,9 @@ Partial Public Class Nigs
                 sw2.Restart()
                 If result IsNot Nothing Then
                     For Each item As Models.Structs.NameValidationResult In result
-                        ' IDs below 2200000000 are accepted and IDs above it are logged. Exactly
-                        ' 2200000000 is neither accepted nor logged.
-                        If item.CharacterId < 2200000000 Then
+                        ' IDs from 1 to below 2200000000 are accepted and IDs above it are logged.
+                        ' Id 0 (no such character) and exactly 2200000000 are neither.
+                        If item.CharacterId > 0 AndAlso item.CharacterId < 2200000000 Then
                             Dim thisChar As NigsCharacter = intelligence.Enemies.FirstOrDefault(Function(x) x.Name = item.CharacterName)
                             If Not thisChar Is Nothing Then
                                 thisChar.Valid = True
@@ -200,7 +200,7 @@ Partial Public Class Nigs
                 sw2.Restart()
                 If result IsNot Nothing Then
                     For Each item As Models.Structs.NameValidationResult In result
-                        If item.CharacterId < 2200000000 Then
+                        If item.CharacterId > 0 AndAlso item.CharacterId < 2200000000 Then
                             ' A new character is built because clipboard names have no intel enemy
                             ' to attach to.
                             Dim thisChar As New NigsCharacter(item.CharacterName)

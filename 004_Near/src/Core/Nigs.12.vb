@@ -57,11 +57,11 @@ Partial Public Class Nigs
             Case NigsTasks.UpdateLastKnownShip
                 Await UpdateLastKnownShipAsync(CType(nTask.Target, ReceivedShipUpdateEventArgs))
             Case NigsTasks.SearchCharacter
-                Await SearchCharacterAsync(CType(nTask.Target, String), True)
+                SearchCharacterInternal(CType(nTask.Target, String), True)
             Case NigsTasks.AddKnownName
-                Await AddKnownNameAsync(CType(nTask.Target, String), True)
+                Await AddKnownNameAsync(CType(nTask.Target, String), False)
             Case NigsTasks.QueryLastActivity
-                Await LastActivityQueryAsync(CType(nTask.Target, String), True)
+                Await LastActivityQueryAsync(CType(nTask.Target, String), False)
             Case NigsTasks.UpdateShipsInCurrentSession
                 Await UpdateShipsInCurrentSessionAsync(CType(nTask.Target, ReceivedShipUpdateEventArgs))
             Case NigsTasks.UpdateLocationsInCurrentSession
@@ -77,9 +77,9 @@ Partial Public Class Nigs
             Case NigsTasks.CleanStats
                 Await CleanupSystemStatisticsAsync()
             Case NigsTasks.QueryEsiKills
-                Await RequeryJumpStatisticsAsync()
-            Case NigsTasks.QueryEsiJumps
                 Await RequeryKillStatisticsAsync()
+            Case NigsTasks.QueryEsiJumps
+                Await RequeryJumpStatisticsAsync()
             Case NigsTasks.ValidateNameClipboard
                 Await ValidateNamesClipboardAsync(CType(nTask.Target, String()))
             Case NigsTasks.ValidateName

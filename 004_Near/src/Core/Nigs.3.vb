@@ -70,9 +70,9 @@ Namespace Core
         Public Function SearchCharacterAsync(characterName As String, Optional isTask As Boolean = True) As Task
             Return Task.Run(Sub()
                                 If isTask Then
-                                    _q.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.SearchCharacter, {characterName}))
+                                    _q.Enqueue(New NigsTask(characterName, Enums.NigsTasks.SearchCharacter))
                                 Else
-                                    SearchCharacter(characterName)
+                                    SearchCharacterInternal(characterName, isTask)
                                 End If
                             End Sub)
         End Function
@@ -80,7 +80,7 @@ Namespace Core
         Public Function LastActivityQueryAsync(activityInterval As String, Optional isTask As Boolean = True) As Task
             Return Task.Run(Sub()
                                 If isTask Then
-                                    _q.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.QueryLastActivity, {activityInterval}))
+                                    _q.Enqueue(New NigsTask(activityInterval, Enums.NigsTasks.QueryLastActivity))
                                 Else
                                     QueryLastActivity(activityInterval)
                                 End If
@@ -90,7 +90,7 @@ Namespace Core
         Public Function AddKnownNameAsync(character As String, Optional isTask As Boolean = True) As Task
             Return Task.Run(Sub()
                                 If isTask Then
-                                    _q.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.AddKnownName, {character}))
+                                    _q.Enqueue(New NigsTask(character, Enums.NigsTasks.AddKnownName))
                                 Else
                                     ' The duplicate check runs only on the direct path. It is a
                                     ' case-sensitive comparison against _knownNames, not against
@@ -106,9 +106,7 @@ Namespace Core
 
         Private Function RetrieveSystemStatisticsAsync(Optional updateTacticalMap As Boolean = False, Optional queryEsiStats As Boolean = False) As Task
             Return Task.Run(Sub()
-                                ' Arguments travel as a positional object array: updateTacticalMap
-                                ' first, queryEsiStats second.
-                                _q.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.RetrieveStatistics, {updateTacticalMap, queryEsiStats}))
+                                RetrieveSystemStatisticsInternal(updateTacticalMap, queryEsiStats)
                             End Sub)
         End Function
 
@@ -132,13 +130,13 @@ Namespace Core
 
         Private Function StoreSystemKillStatisticsAsync(ks As List(Of TacticalSystemStatisticsKills)) As Task
             Return Task.Run(Sub()
-                                _q.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.EsiKillsResult, {ks}))
+                                StoreSystemKillStatisticsInternal(ks)
                             End Sub)
         End Function
 
         Private Function StoreSystemJumpStatisticsAsync(js As List(Of TacticalSystemStatisticsJumps)) As Task
             Return Task.Run(Sub()
-                                _q.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.EsiJumpsResult, {js}))
+                                StoreSystemJumpStatisticsInternal(js)
                             End Sub)
         End Function
 
@@ -614,6 +612,7 @@ Namespace Core
             Return Task.Run(Of Boolean)(
                 Function()
                     Dim result As Boolean
+                    If _nigsStatus = "Offline" OrElse _nigsStatus = "Initializing" Then Return False
                     Using ctx As New RecordKeepingContext(DatabaseHelper.CreateConnection())
                         For Each k In ks
                             ' Local holds only entities this new context already tracks, that is,

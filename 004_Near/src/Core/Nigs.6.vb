@@ -53,6 +53,7 @@ Partial Public Class Nigs
         sw.Start()
         If switchCharacter Then
             Await Application.Current.Dispatcher.BeginInvoke(New Action(Sub()
+                                                                            SwitchActiveCharacter(c)
                                                                         End Sub))
         End If
         ' Cancellation is only noticed at these checkpoints, between stages. Awaited calls already
@@ -140,6 +141,8 @@ Partial Public Class Nigs
 
         If c.Kills.Count <> 0 OrElse c.Losses.Count <> 0 Then
             Await Application.Current.Dispatcher.BeginInvoke(New Action(Sub()
+                                                                            c.Kills.Clear()
+                                                                            c.Losses.Clear()
                                                                         End Sub))
         End If
         Dim zkBendpoint = New ZkbEndPoint()
@@ -169,6 +172,7 @@ Partial Public Class Nigs
                         End If
                         'now that the character is loaded, add the kill to our view
                         Await Application.Current.Dispatcher.BeginInvoke(New Action(Sub()
+                                                                                        c.Kills.Add(New KillMail(t, _myCore, c.Id))
                                                                                     End Sub))
                     End If
                 Next km
@@ -227,6 +231,7 @@ Partial Public Class Nigs
                         End If
                         'now that the character is loaded, add the loss to our view
                         Await Application.Current.Dispatcher.BeginInvoke(New Action(Sub()
+                                                                                        c.Losses.Add(New LossMail(t, _myCore))
                                                                                     End Sub))
                     End If
                 Next km

@@ -133,9 +133,9 @@ Partial Public Class Nigs
             End Try
             If validatedNames IsNot Nothing Then
                 For Each validatedName As Models.Structs.NameValidationResult In validatedNames
-                    ' Ids below 2200000000 count as valid, ids above are only logged, and an id of
-                    ' exactly 2200000000 is dropped silently.
-                    If validatedName.CharacterId < 2200000000 Then
+                    ' Ids from 1 to below 2200000000 count as valid, ids above are only logged, and
+                    ' id 0 (no such character) or exactly 2200000000 is dropped silently.
+                    If validatedName.CharacterId > 0 AndAlso validatedName.CharacterId < 2200000000 Then
                         'known valid chars
                         Dim namedChar As New NigsCharacter(validatedName.CharacterName)
                         If namedChar IsNot Nothing Then
@@ -158,7 +158,8 @@ Partial Public Class Nigs
                 Next
             End If
 
-            ' Also true when the service returned nothing or only ids at or above the limit.
+            ' Also true when the service returned nothing, only unknown names (id 0) or only ids at
+            ' or above the limit.
             If foundCharacters.Count = 0 Then
                 'no match
                 msg = Application.Current.TryFindResource("Sm_16")

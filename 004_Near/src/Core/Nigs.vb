@@ -91,7 +91,7 @@ Namespace Core
         ''' Work items for background processing. The concurrent queue lets any thread enqueue
         ''' without locking.
         ''' </summary>
-        Private ReadOnly _q As ConcurrentQueue(Of NigsTask)
+        Private ReadOnly _q As New ConcurrentQueue(Of NigsTask)
 
 #Region "Known Names"
 
@@ -99,8 +99,11 @@ Namespace Core
         ''' Keyed by character name. It is kept alongside _knownNames, so ignore changes must be
         ''' applied to both.
         ''' </summary>
-        Private ReadOnly _concurrentKnownNames As ConcurrentDictionary(Of String, KnownName)
-        Private WithEvents _clearExpiredNamesProcessTimer As DispatcherTimer
+        Private ReadOnly _concurrentKnownNames As New ConcurrentDictionary(Of String, KnownName)
+        ''' <summary>
+        ''' Clears expired known names and characters every hour.
+        ''' </summary>
+        Private WithEvents _clearExpiredNamesProcessTimer As DispatcherTimer = New DispatcherTimer() With {.Interval = New TimeSpan(1, 0, 0)}
         Private _nameValidationInProgress As Boolean
         Private _nameValidationClipboardInProgress As Boolean
 #End Region
@@ -129,7 +132,7 @@ Namespace Core
         ''' <summary>
         ''' A thread-safe collection, so statistics can be added or removed off the UI thread.
         ''' </summary>
-        Private ReadOnly _systemStatistics As Talmedor.Collections.ThreadSafeObservableCollection(Of TacticalSystemStatisticsFull)
+        Private ReadOnly _systemStatistics As New Talmedor.Collections.ThreadSafeObservableCollection(Of TacticalSystemStatisticsFull)
 
 #End Region
 
@@ -211,7 +214,7 @@ Namespace Core
             End Get
         End Property
 
-        Private _knownNames As ObservableCollection(Of KnownName)
+        Private _knownNames As New ObservableCollection(Of KnownName)
 
         Public Property Characters As Talmedor.Collections.ThreadSafeObservableCollection(Of NigsCharacter)
             Set(value As Talmedor.Collections.ThreadSafeObservableCollection(Of NigsCharacter))
@@ -234,7 +237,7 @@ Namespace Core
             End Get
         End Property
 
-        Private _characters As Talmedor.Collections.ThreadSafeObservableCollection(Of NigsCharacter)
+        Private _characters As New Talmedor.Collections.ThreadSafeObservableCollection(Of NigsCharacter)
         Private _charactersView As ListCollectionView
 
 #End Region
