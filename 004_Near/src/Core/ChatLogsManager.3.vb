@@ -506,11 +506,12 @@ Partial Public Class ChatLogsManager
             ' the channelName variable.
             If Not matchCN Then
                 Try
-                    ' Game logs use GamelogNamePattern instead of ChannelNamePattern, but the
-                    ' value is still read from the ChannelName group.
+                    ' Game logs use GamelogNamePattern instead of ChannelNamePattern. The header
+                    ' word of every client language names the one channel listeners subscribe
+                    ' to, "GameLog".
                     rMatchCN = _patternsTable.Item("GamelogNamePattern").Match(line)
                     If rMatchCN.Success Then
-                        channelName = rMatchCN.Groups.Item("ChannelName").Value
+                        channelName = "GameLog"
                         matchCN = True
                         Continue For
                     End If
