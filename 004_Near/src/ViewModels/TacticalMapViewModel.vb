@@ -268,7 +268,7 @@ Public Class TacticalMapViewModel
             ' the region name. In the loop below, the first matching profile in Profiles order
             ' wins.
             Dim regionName As String = solarSystem.Region.Name.ToLowerInvariant()
-            If _tacticalMapsManager.ActiveProfile.Name.ToLowerInvariant().Contains(regionName) OrElse
+            If _tacticalMapsManager.ActiveProfile?.Name.ToLowerInvariant().Contains(regionName) OrElse
                     _tacticalMap.IsActiveListenerOnCurrentTacticalMap(characterPosition) Then
                 ' The character is already on this map, so the follow runs synchronously and the
                 ' previous behavior can be restored immediately.
