@@ -99,6 +99,8 @@ Namespace Core
                                         AddKnownName(character)
                                     Else
                                         Log($"Cannot add known name '{character}', already in the collection.")
+                                        NigsAddKnownNameStatus = $"'{character}' is already a known name."
+                                        Application.Current.Dispatcher.BeginInvoke(Sub() RaiseEvent AddKnownNameCompleted(Me, EventArgs.Empty))
                                     End If
                                 End If
                             End Sub)
@@ -416,6 +418,7 @@ Namespace Core
         End Function
 
         Public Sub SwitchActiveCharacter(c As NigsCharacter)
+            Dim previous As NigsCharacter = _activeCharacter
             If _activeCharacter IsNot Nothing Then
                 _activeCharacter.StopLastKnownTimer()
                 ' The Count values act as Booleans here: any non-zero count is True.
@@ -431,6 +434,7 @@ Namespace Core
             _activeCharacter.StartLastKnownTimer()
 
             Application.Current.Dispatcher.BeginInvoke(Sub()
+                                                           RaiseEvent ActiveCharacterChanged(Me, New Talmedor.Util.EventArguments.PropertyChangedExtEventArgs(Of NigsCharacter)(previous, c, "ActiveCharacter"))
                                                        End Sub)
         End Sub
 

@@ -127,7 +127,8 @@ Partial Public Class Nigs
                 validatedNames = Await Near.Models.EsiHelper.ValidateNames(names2Validate)
             Catch e As Exception
                 ' A failed validation call is logged and ends the search here.
-                _nameValidationInProgress = False
+                If isTask Then _taskInProgress = False
+                NisSearchInProgress = False
                 Log($"SearchForChar - Name validation failed in: {searchTimer.ElapsedMilliseconds} ms; {e.Message}")
                 Return
             End Try
@@ -221,11 +222,14 @@ Partial Public Class Nigs
 
     ''' <summary>
     ''' Adds the characters of the database seen within the last <paramref name="activityInterval"/>
-    ''' minutes to the character list, then raises LastActivityDbQueryCompleted.
+    ''' minutes to the character list and keeps the interval (a shorter one needs no new query),
+    ''' then raises LastActivityDbQueryCompleted.
     ''' </summary>
     Private Sub QueryLastActivity(activityInterval As String)
+        NisQueryInProgress = True
         Try
             Dim found = GetKnownNamesAsNisCharacters(New TimeSpan(0, CInt(activityInterval), 0))
+            NisLastIntervalQuery = CInt(activityInterval)
             Application.Current.Dispatcher.Invoke(Sub()
                                                       For Each c In found
                                                           If Not _characters.Any(Function(x) x.Name = c.Name) Then _characters.Add(c)
@@ -235,6 +239,7 @@ Partial Public Class Nigs
         Catch ex As Exception
             Log($"Last activity query failed: {ex.Message}")
         End Try
+        NisQueryInProgress = False
         Application.Current.Dispatcher.BeginInvoke(Sub() RaiseEvent LastActivityDbQueryCompleted(Me, EventArgs.Empty))
     End Sub
 
@@ -247,6 +252,7 @@ Partial Public Class Nigs
             Dim results = Models.EsiHelper.ValidateNames(New List(Of String) From {character}).Result
             If results Is Nothing OrElse results(0).CharacterId = 0 Then
                 Log($"Cannot add known name '{character}': not validated.")
+                NigsAddKnownNameStatus = $"'{character}' does not belong to a valid character!"
             Else
                 Dim result = results(0)
                 Dim kName As New KnownName With {.CharacterName = result.CharacterName, .CharacterId = result.CharacterId, .IsValid = True, .RetrievalTime = Now, .ExcludeFromExpiration = True}
@@ -257,9 +263,11 @@ Partial Public Class Nigs
                                                                                   Return v
                                                                               End Function)
                 Log($"Added known name '{kName.CharacterName}'.")
+                NigsAddKnownNameStatus = $"Added known name '{kName.CharacterName}'."
             End If
         Catch ex As Exception
             Log($"Cannot add known name '{character}': {ex.Message}")
+            NigsAddKnownNameStatus = $"Cannot add known name '{character}': {ex.Message}"
         End Try
         Application.Current.Dispatcher.BeginInvoke(Sub() RaiseEvent AddKnownNameCompleted(Me, EventArgs.Empty))
     End Sub
