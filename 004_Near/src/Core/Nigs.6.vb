@@ -147,9 +147,11 @@ Partial Public Class Nigs
         End If
         Dim zkBendpoint = New ZkbEndPoint()
         Dim zkbResp As ZkbResponse(Of ZkbKills)
+        Dim page = 0
         Do
-            ' Every pass sends the same settings object contents.
-            zkbResp = Await zkBendpoint.GetKillMailsResponseAsync(New ZkbSettings With {.FetchType = ZkbFetchTypeModifiers.Kills, .CharacterIds = New List(Of Long) From {c.Id}}, False, Nothing)
+            ' Each pass asks for the next page.
+            page += 1
+            zkbResp = Await zkBendpoint.GetKillMailsResponseAsync(New ZkbSettings With {.FetchType = ZkbFetchTypeModifiers.Kills, .CharacterIds = New List(Of Long) From {c.Id}, .Page = page}, False, Nothing)
             If zkbResp.Errors.Count = 0 AndAlso zkbResp.ResponseData.Kills IsNot Nothing Then
                 For Each km As ZkbKill In zkbResp.ResponseData.Kills
                     Dim k As ZkbKill = km
@@ -196,8 +198,10 @@ Partial Public Class Nigs
             _taskInProgress = False
             Exit Sub
         End If
+        page = 0
         Do
-            zkbResp = Await zkBendpoint.GetKillMailsResponseAsync(New ZkbSettings With {.FetchType = ZkbFetchTypeModifiers.Losses, .CharacterIds = New List(Of Long) From {c.Id}}, False, Nothing)
+            page += 1
+            zkbResp = Await zkBendpoint.GetKillMailsResponseAsync(New ZkbSettings With {.FetchType = ZkbFetchTypeModifiers.Losses, .CharacterIds = New List(Of Long) From {c.Id}, .Page = page}, False, Nothing)
             If zkbResp.Errors.Count = 0 AndAlso zkbResp.ResponseData.Kills IsNot Nothing Then
                 For Each km As ZkbKill In zkbResp.ResponseData.Kills
                     Dim k As ZkbKill = km
