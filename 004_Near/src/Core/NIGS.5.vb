@@ -88,7 +88,7 @@ Partial Public Class Nigs
                         ' IDs from 1 to below 2200000000 are accepted and IDs above it are logged.
                         ' Id 0 (no such character) and exactly 2200000000 are neither.
                         If item.CharacterId > 0 AndAlso item.CharacterId < 2200000000 Then
-                            Dim thisChar As NigsCharacter = intelligence.Enemies.FirstOrDefault(Function(x) x.Name = item.CharacterName)
+                            Dim thisChar As NigsCharacter = intelligence.Enemies.FirstOrDefault(Function(x) x.Name.ToLowerInvariant() = item.CharacterName.ToLowerInvariant())
                             If Not thisChar Is Nothing Then
                                 thisChar.Valid = True
                                 thisChar.Id = item.CharacterId

@@ -89,7 +89,7 @@ Namespace Core
         ''' False if the status never becomes usable or an error occurs.
         ''' </summary>
         Private Function CleanupKillStatisticsDb() As Boolean
-            Dim retention As TimeSpan = TimeSpan.FromDays(_userSettings.StatisticsRetention)
+            Dim retention As TimeSpan = TimeSpan.FromHours(_userSettings.StatisticsRetention)
 
             Try
                 Dim retriesRemaining As UInteger = 3
@@ -119,9 +119,9 @@ Namespace Core
                     PerformanceTimer.Start()
 
                     Dim kills As IQueryable(Of TacticalSystemStatisticsKills)
-                    ' A retention of zero days or less turns database pruning off.
+                    ' A retention of zero hours or less turns database pruning off.
                     If retention.TotalDays > 0 Then
-                        ' Rows with no time are always removed. With 7 days, rows more than 10080
+                        ' Rows with no time are always removed. With 24 hours, rows more than 1440
                         ' minutes old are removed.
                         kills = ctx.SystemStatsKills.RemoveRange(From c In ctx.SystemStatsKills Where c.DataTime = Nothing OrElse SqlFunctions.DateDiff("minute", c.DataTime, Date.Now) > retention.TotalMinutes)
                     Else

@@ -530,7 +530,7 @@ Namespace Core
                 ' Shows a character if its name matches, ignoring case, any enemy in any system
                 ' currently on the radar. The cost is systems times enemies for every item on each
                 ' refresh.
-                Case "Radar"
+                Case "Active Radar"
                     Dim filter As List(Of String) = _renderer.GetRadarSystems()
                     For Each s As String In filter
                         Dim sys As SystemIntel = _intelMngr.GetSystemIntel(s, True)
