@@ -11,13 +11,14 @@ Imports Xunit
 Public Class EsiLookupTests
     <Fact>
     Public Sub ValidateNamesKeepsTheOrderAndGivesUnknownNamesIdZero()
+        ' Clipboard lines split at line feeds keep the carriage return of Windows line ends.
         Using server As New EsiServer()
             server.Characters(90000001) = New JObject From {{"name", "Pilot One"}}
             server.Characters(90000002) = New JObject From {{"name", "Pilot Two"}}
             ' A corporation of that name is no character.
             server.Corporations(98000001) = New JObject From {{"name", "Nobody Here"}}
             EsiHelper.Config.BasePath = server.BaseAddress & "/latest"
-            Dim results = EsiHelper.ValidateNames(New List(Of String) From {"pilot two", "Nobody Here", "Pilot One"}).Result
+            Dim results = EsiHelper.ValidateNames(New List(Of String) From {"pilot two" & vbCr, "Nobody Here", "Pilot One"}).Result
 
             Assert.Single(server.Requests)
             Assert.Equal({"Pilot Two", "Nobody Here", "Pilot One"}, results.Select(Function(r) r.CharacterName))

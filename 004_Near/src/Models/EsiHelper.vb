@@ -40,7 +40,7 @@ Namespace Models
             Dim api As New UniverseApi(Config)
 
             For i = 0 To names.Count - 1 Step _maxNamesPerRequest
-                Dim response = Await api.PostUniverseIdsAsyncWithHttpInfo(names.Skip(i).Take(_maxNamesPerRequest).ToList()).ConfigureAwait(False)
+                Dim response = Await api.PostUniverseIdsAsyncWithHttpInfo(names.Skip(i).Take(_maxNamesPerRequest).Select(Function(n) n.Trim()).ToList()).ConfigureAwait(False)
                 If response.StatusCode <> 200 Then Return Nothing
                 If response.Data?.Characters Is Nothing Then Continue For
                 For Each c In response.Data.Characters
