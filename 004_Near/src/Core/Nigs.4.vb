@@ -24,16 +24,39 @@ Namespace Core
 Partial Public Class Nigs
     Inherits Talmedor.Util.NotifyPropertyChangedExtObject
 
+    ''' <summary>
+    ''' Adds the jumps ESI answered to each system's statistics in memory; one already there for
+    ''' the same time is kept.
+    ''' </summary>
     Private Function UpdateJumpStatistics(js As List(Of TacticalSystemStatisticsJumps)) As Task(Of Boolean)
         Return Task.Run(Function()
+                            For Each j In js
+                                Dim stats = GetOrAddSystemStatistics(j.SystemId)
+                                If Not stats.Jumps.Contains(j) Then stats.Jumps.Add(j)
+                            Next
                             Return True
                         End Function)
     End Function
 
+    ''' <summary>
+    ''' Sets each system's sovereignty in memory to its holder: the alliance, else the faction.
+    ''' </summary>
     Private Function UpdateSovereigntyStatistics(ss As List(Of TacticalSystemStatisticsSovereignty)) As Task(Of Boolean)
         Return Task.Run(Function()
+                            For Each s In ss
+                                GetOrAddSystemStatistics(s.SystemId).Sovereignty = If(s.AllianceId > 0, s.AllianceName, s.FactionName)
+                            Next
                             Return True
                         End Function)
+    End Function
+
+    Private Function GetOrAddSystemStatistics(systemId As Long) As TacticalSystemStatisticsFull
+        Dim stats = _systemStatistics.FirstOrDefault(Function(c) c.SystemId = systemId)
+        If stats Is Nothing Then
+            stats = New TacticalSystemStatisticsFull(systemId)
+            _systemStatistics.Add(stats)
+        End If
+        Return stats
     End Function
 
     Friend Function GetStatistics() As List(Of TacticalSystemStatisticsFull)
