@@ -1,5 +1,6 @@
 Imports Services.EveCentral
 Imports Services.EveOnline.EndPoints
+Imports Services.EveOnline.Enums
 Imports Stubs
 Imports Xunit
 
@@ -25,6 +26,13 @@ Public Class MarketStatisticsTests
             Assert.Equal(4.5D, tritanium.BuyOrderStatistics.Average)
             Assert.Equal(6D, tritanium.SellOrderStatistics.Min)
             Assert.Equal(9D, stats.ResponseData.MarketStatistics.Last().SellOrderStatistics.Max)
+
+            ' A server error comes back as the response's error, also when it is cached.
+            EndPointEntity.MarketStatisticsBaseUrl = market.BaseAddress & "/gone"
+            For i = 1 To 2
+                Dim failed = New EveCentralEndPoint().GetMarketStatisticsResponseAsync({36}, {10000002}).Result
+                Assert.Contains(failed.Errors, Function(e) e.ErrorEntityType = ErrorEntityTypes.EveCentralError AndAlso e.ErrorMessage = "Not found")
+            Next
         End Using
         EndPointEntity.MarketStatisticsBaseUrl = realBaseUrl
     End Sub

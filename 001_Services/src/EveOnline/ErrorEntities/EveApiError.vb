@@ -50,6 +50,7 @@ Namespace EveOnline.ErrorEntities
         End Function
     End Class
 
+    <Serializable()>
     Public Class EveCentralError
         Inherits ErrorEntity
         ''' <summary>
@@ -65,6 +66,7 @@ Namespace EveOnline.ErrorEntities
         End Function
     End Class
 
+    <Serializable()>
     Public Class ImageError
         Inherits ErrorEntity
         Public Sub New(ByVal errorMessage As String)

@@ -93,7 +93,7 @@ Namespace EveOnline.Util
 
                 ' Cached error entities refresh whenever CachedUntil is reached.
 
-                For Each apiError As EveApiError In _currentCacheData.Errors
+                For Each apiError As EveApiError In _currentCacheData.Errors.OfType(Of EveApiError)()
 
                     If apiError.CachedUntil > Date.Now Then
                         Return True
