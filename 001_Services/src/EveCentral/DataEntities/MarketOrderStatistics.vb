@@ -84,7 +84,7 @@ Namespace EveCentral.DataEntities
 		End Property
 
 		Public Sub New()
-			MyBase.New(DataEntityTypes.MarketStatistic)
+			MyBase.New(DataEntityTypes.MarketOrderStatistics)
 		End Sub
 
 		Public Sub New(xmlData As String)

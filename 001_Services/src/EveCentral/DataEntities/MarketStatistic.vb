@@ -58,7 +58,7 @@ Namespace EveCentral.DataEntities
 		End Sub
 
 		Public Sub New(xElementData As XElement)
-			MyBase.New(DataEntityTypes.MarketOrderStatistics)
+			MyBase.New(DataEntityTypes.MarketStatistic)
 			Parse(xElementData)
 		End Sub
 

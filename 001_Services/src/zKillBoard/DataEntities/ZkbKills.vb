@@ -44,7 +44,7 @@ Public Class ZkbKills
     ''' </summary>
     ''' <param name="jsonData">The JSON data as plain text.</param>
     Public Sub New(jsonData As String)
-        MyBase.New(Services.EveOnline.Enums.DataEntityTypes.ApiCharacterList)
+        MyBase.New(Services.EveOnline.Enums.DataEntityTypes.Kills)
         Me.Parse(jsonData)
     End Sub
 #End Region ' Constructors

@@ -78,11 +78,11 @@ Public Class CorporationAsset
 
 #Region " Constructors "
     Public Sub New()
-        MyBase.New(DataEntityTypes.ContainerLogEntry)
+        MyBase.New(DataEntityTypes.CorporationAsset)
     End Sub
 
     Public Sub New(ByVal xmlData As String)
-        MyBase.New(DataEntityTypes.ContainerLogEntry)
+        MyBase.New(DataEntityTypes.CorporationAsset)
         Parse(xmlData)
     End Sub
 #End Region
