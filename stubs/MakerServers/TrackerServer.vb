@@ -38,7 +38,7 @@ Public Class TrackerServer
         Dim hash = WebUtility.UrlDecodeToBytes(encoded, 0, encoded.Length)
         Dim swarm As Tuple(Of String, Long, Long, Long) = Nothing
         SyncLock _torrents
-            If Not _torrents.TryGetValue(BitConverter.ToString(hash), swarm) Then Return New Reply(200, "text/plain", Encoding.ASCII.GetBytes("d14:failure reason16:unknown torrente"))
+            If Not _torrents.TryGetValue(BitConverter.ToString(hash), swarm) Then Return New Reply(200, "text/plain", Encoding.ASCII.GetBytes("d14:failure reason15:unknown torrente"))
         End SyncLock
         Dim body As New List(Of Byte)(Encoding.ASCII.GetBytes($"d5:filesd{hash.Length}:"))
         body.AddRange(hash)

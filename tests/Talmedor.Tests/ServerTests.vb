@@ -183,6 +183,8 @@ Public Class MakerServerTests
             Assert.Equal({7L, 40L, 3L}, {scraper.Seeders, scraper.Downloaded, scraper.Leechers})
             Assert.Equal("file.bin", scraper.Name)
             Assert.Null(scraper.FailureReason)
+            Assert.True(Await scraper.Scrape(String.Concat(Enumerable.Repeat("%00", 20))))
+            Assert.Equal("unknown torrent", scraper.FailureReason)
         End Using
     End Function
 End Class
