@@ -1170,6 +1170,17 @@ Handles ListenerDataGrid.PreviewMouseUp
         Process.Start("explorer.exe", "/n, /e, /select," & CType(_nearManager.KnownCfis("ExampleRadarTheme"), Talmedor.FileSystem.FileInformation).FullPath)
     End Sub
 
+    ''' <summary>
+    ''' A style switch replaces the list of colour schemes, which empties the box's selection and
+    ''' writes Nothing to the manager; the box then takes the style's first scheme, as the manager
+    ''' does on a style switch.
+    ''' </summary>
+    Private Sub ColorSchemeComboBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) _
+            Handles ApplicationColorSchemeComboBox.SelectionChanged, RadarColorSchemeComboBox.SelectionChanged
+        Dim box = CType(sender, ComboBox)
+        If box.SelectedItem Is Nothing Then box.SelectedIndex = 0
+    End Sub
+
 #End Region
 
 #Region "Audio Auxilary..."

@@ -321,6 +321,19 @@ Public Class TrayWindow
     End Sub
 
     ''' <summary>
+    ''' Shows the logger window when DebugMode is switched on while running, as at start, and
+    ''' hides it when it is switched off.
+    ''' </summary>
+    Private Sub _nearManager_DebugModeChanged(sender As Object, e As PropertyChangedExtEventArgs(Of Boolean)) Handles _nearManager.DebugModeChanged
+        If _nearManager.Settings.DebugMode = True Then
+            MonitorHelper.PositionWindow(_loggerWindow, _nearManager.AppSettings.LoggerWindowState)
+            _loggerWindow.Visibility = Visibility.Visible
+        Else
+            _loggerWindow.Visibility = Visibility.Hidden
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Close the application
     ''' </summary>
     ''' <param name="self">If true, the main window will remain open. Use this value if the user closes the mainwindow</param>
