@@ -35,15 +35,26 @@ Public Class LoadingTests
 
     <Fact>
     Public Sub CsvHeaderRowsBlankLinesAndBadJumpRowsAreSkipped()
-        Dim core = _fixture.Core
-        ' The header row is dropped and the region after the blank line is read.
-        Assert.Equal({"Fernland", "Heimat"}, core.Regions.Select(Function(r) r.Name).OrderBy(Function(n) n))
-        ' The jump rows after the blank line are read: Brenn has Faro as neighbour.
-        Dim brenn = core.SolarSystems.First(Function(s) s.Name = "Brenn")
-        Assert.Contains(brenn.AdjacentSolarSystems, Function(s) s.Name = "Faro")
-        ' A jump from a system that is not in the data stays partly linked instead of aborting.
-        Dim badJump = core.SolarSystemConnections.Single(Function(c) c.FromSolarSystem Is Nothing)
-        Assert.Equal(LinkStates.PartiallyLinked, badJump.LinkState)
+        Dim dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(dir)
+        Try
+            For Each f In Directory.GetFiles(CoreLoader.DataDir)
+                File.Copy(f, Path.Combine(dir, Path.GetFileName(f)))
+            Next
+            Dim regions = Path.Combine(dir, "mapDenormalizeRegions.csv")
+            File.WriteAllText(regions, "itemID$typeID$groupID" & vbLf & File.ReadAllText(regions))
+            ' After a blank line, a jump from a system that is not in the data.
+            File.AppendAllText(Path.Combine(dir, "mapSolarSystemJumps.csv"), vbLf & "10000001$20000001$39999999$30000001$20000001$10000001" & vbLf)
+            Dim core = CoreLoader.Load(Function() New DataCore(dir)).Core
+
+            ' The header row is dropped.
+            Assert.Equal({"Fernland", "Heimat"}, core.Regions.Select(Function(r) r.Name).OrderBy(Function(n) n))
+            ' The jump row after the blank line is read, and stays partly linked instead of aborting.
+            Dim badJump = core.SolarSystemConnections.Single(Function(c) c.FromSolarSystem Is Nothing)
+            Assert.Equal(LinkStates.PartiallyLinked, badJump.LinkState)
+        Finally
+            Directory.Delete(dir, True)
+        End Try
     End Sub
 
     <Fact>
