@@ -1,3 +1,5 @@
+Imports Essence.Core
+Imports Essence.Tables.Map
 Imports Near.Core
 Imports Near.Models
 Imports Xunit
@@ -40,5 +42,16 @@ Public Class CoreLogicTests
         Assert.True(ApplicationHelper.ContainsLocalName("Lokal_20261215_101010_90000001.txt"))
         Assert.False(ApplicationHelper.ContainsLocalName("Localintel_20261215_101010_90000001.txt"))
         Assert.False(ApplicationHelper.ContainsLocalName("Delve Intel_20261215_101010_90000001.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TheShippedStaticDataLoadsFromTheZipBesideTheAssemblies()
+        ' As NearManager.InitializeSystems creates the core: no folder given, so it reads the
+        ' eveStaticData.zip that the build places beside Essence.dll.
+        Dim core = CoreLoader.Load(Function() New DataCore()).Core
+
+        Dim ostara As SolarSystem = Nothing
+        Assert.True(core.Browser.TryFindSolarSystemByName("Ostara", ostara))
+        Assert.Equal(4, ostara.RangeTo(core.SolarSystems.Single(Function(s) s.Name = "Eldar")))
     End Sub
 End Class
