@@ -612,33 +612,18 @@ Namespace Core
             End If
         End Sub
 
+        ''' <summary>
+        ''' Adds the kills ESI answered to each system's statistics in memory, as the jumps are; one
+        ''' already there for the same time is kept. The queued StoreStatsKills task stores them.
+        ''' </summary>
         Private Function UpdateKillStatistics(ks As List(Of TacticalSystemStatisticsKills)) As Task(Of Boolean)
-            Return Task.Run(Of Boolean)(
-                Function()
-                    Dim result As Boolean
-                    If _nigsStatus = "Offline" OrElse _nigsStatus = "Initializing" Then Return False
-                    Using ctx As New RecordKeepingContext(DatabaseHelper.CreateConnection())
-                        For Each k In ks
-                            ' Local holds only entities this new context already tracks, that is,
-                            ' those added earlier in this loop. Entries with the same DataTime and
-                            ' SystemId are merged, and the last kill counts win.
-                            Dim x = ctx.SystemStatsKills.Local.FirstOrDefault(Function(s) s.DataTime = k.DataTime AndAlso s.SystemId = k.SystemId)
-                            If x Is Nothing Then
-                                ctx.SystemStatsKills.Add(k)
-                            Else
-                                x.NpcKills = k.NpcKills
-                                x.PodKills = k.PodKills
-                                x.ShipKills = k.ShipKills
-                            End If
-                        Next
-                        Dim count As Integer = ctx.SaveChanges()
-                        ' SaveChanges counts written entries, so merged duplicates make the result
-                        ' False. For example, 3 entries with two sharing a key save 2 rows, and 2
-                        ' <> 3.
-                        result = count = ks.Count
-                    End Using
-                    Return result
-                End Function)
+            Return Task.Run(Function()
+                                For Each k In ks
+                                    Dim stats = GetOrAddSystemStatistics(k.SystemId)
+                                    If Not stats.Kills.Contains(k) Then stats.Kills.Add(k)
+                                Next
+                                Return True
+                            End Function)
         End Function
 
     End Class
