@@ -154,8 +154,9 @@ Partial Public Class Nigs
             Dim validatedCharacters As New List(Of NigsCharacter)
             _nameValidationClipboardInProgress = True
             ' Copied into a list because arrays cannot RemoveAt, and so the caller's array stays
-            ' unchanged.
-            Dim tempNames As New List(Of String)(names)
+            ' unchanged. Trimmed of the carriage returns that Windows line ends leave after the
+            ' split at line feeds, so the names compare with those already found.
+            Dim tempNames As New List(Of String)(names.Select(Function(n) n.Trim()))
 
             'Remove any known invalid/valid names from validation
             For i As Integer = tempNames.Count - 1 To 0 Step -1
