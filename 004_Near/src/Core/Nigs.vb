@@ -148,7 +148,7 @@ Namespace Core
 
 #Region "UI Logic"
 
-        Public Property UpdateKnownNameIgnoreStatusCommand As RelayCommand(Of KnownName)
+        Public Property UpdateKnownNameIgnoreStatusCommand As RelayCommand(Of KnownName) = New RelayCommand(Of KnownName)(AddressOf UpdateKnownNameIgnoreStatusCommand_Execute)
 
         ''' <summary>
         ''' Acts only on names already in _concurrentKnownNames; any other name is ignored and
