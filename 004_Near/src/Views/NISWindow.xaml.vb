@@ -133,6 +133,17 @@ Public Class NisWindow
     End Sub
 
     ''' <summary>
+    ''' The zKillboard combo boxes list what the settings' filters let through for the typed text.
+    ''' </summary>
+    Private Sub ZkbEntitySearchComboBox_SetFilter(sender As Object, e As Talmedor.Controls.EventArguments.SetFilterEventArgs) Handles ZkbEntitySearchComboBox.SetFilter
+        Me._nearManager.Settings.SetZkbEntityFilter(e.InclusiveFilter)
+    End Sub
+
+    Private Sub ZkbGroupSearchComboBox_SetFilter(sender As Object, e As Talmedor.Controls.EventArguments.SetFilterEventArgs) Handles ZkbGroupSearchComboBox.SetFilter
+        Me._nearManager.Settings.SetZkbGroupFilter(e.InclusiveFilter)
+    End Sub
+
+    ''' <summary>
     ''' SourceInitialized fires once the window handle exists. As an Async Sub, nothing awaits
     ''' InitializeAsync.
     ''' </summary>

@@ -7,7 +7,7 @@ Public Class Nis_CharacterDetails
 #Region "Constructors"
 
     ''' <summary>
-    ''' Nothing is set up beyond the designer call; the XAML grid is empty.
+    ''' Nothing is set up beyond the designer call; content comes from XAML.
     ''' </summary>
     Public Sub New()
 
