@@ -236,6 +236,7 @@ Namespace Models.TacticalMap
             Dim restClient = New Global.Services.zKillBoard.ZkbEndPoint()
 
             Dim repeatCount = 0
+            Dim page = 1
 
             Do
                 'Only load kills within the configured time span
@@ -244,7 +245,8 @@ Namespace Models.TacticalMap
                     {
                         .FetchType = Global.Services.zKillBoard.Enums.ZkbFetchTypeModifiers.LocationID,
                         .LocationId = gateId,
-                        .StartTime = DateTime.UtcNow - TimeSpan.FromHours(_userSettings.GateKillsWithinHours)
+                        .StartTime = DateTime.UtcNow - TimeSpan.FromHours(_userSettings.GateKillsWithinHours),
+                        .Page = page
                     }
                     )
 
@@ -317,6 +319,8 @@ Namespace Models.TacticalMap
                     If response.ResponseData.Kills.Count < _userSettings.GateKillsMaxLoad Then
                         Exit Do
                     End If
+                    ' The next pass asks for the next page; a retry above asks for the same one.
+                    page += 1
                 End If
             Loop While kills.Count < _userSettings.GateKillsMaxLoad
             Return kills
