@@ -1334,25 +1334,11 @@ Handles ListenerDataGrid.PreviewMouseUp
     End Sub
 
     Private Sub AddZkbEntityButton_Click(sender As Object, e As RoutedEventArgs) Handles AddZkbEntityButton.Click
-        ' An entity is added only if no filter entry has the same TypeId. The current selection is
-        ' then cleared, which also clears the bound combo box.
-        If _nearManager.Settings.CurrentZkbEntity IsNot Nothing _
-            AndAlso _nearManager.Settings.ZkbFilterEntities.FirstOrDefault(
-                Function(x) x.TypeId = _nearManager.Settings.CurrentZkbEntity.TypeId) Is Nothing Then
-            _nearManager.Settings.ZkbFilterEntities.Add(_nearManager.Settings.CurrentZkbEntity)
-            _nearManager.Settings.CurrentZkbEntity = Nothing
-        End If
+        _nearManager.Settings.AddCurrentZkbEntity()
     End Sub
 
     Private Sub AddZkbGroupButton_Click(sender As Object, e As RoutedEventArgs) Handles AddZkbGroupButton.Click
-        ' A group is added only if no filter entry has the same MarketGroupId. The current group
-        ' is then cleared, which also clears the bound combo box.
-        If _nearManager.Settings.CurrentZkbGroup IsNot Nothing _
-          AndAlso _nearManager.Settings.ZkbFilterEntities.FirstOrDefault(
-              Function(x) x.MarketGroupId = _nearManager.Settings.CurrentZkbGroup.MarketGroupId) Is Nothing Then
-            _nearManager.Settings.ZkbFilterEntities.Add(_nearManager.Settings.CurrentZkbGroup)
-            _nearManager.Settings.CurrentZkbGroup = Nothing
-        End If
+        _nearManager.Settings.AddCurrentZkbGroup()
     End Sub
 
 #End Region

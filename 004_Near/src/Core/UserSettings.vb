@@ -2135,6 +2135,30 @@ Namespace Core
         End Sub
 
         ''' <summary>
+        ''' An entity is added only if no filter entry has the same TypeId. The current selection is
+        ''' then cleared, which also clears the bound combo boxes.
+        ''' </summary>
+        Public Sub AddCurrentZkbEntity()
+            If CurrentZkbEntity IsNot Nothing _
+                AndAlso ZkbFilterEntities.FirstOrDefault(Function(x) x.TypeId = CurrentZkbEntity.TypeId) Is Nothing Then
+                ZkbFilterEntities.Add(CurrentZkbEntity)
+                CurrentZkbEntity = Nothing
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' A group is added only if no filter entry has the same MarketGroupId. The current group
+        ''' is then cleared, which also clears the bound combo boxes.
+        ''' </summary>
+        Public Sub AddCurrentZkbGroup()
+            If CurrentZkbGroup IsNot Nothing _
+                AndAlso ZkbFilterEntities.FirstOrDefault(Function(x) x.MarketGroupId = CurrentZkbGroup.MarketGroupId) Is Nothing Then
+                ZkbFilterEntities.Add(CurrentZkbGroup)
+                CurrentZkbGroup = Nothing
+            End If
+        End Sub
+
+        ''' <summary>
         ''' Builds a filter over ZkbFilterEntity items. With no text, nothing passes. "allEnt"
         ''' passes every item of the requested kind. Any other text is a case-insensitive substring
         ''' match on Name. Entity stands for ships and structures together, MarketGroup for groups,

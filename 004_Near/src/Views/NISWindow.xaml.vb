@@ -143,6 +143,14 @@ Public Class NisWindow
         Me._nearManager.Settings.SetZkbGroupFilter(e.InclusiveFilter)
     End Sub
 
+    Private Sub AddZkbEntityButton_Click(sender As Object, e As RoutedEventArgs) Handles AddZkbEntityButton.Click
+        Me._nearManager.Settings.AddCurrentZkbEntity()
+    End Sub
+
+    Private Sub AddZkbGroupButton_Click(sender As Object, e As RoutedEventArgs) Handles AddZkbGroupButton.Click
+        Me._nearManager.Settings.AddCurrentZkbGroup()
+    End Sub
+
     ''' <summary>
     ''' SourceInitialized fires once the window handle exists. As an Async Sub, nothing awaits
     ''' InitializeAsync.
