@@ -217,7 +217,7 @@ Namespace Models.TacticalMap
         Private Sub UpdateTacticalSystemState(ts As TacticalSystem, stateChanges As SystemStateChangedEventArgs,
                                               Optional onItemLoad As Boolean = False, Optional onPathVisualizing As Boolean = False,
                                               Optional isRerender As Boolean = False)
-            Dim selectionBorder As Object = ts.Template.FindName("PART_SelectionBorder", ts)
+            Dim selectionBorder As Object = ts.Template?.FindName("PART_SelectionBorder", ts)
             If selectionBorder Is Nothing Then Return
 
             If _animationDictionary.ContainsKey(ts) Then

@@ -174,6 +174,9 @@ Namespace Models.TacticalMap
                     CurrentEditSystem = sender
                     CurrentEditJumpBridge = Nothing
                     CurrentEditRoute = Nothing
+                    If CurrentEditSystem.IntelSystem Is Nothing Then
+                        CurrentEditSystem.IntelSystem = _intelMngr.GetSystemIntel(CurrentEditSystem.ItemName, True)
+                    End If
                 ' Unknown actions are logged rather than thrown, so the menu keeps working.
                 Case Else
                     Log($"The ContextMenuItem action '{parameter}' is not yet implemented!")
