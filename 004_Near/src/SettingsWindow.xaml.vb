@@ -1176,7 +1176,7 @@ Handles ListenerDataGrid.PreviewMouseUp
     ''' does on a style switch.
     ''' </summary>
     Private Sub ColorSchemeComboBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) _
-            Handles ApplicationColorSchemeComboBox.SelectionChanged, RadarColorSchemeComboBox.SelectionChanged
+            Handles ApplicationColorSchemeComboBox.SelectionChanged
         Dim box = CType(sender, ComboBox)
         If box.SelectedItem Is Nothing Then box.SelectedIndex = 0
     End Sub
