@@ -5,19 +5,21 @@ Imports Near.ESI.Api
 Imports Near.ESI.Client
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
+Imports Stubs
 Imports Xunit
 
 Public Class EsiClientTests
     <Fact>
     Public Sub GetSendsPathQueryAndTokenAndReadsModelAndHeaders()
         ' The server writes what it received into the name and adds the cache headers Nigs reads.
-        Using server As New LocalEsiServer(Function(rq, rs)
-                                               rs.AddHeader("Expires", "Tue, 15 Dec 2026 12:05:00 GMT")
-                                               rs.AddHeader("Last-Modified", "Tue, 15 Dec 2026 12:00:00 GMT")
-                                               Return JsonConvert.SerializeObject(New With {
+        Using server As New LocalEsiServer(Function(rq)
+                                               Dim reply As New StubServer.Reply(200, "application/json", JsonConvert.SerializeObject(New With {
                                                    .name = $"{rq.HttpMethod} {rq.Url.PathAndQuery} {rq.Headers("Authorization")}",
                                                    .solar_system_id = 30000142, .type_id = 35832,
-                                                   .position = New With {.x = 1.5, .y = -2.0, .z = 300000000000.0}})
+                                                   .position = New With {.x = 1.5, .y = -2.0, .z = 300000000000.0}}))
+                                               reply.Headers.Add("Expires", "Tue, 15 Dec 2026 12:05:00 GMT")
+                                               reply.Headers.Add("Last-Modified", "Tue, 15 Dec 2026 12:00:00 GMT")
+                                               Return reply
                                            End Function)
             Dim api As New UniverseApi(New Configuration With {.BasePath = server.BasePath})
             Dim r = api.GetUniverseStructuresStructureIdAsyncWithHttpInfo(1035466617946L, "tranquility", Nothing, "tok").Result
@@ -34,17 +36,16 @@ Public Class EsiClientTests
 
     <Fact>
     Public Sub PostSendsNamesAsJsonAndWaypointFlagsAsLowerCaseQuery()
-        Using server As New LocalEsiServer(Function(rq, rs)
+        Using server As New LocalEsiServer(Function(rq)
                                                If rq.Url.AbsolutePath.EndsWith("/ui/autopilot/waypoint/") Then
                                                    ' ESI answers 204 without body when the flags are understood.
-                                                   rs.StatusCode = If(rq.HttpMethod = "POST" AndAlso rq.QueryString("add_to_beginning") = "false" AndAlso
-                                                                      rq.QueryString("clear_other_waypoints") = "true" AndAlso
-                                                                      rq.QueryString("destination_id") = "30000142", 204, 400)
-                                                   Return Nothing
+                                                   Return New StubServer.Reply(If(rq.HttpMethod = "POST" AndAlso rq.QueryString("add_to_beginning") = "false" AndAlso
+                                                                                  rq.QueryString("clear_other_waypoints") = "true" AndAlso
+                                                                                  rq.QueryString("destination_id") = "30000142", 204, 400), "application/json", String.Empty)
                                                End If
                                                Dim names = JArray.Parse(New StreamReader(rq.InputStream).ReadToEnd())
-                                               Return JsonConvert.SerializeObject(New With {
-                                                   .characters = names.Select(Function(n, i) New With {.id = 90000001 + i, .name = CStr(n)})})
+                                               Return New StubServer.Reply(200, "application/json", JsonConvert.SerializeObject(New With {
+                                                   .characters = names.Select(Function(n, i) New With {.id = 90000001 + i, .name = CStr(n)})}))
                                            End Function)
             Dim config As New Configuration With {.BasePath = server.BasePath}
             Dim ids = New UniverseApi(config).PostUniverseIdsAsyncWithHttpInfo(New List(Of String) From {"Pilot One", "Pilot Two"}).Result
@@ -62,10 +63,8 @@ Public Class EsiClientTests
     <Fact>
     Public Sub ErrorStatusIsReturnedWithoutData()
         ' The callers branch on StatusCode (ServerStatusInfo shows 503 as "Offline").
-        Using server As New LocalEsiServer(Function(rq, rs)
-                                               rs.StatusCode = 503
-                                               Return "{""error"":""The datasource tranquility is temporarily unavailable""}"
-                                           End Function)
+        Using server As New LocalEsiServer(Function(rq) New StubServer.Reply(503, "application/json",
+                                                                             "{""error"":""The datasource tranquility is temporarily unavailable""}"))
             Dim r = New StatusApi(New Configuration With {.BasePath = server.BasePath}).GetStatusAsyncWithHttpInfo(Nothing, Nothing).Result
 
             Assert.Equal(503, r.StatusCode)
