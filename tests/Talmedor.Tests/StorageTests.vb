@@ -127,7 +127,7 @@ Public Class LoggerTests
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() logger.IsChildOrEqual(5, 1))
         Assert.True(logger.Log(New LogMessage("not written")))
         logger.EnableLogging()
-        Assert.False(logger.Log(Nothing))
+        Assert.False(logger.Log(CType(Nothing, LogMessage)))
     End Sub
 End Class
 

@@ -326,7 +326,7 @@ Namespace Deployment
         End Function
 
 
-        Public Function Log(ByVal msg As String, ByVal groups As Integer()) As Boolean
+        Public Function Log(ByVal msg As String, ByVal ParamArray groups As Integer()) As Boolean
             Dim dispatcher = System.Windows.Application.Current?.Dispatcher
             If dispatcher Is Nothing Then Return Log(New LogMessage(msg, groups))
             Return CBool(dispatcher.Invoke(Function() Log(New LogMessage(msg, groups))))

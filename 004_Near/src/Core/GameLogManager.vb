@@ -118,7 +118,7 @@ Public Class GameLogManager
     End Sub
 
     Private Sub Log(msg As String)
-        If _logger IsNot Nothing Then _logger.Log(msg, {25, 3})
+        If _logger IsNot Nothing Then _logger.Log(msg, 25, 3)
     End Sub
 End Class
 End Namespace

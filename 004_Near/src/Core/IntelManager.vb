@@ -782,7 +782,7 @@ Public Class IntelManager
 
     'Logs the message using the logger
     Private Sub Log(msg As String)
-        If _logger IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(msg) Then _logger.Log(msg, {15, 3})
+        If _logger IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(msg) Then _logger.Log(msg, 15, 3)
     End Sub
 
     'Rerenders the radar and the intel states around the specified origin system

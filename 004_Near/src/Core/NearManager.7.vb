@@ -532,7 +532,7 @@ Namespace Core
         End Property
 
         Private Sub Log(ByVal msg As String)
-            _logger?.Log(msg, {8, 3})
+            _logger?.Log(msg, 8, 3)
         End Sub
 
         Private Sub _clipBoardMonitor_OnClipboardContentChanged(ByVal sender As Object, ByVal e As EventArgs) Handles _clipBoardMonitor.OnClipboardContentChanged

@@ -826,7 +826,7 @@ Namespace Core
 
                 _allowMultipleInstances = value
                 OnPropertyChanged("AllowMultipleInstances")
-                RaiseEvent AllowMultipleInstancesChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value, NameOf(AllowMultipleInstances)))
+                RaiseEvent AllowMultipleInstancesChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value))
             End Set
         End Property
 
@@ -844,7 +844,7 @@ Namespace Core
 
                 _debugMode = value
                 OnPropertyChanged("DebugMode")
-                RaiseEvent DebugModeChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value, NameOf(DebugMode)))
+                RaiseEvent DebugModeChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value))
             End Set
         End Property
 
@@ -862,7 +862,7 @@ Namespace Core
 
                 _saveOnClose = value
                 OnPropertyChanged("SaveOnClose")
-                RaiseEvent DebugModeChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value, NameOf(SaveOnClose)))
+                RaiseEvent DebugModeChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value))
             End Set
         End Property
 
@@ -939,7 +939,7 @@ Namespace Core
 
                 _isLoggingEnabled = value
                 OnPropertyChanged("IsLoggingEnabled")
-                RaiseEvent LoggingStateChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value, NameOf(IsLoggingEnabled)))
+                RaiseEvent LoggingStateChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value))
             End Set
         End Property
 
@@ -958,7 +958,7 @@ Namespace Core
 
                     _chatLogsDirectory = value
                     OnPropertyChanged("ChatLogsDirectory")
-                    RaiseEvent ChatLogDirectoryChanged(Me, New PropertyChangedExtEventArgs(Of String)(oldVal, value, NameOf(ChatLogsDirectory)))
+                    RaiseEvent ChatLogDirectoryChanged(Me, New PropertyChangedExtEventArgs(Of String)(oldVal, value))
                 End If
             End Set
         End Property
@@ -977,7 +977,7 @@ Namespace Core
                     Dim oldVal As String = value
                     _gameLogsDirectory = value
                     OnPropertyChanged("GameLogsDirectory")
-                    RaiseEvent GameLogDirectoryChanged(Me, New PropertyChangedExtEventArgs(Of String)(oldVal, value, NameOf(GameLogsDirectory)))
+                    RaiseEvent GameLogDirectoryChanged(Me, New PropertyChangedExtEventArgs(Of String)(oldVal, value))
                 End If
             End Set
         End Property
@@ -1015,7 +1015,7 @@ Namespace Core
                     OnPropertyChanged("CurrentLanguage")
                     'InternalPropertyChanged makes sure the dict explorer gets refreshed
                     InternalPropertyChanged("CurrentLanguage")
-                    RaiseEvent LanguageChanged(Me, New PropertyChangedExtEventArgs(Of String)(oldVal, value, NameOf(CurrentLanguage)))
+                    RaiseEvent LanguageChanged(Me, New PropertyChangedExtEventArgs(Of String)(oldVal, value))
                 End If
             End Set
         End Property
@@ -1032,7 +1032,7 @@ Namespace Core
                     Dim oldVal As Boolean = value
                     _runOnStartUp = value
                     OnPropertyChanged("RunOnStartUp")
-                    RaiseEvent RunOnStartUpChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value, NameOf(RunOnStartUp)))
+                    RaiseEvent RunOnStartUpChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value))
                 End If
             End Set
         End Property
@@ -1049,7 +1049,7 @@ Namespace Core
                     Dim oldVal As Boolean = value
                     _runOnStartUpAll = value
                     OnPropertyChanged("RunOnStartUpAll")
-                    RaiseEvent RunOnStartUpAllChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value, NameOf(RunOnStartUpAll)))
+                    RaiseEvent RunOnStartUpAllChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value))
                 End If
             End Set
         End Property
@@ -1155,7 +1155,7 @@ Namespace Core
                 ' HomeSystemChanged.
                 If _homeSystem Is Nothing AndAlso Not _travelMode Then TravelMode = True
                 OnPropertyChanged("HomeSystem")
-                RaiseEvent HomeSystemChanged(Me, New PropertyChangedExtEventArgs(Of IntelSolarSystem)(oldVal, value, NameOf(HomeSystem)))
+                RaiseEvent HomeSystemChanged(Me, New PropertyChangedExtEventArgs(Of IntelSolarSystem)(oldVal, value))
             End Set
         End Property
 
@@ -1169,7 +1169,7 @@ Namespace Core
                     OnPropertyChanged("TravelMode")
                     ' The setter only gets here on a real change, so the old Boolean is always the
                     ' negation of the new one.
-                    RaiseEvent TravelModeChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(Not value, value, NameOf(TravelMode)))
+                    RaiseEvent TravelModeChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(Not value, value))
                 End If
             End Set
         End Property
@@ -1363,7 +1363,7 @@ Namespace Core
                     Dim oldval As Boolean = _radarTopMost
                     _radarTopMost = value
                     OnPropertyChanged("RadarTopMost")
-                    RaiseEvent RadarTopMostChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value, NameOf(RadarTopMost)))
+                    RaiseEvent RadarTopMostChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value))
                 End If
             End Set
         End Property
@@ -1410,7 +1410,7 @@ Namespace Core
                     Dim oldval As Boolean = _radarResizeEnabled
                     _radarResizeEnabled = value
                     OnPropertyChanged("RadarResizeEnabled")
-                    RaiseEvent RadarResizeEnabledChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value, NameOf(RadarResizeEnabled)))
+                    RaiseEvent RadarResizeEnabledChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value))
                 End If
             End Set
         End Property
@@ -1481,7 +1481,7 @@ Namespace Core
                     ' ShowConnectedSystemsLines and ShowConnectedSystemsArcLines raise the same
                     ' event. The arguments carry only the old and new Boolean, not which property
                     ' changed.
-                    RaiseEvent ShowConnectedSystemLinesChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value, NameOf(ShowConnectedSystemsLines)))
+                    RaiseEvent ShowConnectedSystemLinesChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value))
                 End If
             End Set
         End Property
@@ -1498,7 +1498,7 @@ Namespace Core
                     Dim oldval As Boolean = _showConnectedSystemsArcLines
                     _showConnectedSystemsArcLines = value
                     OnPropertyChanged("ShowConnectedSystemsArcLines")
-                    RaiseEvent ShowConnectedSystemLinesChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value, NameOf(ShowConnectedSystemsArcLines)))
+                    RaiseEvent ShowConnectedSystemLinesChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value))
                 End If
             End Set
         End Property
@@ -1560,7 +1560,7 @@ Namespace Core
                     Dim oldval As ULong = _timeToCloseRadar
                     _timeToCloseRadar = value
                     OnPropertyChanged("TimeToCloseRadar")
-                    RaiseEvent RadarAutoHideTimeChanged(Me, New PropertyChangedExtEventArgs(Of ULong)(oldval, value, NameOf(TimeToCloseRadar)))
+                    RaiseEvent RadarAutoHideTimeChanged(Me, New PropertyChangedExtEventArgs(Of ULong)(oldval, value))
                 End If
             End Set
         End Property
@@ -1613,7 +1613,7 @@ Namespace Core
                     InternalPropertyChanged("CurrentRadarRepresentation")
                     RaiseEvent RadarRepresentationChanged(Me, _
                                                              New PropertyChangedExtEventArgs(Of RadarRepresentations) _
-                                                                 (oldVal, value, NameOf(CurrentRadarRepresentation)))
+                                                                 (oldVal, value))
                 End If
             End Set
         End Property
@@ -1717,7 +1717,7 @@ Namespace Core
                     InternalPropertyChanged("CurrentRadarRenderMode")
                     RaiseEvent RadarRenderModeChanged(Me, _
                                                          New PropertyChangedExtEventArgs(Of RadarRenderModes) _
-                                                             (oldVal, value, NameOf(CurrentRadarRenderMode)))
+                                                             (oldVal, value))
                 End If
             End Set
         End Property
@@ -1931,7 +1931,7 @@ Namespace Core
                     Dim oldVal As Double = _audioVolume
                     _audioVolume = value
                     OnPropertyChanged("AudioVolume")
-                    RaiseEvent AudioVolumeChanged(Me, New PropertyChangedExtEventArgs(Of Double)(oldVal, _audioVolume, NameOf(AudioVolume)))
+                    RaiseEvent AudioVolumeChanged(Me, New PropertyChangedExtEventArgs(Of Double)(oldVal, _audioVolume))
                 End If
             End Set
         End Property
@@ -2262,7 +2262,7 @@ Namespace Core
                     Dim oldval As Boolean = _nigsTopMost
                     _nigsTopMost = value
                     OnPropertyChanged("NigsTopMost")
-                    RaiseEvent NigsTopMostChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value, NameOf(NigsTopMost)))
+                    RaiseEvent NigsTopMostChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value))
                 End If
             End Set
         End Property
@@ -2276,7 +2276,7 @@ Namespace Core
                     Dim oldval As Boolean = _nigsResizeEnabled
                     _nigsResizeEnabled = value
                     OnPropertyChanged("NigsResizeEnabled")
-                    RaiseEvent NigsResizeEnabledChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value, NameOf(NigsResizeEnabled)))
+                    RaiseEvent NigsResizeEnabledChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value))
                 End If
             End Set
         End Property
@@ -2369,7 +2369,7 @@ Namespace Core
                     ' The event reads the field after assignment, so its new value equals value,
                     ' and its old value is the one captured above.
                     RaiseEvent CompactKillMailsChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, _
-                                                                                          _nisShowCompactKillAndLossMails, NameOf(NisShowCompactKillAndLossMails)))
+                                                                                          _nisShowCompactKillAndLossMails))
                 End If
             End Set
         End Property
@@ -2426,7 +2426,7 @@ Namespace Core
                     Dim oldVal As Boolean = _nigsFollowOrigin
                     _nigsFollowOrigin = value
                     OnPropertyChanged("NigsFollowOrigin")
-                    RaiseEvent NigsFollowOriginChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value, NameOf(NigsFollowOrigin)))
+                    RaiseEvent NigsFollowOriginChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value))
                 End If
             End Set
         End Property
@@ -2576,7 +2576,7 @@ Namespace Core
                     ' A change raises the type-specific event first and then the general refresh.
                     RaiseEvent SystemIntelCollectionFilterTypeChanged(Me, _
                                                              New PropertyChangedExtEventArgs(Of String)(oldVal, _
-                                                                                                        value, NameOf(CurrentSystemIntelCollectionFilterType)))
+                                                                                                        value))
                     RaiseEvent RefreshSystemIntelCollection(Me, Nothing)
                 End If
             End Set
@@ -3312,7 +3312,7 @@ Namespace Core
                     Dim oldVal As Boolean = _tacticalMapTopMost
                     _tacticalMapTopMost = value
                     OnPropertyChanged("TacticalMapTopMost")
-                    RaiseEvent TacticalMapTopMostChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value, NameOf(TacticalMapTopMost)))
+                    RaiseEvent TacticalMapTopMostChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value))
                 End If
             End Set
         End Property
@@ -3326,7 +3326,7 @@ Namespace Core
                     Dim oldVal As Boolean = _tacticalMapFullScreen
                     _tacticalMapFullScreen = value
                     OnPropertyChanged("TacticalMapFullScreen")
-                    RaiseEvent TacticalMapFullScreenChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value, NameOf(TacticalMapFullScreen)))
+                    RaiseEvent TacticalMapFullScreenChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value))
                 End If
             End Set
         End Property
@@ -3495,7 +3495,7 @@ Namespace Core
                     Dim oldVal As Boolean = _enableTacticalMapEditing
                     SetProperty(_enableTacticalMapEditing, value)
                     RaiseEvent TacticalMapEditModeChanged(Me, _
-                                                 New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value, NameOf(EnableTacticalMapEditing)))
+                                                 New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value))
                 End If
             End Set
             Get
@@ -3590,7 +3590,7 @@ Namespace Core
                     OnPropertyChanged("CurrentTsStatisticType")
                     RaiseEvent TacticalMapStatisticsChanged(Me, _
                                                      New PropertyChangedExtEventArgs(Of TacticalSystemStatisticTypes)(oldVal, _
-                                                                                           value, NameOf(CurrentTsStatisticType)))
+                                                                                           value))
                 End If
             End Set
         End Property
@@ -3601,7 +3601,7 @@ Namespace Core
         Public Property IsMapStatisticsEnabled As Boolean
             Set(value As Boolean)
                 SetProperty(_isMapStatisticsEnabled, value)
-                RaiseEvent TacticalMapEnableStatisticsChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(Not value, value, NameOf(IsMapStatisticsEnabled)))
+                RaiseEvent TacticalMapEnableStatisticsChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(Not value, value))
             End Set
             Get
                 Return _isMapStatisticsEnabled
@@ -3622,7 +3622,7 @@ Namespace Core
                 SetProperty(_isGateCampFeatureEnabled, value)
                 RaiseEvent TacticalMapGateCampFeatureEnabledChanged(Me, _
                                                            New PropertyChangedExtEventArgs(Of Boolean)(Not value, _
-                                                                                                       value, NameOf(IsGateCampFeatureEnabled)))
+                                                                                                       value))
             End Set
             Get
                 Return _isGateCampFeatureEnabled

@@ -23,7 +23,7 @@ Public Class NameResolver
     Private ReadOnly _corporationNames As New ConcurrentDictionary(Of Long, String)
 
     Private Sub Log(msg As String, logger As Logger)
-        If logger IsNot Nothing Then logger.Log(msg, {28, 1})
+        If logger IsNot Nothing Then logger.Log(msg, 28, 1)
     End Sub
 
     ''' <summary>

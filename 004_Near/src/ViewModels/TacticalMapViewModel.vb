@@ -1278,7 +1278,7 @@ Public Class TacticalMapViewModel
 
     Private Sub Log(msg As String)
         If _nearManager IsNot Nothing AndAlso _nearManager.LogManager IsNot Nothing Then
-            _nearManager.LogManager.Log(msg, {27, 3})
+            _nearManager.LogManager.Log(msg, 27, 3)
         End If
     End Sub
 

@@ -20,7 +20,7 @@ Namespace Util.EventArguments
 #End Region
 
 #Region "Constructor"
-        Public Sub New(oldVal As T, newVal As T, propName As String)
+        Public Sub New(oldVal As T, newVal As T, Optional propName As String = Nothing)
             MyBase.New(propName)
             OldValue = oldVal
             NewValue = newVal
