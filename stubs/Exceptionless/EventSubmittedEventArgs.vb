@@ -2,17 +2,12 @@
 Imports Exceptionless.Models
 
 ''' <summary>
-''' Arguments of ExceptionlessClient.SubmittedEvent: the client and the submitted event.
+''' Arguments of ExceptionlessClient.SubmittedEvent: the submitted event.
 ''' </summary>
 Public Class EventSubmittedEventArgs
     Inherits EventArgs
 
 #Region "Properties"
-
-    ''' <summary>
-    ''' The client that submitted the event.
-    ''' </summary>
-    Public ReadOnly Property Client As ExceptionlessClient
 
     ''' <summary>
     ''' The submitted event.
@@ -24,8 +19,7 @@ Public Class EventSubmittedEventArgs
     ''' <summary>
     ''' Creates the arguments.
     ''' </summary>
-    Public Sub New(client As ExceptionlessClient, ev As [Event])
-        Me.Client = client
+    Public Sub New(ev As [Event])
         Me.Event = ev
     End Sub
 

@@ -45,7 +45,7 @@ Public Class ExceptionlessClient
     ''' Submits an event: raises SubmittedEvent for it.
     ''' </summary>
     Friend Sub SubmitEvent(ev As [Event])
-        RaiseEvent SubmittedEvent(Me, New EventSubmittedEventArgs(Me, ev))
+        RaiseEvent SubmittedEvent(Me, New EventSubmittedEventArgs(ev))
     End Sub
 
 #End Region

@@ -45,8 +45,7 @@ Public Class EveApiServer
                     q("ids").Split(","c).Select(Function(i) Character("characterID", i)).Where(Function(c) c IsNot Nothing))
                 Return Wrap(Rowset("characters", found.Select(Function(c) <row name=<%= c.@name %> characterID=<%= c.@characterID %>/>)))
             Case "/eve/ownerid.xml.aspx"
-                Dim owners = q("names").Split(","c).Select(AddressOf OwnerRow)
-                Return Wrap(New XElement("result", New XElement("rowset", New XAttribute("name", "owners"), owners)))
+                Return Wrap(Rowset("owners", q("names").Split(","c).Select(AddressOf OwnerRow)))
             Case "/eve/characterinfo.xml.aspx"
                 Dim c = Character("characterID", q("characterID"))
                 If c Is Nothing Then Return ApiError(400, 105, "Invalid characterID.")

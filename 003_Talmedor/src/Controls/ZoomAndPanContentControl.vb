@@ -25,12 +25,12 @@ Namespace Controls
         ''' </summary>
         Private Const _lineSize As Double = 20
         Private Const _animationDuration As Double = 0.3
+        Private Const _minContentScale As Double = 0.01
+        Private Const _maxContentScale As Double = 10.0
 #End Region
 
 #Region "Dependency Properties"
         Public Shared ReadOnly ContentScaleProperty As DependencyProperty = DependencyProperty.Register("ContentScale", GetType(Double), GetType(ZoomAndPanContentControl), New FrameworkPropertyMetadata(1.0, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, New PropertyChangedCallback(AddressOf OnContentScaleChanged), New CoerceValueCallback(AddressOf CoerceContentScale)))
-        Public Shared ReadOnly MinContentScaleProperty As DependencyProperty = DependencyProperty.Register("MinContentScale", GetType(Double), GetType(ZoomAndPanContentControl), New FrameworkPropertyMetadata(0.01, New PropertyChangedCallback(AddressOf OnMinMaxContentScaleChanged)))
-        Public Shared ReadOnly MaxContentScaleProperty As DependencyProperty = DependencyProperty.Register("MaxContentScale", GetType(Double), GetType(ZoomAndPanContentControl), New FrameworkPropertyMetadata(10.0, New PropertyChangedCallback(AddressOf OnMinMaxContentScaleChanged)))
         Public Shared ReadOnly ContentOffsetXProperty As DependencyProperty = DependencyProperty.Register("ContentOffsetX", GetType(Double), GetType(ZoomAndPanContentControl), New FrameworkPropertyMetadata(0.0, New PropertyChangedCallback(AddressOf OnContentOffsetChanged), New CoerceValueCallback(AddressOf CoerceContentOffsetX)))
         Public Shared ReadOnly ContentOffsetYProperty As DependencyProperty = DependencyProperty.Register("ContentOffsetY", GetType(Double), GetType(ZoomAndPanContentControl), New FrameworkPropertyMetadata(0.0, New PropertyChangedCallback(AddressOf OnContentOffsetChanged), New CoerceValueCallback(AddressOf CoerceContentOffsetY)))
 
@@ -40,24 +40,6 @@ Namespace Controls
             End Get
             Set(value As Double)
                 SetValue(ContentScaleProperty, value)
-            End Set
-        End Property
-
-        Public Property MinContentScale As Double
-            Get
-                Return CDbl(GetValue(MinContentScaleProperty))
-            End Get
-            Set(value As Double)
-                SetValue(MinContentScaleProperty, value)
-            End Set
-        End Property
-
-        Public Property MaxContentScale As Double
-            Get
-                Return CDbl(GetValue(MaxContentScaleProperty))
-            End Get
-            Set(value As Double)
-                SetValue(MaxContentScaleProperty, value)
             End Set
         End Property
 
@@ -142,13 +124,8 @@ Namespace Controls
         End Sub
 
         Private Shared Function CoerceContentScale(d As DependencyObject, value As Object) As Object
-            Dim c = DirectCast(d, ZoomAndPanContentControl)
-            Return System.Math.Min(System.Math.Max(CDbl(value), c.MinContentScale), c.MaxContentScale)
+            Return System.Math.Min(System.Math.Max(CDbl(value), _minContentScale), _maxContentScale)
         End Function
-
-        Private Shared Sub OnMinMaxContentScaleChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-            d.CoerceValue(ContentScaleProperty)
-        End Sub
 
         Private Shared Sub OnContentScaleChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
             Dim c = DirectCast(d, ZoomAndPanContentControl)

@@ -17,10 +17,9 @@ Namespace Api
         ''' <summary>
         ''' GET /universe/factions/: all NPC factions.
         ''' </summary>
-        Public Function GetUniverseFactionsAsyncWithHttpInfo(Optional acceptLanguage As String = Nothing, Optional datasource As String = Nothing,
-                                                             Optional ifNoneMatch As String = Nothing,
-                                                             Optional language As String = Nothing) As Task(Of ApiResponse(Of List(Of GetUniverseFactions200Ok)))
-            Return GetAsync(Of List(Of GetUniverseFactions200Ok))("/universe/factions/", datasource, ifNoneMatch, acceptLanguage:=acceptLanguage, language:=language)
+        Public Function GetUniverseFactionsAsyncWithHttpInfo(Optional datasource As String = Nothing,
+                                                             Optional ifNoneMatch As String = Nothing) As Task(Of ApiResponse(Of List(Of GetUniverseFactions200Ok)))
+            Return GetAsync(Of List(Of GetUniverseFactions200Ok))("/universe/factions/", datasource, ifNoneMatch)
         End Function
 
         ''' <summary>
@@ -60,10 +59,9 @@ Namespace Api
         ''' <summary>
         ''' GET /universe/systems/{system_id}/: a solar system with its stargate ids.
         ''' </summary>
-        Public Function GetUniverseSystemsSystemIdAsyncWithHttpInfo(systemId As Integer?, Optional acceptLanguage As String = Nothing,
-                                                                    Optional datasource As String = Nothing, Optional ifNoneMatch As String = Nothing,
-                                                                    Optional language As String = Nothing) As Task(Of ApiResponse(Of GetUniverseSystemsSystemIdOk))
-            Return GetAsync(Of GetUniverseSystemsSystemIdOk)($"/universe/systems/{systemId}/", datasource, ifNoneMatch, acceptLanguage:=acceptLanguage, language:=language)
+        Public Function GetUniverseSystemsSystemIdAsyncWithHttpInfo(systemId As Integer?, Optional datasource As String = Nothing,
+                                                                    Optional ifNoneMatch As String = Nothing) As Task(Of ApiResponse(Of GetUniverseSystemsSystemIdOk))
+            Return GetAsync(Of GetUniverseSystemsSystemIdOk)($"/universe/systems/{systemId}/", datasource, ifNoneMatch)
         End Function
 
         ''' <summary>
@@ -77,12 +75,9 @@ Namespace Api
         ''' <summary>
         ''' POST /universe/ids/: resolves exact names to ids; the names go as a JSON array in the body.
         ''' </summary>
-        Public Function PostUniverseIdsAsyncWithHttpInfo(names As List(Of String), Optional acceptLanguage As String = Nothing,
-                                                         Optional datasource As String = Nothing,
-                                                         Optional language As String = Nothing) As Task(Of ApiResponse(Of PostUniverseIdsOk))
+        Public Function PostUniverseIdsAsyncWithHttpInfo(names As List(Of String), Optional datasource As String = Nothing) As Task(Of ApiResponse(Of PostUniverseIdsOk))
             Return CallApiAsync(Of PostUniverseIdsOk)(HttpMethod.Post, "/universe/ids/",
-                New Dictionary(Of String, Object) From {{"datasource", datasource}, {"language", language}},
-                New Dictionary(Of String, String) From {{"Accept-Language", acceptLanguage}}, names)
+                New Dictionary(Of String, Object) From {{"datasource", datasource}}, New Dictionary(Of String, String), names)
         End Function
 
 #End Region

@@ -67,16 +67,14 @@ Namespace Client
         End Function
 
         ''' <summary>
-        ''' Sends a GET request with the parameters every ESI route takes; token, acceptLanguage and
-        ''' language only for the routes that have them.
+        ''' Sends a GET request with the parameters every ESI route takes; token only for the routes
+        ''' that have it.
         ''' </summary>
         Protected Function GetAsync(Of T)(path As String, datasource As String, ifNoneMatch As String,
-                                          Optional token As String = Nothing, Optional acceptLanguage As String = Nothing,
-                                          Optional language As String = Nothing) As Task(Of ApiResponse(Of T))
+                                          Optional token As String = Nothing) As Task(Of ApiResponse(Of T))
             Return CallApiAsync(Of T)(HttpMethod.Get, path,
-                New Dictionary(Of String, Object) From {{"datasource", datasource}, {"language", language}},
-                New Dictionary(Of String, String) From {{"If-None-Match", ifNoneMatch}, {"Authorization", Bearer(token)},
-                                                        {"Accept-Language", acceptLanguage}})
+                New Dictionary(Of String, Object) From {{"datasource", datasource}},
+                New Dictionary(Of String, String) From {{"If-None-Match", ifNoneMatch}, {"Authorization", Bearer(token)}})
         End Function
 
         ''' <summary>

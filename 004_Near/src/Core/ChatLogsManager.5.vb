@@ -84,10 +84,10 @@ Partial Public Class ChatLogsManager
                 Next
             Else
                 For Each ship As IntelShip In foundShips
-                    ' Ships are merged by equal ShipClassified. For example, an
+                    ' Ships are merged by equal Name. For example, an
                     ' existing entry with Count 1 plus a found ship of the same class with Count 2
                     ' gives a single entry with Count 3.
-                    Dim addedSameShip As IntelShip = intelInstance.Ships.FirstOrDefault(Function(is1) is1.ShipClassified = ship.ShipClassified)
+                    Dim addedSameShip As IntelShip = intelInstance.Ships.FirstOrDefault(Function(is1) is1.Name = ship.Name)
                     If addedSameShip Is Nothing Then
                         intelInstance.Ships.Add(ship)
                     Else

@@ -17,12 +17,9 @@ Namespace Core.Entities.Enums
         UpdateLastKnownShip
         UpdateLocationsInCurrentSession
         UpdateShipsInCurrentSession
-        RetrieveStatistics
         RetrieveStats
         QueryEsiKills
         QueryEsiJumps
-        EsiKillsResult
-        EsiJumpsResult
         StoreStatsKills
         StoreStatsJumps
         CleanStats

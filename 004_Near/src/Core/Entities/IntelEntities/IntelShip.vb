@@ -36,15 +36,6 @@ Public Class IntelShip
     Public Property FromDataSource As Boolean
 
     ''' <summary>
-    ''' The class the ship is counted under when reports are merged: its name.
-    ''' </summary>
-    Public ReadOnly Property ShipClassified As String
-        Get
-            Return Name
-        End Get
-    End Property
-
-    ''' <summary>
     ''' Ships sort by Name in descending order, the reverse of IntelSolarSystem.
     ''' </summary>
     Public Function CompareTo(other As IntelShip) As Integer Implements IComparable(Of IntelShip).CompareTo
