@@ -33,14 +33,19 @@ Public Class CoreLoader
         SynchronizationContext.SetSynchronizationContext(loader)
         Try
             loader.CreatingThread = Thread.CurrentThread.ManagedThreadId
-            loader.Core = create()
-            AddHandler loader.Core.ModifyDataCoreComplete,
-                Sub(sender, e)
-                    loader.Completed = e
-                    loader.CompletedOnThread = Thread.CurrentThread.ManagedThreadId
-                End Sub
-            Dim item As Tuple(Of SendOrPostCallback, Object) = Nothing
             Dim deadline = Date.UtcNow.AddSeconds(60)
+            ' When both background steps finish before their Await, the load completes inside
+            ' create and raises ModifyDataCoreComplete before the handler is attached: load again.
+            Do
+                If Date.UtcNow > deadline Then Throw New TimeoutException("The data core did not complete.")
+                loader.Core = create()
+                AddHandler loader.Core.ModifyDataCoreComplete,
+                    Sub(sender, e)
+                        loader.Completed = e
+                        loader.CompletedOnThread = Thread.CurrentThread.ManagedThreadId
+                    End Sub
+            Loop Until loader.Core.ModificationInProgress
+            Dim item As Tuple(Of SendOrPostCallback, Object) = Nothing
             While loader.Completed Is Nothing
                 If Date.UtcNow > deadline Then Throw New TimeoutException("The data core did not complete.")
                 If loader._queue.TryTake(item, 100) Then item.Item1.Invoke(item.Item2)
