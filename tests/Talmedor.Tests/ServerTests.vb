@@ -144,10 +144,11 @@ Public Class UpdateManagerTests
             Await CheckAndDownload(um)
             Assert.True(um.StartPatchingProcess())
             Dim until = Date.UtcNow.AddSeconds(20)
-            While Not File.Exists(Path.Combine(_app, "Talmedor.dll")) AndAlso Date.UtcNow < until
+            ' The patcher is a process of its own: wait until it has copied both files, in whatever order.
+            While Not (File.Exists(Path.Combine(_app, "Talmedor.dll")) AndAlso File.ReadAllText(Path.Combine(_app, "Talmedor.dll")) = "newer library" AndAlso
+                       File.ReadAllText(Path.Combine(_app, "App.exe")) = "new application build") AndAlso Date.UtcNow < until
                 Await Task.Delay(100)
             End While
-            Await Task.Delay(200)
             Assert.Equal("new application build", File.ReadAllText(Path.Combine(_app, "App.exe")))
             Assert.Equal("newer library", File.ReadAllText(Path.Combine(_app, "Talmedor.dll")))
         End Using
