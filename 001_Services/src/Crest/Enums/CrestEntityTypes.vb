@@ -10,5 +10,6 @@ Namespace Crest.Enums
         Collection
         IndustrySystems
         MarketHistory
+        MarketPrices
     End Enum
 End Namespace

@@ -26,7 +26,7 @@ Namespace Crest.CrestModels.CrestEntityModels
         End Property
 
         Public Sub New()
-            MyBase.New(CrestEntityTypes.MarketHistory)
+            MyBase.New(CrestEntityTypes.MarketPrices)
         End Sub
     End Class
 End Namespace
