@@ -271,7 +271,7 @@ Public Class CharacterSheet
 #Region "Methods"
     Friend Overrides Sub Parse(xmlHelper As XmlHelper)
         'name is usually an attribute, and will depend on the response source, stats sheet is characterName though
-        If xmlHelper.Contains("characterName", XmlEntities.Attribute) Then
+        If xmlHelper.Contains("characterName", XmlEntities.DescendantElement) Then
             _characterName = xmlHelper.ParseToValue(Of String)("characterName", XmlEntities.DescendantElement)
         Else
             _characterName = xmlHelper.ParseToValue(Of String)("name", XmlEntities.DescendantElement)
@@ -320,6 +320,7 @@ Public Class CharacterSheet
         _lastRespecDate += EveTimeOffset
         _lastTimedRespec += EveTimeOffset
         _cloneJumpDate += EveTimeOffset
+        _remoteStationDate += EveTimeOffset
 
         ' Each rowset is located by name, and each assignment replaces the list built at field
         ' initialization rather than adding to it.
