@@ -179,12 +179,11 @@ Namespace EveOnline.EndPoints
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterInfo, relativeUrl)
             Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
 
-            ' The cacheRoot parameter is not passed on. The cache location comes only from the URI
-            ' hash and the fixed root.
+            ' The cacheRoot is passed on; the file name comes from the URI hash.
             Dim cacheDirectory As String = Await Task.Run(Function() ComputeHash(uri.ToString()))
             Dim rootPath As String = $"/{cacheDirectory}.dat"
 
-            Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterInfo), CharacterInfo)(uri, True, "/CharacterInfo", Nothing, rootPath).ConfigureAwait(False)
+            Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterInfo), CharacterInfo)(uri, True, "/CharacterInfo", cacheRoot, rootPath).ConfigureAwait(False)
 
             If eveResponse.Errors.Count <> 0 Then
                 OnErrorOccurred(Me, New ErrorOccurredEventArgs(eveResponse.Errors))
@@ -203,7 +202,7 @@ Namespace EveOnline.EndPoints
         ''' </summary>
         Public Async Function GetCharacterContractsResponseAsync(Optional contractId As Int64 = Nothing, Optional raiseEvents As Boolean = False, Optional cacheRoot As String = Nothing) As Task(Of EveResponse(Of CharacterContracts))
             ' if the API KEY doesn't have access
-            If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 8388608L) = 0L Then
+            If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 67108864L) = 0L Then
                 Return Nothing
             End If
 
@@ -215,8 +214,8 @@ Namespace EveOnline.EndPoints
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterContracts, relativeUrl)
             Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
-            ' The cache path is per key and character only, with no contractId part.
-            Dim rootPath As String = $"/{ApiKey.KeyId}/{_characterId}"
+            ' contractId is a third path level, so each contract filter is cached separately.
+            Dim rootPath As String = $"/{ApiKey.KeyId}/{_characterId}/{contractId}"
 
             Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterContracts), CharacterContracts)(uri, True, rootPath, cacheRoot, Nothing).ConfigureAwait(False)
 
@@ -229,7 +228,7 @@ Namespace EveOnline.EndPoints
 
         Public Async Function GetCharacterContractsAsync(Optional contractId As Int64 = Nothing, Optional cacheRoot As String = Nothing) As Task(Of CharacterContracts)
             ' if the API KEY doesn't have access
-            If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 8388608L) = 0L Then
+            If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 67108864L) = 0L Then
                 Return Nothing
             End If
 
@@ -237,7 +236,7 @@ Namespace EveOnline.EndPoints
             Dim relativeUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CharacterContracts, relativeUrl)
             Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
-            Dim rootPath As String = $"/{ApiKey.KeyId}/{_characterId}"
+            Dim rootPath As String = $"/{ApiKey.KeyId}/{_characterId}/{contractId}"
 
             Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterContracts), CharacterContracts)(uri, True, rootPath, cacheRoot, Nothing).ConfigureAwait(False)
 
