@@ -118,8 +118,11 @@ Public Class XmlApiTests
         Dim box = corporation.GetCorpLocationsAsync({1001L}).Result.Locations.Single()
         Assert.Equal("Ore Box", box.ItemName)
         Assert.Equal(3000000000000.0, box.Z)
+        ' Other items and another contract filter are asked for, not read from the first call's cache.
+        Assert.Equal("Other Box", corporation.GetCorpLocationsAsync({1003L}).Result.Locations.Single().ItemName)
 
         Assert.Equal({800L, 801L}, corporation.GetCorpContractsAsync().Result.Contracts.Select(Function(c) c.ContractId))
+        Assert.Equal(801L, corporation.GetCorpContractsAsync(801).Result.Contracts.Single().ContractId)
         Assert.Equal(5000L, corporation.GetCorpContractItemsAsync(801).Result.Items.Single().Quantity)
         Assert.Equal(90000002L, corporation.GetCorpContractBidsAsync().Result.Bids.Single().BidderId)
     End Sub

@@ -98,9 +98,8 @@ Namespace EveOnline.EndPoints
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationLocations, subUrl)
             Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
-            ' The cache key holds only the key id and corporation id. It does not include the
-            ' requested item ids.
-            Dim cacheSubKey As String = String.Format("/{0}/{1}", ApiKey.KeyId.ToString, _characterId.ToString)
+            ' The cache key holds the key id, corporation id and a hash of the requested item ids.
+            Dim cacheSubKey As String = String.Format("/{0}/{1}/{2}", ApiKey.KeyId.ToString, _characterId.ToString, ComputeHash(ids))
             ' The cache flag is the inverse of ignoreCache, so passing ignoreCache = True sends
             ' False as the cache argument.
             Dim result As EveResponse(Of CorporationLocations) = Await GenericRequestAsync(Of EveResponse(Of CorporationLocations), CorporationLocations)(requestUrl, Not ignoreCache, cacheSubKey, cacheRoot).ConfigureAwait(False)
@@ -128,7 +127,7 @@ Namespace EveOnline.EndPoints
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationLocations, subUrl)
             Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
-            Dim cacheSubKey As String = String.Format("/{0}/{1}", ApiKey.KeyId.ToString, _characterId.ToString)
+            Dim cacheSubKey As String = String.Format("/{0}/{1}/{2}", ApiKey.KeyId.ToString, _characterId.ToString, ComputeHash(ids))
             Dim result As EveResponse(Of CorporationLocations) = Await GenericRequestAsync(Of EveResponse(Of CorporationLocations), CorporationLocations)(requestUrl, Not ignoreCache, cacheSubKey, cacheRoot).ConfigureAwait(False)
             If result.Errors.Count <> 0 Then OnErrorOccurred(Me, New ErrorOccurredEventArgs(result.Errors))
             Return result.ResponseData
@@ -185,9 +184,9 @@ Namespace EveOnline.EndPoints
             Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
 
-            ' The contract id is not part of this cache key. Unlike the contract items key, it is
-            ' not split per contract.
-            Dim cacheSubKey As String = String.Format("/{0}/{1}", ApiKey.KeyId, _characterId)
+            ' The contract id is a third cache key segment, so each contract filter is cached
+            ' separately.
+            Dim cacheSubKey As String = String.Format("/{0}/{1}/{2}", ApiKey.KeyId, _characterId, contractId)
             Dim result As EveResponse(Of CorporationContracts) = Await GenericRequestAsync(Of EveResponse(Of CorporationContracts), CorporationContracts)(requestUrl, True, cacheSubKey, cacheRoot).ConfigureAwait(False)
             If result.Errors.Count <> 0 AndAlso raiseEvents Then OnErrorOccurred(Me, New ErrorOccurredEventArgs(result.Errors))
             Return result
@@ -205,7 +204,7 @@ Namespace EveOnline.EndPoints
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationContracts, subUrl)
             Dim requestUrl As New Uri(XmlApiBaseUrl & subUrl & parameterString)
 
-            Dim cacheSubKey As String = String.Format("/{0}/{1}", ApiKey.KeyId, _characterId)
+            Dim cacheSubKey As String = String.Format("/{0}/{1}/{2}", ApiKey.KeyId, _characterId, contractId)
             Dim result As EveResponse(Of CorporationContracts) = Await GenericRequestAsync(Of EveResponse(Of CorporationContracts), CorporationContracts)(requestUrl, True, cacheSubKey, cacheRoot).ConfigureAwait(False)
             If result.Errors.Count <> 0 Then OnErrorOccurred(Me, New ErrorOccurredEventArgs(result.Errors))
             Return result.ResponseData
@@ -217,7 +216,7 @@ Namespace EveOnline.EndPoints
         Public Async Function GetCorpContractItemsResponseAsync(ByVal contractId As Long, Optional ByVal raiseEvents As Boolean = False,
                                                                 Optional ByVal cacheRoot As String = Nothing) As Task(Of EveResponse(Of CorporationContractItems))
 
-            If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 67108864) = 0 Then Return Nothing
+            If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 8388608) = 0 Then Return Nothing
             Dim parameterString As String = GenerateQueryString(_apiKey, {String.Format("characterID={0}", _characterId),
                                                                           String.Format("contractID={0}", contractId)})
             Dim subUrl As String = String.Empty
@@ -238,7 +237,7 @@ Namespace EveOnline.EndPoints
         ''' carries errors.
         ''' </summary>
         Public Async Function GetCorpContractItemsAsync(ByVal contractId As Long, Optional ByVal cacheRoot As String = Nothing) As Task(Of CorporationContractItems)
-            If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 67108864) = 0 Then Return Nothing
+            If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 8388608) = 0 Then Return Nothing
             Dim parameterString As String = GenerateQueryString(_apiKey, {String.Format("characterID={0}", _characterId),
                                                                           String.Format("contractID={0}", contractId)})
             Dim subUrl As String = String.Empty
@@ -258,7 +257,7 @@ Namespace EveOnline.EndPoints
         Public Async Function GetCorpContractBidsResponseAsync(Optional ByVal raiseEvents As Boolean = False,
                                                                Optional ByVal cacheRoot As String = Nothing) As Task(Of EveResponse(Of CorporationContractBids))
 
-            If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 67108864) = 0 Then Return Nothing
+            If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 8388608) = 0 Then Return Nothing
             Dim parameterString As String = GenerateQueryString(_apiKey, {String.Format("characterID={0}", _characterId)})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationContractBids, subUrl)
@@ -275,7 +274,7 @@ Namespace EveOnline.EndPoints
         ''' carries errors.
         ''' </summary>
         Public Async Function GetCorpContractBidsAsync(Optional ByVal cacheRoot As String = Nothing) As Task(Of CorporationContractBids)
-            If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 67108864) = 0 Then Return Nothing
+            If _apiKeyInfo IsNot Nothing AndAlso (_apiKeyInfo.AccessMask And 8388608) = 0 Then Return Nothing
             Dim parameterString As String = GenerateQueryString(_apiKey, {String.Format("characterID={0}", _characterId)})
             Dim subUrl As String = String.Empty
             _relativeUrlDictionary.TryGetValue(DataEntityTypes.CorporationContractBids, subUrl)
