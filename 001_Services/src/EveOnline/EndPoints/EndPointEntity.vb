@@ -305,8 +305,8 @@ proceed:
             '**SUCCESSFULL RESPONSE, PARSE TO ENTITY
             Dim obj As TU = Nothing
 
-            ' Any exception from StoreToCache or Parse is caught here, and the collected errors
-            ' are not attached to the returned object.
+            ' Any exception from StoreToCache or Parse is caught here, and an error entity
+            ' carrying the collected errors is returned instead.
             Try
                 If useCache Then
                     obj = cache.StoreToCache(data, ResponseSource.HttpWebRequest)
@@ -324,8 +324,14 @@ proceed:
                 errorList.Add(New SystemError(6, ex.Message))
             End Try
 
-            ' Returns Nothing if StoreToCache threw. Without the cache, the instance is assigned
-            ' before Parse, so a parse failure returns it partly filled.
+            If errorList.Count <> 0 Then
+                Dim entityError = Activator.CreateInstance(Of TU)()
+                entityError._Source = ResponseSource.Error
+                entityError._ErrorList = errorList
+
+                Return entityError
+            End If
+
             Return obj
         End Function
 #End Region
@@ -454,7 +460,7 @@ proceed:
 proceed:
 
             'Check if WebResponse has an error or if CrestEntity is dererecated
-            If errorList.Count <> 0 OrElse isDeprecated Then
+            If errorList.Count <> 0 OrElse (isDeprecated AndAlso useCache) Then
 
                 ' Cachestore initialized, teiher cached data fetched from cachestore, or cachestore created to throw later
                 If cache IsNot Nothing Then
@@ -514,6 +520,19 @@ proceed:
                 Catch ex As Exception
                     errorList.Add(New SystemError(6, ex.Message))
                 End Try
+
+                If errorList.Count <> 0 Then
+                    Dim entityError = Activator.CreateInstance(Of TU)()
+                    entityError._Source = ResponseSource.Error
+                    entityError._ErrorList = errorList
+
+                    Return entityError
+                End If
+
+                'Add to errorlist if requested endpoint is deprecated
+                If isDeprecated Then
+                    obj._ErrorList.Add(New SystemError(11, "The requested crest endpoint has been deprecated."))
+                End If
 
                 Return obj
 
