@@ -181,8 +181,8 @@ Namespace EveOnline.EndPoints
         End Function
 
         ''' <summary>
-        ''' The cacheRoot given here is not forwarded. The request below passes Nothing in that
-        ''' position, just as the overload without the parameter does.
+        ''' The cacheRoot given here is forwarded to the request below, so the data is cached and
+        ''' read under that root.
         ''' </summary>
         Public Async Function GetCharacterInfoAsync(ByVal characterId As Long, Optional ByVal cacheRoot As String = Nothing) As Task(Of CharacterInfo)
             Dim queryString As String = GenerateQueryString(Nothing, $"characterID={characterId}")
@@ -194,7 +194,7 @@ Namespace EveOnline.EndPoints
             Dim fileName As String = $"/{hash}.dat"
 
             Dim response As EveResponse(Of CharacterInfo) =
-                    Await GenericRequestAsync(Of EveResponse(Of CharacterInfo), CharacterInfo)(requestUri, True, "/CharacterInfo", Nothing, fileName).ConfigureAwait(False)
+                    Await GenericRequestAsync(Of EveResponse(Of CharacterInfo), CharacterInfo)(requestUri, True, "/CharacterInfo", cacheRoot, fileName).ConfigureAwait(False)
 
             If response.Errors.Count > 0 Then OnErrorOccurred(Me, New ErrorOccurredEventArgs(response.Errors))
 
