@@ -87,9 +87,9 @@ Namespace EveOnline.Responses
 
         Private Function IsFileOpen(file As FileInfo) As Boolean
             Try
-                ' Returns True when the file is free, meaning it opens for read and write with no
-                ' sharing. Any exception gives False, including a missing or read-only file.
-                Dim stream As FileStream = file.Open(FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+                ' Returns True when the file is free, meaning it opens for read with no
+                ' sharing. Any exception gives False, including a missing file.
+                Dim stream As FileStream = file.Open(FileMode.Open, FileAccess.Read, FileShare.None)
                 stream.Close()
             Catch ex As Exception
                 'the file is unavailable because it is:
