@@ -180,6 +180,9 @@ Namespace EveOnline.Util
 
                     Thread.Sleep(50)
                     retryCount -= 1
+                    If retryCount = 0 Then
+                        Return False
+                    End If
                 Catch ex As Exception
 
                     Return False
@@ -230,7 +233,7 @@ Namespace EveOnline.Util
             ' Parse the api response.
 
             _currentCacheData.Parse(xmlData)
-            _currentCacheData._Source = ResponseSource.HttpWebRequest
+            _currentCacheData._Source = source
 
             ' Store data to cache.
 
