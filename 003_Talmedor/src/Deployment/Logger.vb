@@ -72,9 +72,9 @@ Namespace Deployment
                 Next
             End If
             If String.IsNullOrWhiteSpace(s) Then
-                Return String.Format("<{0}>: {1}", Me.LogTime.ToString("dd-MM-yyyy HH:mm:ss"), Message)
+                Return String.Format("<{0}>: {1}", Me.LogTime.ToString("dd-MM-yyyy HH':'mm':'ss"), Message)
             End If
-            Return String.Format("<{0}>: {1} - {2}", Me.LogTime.ToString("dd-MM-yyyy HH:mm:ss"), Message, s)
+            Return String.Format("<{0}>: {1} - {2}", Me.LogTime.ToString("dd-MM-yyyy HH':'mm':'ss"), Message, s)
         End Function
 
     End Class

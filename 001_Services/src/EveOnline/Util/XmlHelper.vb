@@ -35,7 +35,7 @@ Public Class XmlHelper
     ''' Dates must match this layout exactly: 24-hour clock, seconds, no "T" separator and no
     ''' fractional seconds. Any other layout throws FormatException.
     ''' </summary>
-    Private Const _dateTimeFormat As String = "yyyy-MM-dd HH:mm:ss"
+    Private Const _dateTimeFormat As String = "yyyy-MM-dd HH':'mm':'ss"
 
 #End Region ' Fields
 
@@ -114,7 +114,7 @@ Public Class XmlHelper
     ''' <remarks>This method is a temporary solution and isn't intended to be used in the final implementation.</remarks>
     Public Sub MoveFromOriginalFirstDescendant(toElementName As String)
         ' get the new element from the original element
-        Dim xElement = _xOriginalElement.Descendants(toElementName).First
+        Dim xElement = _xOriginalElement.Descendants(toElementName).FirstOrDefault
 
         ' check that the element was found
         If xElement Is Nothing Then
@@ -134,7 +134,7 @@ Public Class XmlHelper
         ' get the new element from the original element
         Dim xElement = _xOriginalElement _
             .Descendants("rowset") _
-            .First(Function(x) x.HasAttributes AndAlso
+            .FirstOrDefault(Function(x) x.HasAttributes AndAlso
                                (x.Attributes("name") IsNot Nothing AndAlso x.Attribute("name").Value = rowsetName))
 
         ' check that the element was found
@@ -254,7 +254,7 @@ Public Class XmlHelper
             Case XmlEntities.DescendantElement
                 Dim xElement = _xCurrentElement _
                     .Descendants(name) _
-                    .First
+                    .FirstOrDefault
 
                 ' Check that we found an element
                 If xElement Is Nothing Then
@@ -273,7 +273,7 @@ Public Class XmlHelper
                 ' Get the descendant element
                 Dim xElement = _xCurrentElement _
                     .Descendants(name) _
-                    .First
+                    .FirstOrDefault
 
                 ' Check that we found an element
                 If xElement Is Nothing Then
