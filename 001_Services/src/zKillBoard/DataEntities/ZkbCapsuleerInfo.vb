@@ -121,6 +121,7 @@ Public MustInherit Class ZkbCapsuleerInfo
     ''' <summary>
     ''' The ID of the faction.
     ''' </summary>
+    <Newtonsoft.Json.JsonProperty("faction_id")>
     Public Property FactionId As Integer
         Get
             Return _factionId

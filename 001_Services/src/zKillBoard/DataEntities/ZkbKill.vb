@@ -20,6 +20,7 @@ Public Class ZkbKill
     <Newtonsoft.Json.JsonProperty("killmail_time")>
     Public Property KillTime As Date
 
+    <Newtonsoft.Json.JsonProperty("moon_id")>
     Public Property MoonId As Integer
 
     Public Property Victim As ZkbVictim
