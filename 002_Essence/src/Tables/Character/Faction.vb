@@ -169,7 +169,7 @@ Namespace Tables.Character
         End Sub
         ''' <summary>
         ''' Every key is optional, and a missing key leaves its field at the type default. An absent
-        ''' iconID leaves _IconId at 0, not -1, so Link will still look up icon 0.
+        ''' iconID sets _IconId to -1, so Link does no icon lookup.
         ''' </summary>
         Sub New(node As YamlMappingNode)
 
@@ -193,6 +193,8 @@ Namespace Tables.Character
                 End If
                 If .TryGetValue(New YamlScalarNode("iconID"), v) Then
                     _IconId = CInt(CStr(v))
+                Else
+                    _IconId = -1
                 End If
                 If .TryGetValue(New YamlScalarNode("militiaCorporationID"), v) Then
                     _MilitiaCorporationId = CInt(CStr(v))
