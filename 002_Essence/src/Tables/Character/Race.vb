@@ -122,12 +122,13 @@ Namespace Tables.Character
         Sub New()
         End Sub
         ''' <summary>
-        ''' Every key is optional, and a missing key leaves its field at the type default. An absent
-        ''' iconID leaves _IconId at 0, not -1, so Link will still look up icon 0.
+        ''' Every key is optional, and a missing key leaves its field at the type default, except
+        ''' iconID, whose absence leaves _IconId at -1 so that Link does not look up an icon.
         ''' </summary>
         Sub New(node As YamlMappingNode)
 
             Dim v As New YamlScalarNode
+            _IconId = -1
 
             With node.Children
                 If .TryGetValue(New YamlScalarNode("description"), v) Then
