@@ -15,10 +15,9 @@ Namespace Tables.Inventory
 #Region "Link"
         Private _blueprintProductTypeLinked As Boolean
         ''' <summary>
-        ''' ReadOnly, so only the constructor sets it, from the activities' link states. Link never
-        ''' changes it.
+        ''' Set by the constructor and refreshed by Link from the activities' link states.
         ''' </summary>
-        Private ReadOnly _activitiesLinked As Boolean
+        Private _activitiesLinked As Boolean
 
         ''' <summary>
         ''' States whether this instance has been linked
@@ -45,6 +44,9 @@ Namespace Tables.Inventory
             Implements IDataTableEntry.Link
 
             If LinkState = LinkStates.FullyLinked Then Return
+
+            '_activitiesLinked
+            _activitiesLinked = _Activies.TrueForAll(Function(a) a.LinkState = LinkStates.FullyLinked)
 
             '_blueprintProductTypeLinked
             If Not _TypeId = -1 Then
