@@ -30,6 +30,9 @@ Public Class LoadingTests
         Assert.Equal(7, core.SolarSystems.Count)
         Assert.Equal(3, core.Blueprints.Count)
         Assert.All(core.ProductTypes, Sub(p) Assert.Equal(LinkStates.FullyLinked, p.LinkState))
+        ' Rows without an icon or a parent group are linked all the same.
+        Assert.All(core.Groups, Sub(g) Assert.Equal(LinkStates.FullyLinked, g.LinkState))
+        Assert.Equal(-1, core.MarketGroups.Single(Function(m) m.Name = "Ships").ParentGroupId)
         Assert.Equal("Heimat", core.SolarSystems.First(Function(s) s.Name = "Ostara").Region.Name)
     End Sub
 

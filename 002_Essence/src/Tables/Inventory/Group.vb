@@ -164,7 +164,7 @@ Public Class Group
     Public Sub New(node As KeyValuePair(Of YamlNode, YamlNode))
         Dim scalar As New YamlScalarNode
         Me._GroupId = CInt(CType(node.Key, YamlScalarNode).Value)
-        If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("iconID"), scalar) Then Me._IconId = CInt(scalar)
+        If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("iconID"), scalar) Then Me._IconId = CInt(scalar) Else Me._IconId = -1
         If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("categoryID"), scalar) Then Me._CategoryId = CInt(scalar)
 
         If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("anchorable"), scalar) Then Me._Anchorable = CBool(scalar)
