@@ -82,12 +82,12 @@ Namespace Tables.Inventory
 
         ''' <summary>
         ''' The key must be the numeric category id, because CInt throws on anything else. Without
-        ''' an "iconID" key the icon id stays 0, not -1, so Link still looks it up.
+        ''' an "iconID" key the icon id is -1, so Link does no lookup.
         ''' </summary>
         Public Sub New(node As KeyValuePair(Of YamlNode, YamlNode))
             Dim nameYaml As New YamlScalarNode
             _CategoryId = CInt(CType(node.Key, YamlScalarNode).Value)
-            If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("iconID"), nameYaml) Then _IconId = CInt(nameYaml)
+            If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("iconID"), nameYaml) Then _IconId = CInt(nameYaml) Else _IconId = -1
             If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("published"), nameYaml) Then _Published = CBool(nameYaml)
             Dim nameYaml_Mapping As New YamlMappingNode
             ' Only the "en" translation is kept. Without one the name stays Nothing and ToString

@@ -145,10 +145,10 @@ Public Class MarketGroup
     Public Sub New(node As YamlMappingNode)
         Dim scalar As New YamlScalarNode
         If node.Children.TryGetValue(New YamlScalarNode("marketGroupID"), scalar) Then Me._MarketGroupId = CInt(scalar)
-        If node.Children.TryGetValue(New YamlScalarNode("parentGroupID"), scalar) Then Me._ParentGroupId = CInt(scalar)
+        If node.Children.TryGetValue(New YamlScalarNode("parentGroupID"), scalar) Then Me._ParentGroupId = CInt(scalar) Else Me._ParentGroupId = -1
         If node.Children.TryGetValue(New YamlScalarNode("marketGroupName"), scalar) Then Me._MarketGroupName = CStr(scalar)
         If node.Children.TryGetValue(New YamlScalarNode("description"), scalar) Then Me._Description = CStr(scalar)
-        If node.Children.TryGetValue(New YamlScalarNode("iconID"), scalar) Then Me._IconId = CInt(scalar)
+        If node.Children.TryGetValue(New YamlScalarNode("iconID"), scalar) Then Me._IconId = CInt(scalar) Else Me._IconId = -1
         If node.Children.TryGetValue(New YamlScalarNode("hasTypes"), scalar) Then Me._HasTypes = CBool(scalar)
     End Sub
 
