@@ -84,6 +84,9 @@ Public Class TreeTests
         Assert.Equal(4, t.Root.Descendants)
         Assert.Equal(2, b.Descendants)
         Assert.Equal("e", t.FindFirstOrDefault(Function(x) x > "d").Element)
+        ' A search in an order the tree can't walk leaves the tree's own order as it was.
+        Assert.Throws(Of NotImplementedException)(Function() t.FindFirstOrDefault(Function(x) x = "d", Talmedor.Collections.Enums.TreeTraversalTypes.InOrder))
+        Assert.Equal("abdec", String.Concat(t))
     End Sub
 
     <Fact>

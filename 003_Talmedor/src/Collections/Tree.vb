@@ -433,12 +433,13 @@ Namespace Collections
             Me.UpdateDescendants()
 
             ' Points to the last added node and appends to that.
+            Me._CurrentNode = t.Root
             While Me.MoveDown()
             End While
 
             ' Lock Node behaviors.
             n._Locked = True
-            t.AreNodesLocked = False
+            t.AreNodesLocked = Me._areNodesLocked
 
             ' Increment the size of the Tree.
             Me._Size += t.Size
@@ -707,17 +708,19 @@ Namespace Collections
 
             ' Find the node.
             Dim foundNode As TreeNode(Of E) = Nothing
-            For Each node As TreeNode(Of E) In Me.Nodes
-                ' Leaving the loop stops the lazy traversal, so nodes after the first match are
-                ' never visited.
-                If e.Invoke(node.Element) Then
-                    foundNode = node
-                    Exit For
-                End If
-            Next
-
-            ' Reset tType to old state & return first element found or Nothing.
-            Me._traversalType = temp_TraversalType
+            Try
+                For Each node As TreeNode(Of E) In Me.Nodes
+                    ' Leaving the loop stops the lazy traversal, so nodes after the first match are
+                    ' never visited.
+                    If e.Invoke(node.Element) Then
+                        foundNode = node
+                        Exit For
+                    End If
+                Next
+            Finally
+                ' Reset tType to old state & return first element found or Nothing.
+                Me._traversalType = temp_TraversalType
+            End Try
             Return foundNode
         End Function
 
@@ -738,12 +741,14 @@ Namespace Collections
             Dim foundNodes As New List(Of TreeNode(Of E))
             ' With EulerTour every node is visited twice, so each matching node appears twice in
             ' the result.
-            For Each node As TreeNode(Of E) In Me.Nodes
-                If e.Invoke(node.Element) Then foundNodes.Add(node)
-            Next
-
-            ' Reset tType to old state & return all elements that matched.
-            Me._traversalType = temp_TraversalType
+            Try
+                For Each node As TreeNode(Of E) In Me.Nodes
+                    If e.Invoke(node.Element) Then foundNodes.Add(node)
+                Next
+            Finally
+                ' Reset tType to old state & return all elements that matched.
+                Me._traversalType = temp_TraversalType
+            End Try
             Return foundNodes
         End Function
 
