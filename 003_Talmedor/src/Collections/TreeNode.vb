@@ -25,7 +25,7 @@ Namespace Collections
                        Optional c As IEnumerable(Of TreeNode(Of T)) = Nothing)
             _element = e
             _parent = n
-            If c IsNot Nothing Then _children = c
+            If c IsNot Nothing Then _children = If(TryCast(c, List(Of TreeNode(Of T))), New List(Of TreeNode(Of T))(c))
         End Sub
 
         ''' <summary>
@@ -36,7 +36,7 @@ Namespace Collections
             _element = e
             _parent = n
             _Locked = locked
-            If c IsNot Nothing Then _children = c
+            If c IsNot Nothing Then _children = If(TryCast(c, List(Of TreeNode(Of T))), New List(Of TreeNode(Of T))(c))
         End Sub
 
 #End Region
