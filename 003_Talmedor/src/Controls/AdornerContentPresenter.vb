@@ -30,9 +30,9 @@ Namespace Controls
             ' The presenter is also a logical child, so resource lookup and inherited properties
             ' reach the content.
             Me.AddLogicalChild(_contentPresenter)
-            ' 2 is Visibility.Collapsed, so the adorner starts hidden. ContentVisibility copies
+            ' ContentVisibility starts Collapsed, so the adorner starts hidden. ContentVisibility copies
             ' its value here only when that property changes.
-            Me.Visibility = 2
+            Me.ContentVisibility = Visibility.Collapsed
             SetPositionBindings()
         End Sub
 
@@ -80,6 +80,9 @@ Namespace Controls
             ' Only Width and Height are used, as distances from the adorned element's top-left.
             Dim adornedElementRect As Rect =
                 VisualTreeHelper.GetContentBounds(Me.AdornedElement)
+            If adornedElementRect.IsEmpty Then
+                adornedElementRect = New Rect(Me.AdornedElement.RenderSize)
+            End If
 
             Dim desiredLocation As Point = New Point()
 
