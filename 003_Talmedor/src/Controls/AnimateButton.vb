@@ -541,9 +541,9 @@ Namespace Controls
         Private Sub AnimateButton_PreviewMouseMove(ByVal sender As Object, ByVal e As System.Windows.Input.MouseEventArgs) Handles Me.PreviewMouseMove
             Dim pos As Point = e.GetPosition(Me)
 
-            ' Only the left and top edges are checked. A position beyond ActualWidth or
-            ' ActualHeight keeps the pressed background.
-            If pos.X < 0 OrElse pos.Y < 0 Then
+            ' All four edges are checked. A position outside 0 to ActualWidth or 0 to
+            ' ActualHeight restores the resting background.
+            If pos.X < 0 OrElse pos.Y < 0 OrElse pos.X > ActualWidth OrElse pos.Y > ActualHeight Then
                 Dim border As Border = TryCast(Me.GetTemplateChild("PART_Border"), Border)
 
                 border.Background = Background
