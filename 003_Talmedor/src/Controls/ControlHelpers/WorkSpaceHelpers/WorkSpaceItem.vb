@@ -93,7 +93,7 @@ Namespace Controls.ControlHelpers.WorkSpaceHelpers
 
 #Region "IComparable"
         Public Overridable Function CompareTo(other As WorkSpaceItem) As Integer Implements IComparable(Of WorkSpaceItem).CompareTo
-            Return String.Compare(other.ItemName, ItemName, StringComparison.InvariantCultureIgnoreCase)
+            Return String.Compare(ItemName, other.ItemName, StringComparison.InvariantCultureIgnoreCase)
         End Function
 #End Region
 
@@ -326,7 +326,6 @@ Namespace Controls.ControlHelpers.WorkSpaceHelpers
             Me.Y = y
             Me.Id = id
             Me.ItemName = name
-            Me.IsSelected = selected
             Me.CanShowSelection = canShowSelect
             Me.CanBeSelected = canSelect
 
@@ -343,6 +342,7 @@ Namespace Controls.ControlHelpers.WorkSpaceHelpers
             ' The ZIndex property only stores the value and notifies. The attached Panel.ZIndex
             ' that a Panel uses for stacking is set here.
             Panel.SetZIndex(Me, zIndex)
+            Me.IsSelected = selected
         End Sub
 
         Public Sub New(id As Long, x As Double, y As Double, zIndex As Integer, clonedConnections As List(Of ItemConnection), clonedDisconnects As List(Of ItemConnection),
@@ -353,7 +353,6 @@ Namespace Controls.ControlHelpers.WorkSpaceHelpers
             Me.Y = y
             Me.Id = id
             Me.ItemName = name
-            Me.IsSelected = selected
             Me.CanShowSelection = canShowSelect
             Me.CanBeSelected = canSelect
 
@@ -380,6 +379,7 @@ Namespace Controls.ControlHelpers.WorkSpaceHelpers
 
             Me.ZIndex = zIndex
             Panel.SetZIndex(Me, zIndex)
+            Me.IsSelected = selected
         End Sub
 
         Public MustOverride Function Clone() As Object Implements ICloneable.Clone
