@@ -160,8 +160,12 @@ Namespace Controls.ControlHelpers.WorkSpaceHelpers
         Public Overrides Function Equals(obj As [Object]) As Boolean
             ' Zoom levels only need to match within one percent. The rectangle must match exactly
             ' in position and size.
-            If Zoom.IsWithinOnePercent(obj.Zoom) Then
-                Return Rect.Equals(obj.Rect)
+            Dim other As ZoomAction = TryCast(obj, ZoomAction)
+            If other Is Nothing Then
+                Return False
+            End If
+            If Zoom.IsWithinOnePercent(other.Zoom) Then
+                Return Rect.Equals(other.Rect)
             End If
             Return False
         End Function
