@@ -255,11 +255,11 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
         ' set, not when the size changes.
         If buffer < 0 Then Return 0.0
         ' A corner's cut-in plus its appendix may not exceed half the matching dimension. When it
-        ' does, the cut-in is replaced by a fixed quarter of that dimension, whatever the appendix
-        ' is. For example, with ActualHeight 200, appendix 30 and cut-in 80, the sum is 110, which
-        ' is over 100, so the cut-in becomes 50.
+        ' does, the cut-in is reduced to what remains of half that dimension after the appendix,
+        ' and never below zero. For example, with ActualHeight 200, appendix 30 and cut-in 80, the
+        ' sum is 110, which is over 100, so the cut-in becomes 70.
         If buffer + CutOffBorder.TopLeftHeightAppendix > CutOffBorder.ActualHeight / 2 AndAlso CutOffBorder.ActualHeight <> 0 Then
-            Return CutOffBorder.ActualHeight / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualHeight / 2 - CutOffBorder.TopLeftHeightAppendix)
         Else
             Return buffer
         End If
@@ -270,9 +270,10 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         ' Same rule as the height cut-in, applied along the width: the cut-in plus the appendix
-        ' must be at most ActualWidth / 2, or the cut-in becomes ActualWidth / 4.
+        ' must be at most ActualWidth / 2, or the cut-in becomes what remains of it after the
+        ' appendix.
         If buffer + CutOffBorder.TopLeftWidthAppendix > CutOffBorder.ActualWidth / 2 AndAlso CutOffBorder.ActualWidth <> 0 Then
-            Return CutOffBorder.ActualWidth / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualWidth / 2 - CutOffBorder.TopLeftWidthAppendix)
         Else
             Return buffer
         End If
@@ -284,9 +285,9 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         ' The appendix is limited against its paired cut-in by the same sum, and it is also
-        ' replaced by a quarter of the height.
+        ' reduced to what remains of half the height after the cut-in.
         If buffer + CutOffBorder.TopLeftHeightCutIn > CutOffBorder.ActualHeight / 2 AndAlso CutOffBorder.ActualHeight <> 0 Then
-            Return CutOffBorder.ActualHeight / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualHeight / 2 - CutOffBorder.TopLeftHeightCutIn)
         Else
             Return buffer
         End If
@@ -298,7 +299,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
         If buffer < 0 Then Return 0.0
         ' Same as the height appendix, applied to the width and the width cut-in.
         If buffer + CutOffBorder.TopLeftWidthCutIn > CutOffBorder.ActualWidth / 2 AndAlso CutOffBorder.ActualWidth <> 0 Then
-            Return CutOffBorder.ActualWidth / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualWidth / 2 - CutOffBorder.TopLeftWidthCutIn)
         Else
             Return buffer
         End If
@@ -351,7 +352,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         If buffer + CutOffBorder.TopRightHeightAppendix > CutOffBorder.ActualHeight / 2 AndAlso CutOffBorder.ActualHeight <> 0 Then
-            Return CutOffBorder.ActualHeight / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualHeight / 2 - CutOffBorder.TopRightHeightAppendix)
         Else
             Return buffer
         End If
@@ -363,7 +364,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         If buffer + CutOffBorder.TopRightWidthAppendix > CutOffBorder.ActualWidth / 2 AndAlso CutOffBorder.ActualWidth <> 0 Then
-            Return CutOffBorder.ActualWidth / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualWidth / 2 - CutOffBorder.TopRightWidthAppendix)
         Else
             Return buffer
         End If
@@ -375,7 +376,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         If buffer + CutOffBorder.TopRightHeightCutIn > CutOffBorder.ActualHeight / 2 AndAlso CutOffBorder.ActualHeight <> 0 Then
-            Return CutOffBorder.ActualHeight / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualHeight / 2 - CutOffBorder.TopRightHeightCutIn)
         Else
             Return buffer
         End If
@@ -386,7 +387,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         If buffer + CutOffBorder.TopRightWidthCutIn > CutOffBorder.ActualWidth / 2 AndAlso CutOffBorder.ActualWidth <> 0 Then
-            Return CutOffBorder.ActualWidth / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualWidth / 2 - CutOffBorder.TopRightWidthCutIn)
         Else
             Return buffer
         End If
@@ -436,7 +437,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         If buffer + CutOffBorder.BottomLeftHeightAppendix > CutOffBorder.ActualHeight / 2 AndAlso CutOffBorder.ActualHeight <> 0 Then
-            Return CutOffBorder.ActualHeight / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualHeight / 2 - CutOffBorder.BottomLeftHeightAppendix)
         Else
             Return buffer
         End If
@@ -447,7 +448,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         If buffer + CutOffBorder.BottomLeftWidthAppendix > CutOffBorder.ActualWidth / 2 AndAlso CutOffBorder.ActualWidth <> 0 Then
-            Return CutOffBorder.ActualWidth / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualWidth / 2 - CutOffBorder.BottomLeftWidthAppendix)
         Else
             Return buffer
         End If
@@ -459,7 +460,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         If buffer + CutOffBorder.BottomLeftHeightCutIn > CutOffBorder.ActualHeight / 2 AndAlso CutOffBorder.ActualHeight <> 0 Then
-            Return CutOffBorder.ActualHeight / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualHeight / 2 - CutOffBorder.BottomLeftHeightCutIn)
         Else
             Return buffer
         End If
@@ -470,7 +471,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         If buffer + CutOffBorder.BottomLeftWidthCutIn > CutOffBorder.ActualWidth / 2 AndAlso CutOffBorder.ActualWidth <> 0 Then
-            Return CutOffBorder.ActualWidth / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualWidth / 2 - CutOffBorder.BottomLeftWidthCutIn)
         Else
             Return buffer
         End If
@@ -519,7 +520,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         If buffer + CutOffBorder.BottomRightHeightAppendix > CutOffBorder.ActualHeight / 2 AndAlso CutOffBorder.ActualHeight <> 0 Then
-            Return CutOffBorder.ActualHeight / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualHeight / 2 - CutOffBorder.BottomRightHeightAppendix)
         Else
             Return buffer
         End If
@@ -531,7 +532,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         If buffer + CutOffBorder.BottomRightWidthAppendix > CutOffBorder.ActualWidth / 2 AndAlso CutOffBorder.ActualWidth <> 0 Then
-            Return CutOffBorder.ActualWidth / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualWidth / 2 - CutOffBorder.BottomRightWidthAppendix)
         Else
             Return buffer
         End If
@@ -543,7 +544,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         If buffer + CutOffBorder.BottomRightHeightCutIn > CutOffBorder.ActualHeight / 2 AndAlso CutOffBorder.ActualHeight <> 0 Then
-            Return CutOffBorder.ActualHeight / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualHeight / 2 - CutOffBorder.BottomRightHeightCutIn)
         Else
             Return buffer
         End If
@@ -554,7 +555,7 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         If buffer < 0 Then Return 0.0
         If buffer + CutOffBorder.BottomRightWidthCutIn > CutOffBorder.ActualWidth / 2 AndAlso CutOffBorder.ActualWidth <> 0 Then
-            Return CutOffBorder.ActualWidth / 4
+            Return System.Math.Max(0.0, CutOffBorder.ActualWidth / 2 - CutOffBorder.BottomRightWidthCutIn)
         Else
             Return buffer
         End If
@@ -563,25 +564,25 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 #End Region
 
     Private Sub InitialCoerceing()
-        CoerceTopLeftHeightCutIn(Me, Me.TopLeftHeightCutIn)
-        CoerceTopLeftHeightAppendix(Me, Me.TopLeftHeightAppendix)
-        CoerceTopLeftWidthCutIn(Me, Me.TopLeftWidthCutIn)
-        CoerceTopLeftWidthAppendix(Me, Me.TopLeftWidthAppendix)
-        CoerceTopRightHeightCutIn(Me, Me.TopRightHeightCutIn)
-        CoerceTopRightHeightAppendix(Me, Me.TopRightHeightAppendix)
-        CoerceTopRightWidthCutIn(Me, Me.TopRightWidthCutIn)
-        CoerceTopRightWidthAppendix(Me, Me.TopRightWidthAppendix)
-        CoerceBottomLeftHeightCutIn(Me, Me.BottomLeftHeightCutIn)
-        CoerceBottomLeftHeightAppendix(Me, Me.BottomLeftHeightAppendix)
-        CoerceBottomLeftWidthCutIn(Me, Me.BottomLeftWidthCutIn)
-        CoerceBottomLeftWidthAppendix(Me, Me.BottomLeftWidthAppendix)
-        CoerceBottomRightHeightCutIn(Me, Me.BottomRightHeightCutIn)
-        CoerceBottomRightHeightAppendix(Me, Me.BottomRightHeightAppendix)
-        CoerceBottomRightWidthCutIn(Me, Me.BottomRightWidthCutIn)
-        CoerceBottomRightWidthAppendix(Me, Me.BottomRightWidthAppendix)
-        CoerceBackgroundOpacity(Me, Me.BackgroundOpacity)
-        CoerceBorderOpacity(Me, Me.BorderOpacity)
-        CoerceBorderThickness(Me, Me.BorderThickness)
+        Me.CoerceValue(TopLeftHeightCutInProperty)
+        Me.CoerceValue(TopLeftHeightAppendixProperty)
+        Me.CoerceValue(TopLeftWidthCutInProperty)
+        Me.CoerceValue(TopLeftWidthAppendixProperty)
+        Me.CoerceValue(TopRightHeightCutInProperty)
+        Me.CoerceValue(TopRightHeightAppendixProperty)
+        Me.CoerceValue(TopRightWidthCutInProperty)
+        Me.CoerceValue(TopRightWidthAppendixProperty)
+        Me.CoerceValue(BottomLeftHeightCutInProperty)
+        Me.CoerceValue(BottomLeftHeightAppendixProperty)
+        Me.CoerceValue(BottomLeftWidthCutInProperty)
+        Me.CoerceValue(BottomLeftWidthAppendixProperty)
+        Me.CoerceValue(BottomRightHeightCutInProperty)
+        Me.CoerceValue(BottomRightHeightAppendixProperty)
+        Me.CoerceValue(BottomRightWidthCutInProperty)
+        Me.CoerceValue(BottomRightWidthAppendixProperty)
+        Me.CoerceValue(BackgroundOpacityProperty)
+        Me.CoerceValue(BorderOpacityProperty)
+        Me.CoerceValue(BorderThicknessProperty)
     End Sub
 
     Protected Overrides Sub OnRender(drawingContext As DrawingContext)
