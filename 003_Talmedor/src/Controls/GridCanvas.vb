@@ -294,7 +294,7 @@ Public Class GridCanvas
 
 #Region "Horizontal Lines"
 
-        If ShowGridLinesHorizontal AndAlso ShowGridLines Then
+        If ShowGridLinesHorizontal AndAlso ShowGridLines AndAlso UnitSize > 0 Then
             If ShowGridLinesUnit Then
                 linesHorizontal.Add(pointHorizontal, "Unit")
                 Dim i = 1
@@ -354,7 +354,7 @@ Public Class GridCanvas
 #Region "Vertical Lines"
 
         ' Mirrors the horizontal pass along the width, with the same ordering and overwrite rules.
-        If ShowGridLinesVertical AndAlso ShowGridLines Then
+        If ShowGridLinesVertical AndAlso ShowGridLines AndAlso UnitSize > 0 Then
             If ShowGridLinesUnit Then
                 linesVertical.Add(pointVertical, "Unit")
                 Dim i = 1
