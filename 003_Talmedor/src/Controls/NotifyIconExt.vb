@@ -23,6 +23,7 @@ Public Class NotifyIconExt
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me._disposedValue Then
             If disposing Then
+                Me._delayTimer.Stop()
                 Me._notifyIcon.Dispose()
             End If
         End If
@@ -46,6 +47,8 @@ Public Class NotifyIconExt
     Private _mouseEntered As Boolean
     Private _mouseLeaveDelay As Integer = 100 'in ms
     Private _disposedValue As Boolean
+
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
 #End Region
 
 #Region "Public"
@@ -137,7 +140,13 @@ Public Class NotifyIconExt
             enc.Save(ms)
             ms.Position = 0
             Using bmp As New System.Drawing.Bitmap(ms)
-                _notifyIcon.Icon = System.Drawing.Icon.FromHandle(bmp.GetHicon())
+                Dim hIcon = bmp.GetHicon()
+                Dim oldIcon = _notifyIcon.Icon
+                Using tmpIcon = System.Drawing.Icon.FromHandle(hIcon)
+                    _notifyIcon.Icon = CType(tmpIcon.Clone(), System.Drawing.Icon)
+                End Using
+                DestroyIcon(hIcon)
+                If oldIcon IsNot Nothing Then oldIcon.Dispose()
             End Using
         End Using
 
