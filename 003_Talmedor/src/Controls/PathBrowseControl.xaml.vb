@@ -250,7 +250,10 @@ Partial Public Class PathBrowseControl : Inherits UserControl
                     .FilterIndex = FilterIndex,
                     .InitialDirectory = InitialDirectory
                 }
-                If dialog.ShowDialog() = Forms.DialogResult.Cancel Then Return
+                If dialog.ShowDialog() = Forms.DialogResult.Cancel Then
+                    dialog.Dispose()
+                    Return
+                End If
                 Dim str As String = String.Empty
                 ' Joins the picked names with "; " and adds no separator after the last one, so
                 ' two files give "C:\a.txt; C:\b.txt".
@@ -264,6 +267,7 @@ Partial Public Class PathBrowseControl : Inherits UserControl
                 ' clearing it.
                 _internalPathChange = True
                 Path = str
+                _internalPathChange = False
                 dialog.Dispose()
             Case PathTypes.Directory
                 Dim dialog As New System.Windows.Forms.FolderBrowserDialog With {
@@ -272,9 +276,13 @@ Partial Public Class PathBrowseControl : Inherits UserControl
                     .RootFolder = Environment.SpecialFolder.MyComputer,
                     .SelectedPath = InitialDirectory
                 }
-                If dialog.ShowDialog() = Forms.DialogResult.Cancel Then Return
+                If dialog.ShowDialog() = Forms.DialogResult.Cancel Then
+                    dialog.Dispose()
+                    Return
+                End If
                 _internalPathChange = True
                 Path = dialog.SelectedPath
+                _internalPathChange = False
                 dialog.Dispose()
         End Select
     End Sub
