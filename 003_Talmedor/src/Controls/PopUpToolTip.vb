@@ -264,7 +264,7 @@ Namespace Controls
                     End If
                 Else
                     If ppt.Visibility = Visibility.Visible AndAlso Not ppt._autoCloseTimer.IsEnabled Then
-                        If DirectCast(e.NewValue, Boolean) = True Then
+                        If DirectCast(e.NewValue, Boolean) = True AndAlso ppt.TimeToClose >= 0 Then
                             ppt._autoCloseTimer.Start()
                         End If
                     End If
@@ -302,6 +302,11 @@ Namespace Controls
 
             If Not ppt Is Nothing AndAlso Not e.NewValue Is Nothing Then
                 ppt._widthAnimation.ClearValue(WidthProperty)
+                If ppt._isExpanded AndAlso Not ppt._isAnimating Then
+                    Dim current = ppt.Width
+                    ppt.BeginAnimation(WidthProperty, Nothing)
+                    ppt.Width = current + CDbl(e.NewValue) - CDbl(e.OldValue)
+                End If
             End If
         End Sub
 
@@ -383,10 +388,12 @@ Namespace Controls
             ' and AnimateWidth picks its direction from the current state.
             IsExpanded = Not _isExpanded
 
-            If IsExpanded Then
-                _arrowButton.ArrowDirection = Enums.ArrowDirections.Left
-            Else
-                _arrowButton.ArrowDirection = Enums.ArrowDirections.Right
+            If Not _arrowButton Is Nothing Then
+                If IsExpanded Then
+                    _arrowButton.ArrowDirection = Enums.ArrowDirections.Left
+                Else
+                    _arrowButton.ArrowDirection = Enums.ArrowDirections.Right
+                End If
             End If
 
             _isAnimating = False
@@ -500,7 +507,9 @@ Namespace Controls
                 If Not isAnchored AndAlso UseTargetPoint AndAlso TargetPoint <> Nothing Then
                     _internalLocationChange = True
                     Left = TargetPoint.X
+                    _internalLocationChange = True
                     Top = TargetPoint.Y
+                    _internalLocationChange = False
                 Else
                     ' In the offsets below, Q1 and Q4 put the popup's right edge HorizontalOffset
                     ' left of the target, and Q2 and Q3 put its left edge HorizontalOffset right
