@@ -1,3 +1,4 @@
+Imports System.Collections.Generic
 Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Controls
@@ -20,6 +21,7 @@ Namespace Controls
         ''' otherwise the control sets the Filter on the default view of ItemsSource itself.
         ''' </summary>
         Private _setFilterHandled As Boolean = False
+        Private _setFilterHandlers As New List(Of SetFilterEventHandler)
 
         Public Sub New()
             MyBase.New()
@@ -28,7 +30,7 @@ Namespace Controls
         <Category("Search")>
         Public Property SearchDelay As UInt32
             Get
-                Return CUInt(DirectCast(GetValue(SearchDelayProperty), Integer))
+                Return DirectCast(GetValue(SearchDelayProperty), UInteger)
             End Get
             Set(value As UInt32)
                 SetValue(SearchDelayProperty, value)
@@ -62,11 +64,13 @@ Namespace Controls
         Public Custom Event SetFilter As SetFilterEventHandler
             AddHandler(ByVal value As SetFilterEventHandler)
                 ' Attaching any handler switches filtering over to the SetFilter event.
+                _setFilterHandlers.Add(value)
                 _setFilterHandled = True
                 Me.AddHandler(SetFilterEvent, value)
             End AddHandler
             RemoveHandler(ByVal value As SetFilterEventHandler)
-                _setFilterHandled = False
+                _setFilterHandlers.Remove(value)
+                _setFilterHandled = _setFilterHandlers.Count > 0
                 Me.RemoveHandler(SetFilterEvent, value)
             End RemoveHandler
             RaiseEvent(sender As Object, e As SetFilterEventArgs)
