@@ -208,6 +208,7 @@ Namespace Controls
             Dim borderRect As New Rect(0, 0, ActualWidth, ActualHeight)
             ' The fill is drawn first so the border strokes lie over it.
             DrawBackground(drawingContext)
+            drawingContext.PushOpacity(BorderOpacity)
             Dim p As New Pen
             p.Brush = BorderBrush
             p.Thickness = BorderThickness
@@ -236,6 +237,7 @@ Namespace Controls
             drawingContext.DrawLine(p,
                                     New Point(borderRect.BottomLeft.X + LeftWingLength + LeftWingSupportLength, borderRect.BottomLeft.Y),
                                     New Point(borderRect.TopLeft.X + LeftWingLength, borderRect.TopLeft.Y))
+            drawingContext.Pop()
         End Sub
 
         Private Sub DrawBackground(drawingContext As DrawingContext)
@@ -257,7 +259,9 @@ Namespace Controls
             Dim speedo As New PathGeometry(pathfigcol)
 
             ' No pen here; OnRender draws the outline.
+            drawingContext.PushOpacity(BackgroundOpacity)
             drawingContext.DrawGeometry(BackgroundBrush, Nothing, speedo)
+            drawingContext.Pop()
         End Sub
 
         Protected Overrides Function MeasureOverride(constraint As Size) As Size
