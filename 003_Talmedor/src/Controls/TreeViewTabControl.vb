@@ -85,6 +85,7 @@ Namespace Controls
                             If TypeOf tabItem.Content Is TabControl Then
                                 ' Descends one level with the rest of the path.
                                 FocusTab(st, CType(tabItem.Content, TabControl).Items)
+                                Exit For
                             Else
                                 Exit For
                             End If
