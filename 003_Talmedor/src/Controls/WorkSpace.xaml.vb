@@ -1560,7 +1560,7 @@ Namespace Controls
                     'Also go disconnect the items, all items that were connected to them need to disconnect unless they were connected before (thus would've been deleted before this add)
                     DisconnectAdd(resizeAction.TargetItems)
                     'Update expansionmatrix
-                    UpdateExpansionMatrix(resizeAction.TargetItems, Enums.WsiActions.Add)
+                    UpdateExpansionMatrix(resizeAction.TargetItems, Enums.WsiActions.Remove)
                 ElseIf resizeAction.ResizeType = Enums.ResizeTypes.MoveExpand Then
                     Dim originalWsiList As New List(Of WorkSpaceItem)
                     For Each tempWsi In resizeAction.TargetItems
@@ -1818,6 +1818,7 @@ Namespace Controls
                                     wsiList.Add(wsiFound)
                                     If wsiFound.RemovesConnectedItems Then
                                         DoConnectedRemove(wsiList)
+                                        _disableCollectionChangedUndoRedo = True
                                     Else
                                         addDisconnectList.Add(wsiFound)
                                     End If
