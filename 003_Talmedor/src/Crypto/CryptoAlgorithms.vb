@@ -84,27 +84,31 @@ Namespace Crypto
         Private Shared Function GetId(ByVal classStr As String, ByVal properties As String()) As String
             Dim result As String = String.Empty
 
-            Dim mc As ManagementClass = New ManagementClass(classStr)
-            Dim instances As ManagementObjectCollection = mc.GetInstances()
-            For Each instance In instances
-                If instance Is Nothing Then
-                    Exit For
-                End If
+            Using mc As ManagementClass = New ManagementClass(classStr)
+                Using instances As ManagementObjectCollection = mc.GetInstances()
+                    For Each instance As ManagementBaseObject In instances
+                        Using instance
+                            If instance Is Nothing Then
+                                Exit For
+                            End If
 
-                For Each prop In properties
-                    Try
-                        Dim value = instance(prop)
+                            For Each prop In properties
+                                Try
+                                    Dim value = instance(prop)
 
-                        If value IsNot Nothing Then
-                            result += value.ToString()
-                        End If
-                    Catch ex As Exception
+                                    If value IsNot Nothing Then
+                                        result += value.ToString()
+                                    End If
+                                Catch ex As Exception
 
-                    End Try
-                Next
+                                End Try
+                            Next
 
-                Exit For
-            Next
+                            Exit For
+                        End Using
+                    Next
+                End Using
+            End Using
 
             Return result
         End Function
