@@ -3,6 +3,7 @@
 Option Explicit On
 Option Strict Off
 
+Imports System.Globalization
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -25,14 +26,14 @@ Namespace Deployment
 #Region "Regular expressions"
         Private ReadOnly _unixStyle As New _
             Regex(
-                "^(?<dir>[-dl])(?<ownerSec>[-r][-w][-x])(?<groupSec>[-r][-w][-x])(?<everyoneSec>[-r][-w][-x])\s+(?:\d)\s+" _
+                "^(?<dir>[-dl])(?<ownerSec>[-r][-w][-x])(?<groupSec>[-r][-w][-x])(?<everyoneSec>[-r][-w][-x])\s+(?:\d+)\s+" _
                 & "(?<owner>\w+)\s+(?<group>\w+)\s+(?<size>\d+)\s+(?<month>\w+)\s+(?<day>\d{1,2})\s+" _
                 & "(?<hour>\d{1,2}):(?<minutes>\d{1,2})\s+" & "(?<name>.*)$", RegexOptions.IgnoreCase)
 
         Private ReadOnly _unixYearStyle As New _
             Regex(
                 "(?<dir>[-dl])(?<ownerSec>)[-r][-w][-x]" & "(?<groupSec>)[-r][-w][-x]" & "(?<everyoneSec>)[-r][-w][-x]" _
-                & "\s+(?:\d)\s+(?<owner>\w+)\s+(?<group>\w+)\s+" & "(?<size>\d+)\s+(?<month>\w+)\s+(?<day>\d{1,2})\s+" _
+                & "\s+(?:\d+)\s+(?<owner>\w+)\s+(?<group>\w+)\s+" & "(?<size>\d+)\s+(?<month>\w+)\s+(?<day>\d{1,2})\s+" _
                 & "(?<year>\w+)\s+(?<name>.*)$", RegexOptions.IgnoreCase)
 
         Private ReadOnly _winStyle As New _
@@ -114,6 +115,7 @@ Namespace Deployment
                         ' The bound is chunkSize - 1, so the buffer holds exactly chunkSize bytes.
                         Dim buffer As Byte() = New Byte(chunkSize - 1) {}
                         Dim readDataCount As ULong
+                        Dim lastByte As Byte
                         Do
                             ' The cancel flag is cleared here so it does not also stop the next
                             ' download.
@@ -140,8 +142,8 @@ Namespace Deployment
                             For i As UInteger = 0 To buffer.Length - 1
                                 ' A lone LF becomes CRLF, while an LF already preceded by CR is
                                 ' kept. For example, the bytes "a", LF, "b" become "a" CRLF "b".
-                                ' An LF at the very start of a chunk is always kept as is, because
-                                ' the byte before it lies in the previous chunk.
+                                ' An LF at the very start of a chunk is checked against the last
+                                ' byte of the previous chunk.
                                 If buffer(i) = 10 And convertLfToCrLf Then
                                     If i > 0 Then
                                         If buffer(i - 1) <> 13 Then
@@ -149,6 +151,8 @@ Namespace Deployment
                                         Else
                                             convertedBuffer.Append(Chr(buffer(CInt(i))))
                                         End If
+                                    ElseIf lastByte <> 13 Then
+                                        convertedBuffer.Append(vbCrLf)
                                     Else
                                         convertedBuffer.Append(Chr(buffer(CInt(i))))
                                     End If
@@ -156,6 +160,7 @@ Namespace Deployment
                                     convertedBuffer.Append(Chr(buffer(CInt(i))))
                                 End If
                             Next
+                            lastByte = buffer(buffer.Length - 1)
                             result = result & convertedBuffer.ToString
                             ' The event reports the size of this chunk only, not the total
                             ' downloaded so far.
@@ -187,7 +192,7 @@ Namespace Deployment
                 clientSavePath = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
             End If
             If clientSavePath.EndsWith("\") Then
-                clientSavePath.Remove(clientSavePath.LastIndexOf("\", StringComparison.Ordinal))
+                clientSavePath = clientSavePath.Remove(clientSavePath.LastIndexOf("\", StringComparison.Ordinal))
             End If
             Dim reqFtp As FtpWebRequest = DirectCast(WebRequest.Create(remoteFilePath), FtpWebRequest)
             reqFtp.Credentials = New NetworkCredential(_serverInfo.UserName, _serverInfo.Password)
@@ -283,6 +288,10 @@ Namespace Deployment
                 End Using
                 Return True
             Catch wex As WebException
+                Try
+                    File.Delete(clientSavePath & "\" & remoteFile.NameAndExtension)
+                Catch
+                End Try
                 Return False
             End Try
         End Function
@@ -345,8 +354,11 @@ Namespace Deployment
                                      CInt(matchGroups("day").Value))
                 Case FtpDirectoryListTypes.Windows
                     timeStamp =
-                        New DateTime(CInt(matchGroups("year").Value), CInt(matchGroups("month").Value), _
-                                     CInt(matchGroups("day").Value), CInt(matchGroups("hour").Value), _
+                        New DateTime(CultureInfo.InvariantCulture.Calendar.ToFourDigitYear(CInt(matchGroups("year").Value)), _
+                                     CInt(matchGroups("month").Value), _
+                                     CInt(matchGroups("day").Value), _
+                                     (CInt(matchGroups("hour").Value) Mod 12) + _
+                                     If(matchGroups("ampm").Value.Equals("pm", StringComparison.OrdinalIgnoreCase), 12, 0), _
                                      CInt(matchGroups("minutes").Value), 0)
             End Select
 
