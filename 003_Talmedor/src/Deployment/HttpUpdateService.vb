@@ -131,11 +131,12 @@ Namespace Deployment
         Public Function ListDirectory(ByRef result As IList(Of RemoteFileInformation)) As Boolean
 
             Try
-                If String.IsNullOrWhiteSpace(_listDirectoryScriptName) OrElse String.IsNullOrWhiteSpace(_serverInfo.Url) Then Return False
+                If String.IsNullOrWhiteSpace(_serverInfo.Url) Then Return False
 
-                Dim listDirectoryReq As HttpWebRequest = DirectCast(WebRequest.CreateHttp(New Uri(String.Format("{0}/{1}", _serverInfo.Url, _listDirectoryScriptName))), HttpWebRequest)
+                Dim listDirectoryReq As HttpWebRequest = DirectCast(WebRequest.CreateHttp(New Uri(If(String.IsNullOrWhiteSpace(_listDirectoryScriptName), _serverInfo.Url, String.Format("{0}/{1}", _serverInfo.Url, _listDirectoryScriptName)))), HttpWebRequest)
                 listDirectoryReq.Method = "GET"
                 listDirectoryReq.ContentType = "text/xml"
+                listDirectoryReq.Credentials = New NetworkCredential(_serverInfo.Username, _serverInfo.Password)
 
                 If result Is Nothing Then result = New List(Of RemoteFileInformation)
 
@@ -179,9 +180,10 @@ Namespace Deployment
 
             If String.IsNullOrWhiteSpace(fileName) Then Return False
 
-            Dim installFileDownloadRequest As HttpWebRequest = DirectCast(WebRequest.CreateHttp(New Uri(String.Format("{0}/{1}?fileName={2}&chunkSize={3}", _serverInfo.Url, _downloadFileScriptName, fileName, chunkSize))), HttpWebRequest)
+            Dim installFileDownloadRequest As HttpWebRequest = DirectCast(WebRequest.CreateHttp(New Uri(String.Format("{0}/{1}?fileName={2}&chunkSize={3}", _serverInfo.Url, _downloadFileScriptName, Uri.EscapeDataString(fileName), chunkSize))), HttpWebRequest)
             installFileDownloadRequest.Method = "GET"
             installFileDownloadRequest.ContentType = "text/plain"
+            installFileDownloadRequest.Credentials = New NetworkCredential(_serverInfo.Username, _serverInfo.Password)
 
             ' Get file size information from server if file size has not been provided in header (Such lazyness is not recommended, though
             ' but used for responsiveness.)
@@ -205,6 +207,7 @@ Namespace Deployment
                         Dim actualBuffer(chunkSize - 1) As Byte
                         Dim actualNrOfReadBytes As ULong
                         Dim downloadedBytes As ULong
+                        Dim lastByte As Byte
                         Do
                             ' Cancel download
                             If CancelDownload Then
@@ -234,12 +237,17 @@ Namespace Deployment
                                                 result2.Append(Chr(actualBuffer(i)))
                                             End If
                                         Else
-                                            result2.Append(Chr(actualBuffer(i)))
+                                            If Not lastByte = 13 Then
+                                                result2.Append(vbCrLf)
+                                            Else
+                                                result2.Append(Chr(actualBuffer(i)))
+                                            End If
                                         End If
                                     Else
                                         result2.Append(Chr(actualBuffer(i)))
                                     End If
                                 Next
+                                lastByte = actualBuffer(actualBuffer.Length - 1)
 
                                 result &= result2.ToString  ' Add new text!
 
@@ -268,13 +276,14 @@ Namespace Deployment
         Public Function DownloadFile(remoteFileName As String, Optional clientSavePath As String = Nothing, Optional remoteFileSize As ULong = 0, Optional chunkSize As UInteger = 8192) As Boolean
 
             If String.IsNullOrWhiteSpace(clientSavePath) Then clientSavePath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
-            If clientSavePath.EndsWith("\") Then clientSavePath.Remove(clientSavePath.LastIndexOf("\", StringComparison.Ordinal))
+            If clientSavePath.EndsWith("\") Then clientSavePath = clientSavePath.Remove(clientSavePath.LastIndexOf("\", StringComparison.Ordinal))
             If String.IsNullOrWhiteSpace(remoteFileName) Then Return False
 
-            Dim installFileDownloadRequest As HttpWebRequest = DirectCast(WebRequest.CreateHttp(New Uri(String.Format("{0}/{1}?fileName={2}&chunkSize={3}", _serverInfo.Url, _downloadFileScriptName, remoteFileName, chunkSize))), HttpWebRequest)
+            Dim installFileDownloadRequest As HttpWebRequest = DirectCast(WebRequest.CreateHttp(New Uri(String.Format("{0}/{1}?fileName={2}&chunkSize={3}", _serverInfo.Url, _downloadFileScriptName, Uri.EscapeDataString(remoteFileName), chunkSize))), HttpWebRequest)
 
             installFileDownloadRequest.Method = "GET"
             installFileDownloadRequest.ContentType = "application/octet-stream"
+            installFileDownloadRequest.Credentials = New NetworkCredential(_serverInfo.Username, _serverInfo.Password)
 
             ' Get file size information from server if file size has not been provided in header (Such lazyness is not recommended, though
             ' but used for responsiveness.)
@@ -357,12 +366,21 @@ Namespace Deployment
 
                 Return True
             Catch ex As WebException
+                DeletePartialFile(clientSavePath & "\" & downloadFileInfo.NameAndExtension)
                 Return False
             Catch ex As Exception
+                DeletePartialFile(clientSavePath & "\" & downloadFileInfo.NameAndExtension)
                 Return False
             End Try
 
         End Function
+
+        Private Shared Sub DeletePartialFile(ByVal filePath As String)
+            Try
+                System.IO.File.Delete(filePath)
+            Catch
+            End Try
+        End Sub
 
 #End Region
 
