@@ -148,7 +148,7 @@ Namespace Deployment
         End Function
 
         Public Overrides Function ToString() As String
-            Return String.Format("{0}: {1}", _applicationVersion.ToString(), _message)
+            Return String.Format("{0}: {1}", _applicationVersion, _message)
         End Function
     End Class
 End Namespace
