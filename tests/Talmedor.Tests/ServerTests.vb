@@ -109,6 +109,19 @@ Public Class UpdateManagerTests
     End Function
 
     <Fact>
+    Public Async Function ReportsAFailedDownloadInsteadOfFinishing() As Task
+        Using server As New UpdateServer(_remote, "listDirectory.php", "fileDownload.php")
+            Dim um = Manager(New ServerInformation(server.BaseAddress), UpdateModes.Http, Nothing)
+            Await RunUntil(AddressOf um.CheckForUpdates, "available")
+            File.Delete(Path.Combine(_remote, "Talmedor.dll"))
+            Await RunUntil(Sub() um.StartDownload(), "downloaded")
+            Assert.Equal("error: Couldn't download an update file from the server.", _events.Last())
+            Assert.DoesNotContain("downloaded", _events)
+            Assert.False(File.Exists(Path.Combine(_downloads, "Talmedor.dll")))
+        End Using
+    End Function
+
+    <Fact>
     Public Async Function ReportsAMissingVersionInfoFileAndARefusedLogin() As Task
         File.Delete(Path.Combine(_remote, "App UpdateInfo.txt"))
         Using server As New UpdateServer(_remote, "listDirectory.php", "fileDownload.php")

@@ -417,6 +417,7 @@ Namespace Deployment
                                 End If
                         End Select
                     Catch ex As Exception
+                        _updateInformation.Add(remoteFile)
                     End Try
                 End If
             Next
@@ -632,17 +633,18 @@ Namespace Deployment
             RaiseEvent UpdateDownloadStarted(Me, New UpdateDownloadStartedEventArgs(totalSize))
 
             For Each file In _updateInformation
+                Dim downloaded As Boolean = True
 
                 Select Case _updateMode
                     Case Deployment.Enums.UpdateModes.Ftp
-                        Await Task.Run(Function() _ftpManager.DownloadFile(file.FullPath, _updateDownloadDirectory, file.Size, 4096UI))
+                        downloaded = Await Task.Run(Function() _ftpManager.DownloadFile(file.FullPath, _updateDownloadDirectory, file.Size, 4096UI))
                     Case Deployment.Enums.UpdateModes.Http
                         If fromSecondarySource Then
                             _httpUpdateManager.ListDirectoryScriptName = _listDirectoryScriptNameSecondary
                             _httpUpdateManager.DownloadFileScriptName = _fileDownloadScriptNameSecondary
                         End If
 
-                        Await Task.Run(
+                        downloaded = Await Task.Run(
                             Function() _httpUpdateManager.DownloadFile(file.FullPath, _updateDownloadDirectory, file.Size, 8192UI))
 
                         If fromSecondarySource Then
@@ -650,6 +652,13 @@ Namespace Deployment
                             _httpUpdateManager.DownloadFileScriptName = _fileDownloadScriptName
                         End If
                 End Select
+
+                If Not downloaded Then
+                    RaiseEvent UpdateErrorOccurred(Me,
+                                                   New MessageEventArgs(
+                                                       "Couldn't download an update file from the server."))
+                    Return
+                End If
 
             Next
 
