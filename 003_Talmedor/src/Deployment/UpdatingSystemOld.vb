@@ -255,9 +255,13 @@ Namespace Deployment
             Next
             RaiseEvent UpdateDownloadStarted(Me, New Deployment.EventArguments.UpdateDownloadStartedEventArgs(downloadSize))
             For Each remoteFileInfo As FileSystem.RemoteFileInformationExt In _updateInformation
-                Await Task.Run(
+                Dim downloaded As Boolean = Await Task.Run(
                     Function() _myFtp.DownloadFile(remoteFileInfo.FullPath, _updateDownloadDirectory, remoteFileInfo.Size,
                         4096))
+                If Not downloaded Then
+                    _status = "Couldn't download an update file from the server."
+                    Return
+                End If
             Next
             RaiseEvent UpdateDownloadFinished(Me, New Deployment.EventArguments.UpdateDownloadStartedEventArgs(downloadSize))
         End Sub
