@@ -342,7 +342,7 @@ Public Class MonitorHelper
                                                mi.WorkArea.X + (mi.WorkArea.Width / 2),
                                                mi.WorkArea.Y + (mi.WorkArea.Height / 2)))
 
-                Return New Point(screenCenter.X - wnd.Width, screenCenter.Y - wnd.Height)
+                Return New Point(screenCenter.X - (wnd.Width / 2), screenCenter.Y - (wnd.Height / 2))
         End Select
     End Function
 
