@@ -18,7 +18,7 @@ Public Class DirectoryInformation
   ''' For example, "C:\Data\" becomes "C:\Data".
   ''' </summary>
   Public Sub New(fullPath As String)
-    If fullPath.EndsWith("\") Then
+    If fullPath.EndsWith("\") AndAlso Not fullPath.EndsWith(":\") Then
       _FullPath = fullPath.Remove(fullPath.Length - 1, 1)
     Else
       _FullPath = fullPath
@@ -26,8 +26,8 @@ Public Class DirectoryInformation
   End Sub
 
   Public Sub CreateParentDirectory()
+    If String.IsNullOrWhiteSpace(FullPath) Then Return
     If Not ParentDirectoryExists Then
-      If String.IsNullOrWhiteSpace(FullPath) Then Return
       Dim info = New IO.DirectoryInfo(FullPath)
 
       info.Parent.Create()
@@ -102,7 +102,9 @@ Public Class DirectoryInformation
       ElseIf _FullPath.Contains("/") Then
         Return _FullPath.Substring(_FullPath.LastIndexOf("/", StringComparison.Ordinal) + 1, (_FullPath.Length - _FullPath.LastIndexOf("/", StringComparison.Ordinal)) - 1)
       Else
-        Return _FullPath.Substring(0, _FullPath.LastIndexOf(".", StringComparison.Ordinal))
+        Dim dotIndex = _FullPath.LastIndexOf(".", StringComparison.Ordinal)
+        If dotIndex < 0 Then Return _FullPath
+        Return _FullPath.Substring(0, dotIndex)
       End If
     End Get
   End Property
