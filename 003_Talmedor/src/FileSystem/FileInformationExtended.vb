@@ -45,7 +45,8 @@ Namespace FileSystem
           If String.IsNullOrWhiteSpace(fileVersionStr) Then Return Nothing
         End If
 
-        If fileVersionStr.Contains(" ") Then fileVersionStr = fileVersionStr.Substring(0, fileVersionStr.LastIndexOf(" ", StringComparison.OrdinalIgnoreCase))
+        fileVersionStr = fileVersionStr.Replace(", ", ".")
+        If fileVersionStr.Contains(" ") Then fileVersionStr = fileVersionStr.Substring(0, fileVersionStr.IndexOf(" ", StringComparison.OrdinalIgnoreCase))
         If fileVersionStr.Contains("-") Then fileVersionStr = fileVersionStr.Substring(0, fileVersionStr.LastIndexOf("-", StringComparison.OrdinalIgnoreCase))
         Return Version.Parse(fileVersionStr)
       End Get
