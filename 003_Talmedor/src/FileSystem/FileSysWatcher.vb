@@ -143,11 +143,11 @@ Namespace FileSystem
       If _renamedMethod Is Nothing Then
         ' Same routing as for Ccd, carrying both the old and the new name from RenamedEventArgs.
         Dim tmp As InvokeRenamedDelegate = AddressOf RaiseRenamedOnGuiThread
-        Application.Current.Dispatcher.BeginInvoke(tmp,
-          {sender, New RenamedEventArgsExt(e, _watcher.Path)})
+        Application.Current?.Dispatcher?.BeginInvoke(tmp,
+          {sender, New RenamedEventArgsExt(e, _watcher?.Path)})
       Else
-        Application.Current.Dispatcher.BeginInvoke(_renamedMethod,
-          {sender, New RenamedEventArgsExt(e, _watcher.Path)})
+        Application.Current?.Dispatcher?.BeginInvoke(_renamedMethod,
+          {sender, New RenamedEventArgsExt(e, _watcher?.Path)})
       End If
     End Sub
 
