@@ -16,10 +16,10 @@ Public Class FileSysWatcherHelper
       For Each _entry In watchedFileTypes
         If _entry = "*.*" Then Return Enums.PathTypes.FileMatch ' All file types, no need for further checking.
 
-        ' Extension includes the dot, so ".txt" is found in "*.txt". The match is a case-sensitive
-        ' substring test. A file without an extension has an empty Extension, which every entry
-        ' contains.
-        If _entry.Contains(info.Extension) Then Return Enums.PathTypes.FileMatch
+        ' Extension includes the dot, so ".txt" matches "*.txt". The match is a case-insensitive
+        ' comparison of the whole entry. A file without an extension has an empty Extension, which
+        ' matches only the entry "*".
+        If String.Equals(_entry, "*" & info.Extension, StringComparison.OrdinalIgnoreCase) Then Return Enums.PathTypes.FileMatch
       Next
       Return Enums.PathTypes.FileNotMatch
     End If
@@ -34,7 +34,7 @@ Public Class FileSysWatcherHelper
 
     For Each _entry In watchedFileTypes
       If _entry = "*.*" Then Return True ' All file types, no need for further checking.
-      If _entry.Contains(info.Extension) Then
+      If String.Equals(_entry, "*" & info.Extension, StringComparison.OrdinalIgnoreCase) Then
         Return True
       End If
     Next
