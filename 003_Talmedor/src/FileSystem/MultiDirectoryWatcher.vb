@@ -91,6 +91,7 @@ Namespace FileSystem
         ' Missing directories and drives that are not ready get no watcher and are skipped
         ' silently. FileSysWatcher would otherwise throw, because it is built without createPath.
         If Not directoryInfo.Exists OrElse Not directoryInfo.DriveInfo.IsReady Then Continue For
+        If FindFileSysWatcher(directoryInfo.FullPath) IsNot Nothing Then Continue For
 
         ' Watches every file, including subdirectories, for name, directory-name and last-write
         ' changes.
@@ -108,6 +109,7 @@ Namespace FileSystem
       For Each fileSysWatcher In _fileSysWatchers
         fileSysWatcher.Dispose()
       Next
+      _fileSysWatchers.Clear()
     End Sub
 
     ' ReSharper disable once MemberCanBeProtected.Global
