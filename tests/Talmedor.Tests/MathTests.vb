@@ -28,6 +28,11 @@ Public Class FractionTests
         Assert.True(New LFraction("0/5") = zero)
         Assert.True(New LFraction(-1, 2) < zero)
         Assert.Throws(Of DivideByZeroException)(Function() New LFraction(1, 2) / zero)
+        ' The same with a whole number on either side.
+        Assert.True(zero + 5L = New LFraction(5))
+        Assert.True(3L - zero = New LFraction(3))
+        Assert.True(zero > -1L)
+        Assert.True(5L > New LFraction(1, 2))
     End Sub
 
     <Fact>
@@ -38,7 +43,9 @@ Public Class FractionTests
         Dim result As LFraction = Nothing
         Assert.False(LFraction.TryParse("5/0", result))
         Assert.False(LFraction.TryParse("abc", result))
+        Assert.False(LFraction.TryParse("99999999999999999999/2", result))
         Assert.Throws(Of ArgumentException)(Function() New LFraction("1//2"))
+        Assert.Throws(Of DivideByZeroException)(Function() New LFraction("5/0"))
     End Sub
 End Class
 
@@ -58,6 +65,8 @@ Public Class MatrixTests
         Assert.True(MatrixOperations.TrySolveLinearSystem(a, New Column("[5; 11]"), x))
         Assert.True(x.Values(0) = New LFraction(1))
         Assert.True(x.Values(1) = New LFraction(2))
+        ' A 2x3 matrix times a 3-entry column gives a 2-entry column.
+        Assert.Equal(2UI, (New Matrix("[1, 2, 3; 4, 5, 6]") * New Column("[1; 1; 1]")).N)
     End Sub
 
     <Fact>
@@ -73,6 +82,7 @@ Public Class MatrixTests
     <Fact>
     Public Sub SingularMatricesHaveNoInverse()
         Assert.False(MatrixOperations.TryDetermineInverse(New Matrix("[1, 2; 2, 4]")))
+        Assert.False(MatrixOperations.TryDetermineInverse(New Matrix("[1, 1; 1, 1]")))
         Dim i As Matrix = Nothing
         Assert.True(MatrixOperations.TryDetermineInverse(New Matrix("[2, 0; 0, 4]"), i))
         Assert.True(i.GetElement(2, 2) = New LFraction(1, 4))

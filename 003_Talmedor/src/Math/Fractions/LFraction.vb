@@ -30,6 +30,9 @@ Public Class LFraction
 
     Public Sub New(ByVal fStr As String)
         If ParseFraction(fStr, _Numerator, _Denominator) Then
+            If _Numerator <> 0 AndAlso _Denominator = 0 Then
+                Throw New DivideByZeroException($"Parameter '{NameOf(fStr)}' cannot have a zero denominator: divide by zero.")
+            End If
             Simplify()
         Else
             Throw New ArgumentException(
@@ -39,6 +42,9 @@ Public Class LFraction
     Public Sub New(ByVal fStr As String, ByVal format As Enums.FractionFormats)
         MyBase.Format = format
         If ParseFraction(fStr, _Numerator, _Denominator) Then
+            If _Numerator <> 0 AndAlso _Denominator = 0 Then
+                Throw New DivideByZeroException($"Parameter '{NameOf(fStr)}' cannot have a zero denominator: divide by zero.")
+            End If
             Simplify()
         Else
             Throw New ArgumentException(
@@ -234,16 +240,16 @@ Public Class LFraction
         As Boolean
         Dim num As Long = 0
         Dim denom As Long = 0
-        If ParseFraction(strRepresentation, num, denom) Then
-            Try
+        Try
+            If ParseFraction(strRepresentation, num, denom) Then
                 parseResult = New LFraction(num, denom, format)
                 Return True
-            Catch ex As Exception
+            Else
                 Return False
-            End Try
-        Else
+            End If
+        Catch ex As Exception
             Return False
-        End If
+        End Try
     End Function
 
 
@@ -368,9 +374,11 @@ Public Class LFraction
 
 #Region "Integer Mixed Operations"
     Public Shared Operator +(ByVal a As LFraction, ByVal b As Long) As LFraction
+        If a.Numerator = 0 Then Return New LFraction(b, a._Format)
         Return New LFraction(a.Numerator + b*a.Denominator, a.Denominator, a._Format)
     End Operator
     Public Shared Operator -(ByVal a As LFraction, ByVal b As Long) As LFraction
+        If a.Numerator = 0 Then Return New LFraction(-b, a._Format)
         Return New LFraction(a.Numerator - b*a.Denominator, a.Denominator, a._Format)
     End Operator
 
@@ -420,7 +428,7 @@ Public Class LFraction
     'Greater than
     Public Shared Operator >(ByVal a As LFraction, ByVal b As Long) As Boolean
         ' n/d > b is tested as n > b*d, which is valid because d is positive.
-        Return (a.Numerator > b*a.Denominator)
+        Return If(a.Denominator = 0, 0 > b, a.Numerator > b*a.Denominator)
     End Operator
     Public Shared Operator >=(ByVal a As LFraction, ByVal b As Long) As Boolean
         Return ((a > b) OrElse (a = b))
@@ -428,7 +436,7 @@ Public Class LFraction
 
     'Less than
     Public Shared Operator <(ByVal a As LFraction, ByVal b As Long) As Boolean
-        Return (a.Numerator < b*a.Denominator)
+        Return If(a.Denominator = 0, 0 < b, a.Numerator < b*a.Denominator)
     End Operator
     Public Shared Operator <=(ByVal a As LFraction, ByVal b As Long) As Boolean
         Return ((a < b) OrElse (a = b))
@@ -437,9 +445,11 @@ Public Class LFraction
 
 #Region "Integer Reverse Mixed Operations"
     Public Shared Operator +(ByVal a As Long, ByVal b As LFraction) As LFraction
+        If b.Numerator = 0 Then Return New LFraction(a, b._Format)
         Return New LFraction(b.Numerator + a*b.Denominator, b.Denominator, b._Format)
     End Operator
     Public Shared Operator -(ByVal a As Long, ByVal b As LFraction) As LFraction
+        If b.Numerator = 0 Then Return New LFraction(a, b._Format)
         Return New LFraction(a*b.Denominator - b.Numerator, b.Denominator, b._Format)
     End Operator
 
@@ -486,7 +496,7 @@ Public Class LFraction
 
     'Greater than
     Public Shared Operator >(ByVal a As Long, ByVal b As LFraction) As Boolean
-        Return (b.Numerator > a*b.Denominator)
+        Return If(b.Denominator = 0, a > 0, a*b.Denominator > b.Numerator)
     End Operator
     Public Shared Operator >=(ByVal a As Long, ByVal b As LFraction) As Boolean
         Return ((a > b) OrElse (a = b))
@@ -494,7 +504,7 @@ Public Class LFraction
 
     'Less than
     Public Shared Operator <(ByVal a As Long, ByVal b As LFraction) As Boolean
-        Return (b.Numerator < a*b.Denominator)
+        Return If(b.Denominator = 0, a < 0, a*b.Denominator < b.Numerator)
     End Operator
     Public Shared Operator <=(ByVal a As Long, ByVal b As LFraction) As Boolean
         Return ((a < b) OrElse (a = b))
@@ -504,9 +514,11 @@ Public Class LFraction
 #Region "Integer Reverse Mixed Operations"
     Public Shared Operator +(ByVal a As LFraction, ByVal b As Integer) As LFraction
         ' b widens to Long before the product, so the arithmetic is done in Long.
+        If a.Numerator = 0 Then Return New LFraction(b, a._Format)
         Return New LFraction(a.Numerator + b*a.Denominator, a.Denominator, a._Format)
     End Operator
     Public Shared Operator -(ByVal a As LFraction, ByVal b As Integer) As LFraction
+        If a.Numerator = 0 Then Return New LFraction(-CLng(b), a._Format)
         Return New LFraction(a.Numerator - b*a.Denominator, a.Denominator, a._Format)
     End Operator
 
@@ -553,7 +565,7 @@ Public Class LFraction
 
     'Greater than
     Public Shared Operator >(ByVal a As LFraction, ByVal b As Integer) As Boolean
-        Return (a.Numerator > b*a.Denominator)
+        Return If(a.Denominator = 0, 0 > b, a.Numerator > b*a.Denominator)
     End Operator
     Public Shared Operator >=(ByVal a As LFraction, ByVal b As Integer) As Boolean
         Return ((a > b) OrElse (a = b))
@@ -561,7 +573,7 @@ Public Class LFraction
 
     'Less than
     Public Shared Operator <(ByVal a As LFraction, ByVal b As Integer) As Boolean
-        Return (a.Numerator < b*a.Denominator)
+        Return If(a.Denominator = 0, 0 < b, a.Numerator < b*a.Denominator)
     End Operator
     Public Shared Operator <=(ByVal a As LFraction, ByVal b As Integer) As Boolean
         Return ((a < b) OrElse (a = b))
@@ -570,9 +582,11 @@ Public Class LFraction
 
 #Region "Integer Reverse Mixed Operations"
     Public Shared Operator +(ByVal a As Integer, ByVal b As LFraction) As LFraction
+        If b.Numerator = 0 Then Return New LFraction(a, b._Format)
         Return New LFraction(b.Numerator + a*b.Denominator, b.Denominator, b._Format)
     End Operator
     Public Shared Operator -(ByVal a As Integer, ByVal b As LFraction) As LFraction
+        If b.Numerator = 0 Then Return New LFraction(a, b._Format)
         Return New LFraction(a*b.Denominator - b.Numerator, b.Denominator, b._Format)
     End Operator
 
@@ -619,7 +633,7 @@ Public Class LFraction
 
     'Greater than
     Public Shared Operator >(ByVal a As Integer, ByVal b As LFraction) As Boolean
-        Return (b.Numerator > a*b.Denominator)
+        Return If(b.Denominator = 0, a > 0, a*b.Denominator > b.Numerator)
     End Operator
     Public Shared Operator >=(ByVal a As Integer, ByVal b As LFraction) As Boolean
         Return ((a > b) OrElse (a = b))
@@ -627,7 +641,7 @@ Public Class LFraction
 
     'Less than
     Public Shared Operator <(ByVal a As Integer, ByVal b As LFraction) As Boolean
-        Return (b.Numerator < a*b.Denominator)
+        Return If(b.Denominator = 0, a < 0, a*b.Denominator < b.Numerator)
     End Operator
     Public Shared Operator <=(ByVal a As Integer, ByVal b As LFraction) As Boolean
         Return ((a < b) OrElse (a = b))
@@ -640,9 +654,11 @@ Public Class LFraction
         ' CLng rounds b to the nearest whole number before the arithmetic, with halves going to
         ' even. Example: adding 2.5 adds 2, and adding 3.5 adds 4. The comparison operators below
         ' use b unrounded.
+        If a.Numerator = 0 Then Return New LFraction(CLng(b), a._Format)
         Return New LFraction(a.Numerator + CLng(b)*a.Denominator, a.Denominator, a._Format)
     End Operator
     Public Shared Operator -(ByVal a As LFraction, ByVal b As Double) As LFraction
+        If a.Numerator = 0 Then Return New LFraction(-CLng(b), a._Format)
         Return New LFraction(a.Numerator - CLng(b)*a.Denominator, a.Denominator, a._Format)
     End Operator
 
@@ -694,7 +710,7 @@ Public Class LFraction
 
     'Greater than
     Public Shared Operator >(ByVal a As LFraction, ByVal b As Double) As Boolean
-        Return (a.Numerator > b*a.Denominator)
+        Return If(a.Denominator = 0, 0 > b, a.Numerator > b*a.Denominator)
     End Operator
     Public Shared Operator >=(ByVal a As LFraction, ByVal b As Double) As Boolean
         Return ((a > b) OrElse (a = b))
@@ -702,7 +718,7 @@ Public Class LFraction
 
     'Less than
     Public Shared Operator <(ByVal a As LFraction, ByVal b As Double) As Boolean
-        Return (a.Numerator < b*a.Denominator)
+        Return If(a.Denominator = 0, 0 < b, a.Numerator < b*a.Denominator)
     End Operator
     Public Shared Operator <=(ByVal a As LFraction, ByVal b As Double) As Boolean
         Return ((a < b) OrElse (a = b))
@@ -711,9 +727,11 @@ Public Class LFraction
 
 #Region "Double Reverse Mixed Operations"
     Public Shared Operator +(ByVal a As Double, ByVal b As LFraction) As LFraction
+        If b.Numerator = 0 Then Return New LFraction(CLng(a), b._Format)
         Return New LFraction(b.Numerator + CLng(a)*b.Denominator, b.Denominator, b._Format)
     End Operator
     Public Shared Operator -(ByVal a As Double, ByVal b As LFraction) As LFraction
+        If b.Numerator = 0 Then Return New LFraction(CLng(a), b._Format)
         Return New LFraction(CLng(a)*b.Denominator - b.Numerator, b.Denominator, b._Format)
     End Operator
 
@@ -760,7 +778,7 @@ Public Class LFraction
 
     'Greater than
     Public Shared Operator >(ByVal a As Double, ByVal b As LFraction) As Boolean
-        Return (b.Numerator > a*b.Denominator)
+        Return If(b.Denominator = 0, a > 0, a*b.Denominator > b.Numerator)
     End Operator
     Public Shared Operator >=(ByVal a As Double, ByVal b As LFraction) As Boolean
         Return ((a > b) OrElse (a = b))
@@ -768,7 +786,7 @@ Public Class LFraction
 
     'Less than
     Public Shared Operator <(ByVal a As Double, ByVal b As LFraction) As Boolean
-        Return (b.Numerator < a*b.Denominator)
+        Return If(b.Denominator = 0, a < 0, a*b.Denominator < b.Numerator)
     End Operator
     Public Shared Operator <=(ByVal a As Double, ByVal b As LFraction) As Boolean
         Return ((a < b) OrElse (a = b))
