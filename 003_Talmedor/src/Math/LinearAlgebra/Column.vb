@@ -467,7 +467,7 @@ Namespace Math.LinearAlgebra
                 Dim lCache As Long = CLng(a.N) - 1
 
                 'Loop
-                For i As UInt32 = 0 To lCache
+                For i As Long = 0 To lCache
                     ' Each new row gets a's formats before it is filled; its b.M slots are
                     ' replaced below, not appended.
                     Dim rTmp As New Row(b.M)
@@ -481,7 +481,7 @@ Namespace Math.LinearAlgebra
                         Dim lCache2 As Long = CLng(b.M) - 1
 
                         'Loop again
-                        For j As UInt32 = 0 To lCache2
+                        For j As Long = 0 To lCache2
                             ' Row i is a(i) scaled by every entry of b.
                             rTmp.Values(j) = a.Values(i) * .Values(j)
 
@@ -557,7 +557,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a * .Values(i)
 
                 Next
@@ -584,7 +584,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a * .Values(i)
 
                 Next
@@ -609,7 +609,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a * .Values(i)
 
                 Next
@@ -634,7 +634,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a * .Values(i)
 
                 Next
@@ -659,7 +659,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a * .Values(i)
 
                 Next
@@ -684,7 +684,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a * .Values(i)
 
                 Next
@@ -716,7 +716,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = .Values(i) / a
 
                 Next
@@ -741,7 +741,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = .Values(i) / a
 
                 Next
@@ -766,7 +766,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = .Values(i) / a
 
                 Next
@@ -804,7 +804,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a.Values(i) + .Values(i)
 
                 Next
@@ -830,7 +830,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a + .Values(i)
 
                 Next
@@ -855,7 +855,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = .Values(i) + a
 
                 Next
@@ -880,7 +880,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a + .Values(i)
 
                 Next
@@ -905,7 +905,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = .Values(i) + a
 
                 Next
@@ -930,7 +930,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a + .Values(i)
 
                 Next
@@ -955,7 +955,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = .Values(i) + a
 
                 Next
@@ -1009,7 +1009,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a.Values(i) - .Values(i)
 
                 Next
@@ -1037,7 +1037,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a - .Values(i)
 
                 Next
@@ -1065,7 +1065,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = .Values(i) - a
 
                 Next
@@ -1093,7 +1093,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a - .Values(i)
 
                 Next
@@ -1118,7 +1118,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = .Values(i) - a
 
                 Next
@@ -1146,7 +1146,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = a - .Values(i)
 
                 Next
@@ -1171,7 +1171,7 @@ Namespace Math.LinearAlgebra
                 Dim Cache As Long = CLng(b.N) - 1 'Dimension
 
                 'Loop
-                For i As UInt32 = 0 To Cache
+                For i As Long = 0 To Cache
                     RetVal.Values(i) = .Values(i) - a
 
                 Next
@@ -1248,7 +1248,7 @@ Namespace Math.LinearAlgebra
             End If
 
             '--Check each value
-            For i As UInt32 = 0 To a.N - 1
+            For i As Long = 0 To a.N - 1
                 If a.Values(i) <> b.Values(i) Then
                     ' The loop stops at the first differing element.
                     Return False
