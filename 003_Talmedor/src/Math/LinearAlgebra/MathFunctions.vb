@@ -915,7 +915,7 @@ Namespace Math.LinearAlgebra
             For j As Int64 = 0 To a.N - 1
                 Dim col As Column = red.Columns(CUInt(j))
                 Dim idx As Integer = -1
-                If Not col.IsNaturalBasis(idx) Then _
+                If Not col.IsNaturalBasis(idx) OrElse idx <> j Then _
                     Return False
             Next
 
