@@ -337,7 +337,7 @@ Namespace Math.LinearAlgebra
       ' Nothing concatenates as an empty string in VB, so the first += needs no seed.
       Dim s As String = Nothing
 
-      For i As UInt32 = 0 To _rows.Count - 1
+      For i As Integer = 0 To _rows.Count - 1
         If i = _rows.Count - 1 Then
           s += _rows(CInt(i)).ToStringDraw()
         Else
@@ -345,7 +345,7 @@ Namespace Math.LinearAlgebra
         End If
       Next
 
-      Return s
+      Return If(s, String.Empty)
     End Function
 
     Public Overrides Function ToStringShortEquation() As String
@@ -588,7 +588,11 @@ Namespace Math.LinearAlgebra
       End If
 
       Me.Columns.RemoveAt(index)
-      ConvertColumnsToRows()
+      If _columns.Count = 0 Then
+        _rows.Clear()
+      Else
+        ConvertColumnsToRows()
+      End If
     End Sub
 
     Public Sub RemoveColumns(ByVal indices As List(Of UInt32))
@@ -726,7 +730,11 @@ Namespace Math.LinearAlgebra
       End If
 
       Me.Rows.RemoveAt(index)
-      ConvertRowsToColumns()
+      If _rows.Count = 0 Then
+        _columns.Clear()
+      Else
+        ConvertRowsToColumns()
+      End If
     End Sub
 
     Public Sub MoveRow(ByVal index As UInt32, ByVal moveTo As UInt32)
@@ -850,6 +858,10 @@ Namespace Math.LinearAlgebra
     Public Function IsUnity() As Boolean
 
       ' The diagonal is checked first, then each row is compared with the natural-basis pattern.
+      If Not IsSquare Then
+        Return False
+      End If
+
       For i As UInt32 = 1 To N Step 1
         If Not (GetElement(i, i) = 1) Then
           Return False
@@ -909,7 +921,7 @@ Namespace Math.LinearAlgebra
     Public Function IsUnitUpperTriangular() As Boolean
 
       'Check if all diagonal elements of the unit upper traingular matrix are unity i.e. equal to one!
-      For i As UInt32 = 1 To N Step 1
+      For i As UInt32 = 1 To System.Math.Min(N, M) Step 1
         If Not (GetElement(i, i) = 1) Then
           Return False
         End If
@@ -925,7 +937,7 @@ Namespace Math.LinearAlgebra
     Public Function IsUnitLowerTriangular() As Boolean
 
       'Check if all diagonal elements of the unit lower traingular matrix are unity i.e. equal to one!
-      For i As UInt32 = 1 To N Step 1
+      For i As UInt32 = 1 To System.Math.Min(N, M) Step 1
         If Not (GetElement(i, i) = 1) Then
           Return False
         End If
@@ -945,7 +957,7 @@ Namespace Math.LinearAlgebra
         Return False
       End If
 
-      For i As UInt32 = 1 To N Step 1
+      For i As UInt32 = 1 To System.Math.Min(N, M) Step 1
         If Not (GetElement(i, i) = 0) Then
           Return False
         End If
@@ -957,6 +969,10 @@ Namespace Math.LinearAlgebra
     Public Function IsDiagonal() As Boolean
 
       'Check if diagonal elements are all Non-Zero-Bytes!
+      If Not IsSquare Then
+        Return False
+      End If
+
       If Not IsUpperTriangular() OrElse Not IsLowerTriangular() Then
         Return False
       End If
@@ -978,7 +994,7 @@ Namespace Math.LinearAlgebra
         Throw New Exception(String.Format("Matrix and Column dimensions do not match: '{0}' != '{1}'.", a.M, b.N))
       End If
 
-      Dim result As New Column(b.N)
+      Dim result As New Column(a.N)
       result.FractionFormat = a.FractionFormat
       result.MatrixElementFormat = a.MatrixFormat
 
