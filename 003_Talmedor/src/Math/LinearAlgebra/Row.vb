@@ -147,7 +147,7 @@ Public Class Row
             Throw New ArgumentNullException(NameOf(val))
         Else
             _Values.AddRange(val)
-            FractionFormat = fractionFormat
+            Me.FractionFormat = fractionFormat
         End If
     End Sub
     Public Sub New(ByVal val As IEnumerable(Of Long), Optional ByVal fractionFormat As Talmedor.Math.Fractions.Enums.FractionFormats = Talmedor.Math.Fractions.Enums.FractionFormats.SubScriptIntegerFraction, Optional ByVal rowFormat As Enums.MatrixFormats = Enums.MatrixFormats.Equation)
@@ -169,7 +169,7 @@ Public Class Row
             Throw New ArgumentNullException(NameOf(val))
         Else
             _Values.AddRange(val)
-            FractionFormat = fractionFormat
+            Me.FractionFormat = fractionFormat
         End If
     End Sub
 
@@ -201,7 +201,7 @@ Public Class Row
         ' formats are copied from b at the end. All scalar operators below follow the same
         ' pattern.
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a * b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -210,7 +210,7 @@ Public Class Row
     End Operator
     Public Shared Operator *(b As Row, a As Integer) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a * b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -219,7 +219,7 @@ Public Class Row
     End Operator
     Public Shared Operator *(a As UInteger, b As Row) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a * b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -228,7 +228,7 @@ Public Class Row
     End Operator
     Public Shared Operator *(b As Row, a As UInteger) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a * b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -237,7 +237,7 @@ Public Class Row
     End Operator
     Public Shared Operator *(a As Long, b As Row) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a * b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -246,7 +246,7 @@ Public Class Row
     End Operator
     Public Shared Operator *(b As Row, a As Long) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a * b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -255,7 +255,7 @@ Public Class Row
     End Operator
     Public Shared Operator *(a As Double, b As Row) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a * b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -264,7 +264,7 @@ Public Class Row
     End Operator
     Public Shared Operator *(b As Row, a As Double) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a * b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -273,7 +273,7 @@ Public Class Row
     End Operator
     Public Shared Operator *(a As Fractions.LFraction, b As Row) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a * b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -282,7 +282,7 @@ Public Class Row
     End Operator
     Public Shared Operator *(b As Row, a As Fractions.LFraction) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a * b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -295,7 +295,7 @@ Public Class Row
 
     Public Shared Operator /(b As Row, a As Long) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = b.Values(i) / a
         Next
         result.FractionFormat = b.FractionFormat
@@ -304,7 +304,7 @@ Public Class Row
     End Operator
     Public Shared Operator /(b As Row, a As Integer) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = b.Values(i) / a
         Next
         result.FractionFormat = b.FractionFormat
@@ -313,7 +313,7 @@ Public Class Row
     End Operator
     Public Shared Operator /(b As Row, a As UInteger) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = b.Values(i) / a
         Next
         result.FractionFormat = b.FractionFormat
@@ -322,7 +322,7 @@ Public Class Row
     End Operator
     Public Shared Operator /(b As Row, a As Fractions.LFraction) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = b.Values(i) / a
         Next
         result.FractionFormat = b.FractionFormat
@@ -340,7 +340,7 @@ Public Class Row
             Throw New ArgumentException("Row length mismatch.")
         Else
             result = New Row(b.M)
-            For i As UInteger = 0 To b.M - 1
+            For i As Integer = 0 To b.M - 1
                 result.Values(i) = a.Values(i) + b.Values(i)
             Next
             result.FractionFormat = b.FractionFormat
@@ -351,7 +351,7 @@ Public Class Row
 
     Public Shared Operator +(a As Integer, b As Row) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a + b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -361,7 +361,7 @@ Public Class Row
 
     Public Shared Operator +(b As Row, a As Integer) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = b.Values(i) + a
         Next
         result.FractionFormat = b.FractionFormat
@@ -371,7 +371,7 @@ Public Class Row
 
     Public Shared Operator +(a As UInteger, b As Row) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a + b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -381,7 +381,7 @@ Public Class Row
 
     Public Shared Operator +(b As Row, a As UInteger) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = b.Values(i) + a
         Next
         result.FractionFormat = b.FractionFormat
@@ -391,7 +391,7 @@ Public Class Row
 
     Public Shared Operator +(a As Fractions.LFraction, b As Row) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a + b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -401,7 +401,7 @@ Public Class Row
 
     Public Shared Operator +(b As Row, a As Fractions.LFraction) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = b.Values(i) + a
         Next
         result.FractionFormat = b.FractionFormat
@@ -424,7 +424,7 @@ Public Class Row
             Throw New ArgumentException("Row length mismatch.")
         Else
             result = New Row(b.M)
-            For i As UInteger = 0 To b.M - 1
+            For i As Integer = 0 To b.M - 1
                 result.Values(i) = a.Values(i) - b.Values(i)
             Next
             result.FractionFormat = b.FractionFormat
@@ -438,7 +438,7 @@ Public Class Row
     ''' </summary>
     Public Shared Operator -(a As Integer, b As Row) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a - b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -448,7 +448,7 @@ Public Class Row
 
     Public Shared Operator -(b As Row, a As Integer) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = b.Values(i) - a
         Next
         result.FractionFormat = b.FractionFormat
@@ -458,7 +458,7 @@ Public Class Row
 
     Public Shared Operator -(a As UInteger, b As Row) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a - b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -468,7 +468,7 @@ Public Class Row
 
     Public Shared Operator -(b As Row, a As UInteger) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = b.Values(i) - a
         Next
         result.FractionFormat = b.FractionFormat
@@ -481,7 +481,7 @@ Public Class Row
     ''' </summary>
     Public Shared Operator -(a As Fractions.LFraction, b As Row) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = a - b.Values(i)
         Next
         result.FractionFormat = b.FractionFormat
@@ -491,7 +491,7 @@ Public Class Row
 
     Public Shared Operator -(b As Row, a As Fractions.LFraction) As Row
         Dim result As New Row(b.M)
-        For i As UInteger = 0 To b.M - 1
+        For i As Integer = 0 To b.M - 1
             result.Values(i) = b.Values(i) - a
         Next
         result.FractionFormat = b.FractionFormat
@@ -545,7 +545,7 @@ Public Class Row
 
         Else
             ' The first unequal pair returns False without checking the rest.
-            For i As UInteger = 0 To a.M - 1
+            For i As Integer = 0 To a.M - 1
                 If a.Values(i) <> b.Values(i) Then
                     Return False
                 End If
