@@ -232,7 +232,7 @@ Namespace Math.Optimization
             For i As Integer = 0 To ARow.Values.Count - 1
                 If ARow.Values.Item(i) = 0 Then
                     Continue For
-                ElseIf ARow.Values.Item(i) <> 1 AndAlso varFound = False Then
+                ElseIf varFound = False Then
                     varIndex = i
                     varFound = True
                 Else
