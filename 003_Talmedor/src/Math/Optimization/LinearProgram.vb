@@ -513,13 +513,13 @@ Namespace Math.Optimization
 
             _objectiveFunction.InsertElement(New LFraction(1, _FractionFormat), cIndex, varType)
             _reducedCostCoefficients.InsertElement(New LFraction(0, _FractionFormat), cIndex)
-            _solution.InsertElement(New LFraction(0, _FractionFormat), cIndex, varType)
+            If _solution IsNot Nothing Then _solution.InsertElement(New LFraction(0, _FractionFormat), cIndex, varType)
 
             For i As Int32 = 0 To _nonNegativityConstraints.Count - 1
                 _nonNegativityConstraints(i).InsertElement(New LFraction(0, _FractionFormat), cIndex, varType)
             Next
 
-            _nonNegativityConstraints.Add(New LpRow(New Row(_objectiveFunction.ObjectiveFunction.M, _objectiveFunction.ObjectiveFunction.M - 1, _FractionFormat, _MatrixFormat), New LFraction(0, _FractionFormat), ConstraintTypes.GreaterThanOrEqualTo, _objectiveFunction.Variables.ToArray))
+            _nonNegativityConstraints.Add(New LpRow(New Row(_objectiveFunction.ObjectiveFunction.M, cIndex, _FractionFormat, _MatrixFormat), New LFraction(0, _FractionFormat), ConstraintTypes.GreaterThanOrEqualTo, _objectiveFunction.Variables.ToArray))
         End Sub
 
         ''' <summary>
@@ -541,7 +541,7 @@ Namespace Math.Optimization
             _objectiveFunction.RemoveElement(index)
             _reducedCostCoefficients.RemoveElement(index)
 
-            _solution.RemoveElement(index)
+            If _solution IsNot Nothing Then _solution.RemoveElement(index)
 
             For i As Int32 = 0 To _nonNegativityConstraints.Count - 1
                 If Not _nonNegativityConstraints(i).ARow = SpecialElements.RowZero Then Continue For
@@ -809,7 +809,7 @@ Namespace Math.Optimization
         ''' has its 1 in row i. It stops at the first column that is not a unit vector.
         ''' </summary>
         Public Sub SortRowsToCanonical()
-            For i As Int64 = 0 To _originalObjectiveFunction.ObjectiveFunction.M - 1
+            For i As Int64 = 0 To _originalObjectiveFunction.ObjectiveFunction.M - _originalObjectiveFunction.ConstantsCount - 1
                 Dim rIndex As Int32 = -1
                 If Not A.Columns(i).IsNaturalBasis(rIndex) Then Exit For
                 If rIndex = i Then Continue For
@@ -898,6 +898,7 @@ Namespace Math.Optimization
         End Function
         Public Overrides Function ToStringSolution() As String
 
+            If _solution Is Nothing Then Return "Infeasible"
             Return _solution.ToString()
         End Function
 
