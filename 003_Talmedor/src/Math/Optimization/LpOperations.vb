@@ -28,8 +28,8 @@ Namespace Math.Optimization
                 End Select
             Next
 
-            ' When every constraint is an equality, the splitting step is skipped.
-            If equal.Count <> lp.Constraints.Count Then
+            ' When there is no equality constraint, the splitting step is skipped.
+            If equal.Count <> 0 Then
                 Dim offset As UInt32 = 0
                 For Each count As UInteger In equal
                     ' Each equality becomes two <= rows, the original and its negation, and the
@@ -565,9 +565,9 @@ Namespace Math.Optimization
                     Dim rowIndex As Integer = -1
                     For j As UInteger = 0 To lp.A.M - 1
                         If lp.A.Columns(j).IsNaturalBasis(rowIndex) AndAlso rowIndex = i Then
-                            ' Rows at or beyond the number of solution variables are not reported
+                            ' Columns at or beyond the number of solution variables are not reported
                             ' as fractional.
-                            If i > lp.Solution.Variables.Count - 1 Then Exit For
+                            If j > lp.Solution.Variables.Count - 1 Then Exit For
                             index = CInt(j)
                             Return False
                         End If
