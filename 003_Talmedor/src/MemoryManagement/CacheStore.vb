@@ -60,6 +60,7 @@ Namespace MemoryManagement
 
             If Not GroupsDictionary.Keys.Contains(g.Id) Then
                 GroupsDictionary.Add(g.Id, g.Clone())
+                If [link] Then LinkGroups()
                 Return True
             Else
                 If [link] Then LinkGroups()
@@ -392,8 +393,9 @@ Namespace MemoryManagement
                 End If
             Next i
             'add new root
-            _WatchedDirectories.Add(cd.DirectoryInfo.Clone())
-            _cacheRoots.Add(cd.Clone())
+            Dim newRoot = DirectCast(cd.Clone(), CacheDirectory)
+            _WatchedDirectories.Add(newRoot.DirectoryInfo)
+            _cacheRoots.Add(newRoot)
             Return True
         End Function
 
@@ -444,10 +446,12 @@ Namespace MemoryManagement
         ''' </summary>
         ''' <param name="a">The string A to compare.</param>
         ''' <param name="b">The string B to compare.</param>
-        ''' <returns>'True' if b is a substring of a.</returns>
+        ''' <returns>'True' if a is b or lies below b.</returns>
         ''' <remarks></remarks>
         Private Function IsSubDirectory(ByVal a As String, ByVal b As String) As Boolean
-            Return a.Contains(b)
+            Dim child = a.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
+            Dim parent = b.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
+            Return child.StartsWith(parent, StringComparison.Ordinal)
         End Function
 
         Protected Overrides Sub CcdHandler(sender As Object, e As Media.EventArguments.FileSystemEventArgsExt)
@@ -968,7 +972,7 @@ Namespace MemoryManagement
                                       ByRef deserializeObject As Object)
             Using fs As New FileStream(cfi.FullPath,
                                        FileMode.Open,
-                                       FileAccess.ReadWrite,
+                                       FileAccess.Read,
                                        FileShare.Read)
                 Dim bf As New BinaryFormatter
                 deserializeObject = bf.Deserialize(fs)
