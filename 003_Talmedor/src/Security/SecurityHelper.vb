@@ -175,13 +175,23 @@ Namespace Security
                     ' RegistryView.Default follows the bitness of the running process, so a 32-bit
                     ' process sees the redirected view.
                     Dim currentKeyToCheck = RegistryKey.OpenBaseKey(registryHivePathIsIn, RegistryView.Default)
+                    Dim baseKeyToCheck = currentKeyToCheck
                     ' pathToCheck is a subkey path relative to the hive. A missing key gives
                     ' Nothing.
-                    currentKeyToCheck = currentKeyToCheck.OpenSubKey(pathToCheck)
+                    Try
+                        currentKeyToCheck = currentKeyToCheck.OpenSubKey(pathToCheck)
+                    Finally
+                        baseKeyToCheck.Close()
+                    End Try
                     If currentKeyToCheck Is Nothing Then
                         Return AccessReturn.NonExistence
                     End If
-                    Dim registrySecurity As RegistrySecurity = currentKeyToCheck.GetAccessControl
+                    Dim registrySecurity As RegistrySecurity = Nothing
+                    Try
+                        registrySecurity = currentKeyToCheck.GetAccessControl
+                    Finally
+                        currentKeyToCheck.Close()
+                    End Try
                     Dim acl = registrySecurity.GetAccessRules(True, True, GetType(NTAccount))
                     For Each regRule As RegistryAccessRule In acl
                         If writeAccess = True AndAlso bFoundDenyWriteAccess = False Then
@@ -257,8 +267,8 @@ Namespace Security
                 For Each proc As Process In allProcessesWithAppName
                     Dim token As New IntPtr()
                     Try
-                        ' Processes whose handle or token can't be opened fail here. Those whose
-                        ' message is exactly "Access is denied" are skipped and not counted. Any
+                        ' Processes whose handle or token can't be opened fail here. Those refused
+                        ' with access denied are skipped and not counted. Any
                         ' other error is rethrown as a plain Exception carrying only the message.
                         If Not Advapi32.OpenProcessToken(proc.Handle, 8, token) Then
                             Throw New Win32Exception(Marshal.GetLastWin32Error)
@@ -269,8 +279,13 @@ Namespace Security
                             runningInstancesCounter += 1
                         End If
                     Catch ex As Exception
-                        If ex.Message <> "Access is denied" Then
+                        If ex.Message <> "Access is denied" AndAlso
+                           Not (TypeOf ex Is Win32Exception AndAlso DirectCast(ex, Win32Exception).NativeErrorCode = 5) Then
                             Throw New Exception(ex.Message)
+                        End If
+                    Finally
+                        If token <> IntPtr.Zero Then
+                            Kernel32.CloseHandle(token)
                         End If
                     End Try
                 Next
@@ -381,6 +396,10 @@ Namespace Security
                 _impersonatedUser.Undo()
                 If _tokenHandle <> IntPtr.Zero Then
                     Kernel32.CloseHandle(_tokenHandle)
+                End If
+                If _tokenHandleDuplicate <> IntPtr.Zero Then
+                    Kernel32.CloseHandle(_tokenHandleDuplicate)
+                    _tokenHandleDuplicate = IntPtr.Zero
                 End If
             End If
             Return True
@@ -594,7 +613,14 @@ Namespace Security
         ''' </summary>
         Private Shared Sub GetUacState(ByRef systemInfoStruct As SystemInformation)
             Dim accessKey As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Policies\System\", False)
-            Dim uacState = CInt(accessKey.GetValue("EnableLUA"))
+            Dim uacState As Integer
+            Try
+                uacState = CInt(accessKey.GetValue("EnableLUA"))
+            Finally
+                If accessKey IsNot Nothing Then
+                    accessKey.Close()
+                End If
+            End Try
             If uacState = 1 Then
                 systemInfoStruct.UAC = "Enabled"
             ElseIf uacState = 0 Then
@@ -653,7 +679,7 @@ Namespace Security
                         Select Case systemInfo.InstallLanguage
                             Case "English (United States)"
                                 dirVar = New DirectoryEntry("WinNT://" + myMachine + "/Administrators")
-                            Case "Русский (Россия)", "Russian (Russian)"
+                            Case "Русский (Россия)", "Russian (Russian)", "Russian (Russia)"
                                 dirVar = New DirectoryEntry("WinNT://" + myMachine + "/" + "администраторы")
                             Case "Nederlands (Nederlands)", "Dutch (Dutch)"
                                 dirVar = New DirectoryEntry("WinNT://" + myMachine + "/" + "Administrators")
@@ -676,9 +702,9 @@ Namespace Security
                         Select Case systemInfo.InstallLanguage
                             Case "English (United States)"
                                 dirVar = New DirectoryEntry("WinNT://" + myMachine + "/" + "Users")
-                            Case "Русский (Россия)", "Russian (Russian)"
+                            Case "Русский (Россия)", "Russian (Russian)", "Russian (Russia)"
                                 dirVar = New DirectoryEntry("WinNT://" + myMachine + "/" + "пользователи")
-                            Case "Nederlands (Nederlands)", "Dutch (Dutch)"
+                            Case "Nederlands (Nederlands)", "Dutch (Dutch)", "Dutch (Netherlands)"
                                 dirVar = New DirectoryEntry("WinNT://" + myMachine + "/" + "Gebruikers")
                             Case Else
                                 dirVar = New DirectoryEntry("WinNT://" + myMachine + "/" + "Users")

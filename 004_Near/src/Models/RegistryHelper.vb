@@ -22,7 +22,9 @@ Public Class RegistryHelper
     ''' </summary>
     ''' <returns></returns>
     Public Shared Function EveAuthExists() As Boolean
-        Return Registry.ClassesRoot.OpenSubKey("eveauth-near\shell\open\command", RegistryRights.ExecuteKey) IsNot Nothing
+        Using key = Registry.ClassesRoot.OpenSubKey("eveauth-near\shell\open\command", RegistryRights.ExecuteKey)
+            Return key IsNot Nothing
+        End Using
     End Function
 
     ''' <summary>
@@ -36,17 +38,18 @@ Public Class RegistryHelper
         ' Without read access, the method reports False instead of opening the key.
         If Not ac.HasFlag(AccessReturn.ReadAccess) Then Return False
 
-        Dim commandRootPath As RegistryKey = Registry.ClassesRoot.OpenSubKey("eveauth-near\shell\open\command", RegistryRights.ExecuteKey)
-        If commandRootPath Is Nothing Then Return False
+        Using commandRootPath As RegistryKey = Registry.ClassesRoot.OpenSubKey("eveauth-near\shell\open\command", RegistryRights.ExecuteKey)
+            If commandRootPath Is Nothing Then Return False
 
-        ' Nothing selects the key's default value. A value that is not a string becomes Nothing
-        ' and counts as incorrect.
-        Dim pathValue As String = TryCast(commandRootPath.GetValue(Nothing), String)
-        If String.IsNullOrWhiteSpace(pathValue) Then Return False
+            ' Nothing selects the key's default value. A value that is not a string becomes Nothing
+            ' and counts as incorrect.
+            Dim pathValue As String = TryCast(commandRootPath.GetValue(Nothing), String)
+            If String.IsNullOrWhiteSpace(pathValue) Then Return False
 
-        ' Only an exact match counts, in the form "<full exe path>" "%1". Any other quoting or
-        ' spacing is reported as wrong.
-        Return pathValue = """" & _currentAssemblyLocation & """ ""%1"""
+            ' Only an exact match counts, in the form "<full exe path>" "%1". Any other quoting or
+            ' spacing is reported as wrong.
+            Return pathValue = """" & _currentAssemblyLocation & """ ""%1"""
+        End Using
     End Function
 
     ''' <summary>
