@@ -133,12 +133,14 @@ Public Class DynamicResourceLoader
 		If (_resourcesLocation.Exists = False) Then _
 			_resourcesLocation.CreateDirectory()
 
+		StopWatch()
 		_watcher = New FileSysWatcher(_resourcesLocation.FullPath, "*.xaml", IO.NotifyFilters.FileName Or IO.NotifyFilters.DirectoryName Or IO.NotifyFilters.LastWrite, False, Nothing, Nothing, False)
 		StartWatch()
 
+		' Goes through the property so PropertyChanged is raised for the new collection.
+		If _resources Is Nothing Then Resources = New SortedObservableCollection(Of ResourceFile)
+
 		If externalResources IsNot Nothing Then
-			' Goes through the property so PropertyChanged is raised for the new collection.
-			If _resources Is Nothing Then Resources = New SortedObservableCollection(Of ResourceFile)
 
 			For Each res As ResourceFile In externalResources
 				' Non-file entries are always kept; file entries are kept only if their file
@@ -148,6 +150,9 @@ Public Class DynamicResourceLoader
 				End If
 			Next
 		End If
+
+		'We also need to add all designVariants for the application:
+		FindResourceExtensions()
 
 		Dim defResourceNameIsUsed = IsResourceUsed(_defaultResourceName)
 		Dim defaultResourceNameIsKnown = IsResourceKnown(_defaultResourceName)
@@ -165,10 +170,6 @@ Public Class DynamicResourceLoader
 				_resources.Add(defResFile)
 			End If
 		End If
-
-
-		'We also need to add all designVariants for the application:
-		FindResourceExtensions()
 
 
 		' Forces the switch on first assignment. If no file matches, SwitchResource gets Nothing
@@ -324,7 +325,7 @@ Public Class DynamicResourceLoader
 	End Sub
 
 	Private Sub _watcher_Renamed(sender As Object, e As RenamedEventArgsExt) Handles _watcher.Renamed
-		If (IO.File.GetAttributes(e.Source.FullPath) And IO.FileAttributes.Directory) = IO.FileAttributes.Directory Then Exit Sub
+		If IO.Directory.Exists(e.Source.FullPath) Then Exit Sub
 
 		Select Case e.Source.ChangeType
 			Case IO.WatcherChangeTypes.Renamed
@@ -339,6 +340,7 @@ Public Class DynamicResourceLoader
 				End If
 
 				Dim y As New ResourceFile(e.Source.FullPath, ResourceFileTypes.File, ResourceTypes.Resource)
+				If IsResourceKnown(y.Name) Then Return
 				_resources.Add(y)
 				RaiseEvent ResourceChanged(Me, New ResourceChangeEventArgs(y.Name, ResourceChanges.Add))
 		End Select
