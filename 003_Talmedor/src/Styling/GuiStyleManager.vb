@@ -154,7 +154,7 @@ Namespace Styling
                 deserializeTo = DirectCast(BinaryFormatter.Deserialize(FileStream), GuiStyleManager)
             End Using
 
-            deserializeTo.InitializeManager(deserializeTo._currentGuiStyle.Name, deserializeTo._currentColorScheme.Name, deserializeTo._applicationGuiStyles)
+            deserializeTo.InitializeManager(deserializeTo._currentGuiStyle.Name, deserializeTo._currentColorScheme?.Name, deserializeTo._applicationGuiStyles)
 
             Return True
         End Function

@@ -242,7 +242,7 @@ Namespace Core
                 Me.ApplicationStyleManager = New Talmedor.Styling.GuiStyleManager(_defaultGuiStyleName, _defaultColorSchemeName, Me._currentLocation & _stylesRoot, Nothing)
             Else
                 ' A loaded manager is re-initialized from its own saved style and scheme names.
-                Me._applicationStyleManager.InitializeManager(Me._applicationStyleManager.CurrentGuiStyle.Name, Me._applicationStyleManager.CurrentColorScheme.Name, Me._applicationStyleManager.ApplicationGuiStyles)
+                Me._applicationStyleManager.InitializeManager(Me._applicationStyleManager.CurrentGuiStyle.Name, Me._applicationStyleManager.CurrentColorScheme?.Name, Me._applicationStyleManager.ApplicationGuiStyles)
             End If
             'RadarStyleManager
             If Not Me._cacheStore.TryLoad(KnownCfis("RadarStyleManager").Identifier, Me.RadarStyleManager) Then
