@@ -13,7 +13,7 @@ Namespace Util.ValidationRules
             Dim result As Double = 0.0
             If Not IsNumeric(v) Then
                 Return New ValidationResult(False, "Value needs to be a numeric integer.")
-            ElseIf Double.TryParse(v, NumberStyles.Number, CultureInfo.CurrentUICulture, result) Then
+            ElseIf Double.TryParse(v, NumberStyles.Number, CultureInfo.CurrentCulture, result) Then
                 ' Both bounds are inclusive: with MinValue 0 and MaxValue 10, 0 and 10 pass and
                 ' 10.01 fails. Both default to 0.
                 If result <= MaxValue And result >= MinValue Then
