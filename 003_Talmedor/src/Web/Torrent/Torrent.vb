@@ -288,9 +288,12 @@ Namespace Web.Torrent
 
         Public Async Function Scrape(ByVal urlEncodedInfoHash As String) As Task(Of Boolean)
             Dim request As HttpWebRequest
+            Me._failureReason = Nothing
             If Me._url.StartsWith("http://") Then
                 If Me._url.Substring(Me._url.LastIndexOf("/", StringComparison.InvariantCulture) + 1).StartsWith("announce", StringComparison.Ordinal) Then
-                    request = WebRequest.CreateHttp(String.Format("{0}?info_hash={1}&count=1", Me._url.Replace("announce", "scrape"), urlEncodedInfoHash))
+                    Dim segStart As Integer = Me._url.LastIndexOf("/", StringComparison.InvariantCulture) + 1
+                    Dim scrapeUrl As String = Me._url.Substring(0, segStart) & "scrape" & Me._url.Substring(segStart + "announce".Length)
+                    request = WebRequest.CreateHttp(String.Format("{0}{1}info_hash={2}&count=1", scrapeUrl, If(scrapeUrl.Contains("?"), "&", "?"), urlEncodedInfoHash))
                     request.Timeout = 5000
                     request.Method = "GET"
                     request.ContentType = "application/x-www-form-urlencoded"
@@ -303,7 +306,11 @@ Namespace Web.Torrent
 
             Dim response As Byte()
             Try
-                Using res = Await request.GetResponseAsync(), reader As New BinaryReader(res.GetResponseStream)
+                Dim responseTask = request.GetResponseAsync()
+                If Await Task.WhenAny(responseTask, Task.Delay(request.Timeout)) IsNot responseTask Then
+                    request.Abort()
+                End If
+                Using res = Await responseTask, reader As New BinaryReader(res.GetResponseStream)
                     ' A response without a positive Content-Length is not read and is reported as
                     ' "Empty response."
                     If CType(res, HttpWebResponse).ContentLength > 0 Then
