@@ -35,7 +35,7 @@ Public Class Application
     End Sub
 
     Private Sub Application_SessionEnding(sender As Object, e As SessionEndingCancelEventArgs) Handles Me.SessionEnding
-        e.Cancel = True
+        e.Cancel = False
         Application.Current.Shutdown()
     End Sub
 
