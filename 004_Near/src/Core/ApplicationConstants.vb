@@ -135,6 +135,7 @@ Public Class ApplicationConstants
                     {"SystemRecentActivityExpiredFillColor", Colors.DarkGray},
                     {"SystemStatusStrokeColor", ColorConverter.ConvertFromString("#FF42FF3E")},
                     {"SystemStatusExpiredStrokeColor", Colors.Black},
+                    {"SystemActivitySoloFillColor", Colors.Red},
                     {"SystemActivitySmallGangFillColor", Colors.DarkOrange},
                     {"SystemActivityFleetFillColor", Colors.Yellow},
                     {"SystemActivityArmadaFillColor", Colors.Yellow},
