@@ -312,9 +312,9 @@ Partial Public Class AudioManager
                                 Try
                                     If (a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB") OrElse (_userSettings.CurrentLanguage = "en-US" OrElse _userSettings.CurrentLanguage = "en-GB") Then
                                         ' This path speaks the name, then the jump count, then the
-                                        ' jump word, then the A_19 resource, then the system name.
-                                        ' A_19 is the same key that opens the intercepted-message
-                                        ' phrasing above.
+                                        ' jump word, then the A_20 resource, then the system name.
+                                        ' A_20 is the same key that precedes the system name in
+                                        ' phrasing 2 above.
                                         message.AppendText(name)
                                         message.AppendText(a.Radius.ToString)
                                         message.
@@ -322,7 +322,7 @@ Partial Public Class AudioManager
                                             DirectCast(Application.Current.FindResource("A_Jump"), String),
                                             DirectCast(Application.Current.FindResource("A_Jumps"),
                                                         String))))
-                                        message.AppendText(DirectCast(Application.Current.FindResource("A_19"), String))
+                                        message.AppendText(DirectCast(Application.Current.FindResource("A_20"), String))
                                         message.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
 
                                     Else
@@ -354,7 +354,7 @@ Partial Public Class AudioManager
                                         AppendText(CStr(IIf((a.Radius <= 1),
                                             DirectCast(Application.Current.FindResource("A_Jump"), String),
                                             DirectCast(Application.Current.FindResource("A_Jumps"), String))))
-                                        message.AppendText(DirectCast(Application.Current.FindResource("A_19"), String))
+                                        message.AppendText(DirectCast(Application.Current.FindResource("A_20"), String))
                                         message.AppendText(intelligence.SystemName)
                                     Else
                                         message.ClearContent()
