@@ -75,8 +75,9 @@ Partial Public Class ChatLogsManager
         ' Duplicates are keyed by the trimmed message text alone. If another listener already
         ' recorded this text, the line is dropped, so a report seen in several listened channels
         ' becomes intel only once.
-        If _previousMessagesDic.ContainsKey(finalIntelMsg) Then
-            If _previousMessagesDic(finalIntelMsg).ListenerName <> intel.ChannelListener Then
+        Dim existingMsg As PreviousIntelMessage = Nothing
+        If _previousMessagesDic.TryGetValue(finalIntelMsg, existingMsg) Then
+            If existingMsg.ListenerName <> intel.ChannelListener Then
                 ' Message was already parsed and dealt with no need to log it and use all this processing power.
                 Return
             End If
@@ -92,7 +93,7 @@ Partial Public Class ChatLogsManager
         ' for the out of memory log, which shows both texts.
         Dim previousMsg As String = finalIntelMsg
         ' The entry is stored before any parsing, so text that later fails every parser is still
-        ' remembered. TryAdd fails when another thread added the same text after the ContainsKey
+        ' remembered. TryAdd fails when another thread added the same text after the lookup
         ' check above, and that thread is then left to handle it.
         If Not _previousMessagesDic.TryAdd(finalIntelMsg, New PreviousIntelMessage(finalIntelMsg, intel.ChannelListener)) Then
             Log("Failed to add the intel message to the dictionary...")
@@ -422,7 +423,7 @@ Partial Public Class ChatLogsManager
 
                         ' This also lowercases the remaining names, so TryFindNames receives
                         ' lowercase text.
-                        charactersRegex = charactersRegex.ToLower.Replace(" " & item.CharacterName.ToLower, String.Empty)
+                        charactersRegex = Regex.Replace(charactersRegex.ToLower, " " & Regex.Escape(item.CharacterName.ToLower) & "(?= |$)", String.Empty)
                     End If
                 Next
                 ' Known names are added to Enemies even when this lookup fails, but the character
