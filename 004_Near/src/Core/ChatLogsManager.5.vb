@@ -33,7 +33,7 @@ Partial Public Class ChatLogsManager
             If msg.ToLower().Contains(" " & garbageIdentifier.ToLower() & " ") OrElse msg.ToLower().EndsWith(" " & garbageIdentifier.ToLower()) Then
                 ' Replace runs on the lowercased text, so after any hit here msg stays lowercase
                 ' for every later step, including the known-name and help checks.
-                msg = msg.ToLower().Replace(" " & garbageIdentifier.ToLower(), String.Empty)
+                msg = Regex.Replace(msg.ToLower(), " " & Regex.Escape(garbageIdentifier.ToLower()) & "(?= |\z)", String.Empty)
             End If
         Next
 
@@ -42,7 +42,7 @@ Partial Public Class ChatLogsManager
                 ' The name is added with its stored casing, which lets HandleKnownNamesIgnore
                 ' match it exactly.
                 intelInstance.Enemies.Add(New NigsCharacter(knownName.CharacterName))
-                msg = msg.ToLower().Replace(" " & knownName.CharacterName.ToLower(), String.Empty)
+                msg = Regex.Replace(msg.ToLower(), " " & Regex.Escape(knownName.CharacterName.ToLower()) & "(?= |\z)", String.Empty)
             End If
         Next
 
@@ -110,9 +110,9 @@ Partial Public Class ChatLogsManager
                 If Not String.IsNullOrWhiteSpace(countSymbolStr) Then
                     Dim actionSymbol As String
                     Dim isSymbolSandwiched As Boolean
-                    If match.Groups("Symbol") IsNot Nothing Then
+                    If match.Groups("Symbol").Success Then
                         actionSymbol = match.Groups("Symbol").Value
-                    ElseIf match.Groups("Symbol2") IsNot Nothing Then
+                    ElseIf match.Groups("Symbol2").Success Then
                         actionSymbol = match.Groups("Symbol2").Value
                         isSymbolSandwiched = True
                     Else

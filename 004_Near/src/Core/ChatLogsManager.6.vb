@@ -42,7 +42,7 @@ Partial Public Class ChatLogsManager
                     system = checkSystem.Clone
                     ' Example: " Abc-1 red" becomes " red". Only the name and its leading space
                     ' go; the rest of the message is lowercased.
-                    msg = msg.ToLower.Replace(" " + system.Name.ToLower, String.Empty)
+                    msg = Regex.Replace(msg.ToLower, " " & Regex.Escape(system.Name.ToLower) & "(?= |\z)", String.Empty)
                     Return True
                 ElseIf msg.ToLower.Contains(" " + checkSystem.Name.ToLower + "*") Then
                     system = checkSystem.Clone
@@ -51,7 +51,7 @@ Partial Public Class ChatLogsManager
                     Return True
                 ElseIf msg.ToLower.EndsWith(" " + checkSystem.Name.ToLower) Then
                     system = checkSystem.Clone
-                    msg = msg.ToLower.Replace(" " + system.Name.ToLower, String.Empty)
+                    msg = Regex.Replace(msg.ToLower, " " & Regex.Escape(system.Name.ToLower) & "(?= |\z)", String.Empty)
                     Return True
                 End If
             End If
