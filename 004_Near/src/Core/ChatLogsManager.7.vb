@@ -113,14 +113,14 @@ Partial Public Class ChatLogsManager
                                 'Found count - add it to the IntelShip object
                                 Dim symbol As String = String.Empty
                                 Dim symbolAfter As Boolean
-                                If match.Groups("Symbol") IsNot Nothing Then
+                                If match.Groups("Symbol").Success Then
                                     symbol = match.Groups("Symbol").Value
-                                ElseIf match.Groups("Symbol2") IsNot Nothing Then
+                                ElseIf match.Groups("Symbol2").Success Then
                                     symbol = match.Groups("Symbol2").Value
                                     symbolAfter = True
-                                ElseIf match.Groups("Symbol3") IsNot Nothing Then
+                                ElseIf match.Groups("Symbol3").Success Then
                                     symbol = match.Groups("Symbol3").Value
-                                ElseIf match.Groups("Symbol4") IsNot Nothing Then
+                                ElseIf match.Groups("Symbol4").Success Then
                                     symbol = match.Groups("Symbol4").Value
                                     symbolAfter = True
                                 End If
@@ -201,14 +201,14 @@ Partial Public Class ChatLogsManager
                                     codeBlock1Int = 0
                                 End If
                                 Dim symbolAfter As Boolean
-                                If match.Groups("Symbol") IsNot Nothing Then
+                                If match.Groups("Symbol").Success Then
                                     codeBlock1Str = match.Groups("Symbol").Value
-                                ElseIf match.Groups("Symbol2") IsNot Nothing Then
+                                ElseIf match.Groups("Symbol2").Success Then
                                     codeBlock1Str = match.Groups("Symbol2").Value
                                     symbolAfter = True
-                                ElseIf match.Groups("Symbol3") IsNot Nothing Then
+                                ElseIf match.Groups("Symbol3").Success Then
                                     codeBlock1Str = match.Groups("Symbol3").Value
-                                ElseIf match.Groups("Symbol4") IsNot Nothing Then
+                                ElseIf match.Groups("Symbol4").Success Then
                                     codeBlock1Str = match.Groups("Symbol4").Value
                                     symbolAfter = True
                                 Else
@@ -236,8 +236,8 @@ Partial Public Class ChatLogsManager
                                                     Case Else
                                                         ship.Value.Count = codeBlock1Int
                                                 End Select
-                                                msg = msg.Replace(complete, String.Empty)
-                                                msgCopy = msgCopy.Replace(complete, String.Empty)
+                                                msg = msg.ToLower.Replace(complete, String.Empty)
+                                                msgCopy = msgCopy.ToLower.Replace(complete, String.Empty)
                                                 'NOTE: this can be a source of problems in the future...
                                                 patternStart = "B"
                                                 Continue Do
@@ -282,8 +282,8 @@ Partial Public Class ChatLogsManager
                                                         Case Else
                                                             ship.Value.Count = codeBlock1Int
                                                     End Select
-                                                    msg = msg.Replace(complete, String.Empty)
-                                                    msgCopy = msgCopy.Replace(complete, String.Empty)
+                                                    msg = msg.ToLower.Replace(complete, String.Empty)
+                                                    msgCopy = msgCopy.ToLower.Replace(complete, String.Empty)
                                                     Continue Do
                                                 End If
                                             Catch ex As RegexMatchTimeoutException
@@ -315,8 +315,8 @@ Partial Public Class ChatLogsManager
                                                             Case Else
                                                                 ship.Value.Count = codeBlock1Int
                                                         End Select
-                                                        msg = msg.Replace(complete, String.Empty)
-                                                        msgCopy = msgCopy.Replace(complete, String.Empty)
+                                                        msg = msg.ToLower.Replace(complete, String.Empty)
+                                                        msgCopy = msgCopy.ToLower.Replace(complete, String.Empty)
                                                         Continue Do
                                                     End If
                                                 Catch ex As RegexMatchTimeoutException
@@ -347,8 +347,8 @@ Partial Public Class ChatLogsManager
                                                             Case Else
                                                                 ship.Value.Count = codeBlock1Int
                                                         End Select
-                                                        msg = msg.Replace(complete, String.Empty)
-                                                        msgCopy = msgCopy.Replace(complete, String.Empty)
+                                                        msg = msg.ToLower.Replace(complete, String.Empty)
+                                                        msgCopy = msgCopy.ToLower.Replace(complete, String.Empty)
                                                         ' "A" marks name-before-number order. Continue Do is
                                                         ' taken right after, so the next loose number is
                                                         ' paired the same way.
@@ -384,8 +384,8 @@ Partial Public Class ChatLogsManager
                                                                 ship.Value.Count = codeBlock1Int
                                                         End Select
 
-                                                        msg = msg.Replace(complete, String.Empty)
-                                                        msgCopy = msgCopy.Replace(complete, String.Empty)
+                                                        msg = msg.ToLower.Replace(complete, String.Empty)
+                                                        msgCopy = msgCopy.ToLower.Replace(complete, String.Empty)
                                                         patternStart = "B"
                                                         Exit For
                                                     End If
