@@ -174,17 +174,18 @@ Partial Public Class ChatLogsManager
                         lis = _listeners.FindListener(nlf.ListenerName)
 
                         If lis Is Nothing Then
-                            ' The count is taken before adding, and the loop below spins until
-                            ' exactly one more listener is in the collection.
-                            Dim totalListeners_prev As UInteger = CType(_listeners.Listeners, Collection(Of Listener)).Count
+                            ' The add is awaited, and a name that failed validation leaves no
+                            ' listener, so its file is skipped.
                             Dim l = Await _listeners.ValidateNamesAsync(nlf.ListenerName)
-                            _listeners.AddListenersAsync(l)
-                            newListeners += 1
-
-                            While totalListeners_prev + 1 <> CType(_listeners.Listeners, Collection(Of Listener)).Count
-                            End While
+                            Await _listeners.AddListeners(l)
 
                             lis = _listeners.FindListener(nlf.ListenerName)
+
+                            If lis Is Nothing Then
+                                Continue For
+                            End If
+
+                            newListeners += 1
                         Else
 
                             If lis.IsSubscribedToChannel(nlf.ChannelName) Then
