@@ -107,6 +107,7 @@ Namespace Core.Entities
             ' on the UI thread.
             Application.Current.Dispatcher.BeginInvoke(
                 Sub()
+                    If _stateCheckTimer IsNot Nothing Then _stateCheckTimer.Stop()
                     _stateCheckTimer = New DispatcherTimer() With {.Interval = New TimeSpan(0, 0, 1)}
                     _stateCheckTimer.Start()
                 End Sub)
@@ -116,6 +117,10 @@ Namespace Core.Entities
             ' Close the file before dropping the reference. After this, State reads Invalid.
             If _lfi IsNot Nothing Then _lfi.CloseLogFile()
             Lfi = Nothing
+            Application.Current.Dispatcher.BeginInvoke(
+                Sub()
+                    If _stateCheckTimer IsNot Nothing Then _stateCheckTimer.Stop()
+                End Sub)
         End Sub
 
         Private Sub _stateCheckTimer_Tick(sender As Object, e As EventArgs) Handles _stateCheckTimer.Tick
