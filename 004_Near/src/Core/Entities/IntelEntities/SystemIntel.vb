@@ -769,6 +769,11 @@ Namespace Core.Entities.IntelEntities
 
             Return True
         End Function
+        Private Function IsCountedIntel(intel As Intel) As Boolean
+            Return intel.Classification <> IntelClassifications.HostileShipUpdate _
+               AndAlso intel.Classification <> IntelClassifications.HostileSystemShipUpdate _
+               OrElse intel.HostileCount > _hostileCount
+        End Function
         ''' <summary>
         ''' Returns the last received intel on this system
         ''' </summary>
@@ -848,23 +853,23 @@ Namespace Core.Entities.IntelEntities
                 For Each intel As Intel In _receivedIntel
                     For Each enemy As NigsCharacter In intel.Enemies
                         Dim isDuplicate As Boolean = False
-                        ' Only the reports before this one in list order are checked, so the first
-                        ' report that names an enemy keeps it and every later report that names it
-                        ' again costs one. For example, with counts 2 and 1 both naming the same
-                        ' enemy, the sum of 3 drops to 2.
+                        ' Only the counted reports before this one in list order are checked, so the
+                        ' first counted report that names an enemy keeps it and every later counted
+                        ' report that names it again costs one. For example, with counts 2 and 1 both
+                        ' naming the same enemy, the sum of 3 drops to 2.
                         For Each intel2 As Intel In _receivedIntel
                             If intel Is intel2 Then
                                 Exit For
                             End If
 
-                            If intel2.ContainsName(enemy.Name) Then
+                            If IsCountedIntel(intel2) AndAlso intel2.ContainsName(enemy.Name) Then
                                 isDuplicate = True
                             End If
                         Next
 
                         ' The guard is on hostiles alone; unvalidatedHostiles is lowered in step
                         ' with it.
-                        If isDuplicate AndAlso hostiles <> 0 Then
+                        If isDuplicate AndAlso hostiles <> 0 AndAlso IsCountedIntel(intel) Then
                             hostiles -= 1
                             unvalidatedHostiles -= 1
                         End If
@@ -1165,6 +1170,17 @@ Namespace Core.Entities.IntelEntities
                     IntelClassifications.HostileShipUpdate, _
                     IntelClassifications.HostileSystemShipUpdate, _
                     IntelClassifications.HostileSystemCountUpdate
+                    For Each other As Intel In _receivedIntel
+                        If other IsNot intelligence AndAlso ( _
+                            other.Classification = IntelClassifications.HostileFull _
+                            OrElse other.Classification = IntelClassifications.HostileHelpRequest _
+                            OrElse other.Classification = IntelClassifications.HostileCountUpdate _
+                            OrElse other.Classification = IntelClassifications.HostileShipUpdate _
+                            OrElse other.Classification = IntelClassifications.HostileSystemShipUpdate _
+                            OrElse other.Classification = IntelClassifications.HostileSystemCountUpdate) Then
+                            Exit Select
+                        End If
+                    Next
                     If _currentState.HasFlag(SystemStates.Hostile) Then
                         offClassifications.Add(SystemStates.Hostile)
                         _currentState = _currentState Xor SystemStates.Hostile
@@ -1175,8 +1191,8 @@ Namespace Core.Entities.IntelEntities
                         StopRecentActivity()
                     End If
 
-                    ' Any hostile report leaving the active list ends in RecentActivity, with its
-                    ' timer and stopwatch restarted from zero.
+                    ' The last hostile report leaving the active list ends in RecentActivity, with
+                    ' its timer and stopwatch restarted from zero.
                     _currentState = _currentState Or SystemStates.RecentActivity
                     StartRecentActivity()
                     onClassifications.Add(SystemStates.RecentActivity)
@@ -1339,8 +1355,8 @@ Namespace Core.Entities.IntelEntities
             ' Update the hostile count 
             Dim hostiles As Integer = 0
             Dim unvalidatedHostiles As Integer = 0
-            ' This recount skips the duplicate-name subtraction that the other two count passes
-            ' apply.
+            ' This recount applies the same duplicate-name subtraction as the other two count
+            ' passes.
             For Each intel As Intel In _receivedIntel
                 If intel.Classification <> IntelClassifications.HostileShipUpdate _
                    AndAlso intel.Classification <> IntelClassifications.HostileSystemShipUpdate _
@@ -1348,6 +1364,26 @@ Namespace Core.Entities.IntelEntities
                     hostiles += intel.HostileCount
                     unvalidatedHostiles += intel.UnValidatedHostileCount
                 End If
+            Next
+
+            For Each intel As Intel In _receivedIntel
+                For Each enemy As NigsCharacter In intel.Enemies
+                    Dim isDuplicate As Boolean = False
+                    For Each intel2 As Intel In _receivedIntel
+                        If intel Is intel2 Then
+                            Exit For
+                        End If
+
+                        If IsCountedIntel(intel2) AndAlso intel2.ContainsName(enemy.Name) Then
+                            isDuplicate = True
+                        End If
+                    Next
+
+                    If isDuplicate AndAlso IsCountedIntel(intel) Then
+                        hostiles -= 1
+                        unvalidatedHostiles -= 1
+                    End If
+                Next
             Next
 
             HostileCount = hostiles
@@ -1379,13 +1415,13 @@ Namespace Core.Entities.IntelEntities
                             Exit For
                         End If
 
-                        If intel2.ContainsName(enemy.Name) Then
+                        If IsCountedIntel(intel2) AndAlso intel2.ContainsName(enemy.Name) Then
                             isDuplicate = True
                         End If
                     Next
 
                     ' Duplicates are subtracted here with no lower bound on either count.
-                    If isDuplicate Then
+                    If isDuplicate AndAlso IsCountedIntel(intel) Then
                         hostiles -= 1
                         unvalidatedHostiles -= 1
                     End If
