@@ -409,14 +409,13 @@ Namespace Core.Entities.KillBoardEntities
 
 
         ''' <summary>
-        ''' Sorts newest first: a later KillDate returns -1, so it comes before an older one. Only
-        ''' this entry's date is checked for being unset (Nothing, i.e. Date.MinValue). In that case
-        ''' the order falls back to ascending KillId and the other entry's date is ignored. Equal
-        ''' dates return 0, so entries with the same date keep no defined order under an unstable
-        ''' sort.
+        ''' Sorts newest first: a later KillDate returns -1, so it comes before an older one. When
+        ''' both dates are unset (Nothing, i.e. Date.MinValue), the order falls back to ascending
+        ''' KillId. Equal dates return 0, so entries with the same date keep no defined order under
+        ''' an unstable sort.
         ''' </summary>
         Public Function CompareTo(ByVal other As KillBoardEntry) As Integer Implements IComparable(Of KillBoardEntry).CompareTo
-            If _KillDate = Nothing Then
+            If _KillDate = Nothing AndAlso other._KillDate = Nothing Then
                 Return _KillId.CompareTo(other._KillId)
             ElseIf _KillDate > other._KillDate Then
                 Return -1
@@ -558,7 +557,7 @@ Namespace Core.Entities.KillBoardEntities
         ''' both methods.
         ''' </summary>
         Public Overloads Function CompareTo(ByVal other As KillMail) As Integer Implements IComparable(Of KillMail).CompareTo
-            If _KillDate = Nothing Then
+            If _KillDate = Nothing AndAlso other._KillDate = Nothing Then
                 Return _KillId.CompareTo(other._KillId)
             ElseIf _KillDate > other._KillDate Then
                 Return -1

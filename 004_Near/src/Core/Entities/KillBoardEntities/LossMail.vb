@@ -118,11 +118,11 @@ Namespace Core.Entities.KillBoardEntities
 
 #Region "Ordering"
         ''' <summary>
-        ''' Sorts newer kills first. When this kill's date is the default value, it falls back to
+        ''' Sorts newer kills first. When both kills' dates are the default value, it falls back to
         ''' ascending kill id. Equal dates compare as 0 whatever the ids.
         ''' </summary>
         Public Function CompareTo(other As LossMail) As Integer Implements IComparable(Of LossMail).CompareTo
-            If _KillDate = Nothing Then
+            If _KillDate = Nothing AndAlso other._KillDate = Nothing Then
                 Return _KillId.CompareTo(other._KillId)
             Else
                 If _KillDate > other._KillDate Then
