@@ -322,12 +322,14 @@ Namespace Core.Entities
         ''' <summary>
         ''' The add is queued on the UI dispatcher, so True means queued, not added. Until it runs,
         ''' FindLogFirstOrDefault cannot see the entry, so another call with the same name also
-        ''' returns True and queues a second entry.
+        ''' returns True; the queued add skips a name that is already present when it runs.
         ''' </summary>
         Public Function TryAddChannelName(chName As String) As Boolean
             If FindLogFirstOrDefault(chName) Is Nothing Then
                 Application.Current.Dispatcher.BeginInvoke(Sub()
-                                                               _subscribedLogs.Add(New ChannelLogFileInfo(chName, Me))
+                                                               If FindLogFirstOrDefault(chName) Is Nothing Then
+                                                                   _subscribedLogs.Add(New ChannelLogFileInfo(chName, Me))
+                                                               End If
                                                            End Sub)
                 Return True
             End If
@@ -347,9 +349,14 @@ Namespace Core.Entities
                 log.OpenLogFile()
             Else
                 Dim chanInfo = New ChannelLogFileInfo(log.ChannelName, Me)
-                chanInfo.AddLfi(log)
                 Application.Current.Dispatcher.BeginInvoke(Sub()
-                                                               _subscribedLogs.Add(chanInfo)
+                                                               Dim existing = FindLogFirstOrDefault(log.ChannelName)
+                                                               If existing Is Nothing Then
+                                                                   chanInfo.AddLfi(log)
+                                                                   _subscribedLogs.Add(chanInfo)
+                                                               Else
+                                                                   existing.AddLfi(log)
+                                                               End If
                                                            End Sub)
                 log.OpenLogFile()
             End If
@@ -365,9 +372,14 @@ Namespace Core.Entities
                 Return
             Else
                 Dim chanInfo = New ChannelLogFileInfo(log.ChannelName, Me)
-                chanInfo.AddLfi(log)
                 Application.Current.Dispatcher.BeginInvoke(Sub()
-                                                               _subscribedLogs.Add(chanInfo)
+                                                               Dim existing = FindLogFirstOrDefault(log.ChannelName)
+                                                               If existing Is Nothing Then
+                                                                   chanInfo.AddLfi(log)
+                                                                   _subscribedLogs.Add(chanInfo)
+                                                               Else
+                                                                   existing.AddLfi(log)
+                                                               End If
                                                            End Sub)
             End If
         End Sub
