@@ -82,13 +82,13 @@ Public Class RadarPathVisualizer
     ''' </summary>
     Public Sub StartVisualizingPath(ByVal systemInfo As SystemIntel)
         If Not Me._animation Is Nothing Then
-            Me._animation.Stop()
+            Me._animation.Stop(Me._currentEllipse)
         End If
 
         Me._animation = ApplicationConstants.GetPathVisualizationAnimation(systemInfo.ElapsedPathVisualizationTime)
 
         ' Begin is controllable (True) so a later call can Stop it. Any exception from Begin is
-        ' discarded, so the caller gets no sign that nothing started.
+        ' discarded, so one failed animation doesn't stop the re-render of the other systems.
         Try
             Me._animation.Begin(Me._currentEllipse, True)
         Catch ex As Exception
