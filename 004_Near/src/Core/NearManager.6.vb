@@ -69,15 +69,16 @@ Namespace Core
                     Me._cacheStore.Delete(Me.KnownCfis("UpdateInstructions"))
                     Me._cacheStore.Delete(Me.KnownCfis("UpdateVersion"))
                 Catch ex As Exception
-                    ' One retry after 100 ms. If the second attempt also throws, it is swallowed
-                    ' and start-up continues with the entries still in the cache.
+                    ' One retry after 100 ms. If the second attempt also throws, it is logged, the
+                    ' current version is stored as the applied one, and start-up continues.
                     System.Threading.Thread.Sleep(100)
                     Try
                         Me._cacheStore.Delete(Me.KnownCfis("NearPatcher"))
                         Me._cacheStore.Delete(Me.KnownCfis("UpdateInstructions"))
                         Me._cacheStore.Delete(Me.KnownCfis("UpdateVersion"))
                     Catch ex2 As Exception
-
+                        Me.Log($"Failed to remove stored update entries: {ex2.Message}")
+                        Me._cacheStore.TrySave(Me.KnownCfis("UpdateVersion").Identifier, New Near.Core.Entities.UpdateVersion() With {.Version = Me._fileToRun?.FileVersion?.ToString()})
                     End Try
 
                 End Try
