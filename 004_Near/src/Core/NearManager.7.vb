@@ -315,7 +315,7 @@ Namespace Core
                         rk.Close()
                     Else
                         Dim rk As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
-                        rk.DeleteValue(_appName)
+                        rk.DeleteValue(_appName, False)
                         rk.Close()
                     End If
                 Catch ex As Exception
@@ -368,7 +368,7 @@ Namespace Core
                         rk.Close()
                     Else
                         Dim rk As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
-                        rk.DeleteValue(_appName)
+                        rk.DeleteValue(_appName, False)
                         rk.Close()
                     End If
                 Catch ex As Exception
