@@ -42,7 +42,7 @@ Partial Public Class Nigs
                 stopwatch.Start()
 
                 Dim query As IQueryable(Of NigsCharacter)
-                Dim difference As Double = Math.Abs((DateTime.UtcNow - DateTime.Now).TotalMinutes) + olderThanDays.TotalMinutes
+                Dim difference As Double = (DateTime.Now - DateTime.UtcNow).TotalMinutes + olderThanDays.TotalMinutes
 
                 Log($"Minutes difference: {difference}")
 

@@ -214,7 +214,8 @@ Partial Public Class Nigs
                                              ' last location date is under 2880 minutes old, plus
                                              ' those with no date at all.
                                              If delta.TotalDays > 0 Then
-                                                 chars = (From c In db.Characters Where c.LastKnownLocationDate Is Nothing OrElse SqlFunctions.DateDiff("minute", c.LastKnownLocationDate, Date.Now) < delta.TotalMinutes).AsNoTracking
+                                                 Dim difference As Double = (DateTime.Now - DateTime.UtcNow).TotalMinutes + delta.TotalMinutes
+                                                 chars = (From c In db.Characters Where c.LastKnownLocationDate Is Nothing OrElse SqlFunctions.DateDiff("minute", c.LastKnownLocationDate, Date.Now) < difference).AsNoTracking
                                              Else
                                                  chars = (From c In db.Characters Where True).AsNoTracking
                                              End If
