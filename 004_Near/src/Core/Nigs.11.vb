@@ -157,8 +157,8 @@ Namespace Core
                         Dim TacticalSystemStatisticsKills As New List(Of TacticalSystemStatisticsKills)
 
                         For Each Kill As TacticalSystemStatisticsKills In System.Kills
-                            ' The cutoff here is StatisticsRetention hours before now.
-                            If Kill.DataTime < (Date.Now - TimeSpan.FromHours(_userSettings.StatisticsRetention)) Then
+                            ' The cutoff here is the retention period before now; zero or less keeps everything.
+                            If retention.TotalDays > 0 AndAlso Kill.DataTime < (Date.Now - retention) Then
                                 TacticalSystemStatisticsKills.Add(Kill)
                             End If
                         Next
@@ -170,7 +170,7 @@ Namespace Core
 
                         Dim TacticalSystemStatisticsJumps As New List(Of TacticalSystemStatisticsJumps)
                         For Each Jump In System.Jumps
-                            If Jump.DataTime < (Date.Now - TimeSpan.FromHours(_userSettings.StatisticsRetention)) Then
+                            If retention.TotalDays > 0 AndAlso Jump.DataTime < (Date.Now - retention) Then
                                 TacticalSystemStatisticsJumps.Add(Jump)
                             End If
                         Next
