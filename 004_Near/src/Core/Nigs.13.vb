@@ -42,7 +42,7 @@ Partial Public Class Nigs
                                         End If
                                         ' Each nullable field is read with .Value, so a record
                                         ' missing one throws. That is caught below, and the
-                                        ' re-query timer is then not scheduled.
+                                        ' re-query timer is then scheduled for one hour.
                                         kills.AddRange(kr.Data.Select(Function(sk)
                                                                           Return New TacticalSystemStatisticsKills With {
                                                                               .SystemId = sk.SystemId.Value,
@@ -99,6 +99,13 @@ Partial Public Class Nigs
                                     Log($"Retrieved universe kill information ({kills.Count}) from ESI in {sw.ElapsedMilliseconds} ms and scheduled re-query in {Math.Round(requeryInterval.TotalMinutes, 2)}m.")
                                 Catch ex As Exception
                                     Log($"Failed to query ESI for universe kill information: {ex.Message}")
+                                    Application.Current.Dispatcher.BeginInvoke(
+                                        Sub()
+                                            _statRetrieveKillsTimer = New System.Windows.Threading.DispatcherTimer With {
+                                                .Interval = TimeSpan.FromHours(1.0)
+                                            }
+                                            _statRetrieveKillsTimer.Start()
+                                        End Sub)
                                 End Try
                             Catch ex As Exception
                                 ' The outer handler also covers constructing the API client.
@@ -138,7 +145,7 @@ Partial Public Class Nigs
                                             le = Date.Now
                                         End If
                                         ' A record missing SystemId or ShipJumps throws here, so
-                                        ' the timer below is skipped.
+                                        ' the handler below schedules the timer for one hour.
                                         jumps.AddRange(kr.Data.Select(Function(j)
                                                                           Return New TacticalSystemStatisticsJumps With {
                                                                               .SystemId = j.SystemId.Value,
@@ -184,6 +191,13 @@ Partial Public Class Nigs
                                     Log($"Retrieved universe jump information ({jumps.Count}) from ESI in {sw.ElapsedMilliseconds} ms and scheduled re-query in {Math.Round(requeryInterval.TotalMinutes, 2)}m.")
                                 Catch ex As Exception
                                     Log($"Failed to query ESI for universe jump information: {ex.Message}")
+                                    Application.Current.Dispatcher.BeginInvoke(
+                                        Sub()
+                                            _statRetrieveJumpsTimer = New System.Windows.Threading.DispatcherTimer With {
+                                                .Interval = TimeSpan.FromHours(1.0)
+                                            }
+                                            _statRetrieveJumpsTimer.Start()
+                                        End Sub)
                                 End Try
                             Catch ex As Exception
                                 Log($"Failed to query ESI for universe jump information: {ex.Message}")
