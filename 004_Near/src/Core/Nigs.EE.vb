@@ -82,10 +82,16 @@ Partial Public Class Nigs
                                              Dim sw As New Stopwatch
                                              sw.Start()
                                              ' Store only inserts. An existing Id is never
-                                             ' overwritten here. Add also marks the Alliance and
-                                             ' Corporation objects attached to the character as
-                                             ' new rows.
+                                             ' overwritten here. Add also marks an Alliance or
+                                             ' Corporation attached to the character as a new row
+                                             ' when its Id is not yet in the database.
                                              If (From a In db.Characters Where a.Id = character.Id).AsNoTracking.Count = 0 Then
+                                                 If character.Alliance IsNot Nothing AndAlso db.Alliances.Any(Function(x) x.Id = character.Alliance.Id) Then
+                                                     db.Alliances.Attach(character.Alliance)
+                                                 End If
+                                                 If character.Corporation IsNot Nothing AndAlso db.Corporations.Any(Function(x) x.Id = character.Corporation.Id) Then
+                                                     db.Corporations.Attach(character.Corporation)
+                                                 End If
                                                  db.Characters.Add(character)
                                                  db.SaveChanges()
                                                  Log(String.Format("Stored character '{1}' in: {0} ms", sw.ElapsedMilliseconds, character.Name))
@@ -164,7 +170,7 @@ Partial Public Class Nigs
                                              End If
                                              db.SaveChanges()
                                              Log(String.Format("Character '{0}' updated in {1} ms.", character.Name, sw.ElapsedMilliseconds))
-                                             Return False
+                                             Return True
                                          End Using
                                      Catch ex As Exception
                                          Log(String.Format("Database failed to update character: {0}", ex.Message))
