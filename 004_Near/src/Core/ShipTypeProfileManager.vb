@@ -222,8 +222,8 @@ Namespace Core
         End Function
 
         Public Function RemoveEntities(entities As IEnumerable(Of ShipTypeProfileEntity)) As Boolean
-            For i = 0 To _ProfileEntities.Count - 1
-                _ProfileEntities.Remove(entities(i))
+            For Each profileEntity In entities.ToList()
+                _ProfileEntities.Remove(profileEntity)
             Next
             Return True
         End Function
