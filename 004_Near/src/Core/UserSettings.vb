@@ -822,7 +822,7 @@ Namespace Core
                 ' the event fires.
                 If _allowMultipleInstances = value Then Exit Property
 
-                Dim oldval As Boolean = value
+                Dim oldval As Boolean = _allowMultipleInstances
 
                 _allowMultipleInstances = value
                 OnPropertyChanged("AllowMultipleInstances")
@@ -840,7 +840,7 @@ Namespace Core
             Set(value As Boolean)
                 If _debugMode = value Then Exit Property
 
-                Dim oldval As Boolean = value
+                Dim oldval As Boolean = _debugMode
 
                 _debugMode = value
                 OnPropertyChanged("DebugMode")
@@ -858,7 +858,7 @@ Namespace Core
             Set(value As Boolean)
                 If _saveOnClose = value Then Exit Property
 
-                Dim oldval As Boolean = value
+                Dim oldval As Boolean = _saveOnClose
 
                 _saveOnClose = value
                 OnPropertyChanged("SaveOnClose")
@@ -935,7 +935,7 @@ Namespace Core
             Set(value As Boolean)
                 If _isLoggingEnabled = value Then Exit Property
 
-                Dim oldval As Boolean = value
+                Dim oldval As Boolean = _isLoggingEnabled
 
                 _isLoggingEnabled = value
                 OnPropertyChanged("IsLoggingEnabled")
@@ -954,7 +954,7 @@ Namespace Core
                 ' VB's <> treats Nothing and an empty string as equal, so switching between the
                 ' two raises neither the property change nor ChatLogDirectoryChanged.
                 If _chatLogsDirectory <> value Then
-                    Dim oldVal As String = value
+                    Dim oldVal As String = _chatLogsDirectory
 
                     _chatLogsDirectory = value
                     OnPropertyChanged("ChatLogsDirectory")
@@ -974,7 +974,7 @@ Namespace Core
             Set(value As String)
                 ' Nothing and an empty string compare as equal here too, as in ChatLogsDirectory.
                 If _gameLogsDirectory <> value Then
-                    Dim oldVal As String = value
+                    Dim oldVal As String = _gameLogsDirectory
                     _gameLogsDirectory = value
                     OnPropertyChanged("GameLogsDirectory")
                     RaiseEvent GameLogDirectoryChanged(Me, New PropertyChangedExtEventArgs(Of String)(oldVal, value))
@@ -1029,7 +1029,7 @@ Namespace Core
             End Get
             Set(value As Boolean)
                 If _runOnStartUp <> value Then
-                    Dim oldVal As Boolean = value
+                    Dim oldVal As Boolean = _runOnStartUp
                     _runOnStartUp = value
                     OnPropertyChanged("RunOnStartUp")
                     RaiseEvent RunOnStartUpChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value))
@@ -1046,7 +1046,7 @@ Namespace Core
             End Get
             Set(value As Boolean)
                 If _runOnStartUpAll <> value Then
-                    Dim oldVal As Boolean = value
+                    Dim oldVal As Boolean = _runOnStartUpAll
                     _runOnStartUpAll = value
                     OnPropertyChanged("RunOnStartUpAll")
                     RaiseEvent RunOnStartUpAllChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldVal, value))
