@@ -358,8 +358,8 @@ Public Class AnimationHelper
                 ' The classification-specific key is searched only among theme resources. Any miss
                 ' lands on the ShipType Default colors for this render target. Timing uses the
                 ' FleetSize key times of 0 and 4:30 over the FleetSize duration.
-                Return CreateColorAnimationUsingKeyFrames(New Color() {GetResource(Of Color)($"System.Hostile.FleetSize.Foreground.{renderTarget}.{resourceMod.Replace(" ", "")}.From", _defaultColors, $"System.Hostile.ShipType.Foreground.{renderTarget}.Default.From"),
-                                                                       GetResource(Of Color)($"System.Hostile.FleetSize.Foreground.{renderTarget}.{resourceMod.Replace(" ", "")}.To", _defaultColors, $"System.Hostile.ShipType.Foreground.{renderTarget}.Default.To")
+                Return CreateColorAnimationUsingKeyFrames(New Color() {GetResource(Of Color)($"System.Hostile.ShipType.Foreground.{renderTarget}.{resourceMod.Replace(" ", "")}.From", _defaultColors, $"System.Hostile.ShipType.Foreground.{renderTarget}.Default.From"),
+                                                                       GetResource(Of Color)($"System.Hostile.ShipType.Foreground.{renderTarget}.{resourceMod.Replace(" ", "")}.To", _defaultColors, $"System.Hostile.ShipType.Foreground.{renderTarget}.Default.To")
                                                                       }, New KeyTime() {GetResource(Of KeyTime)("System.Hostile.FleetSize.1", _defaultKeyTimes),
                                                                                         GetResource(Of KeyTime)("System.Hostile.FleetSize.1.To.2", _defaultKeyTimes)
                                                                                        }, GetResource(Of Duration)("System.Hostile.FleetSize.Duration", _defaultExpirationTimes), New PowerEase() With {.Power = 20, .EasingMode = EasingMode.EaseInOut})
