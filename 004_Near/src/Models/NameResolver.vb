@@ -131,9 +131,9 @@ Public Class NameResolver
         ' The three lookups run one after another. A failed lookup leaves that field as an empty
         ' string while the others are still filled.
         Dim ni As New NameInfo
-        ni.AllianceName = Await GetAllianceName(allianceId)
-        ni.CorporationName = Await GetCorporationName(corporationId)
-        ni.CharacterName = Await GetCharacterName(characterId)
+        ni.AllianceName = Await GetAllianceName(allianceId, logger)
+        ni.CorporationName = Await GetCorporationName(corporationId, logger)
+        ni.CharacterName = Await GetCharacterName(characterId, logger)
 
         Return ni
     End Function
