@@ -32,7 +32,7 @@ Namespace Models.TacticalMap.GateCamp
         Public Sub New(id As Long, name As String, ids As IEnumerable(Of Long))
             SystemId = id
             SystemName = name
-            GateIds = ids
+            GateIds = If(TryCast(ids, List(Of Long)), New List(Of Long)(ids))
         End Sub
 
         Public Overrides Function ToString() As String
