@@ -88,6 +88,7 @@ Namespace Models.TacticalMap
         Public Overloads Sub StartAutoRemoval(delay As TimeSpan)
             ' Assigning a new timer moves the Handles binding to it, so a second call restarts the
             ' countdown rather than adding another. DispatcherTimer rejects a negative delay.
+            _autoRemovalTimer?.Stop()
             _autoRemovalTimer = New DispatcherTimer() With {.Interval = delay}
             _autoRemovalTimer.Start()
         End Sub
