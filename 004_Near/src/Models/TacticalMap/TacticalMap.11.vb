@@ -51,15 +51,16 @@ Partial Public Class TacticalMap
             End If
         End If
         If _nearManager.Core Is Nothing OrElse _nearManager.Core.ModificationInProgress Then
-            ' Waits up to another 7.5 s for core modification to end. After the wait, only a
-            ' missing CacheManager stops the update.
+            ' Waits up to another 7.5 s for core modification to end. After the wait, a missing
+            ' CacheManager or core, or a modification still in progress, stops the update.
             For i = 0 To 29
                 Sleep(250)
                 If _nearManager.Core IsNot Nothing AndAlso Not _nearManager.Core.ModificationInProgress Then
                     Exit For
                 End If
             Next
-            If _nearManager.CacheManager Is Nothing Then
+            If _nearManager.CacheManager Is Nothing OrElse _nearManager.Core Is Nothing OrElse
+               _nearManager.Core.ModificationInProgress Then
                 Log("Could not create public structures update list as the data core isn't loaded yet.")
                 Return 0
             End If
