@@ -118,6 +118,8 @@ Namespace Models.TacticalMap
                 If [partial].StructureId = 0 Then
                     _privateStructures.Remove([partial])
                     _privateStructures.Add(si)
+                Else
+                    Return
                 End If
             End If
 
