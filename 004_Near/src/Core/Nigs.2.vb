@@ -286,11 +286,10 @@ Namespace Core
                         If _myCore.Browser.ProductTypeBelongsToMarketGroup(zkb.Victim.ShipTypeId, CInt(entity.MarketGroupId), Essence.Core.Enums.MarketGroupItemsFilter.Items) Then
                             Return True
                         End If
-                    ' An unrecognised entity type ends the scan with False at once, so filter
-                    ' entries listed after it are never checked.
+                    ' An unrecognised entity type is skipped; entries after it are still checked.
                     Case Else
                         'Some other yet un-implemented filter entity.
-                        Return False
+                        Continue For
                 End Select
             Next
             Return False

@@ -528,9 +528,9 @@ Namespace Models.TacticalMap
                             ' ships from its child groups.
                             If _myCore.Browser.ProductTypeBelongsToMarketGroup(zkb.Victim.ShipTypeId, CInt(ent.MarketGroupId), Essence.Core.Enums.MarketGroupItemsFilter.None) Then Return True
                         Case Else
-                            ' An entity of any other type ends the check with False. Entities
-                            ' after it are not examined.
-                            Return False
+                            ' An entity of any other type is skipped. Entities after it are
+                            ' still examined.
+                            Continue For
                     End Select
                 Next
             End If
