@@ -126,7 +126,7 @@ Partial Public Class TacticalMap
 
             ' A zero StructureId with a station set means a station. This check must run before
             ' the deep-space one, whose condition also matches stations.
-            If location.Data.StructureId = 0 AndAlso
+            If location.Data.StructureId.GetValueOrDefault() = 0 AndAlso
                location.Data.SolarSystemId <> 0 AndAlso
                location.Data.StationId <> 0 Then
 
@@ -137,7 +137,7 @@ Partial Public Class TacticalMap
             End If
 
             ' No structure and no station, but a known solar system, is treated as deep space.
-            If location.Data.StructureId = 0 AndAlso
+            If location.Data.StructureId.GetValueOrDefault() = 0 AndAlso
                location.Data.SolarSystemId <> 0 Then
 
                 Log(String.Format("Get current location info for '{0}' - character is in deep space!",
