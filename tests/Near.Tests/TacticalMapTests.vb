@@ -42,6 +42,11 @@ Public Class TacticalMapTests
         manager.StopDirectoryWatch()
         Assert.Equal({"Catch", "Delve"}, manager.Profiles.Select(Function(p) p.Name).OrderBy(Function(n) n))
         Assert.Equal("Catch", manager.ActiveProfile.Name)
+        ' Choosing the active map again is no change, so the map is not loaded anew.
+        Dim activeChanges = 0
+        AddHandler manager.ActiveProfileChanged, Sub(s, e) activeChanges += 1
+        manager.ActiveProfile = manager.ActiveProfile
+        Assert.Equal(0, activeChanges)
 
         ' A new map and a duplicate, as the create and duplicate commands write them after their
         ' file dialogs, join the list; a name already listed is not added twice.
@@ -50,7 +55,7 @@ Public Class TacticalMapTests
         changes.Clear()
         manager.SyncProfileList()
         Assert.Equal(4, manager.Profiles.Count)
-        Assert.Equal(4, changes.Count)
+        Assert.Equal(2, changes.Count)
         Assert.False(manager.UpdateProfileList(New Near.Models.IO.FileInfo(Path.Combine(_root, "Delve.ntm"))))
 
         changes.Clear()

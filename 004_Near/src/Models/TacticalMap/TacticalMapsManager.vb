@@ -86,10 +86,10 @@ Namespace Models.TacticalMap
             End Get
             Set
                 Dim oldVal = _activeProfile
-                SetProperty(_activeProfile, value, "ActiveProfile")
-                ' This event is raised on every set, even when SetProperty found the value
-                ' unchanged and raised no PropertyChanged.
-                RaiseEvent ActiveProfileChanged(Me, New ProfileEventArgs(oldVal, value, ProfileChangeTypes.ActiveChange))
+                ' This event is raised only when SetProperty found the value changed.
+                If SetProperty(_activeProfile, value, "ActiveProfile") Then
+                    RaiseEvent ActiveProfileChanged(Me, New ProfileEventArgs(oldVal, value, ProfileChangeTypes.ActiveChange))
+                End If
             End Set
         End Property
 
@@ -289,10 +289,11 @@ Namespace Models.TacticalMap
             'Add any profile files if found
             For Each profile In Directory.EnumerateFiles(_tacticalMapsFolder, $"*{_tacticalMapExtension}", SearchOption.TopDirectoryOnly)
                 Dim pfi As New FileInfo(profile)
-                UpdateProfileList(pfi)
-                ' ProfileCreated is raised for every file found, including ones already listed,
-                ' where UpdateProfileList returned False.
-                RaiseEvent ProfileCreated(Me, New ProfileEventArgs(Nothing, pfi, ProfileChangeTypes.Create))
+                ' ProfileCreated is raised only for files not already listed, where
+                ' UpdateProfileList returned True.
+                If UpdateProfileList(pfi) Then
+                    RaiseEvent ProfileCreated(Me, New ProfileEventArgs(Nothing, pfi, ProfileChangeTypes.Create))
+                End If
             Next
         End Sub
 
