@@ -424,13 +424,8 @@ Namespace Models.TacticalMap
                             _tacticalMapItems.Add(New TacticalJumpBridge(item.Id, item.ItemName, New Point(item.X, item.Y), New Point(tsd.X2, tsd.Y2), tsd.LineThickness))
                         Case GetType(TacticalRouteData)
                             Dim tsd As TacticalRouteData = DirectCast(item, TacticalRouteData)
-                            ' A leading 4,4 pair is removed only when more entries follow. For
-                            ' example, {4, 4, 2, 1} becomes {2, 1}, while {4, 4} on its own is
-                            ' kept as it is.
-                            If tsd.DashArray.Count > 2 AndAlso tsd.DashArray(0) = 4 AndAlso tsd.DashArray(1) = 4 Then
-                                tsd.DashArray.RemoveAt(0)
-                                tsd.DashArray.RemoveAt(0)
-                            End If
+                            ' A route saved without a pattern gets the {4, 4} default.
+                            If tsd.DashArray Is Nothing Then tsd.DashArray = New DoubleCollection() From {4, 4}
                             _tacticalMapItems.Add(New TacticalRoute(item.Id, item.ItemName, New Point(item.X, item.Y), New Point(tsd.X2, tsd.Y2), tsd.LineThickness, tsd.DashArray))
                     End Select
                 Next

@@ -30,8 +30,8 @@ Namespace Models.TacticalMap
                        clonedConnections As List(Of ItemConnection), clonedDisconnects As List(Of ItemConnection))
             MyBase.New(id, n, startPoint, targetPoint, lineThickness, clonedConnections, clonedDisconnects)
 
-            ' Seeds the field with the default pattern {4, 4}, the same default TacticalRouteData
-            ' uses, before the setter applies the argument.
+            ' Seeds the field with the default pattern {4, 4}, the same default a loaded map gives
+            ' a route saved without one, before the setter applies the argument.
             _dashArray = New DoubleCollection() From {4, 4}
             CanBeSelected = True
             CanShowSelection = True
@@ -58,7 +58,7 @@ Namespace Models.TacticalMap
     Public Class TacticalRouteData
         Inherits TacticalGateData
 
-        Protected _dashArray As New DoubleCollection() From {4, 4}
+        Protected _dashArray As DoubleCollection
 
 
         Public Property DashArray As DoubleCollection
@@ -82,9 +82,9 @@ Namespace Models.TacticalMap
         End Sub
 
         Public Overloads Function ShouldSerializeDashArray() As Boolean
-            ' The pattern is written only if some entry differs from 4. So {4} or {4, 4, 4} is
-            ' left out and comes back as the {4, 4} default.
-            Return _dashArray.Where(Function(a) a <> 4.0).Any
+            ' The pattern is written only if it differs from the {4, 4} default, so an empty
+            ' (solid) pattern or one of another length is kept.
+            Return _dashArray.Count <> 2 OrElse _dashArray.Where(Function(a) a <> 4.0).Any
         End Function
     End Class
 End Namespace
