@@ -89,6 +89,7 @@ Namespace Models.TacticalMap
         Public Overloads Sub StartAutoRemoval(delay As TimeSpan)
             ' Replacing the WithEvents timer moves the Tick binding to the new one, so calling
             ' again restarts the delay. DispatcherTimer rejects a negative delay.
+            _autoRemovalTimer?.Stop()
             _autoRemovalTimer = New DispatcherTimer() With {.Interval = delay}
             _autoRemovalTimer.Start()
         End Sub
