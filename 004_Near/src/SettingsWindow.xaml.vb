@@ -360,7 +360,7 @@ Public Class SettingsWindow
         '"listeners complete!"
         Try
             txt1 = CType(Application.Current.FindResource("Stx_Listener2"), String)
-            txt2 = CType(Application.Current.FindResource("Stx_Listener3"), String)
+            txt2 = CType(Application.Current.FindResource("Stx_Listener4"), String)
         Catch ex As Exception
             txt1 = "Retrieving public info for"
             txt2 = "listeners complete!"
@@ -1145,14 +1145,19 @@ Handles ListenerDataGrid.PreviewMouseUp
 
     Private Sub EntityUpButton_Click(sender As Object, e As RoutedEventArgs) Handles EntityUpButton.Click
         ' Moves the selected row one place earlier; for example, row 3 moves to 2.
-        _nearManager.StProfileMngr.ProfileEntities.Move(ShipTypePriorityDataGrid.SelectedIndex,
-                                                        ShipTypePriorityDataGrid.SelectedIndex - 1)
+        If ShipTypePriorityDataGrid.SelectedIndex > 0 Then
+            _nearManager.StProfileMngr.ProfileEntities.Move(ShipTypePriorityDataGrid.SelectedIndex,
+                                                            ShipTypePriorityDataGrid.SelectedIndex - 1)
+        End If
     End Sub
 
     Private Sub EntityDownButton_Click(sender As Object, e As RoutedEventArgs) Handles EntityDownButton.Click
         ' Moves the selected row one place later; for example, row 3 moves to 4.
-        _nearManager.StProfileMngr.ProfileEntities.Move(ShipTypePriorityDataGrid.SelectedIndex,
-                                                        ShipTypePriorityDataGrid.SelectedIndex + 1)
+        If ShipTypePriorityDataGrid.SelectedIndex >= 0 AndAlso
+           ShipTypePriorityDataGrid.SelectedIndex < _nearManager.StProfileMngr.ProfileEntities.Count - 1 Then
+            _nearManager.StProfileMngr.ProfileEntities.Move(ShipTypePriorityDataGrid.SelectedIndex,
+                                                            ShipTypePriorityDataGrid.SelectedIndex + 1)
+        End If
     End Sub
 
 #End Region
