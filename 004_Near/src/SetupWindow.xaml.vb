@@ -271,7 +271,7 @@ Public Class SetupWindow
         Dim text2 As String
         Try
             text1 = CStr(Application.Current.FindResource("Stx_Listener2"))
-            text2 = CStr(Application.Current.FindResource("Stx_Listener3"))
+            text2 = CStr(Application.Current.FindResource("Stx_Listener4"))
         Catch ex As Exception
             text1 = "Retrieving public info for"
             text2 = "listeners complete!"
