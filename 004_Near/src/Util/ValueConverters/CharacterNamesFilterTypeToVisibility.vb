@@ -11,7 +11,7 @@ Public Class CharacterNamesFilterTypeToVisibility
     ''' exact strings.
     ''' </summary>
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
-        If Values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return False
+        If Values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return Visibility.Collapsed
         Dim FilterType As String = DirectCast(Values(0), String)
         Dim VisibilityType As String = DirectCast(Values(1), String)
 
