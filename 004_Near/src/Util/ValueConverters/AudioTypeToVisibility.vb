@@ -14,8 +14,7 @@ Public Class AudioTypeToVisibility
     ''' include it.
     ''' </summary>
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
-        ' Returns False while either binding is unset.
-        If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return False
+        If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return Visibility.Collapsed
 
         Dim audioType As SoundNotificationTypes
         Dim visibilityType As String

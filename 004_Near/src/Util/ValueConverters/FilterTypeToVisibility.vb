@@ -11,7 +11,7 @@ Public Class FilterTypeToVisibility
     ''' compared as exact strings.
     ''' </summary>
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
-        If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return False
+        If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return Visibility.Collapsed
 
         Dim NameFilterType = DirectCast(values(0), String)
         Dim MatchType = DirectCast(values(1), String)

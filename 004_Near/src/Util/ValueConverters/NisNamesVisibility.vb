@@ -12,7 +12,7 @@ Public Class NisNamesVisibility
     ''' filter type.
     ''' </summary>
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
-        If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return False
+        If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return Visibility.Collapsed
 
         Dim filterType As String = DirectCast(values(0), String)
         Dim isVertical As String = DirectCast(values(1), String)

@@ -14,8 +14,7 @@ Namespace Util.ValueConverters
                                 parameter As Object,
                                 culture As CultureInfo) As Object _
             Implements IMultiValueConverter.Convert
-            ' While any binding is unset this returns False, not a Visibility value.
-            If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return False
+            If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return Visibility.Collapsed
             Dim showNotePad = DirectCast(values(0), Boolean)
             Dim soloMode = DirectCast(values(1), Boolean)
 

@@ -12,8 +12,7 @@ Public Class TacticalSettingsMultiBoolToVisibility
     ''' Value 2. - True: Overview mode is active, False: Overview Mode is inactive.
     ''' </param>
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
-        ' Returns False, not a Visibility, while either binding is unset.
-        If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return False
+        If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return Visibility.Collapsed
 
         Dim isRadarSet As Boolean = DirectCast(values(0), Boolean)
         Dim isInOverviewMode As Boolean = DirectCast(values(1), Boolean)
