@@ -10,7 +10,7 @@ Public Class NisCharacterVertical
     ''' object is present and the flag is False.
     ''' </summary>
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
-        If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return False
+        If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return Visibility.Collapsed
 
         Dim hostileSystemContext As Object = values(0)
         Dim useBackgroundGrid As Boolean = DirectCast(values(1), Boolean)
