@@ -19,11 +19,11 @@ Namespace Util.ValueConverters
 
             Dim dc = CType(value, DoubleCollection)
             Dim toLog = String.Empty
-            ' Walks from the last entry to the first, so {2, 4, 1} becomes "1,4,2". An empty
+            ' Walks from the first entry to the last, so {2, 4, 1} becomes "2,4,1". An empty
             ' collection gives "".
-            For i = dc.Count - 1 To 0 Step -1
-                If i = 0 Then
-                    ' The entry at index 0 is written last, without a comma, so the text has no
+            For i = 0 To dc.Count - 1
+                If i = dc.Count - 1 Then
+                    ' The last entry is written without a comma, so the text has no
                     ' trailing separator.
                     toLog &= CStr(dc(i))
                 Else
