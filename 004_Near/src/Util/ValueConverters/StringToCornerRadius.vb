@@ -49,10 +49,9 @@ Namespace Util.ValueConverters
             Dim separators = DirectCast(value, String).Split({";"}, StringSplitOptions.RemoveEmptyEntries)
             If separators.Length = 1 Then ' The number case
                 Dim tempValue As Double
-                ' The whole input text is parsed here, not the split entry, so "4;" fails and
-                ' returns Nothing.
-                If Not Double.TryParse(CStr(value), tempValue) Then Return Nothing
-                Return New CornerRadius(CDbl(value))
+                ' The split entry is parsed here, so "4;" gives a radius of 4 on every corner.
+                If Not Double.TryParse(separators(0), tempValue) Then Return Nothing
+                Return New CornerRadius(tempValue)
             ElseIf separators.Length = 4 Then ' The list case
                 Dim topLeft As Double
                 Dim topRight As Double
