@@ -14,8 +14,8 @@ Namespace Util.ValueConverters
             Implements IValueConverter.Convert
             If targetType IsNot GetType(String) Then Throw New InvalidOperationException("The target must be a String")
 
-            ' A Nothing value throws here, because Trim is called on the cast result.
-            Return DirectCast(value, String).Trim
+            ' A Nothing value is shown as empty text.
+            Return If(DirectCast(value, String), String.Empty).Trim
         End Function
 
         Public Function ConvertBack(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object _
