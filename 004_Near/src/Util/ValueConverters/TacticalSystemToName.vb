@@ -15,8 +15,9 @@ Namespace Util.ValueConverters
                                 parameter As Object,
                                 culture As CultureInfo) As Object _
             Implements IMultiValueConverter.Convert
-            ' An empty string is returned only when every binding is unset.
+            ' An empty string is returned when every binding is unset, or when the first one is.
             If values.All(Function(e) e Is DependencyProperty.UnsetValue) Then Return String.Empty
+            If values(0) Is DependencyProperty.UnsetValue Then Return String.Empty
             ' IIf evaluates both branches, so values(0) is cast in either case. Example: "Alpha"
             ' with "x" gives "Alpha*", and with a blank second value stays "Alpha".
             Return IIf(values(1) Is DependencyProperty.UnsetValue OrElse
