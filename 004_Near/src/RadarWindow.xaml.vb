@@ -231,6 +231,7 @@ Public Class RadarWindow
         ' The new value is in milliseconds, and CInt throws an OverflowException above
         ' Int32.MaxValue. Assigning the WithEvents field moves the Tick handler to the new
         ' timer.
+        _radarVisibilityResetTimer.Stop()
         _radarVisibilityResetTimer = New DispatcherTimer With {.Interval = New TimeSpan(0, 0, 0, 0, CInt(e.NewValue))}
     End Sub
 End Class

@@ -200,6 +200,7 @@ Public Class NisViewModel
 
         ' Assigning a new timer to this WithEvents field moves the Tick handler to it, so a repeat
         ' call restarts the full expiration countdown.
+        _stopVisualizePathTimer?.Stop()
         _stopVisualizePathTimer = New System.Windows.Threading.DispatcherTimer() With {.Interval = TimeSpan.FromSeconds(ApplicationConstants.GetPathVisualizationExpirationTime)}
         _stopVisualizePathTimer.Start()
         _radarWindow.Visibility = Visibility.Visible
