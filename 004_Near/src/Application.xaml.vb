@@ -52,8 +52,8 @@ Public Class Application
 
                 args = builder.ToString()
             End If
-            Dim taskManager = New NamedPipeManager("N.E.A.R. 2")
-            taskManager.Write(args, 300)
+            Dim pipeManager = New NamedPipeManager("N.E.A.R. 2")
+            pipeManager.Write(args, 300)
             Environment.Exit(0)
         End If
     End Sub

@@ -1324,14 +1324,14 @@ Handles ListenerDataGrid.PreviewMouseUp
             If e.Key = Key.Delete Then
                 Dim grid As DataGrid = CType(sender, DataGrid)
                 If Not grid.SelectedItems Is Nothing Then
-                    Dim knList As New List(Of ZkbFilterEntity)
+                    Dim filterEntities As New List(Of ZkbFilterEntity)
                     ' Copied before removal for the same reason: removing from ZkbFilterEntities
                     ' changes the grid's SelectedItems.
                     For Each item In grid.SelectedItems
-                        knList.Add(CType(item, ZkbFilterEntity))
+                        filterEntities.Add(CType(item, ZkbFilterEntity))
                     Next
-                    For Each kn In knList
-                        _nearManager.Settings.ZkbFilterEntities.Remove(kn)
+                    For Each filterEntity In filterEntities
+                        _nearManager.Settings.ZkbFilterEntities.Remove(filterEntity)
                     Next
                 End If
             End If

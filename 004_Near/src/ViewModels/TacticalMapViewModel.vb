@@ -309,14 +309,14 @@ Public Class TacticalMapViewModel
     Private Sub ResetListenerBehaviour(oldBehaviour As ActiveListenerFollowBehaviors)
         ' The timer and its closure are created on the first call only. It always restores the
         ' oldBehaviour captured on that call; later calls just nudge the existing timer.
-        If _tryFollowActiveListenerAfterMapLoadTimer Is Nothing Then
-            _tryFollowActiveListenerAfterMapLoadTimer = New KeepAliveTimer(TimeSpan.FromMilliseconds(5000),
+        If _resetListenerBehaviourTimer Is Nothing Then
+            _resetListenerBehaviourTimer = New KeepAliveTimer(TimeSpan.FromMilliseconds(5000),
                                                       Sub()
                                                           _userSettings.CurrentFollowListenerOnTacticalMapBehavior = oldBehaviour
                                                       End Sub)
         End If
 
-        _tryFollowActiveListenerAfterMapLoadTimer.Nudge()
+        _resetListenerBehaviourTimer.Nudge()
     End Sub
 
     Public Property CloseNotePanelCommand As New VoidRelayCommand(AddressOf CloseNotePanelCommand_Execute)
@@ -989,20 +989,20 @@ Public Class TacticalMapViewModel
                              False)
     End Function
 
-    Private _routeATimer As KeepAliveTimer
+    Private _routeAEditTimer750 As KeepAliveTimer
 
     Public Sub RouteAEditRefilter750()
-        If _routeATimer Is Nothing Then _routeATimer = New KeepAliveTimer(TimeSpan.FromMilliseconds(750),
+        If _routeAEditTimer750 Is Nothing Then _routeAEditTimer750 = New KeepAliveTimer(TimeSpan.FromMilliseconds(750),
                                                                  Sub() _routeSystemAEditView.Refresh())
-        _routeATimer.Nudge()
+        _routeAEditTimer750.Nudge()
     End Sub
 
-    Private _routeBTimer As KeepAliveTimer
+    Private _routeBEditTimer750 As KeepAliveTimer
 
     Public Sub RouteBEditRefilter750()
-        If _routeBTimer Is Nothing Then _routeBTimer = New KeepAliveTimer(TimeSpan.FromMilliseconds(750),
+        If _routeBEditTimer750 Is Nothing Then _routeBEditTimer750 = New KeepAliveTimer(TimeSpan.FromMilliseconds(750),
                                                                  Sub() _routeSystemBEditView.Refresh())
-        _routeBTimer.Nudge()
+        _routeBEditTimer750.Nudge()
     End Sub
 
     Public Function RouteSystemsAEditFilter(item As IntelSolarSystem) As Boolean
@@ -1335,7 +1335,7 @@ Public Class TacticalMapViewModel
     Private _firstTacticalMapLoad As Boolean = True
     Private _itemEdited As Boolean
     Private _tryFollowActiveListenerTimer As KeepAliveTimer
-    Private _tryFollowActiveListenerAfterMapLoadTimer As KeepAliveTimer
+    Private _resetListenerBehaviourTimer As KeepAliveTimer
 
 End Class
 End Namespace

@@ -155,7 +155,7 @@ Public Class NisWindow
     ''' SourceInitialized fires once the window handle exists. As an Async Sub, nothing awaits
     ''' InitializeAsync.
     ''' </summary>
-    Private Async Sub ScienceView_SourceInitialized(sender As Object, e As EventArgs) Handles Me.SourceInitialized
+    Private Async Sub NisWindow_SourceInitialized(sender As Object, e As EventArgs) Handles Me.SourceInitialized
 
         Await Me.ViewModel.InitializeAsync()
 

@@ -249,7 +249,7 @@ Partial Public Class TacticalMap
             gatesAsList.Add(gate)
         Next
 
-        SaveStarGates2(gatesAsList)
+        SaveStargateInformationList(gatesAsList)
 
     End Sub
 

@@ -457,7 +457,7 @@ Namespace Models.TacticalMap
         End Sub
 
 
-        Private Sub SaveStarGates2(gates As List(Of TacticalGateInformation))
+        Private Sub SaveStargateInformationList(gates As List(Of TacticalGateInformation))
             ' This waits up to 30 × 250 ms = 7.5 s for the cache store and blocks the calling
             ' thread meanwhile. If the store is still missing, nothing is saved.
             If _nearManager.CacheManager Is Nothing Then

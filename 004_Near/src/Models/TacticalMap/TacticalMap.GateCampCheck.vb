@@ -289,10 +289,10 @@ Namespace Models.TacticalMap
                     SgProgressMessage = "Preparing map statistics..."
                     Log("Preparing map statistics...")
 
-                    Dim wspList As List(Of TacticalSystemStatisticsKills) =
+                    Dim systemKills As List(Of TacticalSystemStatisticsKills) =
                             Await _nearManager.NigSystem.QueryEsiKills()
 
-                    For Each kills As TacticalSystemStatisticsKills In wspList
+                    For Each kills As TacticalSystemStatisticsKills In systemKills
                         ' Dictionary.Add throws on a repeated SystemId. The Catch below would then
                         ' log the error and skip all gate retrieval.
                         allStatsDic.Add(kills.SystemId, kills)

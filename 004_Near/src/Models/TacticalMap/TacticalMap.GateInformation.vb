@@ -296,12 +296,12 @@ Namespace Models.TacticalMap
                         End If
 
                         'Load Name
-                        Dim n1 =
+                        Dim victimNames =
                                 Await _nameResolver.GetAllNames(killmail.Victim.CharacterId, killmail.Victim.CorporationId,
                                                                               killmail.Victim.AllianceId, _logger)
-                        killmail.Victim.CharacterName = n1.CharacterName
-                        killmail.Victim.CorporationName = n1.CorporationName
-                        killmail.Victim.AllianceName = n1.AllianceName
+                        killmail.Victim.CharacterName = victimNames.CharacterName
+                        killmail.Victim.CorporationName = victimNames.CorporationName
+                        killmail.Victim.AllianceName = victimNames.AllianceName
 
                         ' The cap is checked after the killmail and its names are resolved, so
                         ' with a cap of 10 the eleventh kill is still looked up before the loop

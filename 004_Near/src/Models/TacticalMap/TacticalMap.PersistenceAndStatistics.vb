@@ -417,16 +417,16 @@ Namespace Models.TacticalMap
                             tsd.Settings.Y = item.Y
                             _tacticalMapItems.Add(New TacticalSystem(item.Id, item.ItemName, tsd.Settings))
                         Case GetType(TacticalGateData)
-                            Dim tsd As TacticalGateData = DirectCast(item, TacticalGateData)
-                            _tacticalMapItems.Add(New TacticalGate(item.Id, item.ItemName, New Point(item.X, item.Y), New Point(tsd.X2, tsd.Y2), tsd.LineThickness))
+                            Dim gateData As TacticalGateData = DirectCast(item, TacticalGateData)
+                            _tacticalMapItems.Add(New TacticalGate(item.Id, item.ItemName, New Point(item.X, item.Y), New Point(gateData.X2, gateData.Y2), gateData.LineThickness))
                         Case GetType(TacticalJumpBridgeData)
-                            Dim tsd As TacticalJumpBridgeData = DirectCast(item, TacticalJumpBridgeData)
-                            _tacticalMapItems.Add(New TacticalJumpBridge(item.Id, item.ItemName, New Point(item.X, item.Y), New Point(tsd.X2, tsd.Y2), tsd.LineThickness))
+                            Dim jumpBridgeData As TacticalJumpBridgeData = DirectCast(item, TacticalJumpBridgeData)
+                            _tacticalMapItems.Add(New TacticalJumpBridge(item.Id, item.ItemName, New Point(item.X, item.Y), New Point(jumpBridgeData.X2, jumpBridgeData.Y2), jumpBridgeData.LineThickness))
                         Case GetType(TacticalRouteData)
-                            Dim tsd As TacticalRouteData = DirectCast(item, TacticalRouteData)
+                            Dim routeData As TacticalRouteData = DirectCast(item, TacticalRouteData)
                             ' A route saved without a pattern gets the {4, 4} default.
-                            If tsd.DashArray Is Nothing Then tsd.DashArray = New DoubleCollection() From {4, 4}
-                            _tacticalMapItems.Add(New TacticalRoute(item.Id, item.ItemName, New Point(item.X, item.Y), New Point(tsd.X2, tsd.Y2), tsd.LineThickness, tsd.DashArray))
+                            If routeData.DashArray Is Nothing Then routeData.DashArray = New DoubleCollection() From {4, 4}
+                            _tacticalMapItems.Add(New TacticalRoute(item.Id, item.ItemName, New Point(item.X, item.Y), New Point(routeData.X2, routeData.Y2), routeData.LineThickness, routeData.DashArray))
                     End Select
                 Next
             End If
@@ -561,16 +561,16 @@ Namespace Models.TacticalMap
                 End If
             End If
 
-            Dim addToList As Boolean = False
+            Dim isKnownCharacter As Boolean = False
             For Each ccp As CharacterPosition In _characterPositions
                 If ccp.CharacterName = cp.CharacterName Then
                     ccp.IsActiveListener = cp.IsActiveListener
                     ccp.SystemName = cp.SystemName
-                    addToList = True
+                    isKnownCharacter = True
                     Exit For
                 End If
             Next
-            If Not addToList Then
+            If Not isKnownCharacter Then
                 ' A new character is stored as a clone, not as the object passed in.
                 _characterPositions.Add(cp.Clone())
             End If

@@ -120,14 +120,14 @@ Partial Public Class TacticalMap
         Dim eligibleStructures As New List(Of StructureInfo)
         PsProgressBarIndeterminate = False
         PsMaxValue = data.Count
-        For Each solarSystem In data
+        For Each structureId In data
             ' The count is shown before the increment, so the first item reads "0 / n".
             ' PsCurrentValue is not reset here and counts on from its current value.
             StructuresProgressMessage =
-                $"Processing structure: {solarSystem} - {PsCurrentValue} / {data.Count}"
+                $"Processing structure: {structureId} - {PsCurrentValue} / {data.Count}"
             ' Null entries are counted too, so the bar can reach data.Count.
             PsCurrentValue += 1
-            If solarSystem IsNot Nothing Then
+            If structureId IsNot Nothing Then
                 Try
                     If listener.Authorization.HasExpired Then
                         StructuresProgressMessage =
@@ -157,7 +157,7 @@ Partial Public Class TacticalMap
                 End If
                 ' IDs already in _publicStructures are skipped without a request, so a rerun only
                 ' fetches new structures.
-                If _publicStructures.FirstOrDefault(Function(x) x.StructureId = solarSystem) IsNot Nothing Then
+                If _publicStructures.FirstOrDefault(Function(x) x.StructureId = structureId) IsNot Nothing Then
                 Else
                     Dim response As ApiResponse(Of Near.ESI.Model.GetUniverseStructuresStructureIdOk) = Nothing
                     Try
@@ -170,12 +170,12 @@ Partial Public Class TacticalMap
                             response =
                                     Await _
                                         api.GetUniverseStructuresStructureIdAsyncWithHttpInfo(
-                                            solarSystem, Nothing, Nothing,
+                                            structureId, Nothing, Nothing,
                                             listener.Authorization.AccessToken.AccessToken)
                         End If
                     Catch ex As Exception
                         Log(
-                            $"Public Structure ID ({solarSystem}) query response error: '{ex.Message}'")
+                            $"Public Structure ID ({structureId}) query response error: '{ex.Message}'")
                     End Try
                     ' A missing response is reported like a 403. It is missing when the request
                     ' threw or the authorization checks failed. Other status codes are dropped
@@ -203,7 +203,7 @@ Partial Public Class TacticalMap
                         End If
                         eligibleStructures.Add(
                                 New StructureInfo _
-                                    With {.StructureId = solarSystem,
+                                    With {.StructureId = structureId,
                                           .Name = response.Data.Name,
                                           .SolarSystemId = response.Data.SolarSystemId,
                                           .TypeId = response.Data.TypeId,

@@ -38,7 +38,7 @@ Namespace Models.TacticalMap
         ''' reCreate the cache file is not read, so the list is rebuilt from the API alone.
         ''' </summary>
         Private Async Function RetrievePublicStructureInfo(Optional ct As CancellationToken = Nothing, Optional isRefresh As Boolean = False, Optional reCreate As Boolean = False) As Task(Of Boolean)
-            Dim inr As ApiResponse(Of List(Of Long?))
+            Dim structureIdsResponse As ApiResponse(Of List(Of Long?))
             Dim swx As New Stopwatch()
             swx.Start()
             StructuresProgressVisibility = Visibility.Visible
@@ -88,7 +88,7 @@ Namespace Models.TacticalMap
             swx.Restart()
             Try
                 StructuresProgressMessage = "Retrieving public structures list..."
-                inr = Await Task.Run(Async Function() Await universeApi.GetUniverseStructuresAsyncWithHttpInfo(Nothing, Nothing))
+                structureIdsResponse = Await Task.Run(Async Function() Await universeApi.GetUniverseStructuresAsyncWithHttpInfo(Nothing, Nothing))
                 ' The retrieval time is stamped only when the call returned without throwing.
                 _nearManager.AppSettings.PublicStructuresRetrievalTime = DateTime.Now
             Catch ex As Exception
@@ -102,18 +102,18 @@ Namespace Models.TacticalMap
             Dim addedItems As Integer = 0
             ' On a non-200 status or missing data, addedItems stays 0, but removal and saving
             ' below still run.
-            If inr.StatusCode = 200 AndAlso inr.Data IsNot Nothing Then
+            If structureIdsResponse.StatusCode = 200 AndAlso structureIdsResponse.Data IsNot Nothing Then
                 Log($"Queried ESI for public structures in: {swx.ElapsedMilliseconds}ms.")
                 StructuresProgressMessage = "Successfully retrieved public structures list from ESI!"
                 swx.Restart()
 
-                addedItems = CInt(Await Task.Run(Async Function() Await UpdatePublicStructureList(inr.Data, ct)))
+                addedItems = CInt(Await Task.Run(Async Function() Await UpdatePublicStructureList(structureIdsResponse.Data, ct)))
                 Log($"Added '{addedItems}' for a total of {_publicStructures.Count} public structures in: {swx.ElapsedMilliseconds}ms.")
                 ' The / operator divides as Double, so 1234 ms shows as 1.23s.
                 StructuresProgressMessage = $"Added '{addedItems}' for a total of {_publicStructures.Count} public structures in: {Math.Round(swx.ElapsedMilliseconds / 1000, 2)}s."
             End If
 
-            Dim deletedItems = Await RemoveOldStructures(inr.Data, ct)
+            Dim deletedItems = Await RemoveOldStructures(structureIdsResponse.Data, ct)
             ' The timer is not restarted after adding, so this time covers adding and removing
             ' together.
             Log($"Removed {deletedItems} and added {addedItems} for a total of {_publicStructures.Count} public structures in: {Math.Round(swx.ElapsedMilliseconds / 1000, 2)}s.")

@@ -20,11 +20,11 @@ Namespace Models.TacticalMap
         ''' nothing.
         ''' </summary>
         Private Sub UpdateForAllInternal(sender As Object, e As WorkSpaceItemPropertyEditedEventArgs)
-            Dim value = e.Parameter
+            Dim propertyName = e.Parameter
             ' Each branch copies one named setting from the sender to every item of the same type
             ' and to the map default. To add a setting, add a branch whose string matches the name
             ' passed in e.Parameter. Otherwise the edit stays on the single item that was changed.
-            If value = "Width" Then
+            If propertyName = "Width" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -39,7 +39,7 @@ Namespace Models.TacticalMap
                         _settings.Width = CType(sender, TacticalSystem).Settings.Width
                     End If
                 Next
-            ElseIf value = "Height" Then
+            ElseIf propertyName = "Height" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -47,7 +47,7 @@ Namespace Models.TacticalMap
                         _settings.Height = CType(sender, TacticalSystem).Settings.Height
                     End If
                 Next
-            ElseIf value = "ShowRegionName" Then
+            ElseIf propertyName = "ShowRegionName" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -55,7 +55,7 @@ Namespace Models.TacticalMap
                         _settings.ShowRegionName = CType(sender, TacticalSystem).Settings.ShowRegionName
                     End If
                 Next
-            ElseIf value = "RectangularForm" Then
+            ElseIf propertyName = "RectangularForm" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -63,7 +63,7 @@ Namespace Models.TacticalMap
                         _settings.RectangularForm = CType(sender, TacticalSystem).Settings.RectangularForm
                     End If
                 Next
-            ElseIf value = "UseAlternateColor" Then
+            ElseIf propertyName = "UseAlternateColor" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -71,7 +71,7 @@ Namespace Models.TacticalMap
                         _settings.UseAlternateColor = CType(sender, TacticalSystem).Settings.UseAlternateColor
                     End If
                 Next
-            ElseIf value = "AlternateColorId" Then
+            ElseIf propertyName = "AlternateColorId" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -79,7 +79,7 @@ Namespace Models.TacticalMap
                         _settings.AlternateColorId = CType(sender, TacticalSystem).Settings.AlternateColorId
                     End If
                 Next
-            ElseIf value = "CornerRadius" Then
+            ElseIf propertyName = "CornerRadius" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -87,7 +87,7 @@ Namespace Models.TacticalMap
                         _settings.CornerRadius = CType(sender, TacticalSystem).Settings.CornerRadius
                     End If
                 Next
-            ElseIf value = "SystemNameFontSize" Then
+            ElseIf propertyName = "SystemNameFontSize" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -95,7 +95,7 @@ Namespace Models.TacticalMap
                         _settings.SystemNameFontSize = CType(sender, TacticalSystem).Settings.SystemNameFontSize
                     End If
                 Next
-            ElseIf value = "RegionNameFontSize" Then
+            ElseIf propertyName = "RegionNameFontSize" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -103,7 +103,7 @@ Namespace Models.TacticalMap
                         _settings.RegionNameFontSize = CType(sender, TacticalSystem).Settings.RegionNameFontSize
                     End If
                 Next
-            ElseIf value = "StatisticsFontSize" Then
+            ElseIf propertyName = "StatisticsFontSize" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -111,7 +111,7 @@ Namespace Models.TacticalMap
                         _settings.StatisticsFontSize = CType(sender, TacticalSystem).Settings.StatisticsFontSize
                     End If
                 Next
-            ElseIf value = "CharacterNameFontSize" Then
+            ElseIf propertyName = "CharacterNameFontSize" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -119,7 +119,7 @@ Namespace Models.TacticalMap
                         _settings.CharacterNameFontSize = CType(sender, TacticalSystem).Settings.CharacterNameFontSize
                     End If
                 Next
-            ElseIf value = "HostileCountFontSize" Then
+            ElseIf propertyName = "HostileCountFontSize" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -127,7 +127,7 @@ Namespace Models.TacticalMap
                         _settings.HostileCountFontSize = CType(sender, TacticalSystem).Settings.HostileCountFontSize
                     End If
                 Next
-            ElseIf value = "StructureCountFontSize" Then
+            ElseIf propertyName = "StructureCountFontSize" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -135,7 +135,7 @@ Namespace Models.TacticalMap
                         _settings.StructureCountFontSize = CType(sender, TacticalSystem).Settings.StructureCountFontSize
                     End If
                 Next
-            ElseIf value = "FriendlyCountFontSize" Then
+            ElseIf propertyName = "FriendlyCountFontSize" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -143,7 +143,7 @@ Namespace Models.TacticalMap
                         _settings.FriendlyCountFontSize = CType(sender, TacticalSystem).Settings.FriendlyCountFontSize
                     End If
                 Next
-            ElseIf value = "CharacterListOffset" Then
+            ElseIf propertyName = "CharacterListOffset" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -151,7 +151,7 @@ Namespace Models.TacticalMap
                         _settings.CharacterListOffset = CType(sender, TacticalSystem).Settings.CharacterListOffset
                     End If
                 Next
-            ElseIf value = "HostileCountOffset" Then
+            ElseIf propertyName = "HostileCountOffset" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -159,7 +159,7 @@ Namespace Models.TacticalMap
                         _settings.HostileCountOffset = CType(sender, TacticalSystem).Settings.HostileCountOffset
                     End If
                 Next
-            ElseIf value = "FriendlyCountOffset" Then
+            ElseIf propertyName = "FriendlyCountOffset" Then
                 For Each mapItem In _tacticalMapItems
                     Dim mapSystem = TryCast(mapItem, TacticalSystem)
                     If mapSystem IsNot Nothing Then
@@ -167,7 +167,7 @@ Namespace Models.TacticalMap
                         _settings.FriendlyCountOffset = CType(sender, TacticalSystem).Settings.FriendlyCountOffset
                     End If
                 Next
-            ElseIf value = "LineThickness" Then
+            ElseIf propertyName = "LineThickness" Then
                 ' Jump bridges and routes are matched separately. An edit on a bridge reaches only
                 ' bridges, and an edit on a route reaches only routes. A sender of any other type
                 ' leaves everything unchanged.
@@ -197,7 +197,7 @@ Namespace Models.TacticalMap
                         End If
                     Next
                 End If
-            ElseIf value = "DashArray" Then
+            ElseIf propertyName = "DashArray" Then
                 ' Only routes carry a dash pattern. A DashArray edit whose sender is not a
                 ' TacticalRoute is ignored, so the map default changes only through a route.
                 Dim route = TryCast(sender, TacticalRoute)

@@ -27,9 +27,9 @@ Partial Public Class TacticalMap
     ''' changes nothing.
     ''' </summary>
     Private Sub UpdateForAllSelectedInternal(sender As Object, e As Talmedor.Controls.ControlHelpers.WorkSpaceHelpers.WorkSpaceItemPropertyEditedEventArgs)
-        Dim param As Object = e.Parameter
+        Dim propertyName As Object = e.Parameter
 
-        If param = "Width" Then
+        If propertyName = "Width" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -40,7 +40,7 @@ Partial Public Class TacticalMap
                     _settings.Width = DirectCast(sender, TacticalSystem).Settings.Width
                 End If
             Next
-        ElseIf param = "Height" Then
+        ElseIf propertyName = "Height" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -48,7 +48,7 @@ Partial Public Class TacticalMap
                     _settings.Height = DirectCast(sender, TacticalSystem).Settings.Height
                 End If
             Next
-        ElseIf param = "ShowRegionName" Then
+        ElseIf propertyName = "ShowRegionName" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -56,7 +56,7 @@ Partial Public Class TacticalMap
                     _settings.ShowRegionName = DirectCast(sender, TacticalSystem).Settings.ShowRegionName
                 End If
             Next
-        ElseIf param = "RectangularForm" Then
+        ElseIf propertyName = "RectangularForm" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -64,7 +64,7 @@ Partial Public Class TacticalMap
                     _settings.RectangularForm = DirectCast(sender, TacticalSystem).Settings.RectangularForm
                 End If
             Next
-        ElseIf param = "UseAlternateColor" Then
+        ElseIf propertyName = "UseAlternateColor" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -72,7 +72,7 @@ Partial Public Class TacticalMap
                     _settings.UseAlternateColor = DirectCast(sender, TacticalSystem).Settings.UseAlternateColor
                 End If
             Next
-        ElseIf param = "AlternateColorId" Then
+        ElseIf propertyName = "AlternateColorId" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -80,7 +80,7 @@ Partial Public Class TacticalMap
                     _settings.AlternateColorId = DirectCast(sender, TacticalSystem).Settings.AlternateColorId
                 End If
             Next
-        ElseIf param = "CornerRadius" Then
+        ElseIf propertyName = "CornerRadius" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -88,7 +88,7 @@ Partial Public Class TacticalMap
                     _settings.CornerRadius = DirectCast(sender, TacticalSystem).Settings.CornerRadius
                 End If
             Next
-        ElseIf param = "SystemNameFontSize" Then
+        ElseIf propertyName = "SystemNameFontSize" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -97,7 +97,7 @@ Partial Public Class TacticalMap
                 End If
             Next
 
-        ElseIf param = "RegionNameFontSize" Then
+        ElseIf propertyName = "RegionNameFontSize" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -105,7 +105,7 @@ Partial Public Class TacticalMap
                     _settings.RegionNameFontSize = DirectCast(sender, TacticalSystem).Settings.RegionNameFontSize
                 End If
             Next
-        ElseIf param = "StatisticsFontSize" Then
+        ElseIf propertyName = "StatisticsFontSize" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -113,7 +113,7 @@ Partial Public Class TacticalMap
                     _settings.StatisticsFontSize = DirectCast(sender, TacticalSystem).Settings.StatisticsFontSize
                 End If
             Next
-        ElseIf param = "CharacterNameFontSize" Then
+        ElseIf propertyName = "CharacterNameFontSize" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -121,7 +121,7 @@ Partial Public Class TacticalMap
                     _settings.CharacterNameFontSize = DirectCast(sender, TacticalSystem).Settings.CharacterNameFontSize
                 End If
             Next
-        ElseIf param = "HostileCountFontSize" Then
+        ElseIf propertyName = "HostileCountFontSize" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -129,7 +129,7 @@ Partial Public Class TacticalMap
                     _settings.HostileCountFontSize = DirectCast(sender, TacticalSystem).Settings.HostileCountFontSize
                 End If
             Next
-        ElseIf param = "StructureCountFontSize" Then
+        ElseIf propertyName = "StructureCountFontSize" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -137,7 +137,7 @@ Partial Public Class TacticalMap
                     _settings.StructureCountFontSize = DirectCast(sender, TacticalSystem).Settings.StructureCountFontSize
                 End If
             Next
-        ElseIf param = "FriendlyCountFontSize" Then
+        ElseIf propertyName = "FriendlyCountFontSize" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -145,7 +145,7 @@ Partial Public Class TacticalMap
                     _settings.FriendlyCountFontSize = DirectCast(sender, TacticalSystem).Settings.FriendlyCountFontSize
                 End If
             Next
-        ElseIf param = "CharacterListOffset" Then
+        ElseIf propertyName = "CharacterListOffset" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -153,7 +153,7 @@ Partial Public Class TacticalMap
                     _settings.CharacterListOffset = DirectCast(sender, TacticalSystem).Settings.CharacterListOffset
                 End If
             Next
-        ElseIf param = "HostileCountOffset" Then
+        ElseIf propertyName = "HostileCountOffset" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -161,7 +161,7 @@ Partial Public Class TacticalMap
                     _settings.HostileCountOffset = DirectCast(sender, TacticalSystem).Settings.HostileCountOffset
                 End If
             Next
-        ElseIf param = "FriendlyCountOffset" Then
+        ElseIf propertyName = "FriendlyCountOffset" Then
             For Each wsi In _tacticalMapItems
                 Dim ts As TacticalSystem = TryCast(wsi, TacticalSystem)
                 If ts IsNot Nothing AndAlso ts.IsSelected Then
@@ -169,46 +169,46 @@ Partial Public Class TacticalMap
                     _settings.FriendlyCountOffset = DirectCast(sender, TacticalSystem).Settings.FriendlyCountOffset
                 End If
             Next
-        ElseIf param = "LineThickness" Then
+        ElseIf propertyName = "LineThickness" Then
             ' The sender may be a jump bridge or a route. Each block updates only selected items
             ' of the sender's own type, so a thickness edit on a bridge leaves selected routes
             ' untouched.
-            Dim lineThicknessEvent = TryCast(sender, TacticalJumpBridge)
+            Dim jumpBridge = TryCast(sender, TacticalJumpBridge)
 
-            If lineThicknessEvent IsNot Nothing Then
+            If jumpBridge IsNot Nothing Then
 
                 For Each wsi In _tacticalMapItems
                     Dim tmi As TacticalJumpBridge = TryCast(wsi, TacticalJumpBridge)
                     If tmi IsNot Nothing AndAlso tmi.IsSelected Then
-                        tmi.LineThickness = lineThicknessEvent.LineThickness
+                        tmi.LineThickness = jumpBridge.LineThickness
                         ' The map-level value is written only while a selected item of the
                         ' matching type exists.
-                        LineThickness = lineThicknessEvent.LineThickness
+                        LineThickness = jumpBridge.LineThickness
                     End If
                 Next
             End If
 
-            Dim lineThicknessEventRoute = TryCast(sender, TacticalRoute)
+            Dim route = TryCast(sender, TacticalRoute)
 
-            If lineThicknessEventRoute IsNot Nothing Then
+            If route IsNot Nothing Then
 
                 For Each wsi In _tacticalMapItems
                     Dim tmi As TacticalRoute = TryCast(wsi, TacticalRoute)
                     If tmi IsNot Nothing AndAlso tmi.IsSelected Then
-                        tmi.LineThickness = lineThicknessEventRoute.LineThickness
-                        LineThickness = lineThicknessEventRoute.LineThickness
+                        tmi.LineThickness = route.LineThickness
+                        LineThickness = route.LineThickness
                     End If
                 Next
             End If
-        ElseIf param = "DashArray" Then
-            Dim dashArryevent = TryCast(sender, TacticalRoute)
+        ElseIf propertyName = "DashArray" Then
+            Dim route = TryCast(sender, TacticalRoute)
 
-            If dashArryevent IsNot Nothing Then
+            If route IsNot Nothing Then
                 For Each wsi In _tacticalMapItems
                     Dim tmi As TacticalRoute = TryCast(wsi, TacticalRoute)
                     If tmi IsNot Nothing AndAlso tmi.IsSelected Then
-                        tmi.DashArray = dashArryevent.DashArray
-                        DashArray = dashArryevent.DashArray
+                        tmi.DashArray = route.DashArray
+                        DashArray = route.DashArray
                     End If
                 Next
             End If

@@ -14,8 +14,8 @@ Public Class ApiInfoToEnabled : Implements IMultiValueConverter
 
         Dim apiKey = DirectCast(values(0), String)
         Dim characterId = DirectCast(values(1), String)
-        Dim theBuh As Integer
-        If Not Integer.TryParse(apiKey, theBuh) Then
+        Dim parsedApiKey As Integer
+        If Not Integer.TryParse(apiKey, parsedApiKey) Then
             Return False
         Else
             If CDbl(apiKey) > 0 AndAlso Not String.IsNullOrWhiteSpace(characterId) Then

@@ -15,7 +15,7 @@ Public Class NisNamesVisibility
         If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return Visibility.Collapsed
 
         Dim filterType As String = DirectCast(values(0), String)
-        Dim isVertical As String = DirectCast(values(1), String)
+        Dim visibilityType As String = DirectCast(values(1), String)
 
         If filterType = "None" OrElse
             filterType = "None - Current Session" OrElse
@@ -24,7 +24,7 @@ Public Class NisNamesVisibility
 
             ' Under these four filter types, only the two names roles get past this check. Every
             ' other element, the label included, is hidden.
-            If isVertical <> "Names" AndAlso isVertical <> "Names Active System" Then
+            If visibilityType <> "Names" AndAlso visibilityType <> "Names Active System" Then
                 Return Visibility.Collapsed
             End If
 
@@ -32,7 +32,7 @@ Public Class NisNamesVisibility
 
         ' For any filter type that got past the check above, the label hides only under "Active
         ' System".
-        If isVertical = "Label" Then
+        If visibilityType = "Label" Then
             If filterType = "Active System" Then
                 Return Visibility.Collapsed
             Else
@@ -42,16 +42,16 @@ Public Class NisNamesVisibility
 
         ' Under "Active System", "Names Active System" shows in place of "Names". Under any other
         ' filter, "Names" shows and "Names Active System" hides.
-        If filterType = "Active System" AndAlso (isVertical = "Names" OrElse isVertical = "Names Active System") Then
-            Return If(isVertical = "Names", Visibility.Collapsed, Visibility.Visible)
+        If filterType = "Active System" AndAlso (visibilityType = "Names" OrElse visibilityType = "Names Active System") Then
+            Return If(visibilityType = "Names", Visibility.Collapsed, Visibility.Visible)
 
-        ElseIf isVertical = "Names" Then
+        ElseIf visibilityType = "Names" Then
             Return Visibility.Visible
 
-        ElseIf isVertical = "Names Active System" Then
+        ElseIf visibilityType = "Names Active System" Then
             Return Visibility.Collapsed
 
-        ElseIf filterType = isVertical Then
+        ElseIf filterType = visibilityType Then
             Return Visibility.Visible
 
         Else

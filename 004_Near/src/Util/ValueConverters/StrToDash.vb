@@ -18,19 +18,19 @@ Namespace Util.ValueConverters
             If targetType IsNot GetType(String) Then Throw New InvalidOperationException("The target must be a String")
 
             Dim dc = CType(value, DoubleCollection)
-            Dim toLog = String.Empty
+            Dim dashText = String.Empty
             ' Walks from the first entry to the last, so {2, 4, 1} becomes "2,4,1". An empty
             ' collection gives "".
             For i = 0 To dc.Count - 1
                 If i = dc.Count - 1 Then
                     ' The last entry is written without a comma, so the text has no
                     ' trailing separator.
-                    toLog &= CStr(dc(i))
+                    dashText &= CStr(dc(i))
                 Else
-                    toLog &= String.Format("{0},", dc(i))
+                    dashText &= String.Format("{0},", dc(i))
                 End If
             Next
-            Return toLog
+            Return dashText
         End Function
 
         Public Function ConvertBack(value As Object,

@@ -46,22 +46,22 @@ Namespace Util.ValueConverters
             End If
             ' Empty entries are dropped. Any count other than one or four values falls through to
             ' Nothing.
-            Dim separators = DirectCast(value, String).Split({";"}, StringSplitOptions.RemoveEmptyEntries)
-            If separators.Length = 1 Then ' The number case
+            Dim parts = DirectCast(value, String).Split({";"}, StringSplitOptions.RemoveEmptyEntries)
+            If parts.Length = 1 Then ' The number case
                 Dim tempValue As Double
                 ' The split entry is parsed here, so "4;" gives a radius of 4 on every corner.
-                If Not Double.TryParse(separators(0), tempValue) Then Return Nothing
+                If Not Double.TryParse(parts(0), tempValue) Then Return Nothing
                 Return New CornerRadius(tempValue)
-            ElseIf separators.Length = 4 Then ' The list case
+            ElseIf parts.Length = 4 Then ' The list case
                 Dim topLeft As Double
                 Dim topRight As Double
                 Dim bottomRight As Double
                 Dim bottomLeft As Double
                 ' One unparsable part rejects the whole value rather than defaulting that corner.
-                If Not Double.TryParse(separators(0), topLeft) Then Return Nothing
-                If Not Double.TryParse(separators(1), topRight) Then Return Nothing
-                If Not Double.TryParse(separators(2), bottomRight) Then Return Nothing
-                If Not Double.TryParse(separators(3), bottomLeft) Then Return Nothing
+                If Not Double.TryParse(parts(0), topLeft) Then Return Nothing
+                If Not Double.TryParse(parts(1), topRight) Then Return Nothing
+                If Not Double.TryParse(parts(2), bottomRight) Then Return Nothing
+                If Not Double.TryParse(parts(3), bottomLeft) Then Return Nothing
                 Return New CornerRadius(topLeft, topRight, bottomRight, bottomLeft)
             End If
             Return Nothing

@@ -15,12 +15,12 @@ Namespace Util.ValueConverters
                                 culture As CultureInfo) As Object _
             Implements IMultiValueConverter.Convert
             If values.Any(Function(e) e Is DependencyProperty.UnsetValue) Then Return Visibility.Collapsed
-            Dim ecb = DirectCast(values(0), String)
-            Dim ec = DirectCast(values(1), String)
+            Dim currentEntity = DirectCast(values(0), String)
+            Dim panelEntity = DirectCast(values(1), String)
 
             ' VB string equality treats Nothing as an empty string, so Nothing and "" count as
             ' equal here.
-            If ecb = ec Then
+            If currentEntity = panelEntity Then
                 Return Visibility.Visible
             Else
                 Return Visibility.Collapsed
