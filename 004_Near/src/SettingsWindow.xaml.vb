@@ -1134,8 +1134,7 @@ Handles ListenerDataGrid.PreviewMouseUp
         If e.Key = Key.Delete Then
             If ShipTypePriorityDataGrid.SelectedItems.Count > 0 Then _
                 _nearManager.StProfileMngr.RemoveEntities(
-                    CType(Linq.Enumerable.Cast(Of ShipTypeProfileEntity)(ShipTypePriorityDataGrid.SelectedItems),
-                          IEnumerable(Of ShipTypeProfileEntity)))
+                    Linq.Enumerable.Cast(Of ShipTypeProfileEntity)(ShipTypePriorityDataGrid.SelectedItems))
         ElseIf e.Key = Key.Back Then
             If ShipTypePriorityDataGrid.SelectedItems.Count > 0 Then _
                 PriorityEntityNameTextBox.Text = CType(ShipTypePriorityDataGrid.SelectedItems(0),

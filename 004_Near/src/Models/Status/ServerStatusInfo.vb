@@ -90,7 +90,7 @@ Public Class ServerStatusInfo
 
     Private WithEvents _initialTimer As New DispatcherTimer
     Private WithEvents _periodTimer As New DispatcherTimer
-    Private WithEvents _eveTimeTimer As New DispatcherTimer With {.Interval = New TimeSpan(0, 0, 1)}
+    Private WithEvents _eveTimeTimer As New DispatcherTimer With {.Interval = _second}
     ''' <summary>
     ''' The culture is captured once at construction and used for player count formatting.
     ''' </summary>
@@ -121,7 +121,7 @@ Public Class ServerStatusInfo
         EveTime = TimeZoneInfo.ConvertTimeToUtc(Date.Now)
 
         If checkPeriodically Then
-            _initialTimer.Interval = New TimeSpan(0, 0, 1)
+            _initialTimer.Interval = _second
             _initialTimer.Start()
         End If
     End Sub

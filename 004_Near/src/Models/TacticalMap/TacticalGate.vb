@@ -166,8 +166,7 @@ Namespace Models.TacticalMap
         Public Overrides Function Clone() As Object
             ' The constructor expects an absolute target, so the offset is added back to the
             ' start.
-            Dim cln As New TacticalGate(_id, _itemName, New Point(_x, _y), New Point(_x2 + _x, _y2 + _y), _lineThickness, GetClonedConnections, _clonedDisconnects)
-            Return cln
+            Return New TacticalGate(_id, _itemName, New Point(_x, _y), New Point(_x2 + _x, _y2 + _y), _lineThickness, GetClonedConnections, _clonedDisconnects)
         End Function
 
 #End Region
@@ -372,7 +371,7 @@ Namespace Models.TacticalMap
         End Function
 
         Private Function GetDistanceToOrigin(p As Point) As Double
-            Return Math.Sqrt(Math.Pow(CType(p.X, Double), 2) + Math.Pow(CType(p.Y, Double), 2))
+            Return Math.Sqrt(Math.Pow(p.X, 2) + Math.Pow(p.Y, 2))
         End Function
 
         ''' <summary>
@@ -423,8 +422,7 @@ Namespace Models.TacticalMap
         Public Overrides Function Clone() As Object
             ' This is overridden so that a copy stays a TacticalJumpBridge rather than becoming a
             ' plain TacticalGate.
-            Dim cln As New TacticalJumpBridge(_id, _itemName, New Point(_x, _y), New Point(_x2 + _x, _y2 + _y), _lineThickness, GetClonedConnections, _clonedDisconnects)
-            Return cln
+            Return New TacticalJumpBridge(_id, _itemName, New Point(_x, _y), New Point(_x2 + _x, _y2 + _y), _lineThickness, GetClonedConnections, _clonedDisconnects)
         End Function
 
 #End Region

@@ -109,10 +109,8 @@ Partial Public Class TacticalMap
 
             'Use ESI and the character's location API to get the citadel info
             Dim locationApi As New LocationApi(EsiHelper.Config)
-            Dim location3 = Await locationApi.GetCharactersCharacterIdLocationAsyncWithHttpInfo(CInt(listener.CharacterId),
+            Dim location As ApiResponse(Of GetCharactersCharacterIdLocationOk) = Await locationApi.GetCharactersCharacterIdLocationAsyncWithHttpInfo(CInt(listener.CharacterId),
                                                              Nothing, Nothing, listener.Authorization.AccessToken.AccessToken)
-
-            Dim location As ApiResponse(Of GetCharactersCharacterIdLocationOk) = location3
 
             ' Non-200 responses exit here. Exceptions thrown by the client go to the Catch
             ' instead.

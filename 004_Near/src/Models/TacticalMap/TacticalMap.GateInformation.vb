@@ -82,11 +82,10 @@ Namespace Models.TacticalMap
                 ' A system whose request throws or returns a status other than 200 adds no entry,
                 ' and the loop carries on.
                 Try
-                    Dim currentSystem = solarSystem
                     'Load system information concerning star gates
                     Dim response =
                             Await _
-                        universeApi.GetUniverseSystemsSystemIdAsyncWithHttpInfo(currentSystem.ItemId)
+                        universeApi.GetUniverseSystemsSystemIdAsyncWithHttpInfo(solarSystem.ItemId)
 
                     'Create a gate camp 
                     If response.StatusCode = 200 Then
