@@ -27,8 +27,8 @@ Public Class CoreLogicTests
 
     <Fact>
     Public Sub LocalAndGameLogNamesAreRecognizedInEveryClientLanguage()
-        ' The log search picks the parser from these names (CLM.2) and the folder watcher the
-        ' local log files by their name (CLM.9).
+        ' The log search picks the parser from these names (ChatLogsManager.GetChannelLogs) and the
+        ' folder watcher the local log files by their name (ChatLogsManager._chatLogDirectoryWatcher_Ccd).
         For Each name In {"Local", "local", "Lokal", "Локальный"}
             Assert.True(ApplicationHelper.IsLocalName(name), name)
         Next

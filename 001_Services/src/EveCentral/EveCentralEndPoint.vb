@@ -20,14 +20,14 @@ Partial Public Class EveCentralEndPoint
         End If
 
         ' Number of requests. For 320 ids this is 3, covering indexes 0-149, 150-299 and 300-319.
-        Dim divisor = CInt(Math.Ceiling(typeIds.Length / 150.0))
+        Dim batchCount = CInt(Math.Ceiling(typeIds.Length / 150.0))
 
         Dim startIndex = 0
         ' IIf returns Object, so CInt is needed under Option Strict. The value is the last index
         ' of the first batch, capped at the array end: for 40 ids it is 39.
         Dim endIndex As Integer = CInt(IIf(149 > typeIds.Length - 1, typeIds.Length - 1, 149))
         Dim responseCollection As New List(Of EveCentralResponse(Of DataEntities.MarketStatisticsList))
-        For i = 1 To divisor
+        For i = 1 To batchCount
             Dim queryTempList As New List(Of String)
             For j = startIndex To endIndex
                 queryTempList.Add(String.Format("typeid={0}", typeIds(j).ToString()))
@@ -107,12 +107,12 @@ Partial Public Class EveCentralEndPoint
 
         End If
 
-        Dim divisor = CInt(Math.Ceiling(typeIds.Length / 150.0))
+        Dim batchCount = CInt(Math.Ceiling(typeIds.Length / 150.0))
 
         Dim startIndex = 0
         Dim endIndex As Integer = CInt(IIf(149 > typeIds.Length - 1, typeIds.Length - 1, 149))
         Dim responseCollection As New List(Of EveCentralResponse(Of DataEntities.MarketStatisticsList))
-        For i = 1 To divisor
+        For i = 1 To batchCount
             Dim queryTempList As New List(Of String)
             For j = startIndex To endIndex
                 queryTempList.Add(String.Format("typeid={0}", typeIds(j).ToString()))
@@ -185,12 +185,12 @@ Partial Public Class EveCentralEndPoint
 
         End If
 
-        Dim divisor = CInt(Math.Ceiling(typeIds.Length / 150.0))
+        Dim batchCount = CInt(Math.Ceiling(typeIds.Length / 150.0))
 
         Dim startIndex = 0
         Dim endIndex As Integer = CInt(IIf(149 > typeIds.Length - 1, typeIds.Length - 1, 149))
         Dim responseCollection As New List(Of EveCentralResponse(Of DataEntities.MarketStatisticsList))
-        For i = 1 To divisor
+        For i = 1 To batchCount
             Dim queryTempList As New List(Of String)
             For j = startIndex To endIndex
                 queryTempList.Add(String.Format("typeid={0}", typeIds(j).ToString()))
@@ -264,12 +264,12 @@ Partial Public Class EveCentralEndPoint
 
         End If
 
-        Dim divisor = CInt(Math.Ceiling(typeIds.Length / 150.0))
+        Dim batchCount = CInt(Math.Ceiling(typeIds.Length / 150.0))
 
         Dim startIndex = 0
         Dim endIndex As Integer = CInt(IIf(149 > typeIds.Length - 1, typeIds.Length - 1, 149))
         Dim responseCollection As New List(Of EveCentralResponse(Of DataEntities.MarketStatisticsList))
-        For i = 1 To divisor
+        For i = 1 To batchCount
             Dim queryTempList As New List(Of String)
             For j = startIndex To endIndex
                 queryTempList.Add(String.Format("typeid={0}", typeIds(j).ToString()))

@@ -50,7 +50,7 @@ Namespace zKillBoard
         Public Async Function GetKillMailsResponseAsync(settings As ZkbSettings, Optional raiseEvents As Boolean = False, Optional cacheRoot As String = Nothing) As Task(Of ZkbResponse(Of ZkbKills))
             Dim uri As Uri = settings.CreateUri
 
-            Dim appPath As String = _appDir
+            Dim cacheFolder As String = _appDir
             If String.IsNullOrWhiteSpace(cacheRoot) Then
                 If Not Directory.Exists(_appDir & _cacheDir) Then
                     Directory.CreateDirectory(_appDir & _cacheDir)
@@ -58,7 +58,7 @@ Namespace zKillBoard
                 If Not Directory.Exists(_appDir & _cacheDir & _cacheSubDir) Then
                     Directory.CreateDirectory(_appDir & _cacheDir & _cacheSubDir)
                 End If
-                appPath &= _cacheDir & _cacheSubDir
+                cacheFolder &= _cacheDir & _cacheSubDir
             Else
                 If Not Directory.Exists(_appDir & cacheRoot) Then
                     Directory.CreateDirectory(_appDir & cacheRoot)
@@ -66,11 +66,11 @@ Namespace zKillBoard
                 If Not Directory.Exists(_appDir & cacheRoot & _cacheSubDir) Then
                     Directory.CreateDirectory(_appDir & cacheRoot & _cacheSubDir)
                 End If
-                appPath &= cacheRoot & _cacheSubDir
+                cacheFolder &= cacheRoot & _cacheSubDir
             End If
 
             Dim checksum As String = Await Task.Run(Function() ComputeHash(uri.ToString))
-            Dim cacheFile As String = $"{appPath}\{checksum}.dat"
+            Dim cacheFile As String = $"{cacheFolder}\{checksum}.dat"
 
             Dim response As ZkbResponse(Of ZkbKills)
 
@@ -104,16 +104,16 @@ Namespace zKillBoard
         Public Async Function GetKillMailsAsync(settings As ZkbSettings, Optional raiseEvents As Boolean = False, Optional cacheRoot As String = Nothing) As Task(Of ZkbKills)
             Dim uri As Uri = settings.CreateUri
 
-            Dim appPath As String = _appDir
+            Dim cacheFolder As String = _appDir
             If String.IsNullOrWhiteSpace(cacheRoot) Then
-                appPath &= _cacheDir & _cacheSubDir
+                cacheFolder &= _cacheDir & _cacheSubDir
             Else
-                appPath &= cacheRoot & _cacheSubDir
+                cacheFolder &= cacheRoot & _cacheSubDir
             End If
-            Directory.CreateDirectory(appPath)
+            Directory.CreateDirectory(cacheFolder)
 
             Dim checksum As String = Await Task.Run(Function() ComputeHash(uri.ToString))
-            Dim cacheFile As String = $"{appPath}\{checksum}.dat"
+            Dim cacheFile As String = $"{cacheFolder}\{checksum}.dat"
 
             Dim response As ZkbResponse(Of ZkbKills)
 
@@ -150,8 +150,8 @@ Namespace zKillBoard
             Try
                 Dim request As HttpWebRequest = WebRequest.CreateHttp(uri)
                 request.Proxy = Nothing
-                request.ContentType = "application/x-www-form-urlencoded"
-                request.UserAgent = ""
+                request.ContentType = _contentType
+                request.UserAgent = _usrAgent
                 request.Headers.Add("Accept-Encoding", "gzip")
                 Using response As HttpWebResponse = DirectCast(Await request.GetResponseAsync().ConfigureAwait(False), HttpWebResponse)
                     Dim json As String

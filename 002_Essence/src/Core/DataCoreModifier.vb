@@ -33,7 +33,7 @@ Namespace Core
     ''' Fixed en-US so numeric columns parse the same whatever the machine's culture is.
     ''' </summary>
     Private ReadOnly _tableCulture As New CultureInfo("en-US")
-    Private Const _strRepBufferSize As Integer = 1000
+    Private Const _lineBatchSize As Integer = 1000
 
     ''' <summary>
     ''' This dictionary is the only list of readable tables, with each table's file name and whether
@@ -260,7 +260,7 @@ Namespace Core
       If IsTableFilled(dTable) Then Exit Sub
 
       Using streamr As New StreamReader(GetStream(dTable))
-        Dim strRepBuffer As New List(Of String)
+        Dim lineBatch As New List(Of String)
         Dim freeTask As Task(Of List(Of IDataTableEntry))
         Dim tasks As New List(Of Task)
 
@@ -268,26 +268,26 @@ Namespace Core
 
         ' Blank lines are skipped here too.
         While ReadLineWithoutSplit(line, streamr)
-          strRepBuffer.Add(line)
+          lineBatch.Add(line)
 
           ' Rows are parsed in batches of 1000 lines per task; for example, 2500 lines give tasks
           ' of 1000, 1000 and 500 lines.
-          If strRepBuffer.Count = _strRepBufferSize Then
-            ' The batch is copied because strRepBuffer is cleared and refilled while the task may
+          If lineBatch.Count = _lineBatchSize Then
+            ' The batch is copied because lineBatch is cleared and refilled while the task may
             ' still be reading its list.
             Dim strListCopy As New List(Of String)
-            strListCopy.AddRange(strRepBuffer)
-            strRepBuffer.Clear()
+            strListCopy.AddRange(lineBatch)
+            lineBatch.Clear()
             freeTask = Task.Run(Function() CreateTableEntryInstanceList(dTable, strListCopy))
             tasks.Add(freeTask)
           End If
         End While
 
         'Check if any at all are left to put into an own thread
-        If strRepBuffer.Count <> 0 Then
+        If lineBatch.Count <> 0 Then
           Dim strListRest As New List(Of String)
-          strListRest.AddRange(strRepBuffer)
-          strRepBuffer.Clear()
+          strListRest.AddRange(lineBatch)
+          lineBatch.Clear()
           freeTask = Task.Run(Function() CreateTableEntryInstanceList(dTable, strListRest))
           tasks.Add(freeTask)
         End If
@@ -623,64 +623,64 @@ Namespace Core
       If instance Is Nothing Then Exit Sub
       Select Case dTable
         Case DataTables.Units
-          Dim className As Unit = CType(instance, Unit)
-          _dc._UnitsTable.Add(className.UnitId, className)
+          Dim entry As Unit = CType(instance, Unit)
+          _dc._UnitsTable.Add(entry.UnitId, entry)
         Case DataTables.AttributeTypes
-          Dim className As AttributeType = CType(instance, AttributeType)
-          _dc._AttributeTypesTable.Add(className._AttributeId, className)
+          Dim entry As AttributeType = CType(instance, AttributeType)
+          _dc._AttributeTypesTable.Add(entry._AttributeId, entry)
         Case DataTables.ProductTypeAttributes
-          Dim className As ProductTypeAttribute = CType(instance, ProductTypeAttribute)
+          Dim entry As ProductTypeAttribute = CType(instance, ProductTypeAttribute)
           ' The key is the current count, so entries are numbered 0, 1, 2 … in the order they are
           ' added.
-          _dc._ProductTypeAttributesTable.Add(_dc._ProductTypeAttributesTable.Count, className)
+          _dc._ProductTypeAttributesTable.Add(_dc._ProductTypeAttributesTable.Count, entry)
         Case DataTables.ProductTypes
-          Dim className As ProductType = CType(instance, ProductType)
-          _dc._ProductTypesTable.Add(className._TypeId, className)
+          Dim entry As ProductType = CType(instance, ProductType)
+          _dc._ProductTypesTable.Add(entry._TypeId, entry)
         Case DataTables.Categories
-          Dim className As Category = CType(instance, Category)
-          _dc._CategoriesTable.Add(className._CategoryId, className)
+          Dim entry As Category = CType(instance, Category)
+          _dc._CategoriesTable.Add(entry._CategoryId, entry)
         Case DataTables.Groups
-          Dim className As Group = CType(instance, Group)
-          _dc._GroupsTable.Add(className._GroupId, className)
+          Dim entry As Group = CType(instance, Group)
+          _dc._GroupsTable.Add(entry._GroupId, entry)
         Case DataTables.Factions
-          Dim className As Faction = CType(instance, Faction)
-          _dc._FactionsTable.Add(className._FactionId, className)
+          Dim entry As Faction = CType(instance, Faction)
+          _dc._FactionsTable.Add(entry._FactionId, entry)
         Case DataTables.Races
-          Dim className As Race = CType(instance, Race)
-          _dc._RacesTable.Add(className._RaceId, className)
+          Dim entry As Race = CType(instance, Race)
+          _dc._RacesTable.Add(entry._RaceId, entry)
         Case DataTables.MarketGroups
-          Dim className As MarketGroup = CType(instance, MarketGroup)
-          _dc._MarketGroupsTable.Add(className._MarketGroupId, className)
+          Dim entry As MarketGroup = CType(instance, MarketGroup)
+          _dc._MarketGroupsTable.Add(entry._MarketGroupId, entry)
         Case DataTables.Moons
-          Dim className As Celestial = CType(instance, Celestial)
-          _dc._MoonsTable.Add(className._ItemId, className)
+          Dim entry As Celestial = CType(instance, Celestial)
+          _dc._MoonsTable.Add(entry._ItemId, entry)
         Case DataTables.Planets
-          Dim className As Celestial = CType(instance, Celestial)
-          _dc._PlanetsTable.Add(className._ItemId, className)
+          Dim entry As Celestial = CType(instance, Celestial)
+          _dc._PlanetsTable.Add(entry._ItemId, entry)
         Case DataTables.Regions
-          Dim className As Celestial = CType(instance, Celestial)
-          _dc._RegionsTable.Add(className._ItemId, className)
+          Dim entry As Celestial = CType(instance, Celestial)
+          _dc._RegionsTable.Add(entry._ItemId, entry)
         Case DataTables.Constellations
-          Dim className As Celestial = CType(instance, Celestial)
-          _dc._ConstellationsTable.Add(className._ItemId, className)
+          Dim entry As Celestial = CType(instance, Celestial)
+          _dc._ConstellationsTable.Add(entry._ItemId, entry)
         Case DataTables.SolarSystems
-          Dim className As SolarSystem = CType(instance, SolarSystem)
-          _dc._SolarSystemsTable.Add(className._ItemId, className)
+          Dim entry As SolarSystem = CType(instance, SolarSystem)
+          _dc._SolarSystemsTable.Add(entry._ItemId, entry)
         Case DataTables.ProductTypeMaterials
-          Dim className As ProductTypeMaterial = CType(instance, ProductTypeMaterial)
-          _dc._ProductTypeMaterialsTable.Add(_dc._ProductTypeMaterialsTable.Count, className)
+          Dim entry As ProductTypeMaterial = CType(instance, ProductTypeMaterial)
+          _dc._ProductTypeMaterialsTable.Add(_dc._ProductTypeMaterialsTable.Count, entry)
         Case DataTables.Stations
-          Dim className As Station = CType(instance, Station)
-          _dc._StationsTable.Add(className._StationId, className)
+          Dim entry As Station = CType(instance, Station)
+          _dc._StationsTable.Add(entry._StationId, entry)
         Case DataTables.Activities
-          Dim className As Activity = CType(instance, Activity)
-          _dc._ActivitiesTable.Add(className.ActivityId, className)
+          Dim entry As Activity = CType(instance, Activity)
+          _dc._ActivitiesTable.Add(entry.ActivityId, entry)
         Case DataTables.Blueprints
-          Dim className As Blueprint = CType(instance, Blueprint)
-          _dc._BlueprintsTable.Add(className._TypeId, className)
+          Dim entry As Blueprint = CType(instance, Blueprint)
+          _dc._BlueprintsTable.Add(entry._TypeId, entry)
         Case DataTables.SolarSystemConnections
-          Dim className As SolarSystemJump = CType(instance, SolarSystemJump)
-          _dc._SolarSystemConnectionsTable.Add(_dc._SolarSystemConnectionsTable.Count, className)
+          Dim entry As SolarSystemJump = CType(instance, SolarSystemJump)
+          _dc._SolarSystemConnectionsTable.Add(_dc._SolarSystemConnectionsTable.Count, entry)
         Case Else
       End Select
     End Sub
@@ -836,7 +836,7 @@ Namespace Core
 
     Private Function ParseInt(ByRef str As String) As Integer
       If String.IsNullOrWhiteSpace(str) Then
-        Return CInt(0)
+        Return 0
       Else
         ' An en dash (U+2013) used as a minus sign is turned into "-" so that values like "–5"
         ' still parse. CInt rounds fractional text to the nearest even integer, for example "2.5"
@@ -890,7 +890,7 @@ Namespace Core
 
     Private Function ParseBool(ByRef str As String) As Boolean
       If String.IsNullOrWhiteSpace(str) Then
-        Return CBool(False)
+        Return False
       Else
         ' CBool accepts "True"/"False" and numeric text ("0" gives False, any other number gives
         ' True); any other text throws InvalidCastException.

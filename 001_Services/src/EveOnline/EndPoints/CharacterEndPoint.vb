@@ -159,12 +159,12 @@ Namespace EveOnline.EndPoints
 
             ' The cache file name is a hash of the full URI, query string included, so each
             ' distinct request gets its own .dat file. The hashing runs on the thread pool.
-            Dim cacheDirectory As String = Await Task.Run(Function() ComputeHash(uri.ToString()))
-            Dim rootPath As String = $"/{cacheDirectory}.dat"
+            Dim hash As String = Await Task.Run(Function() ComputeHash(uri.ToString()))
+            Dim fileName As String = $"/{hash}.dat"
 
             ' The hashed file name goes in the last argument, under the fixed "/CharacterInfo"
             ' root, instead of a per-key root path.
-            Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterInfo), CharacterInfo)(uri, True, "/CharacterInfo", Nothing, rootPath).ConfigureAwait(False)
+            Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterInfo), CharacterInfo)(uri, True, "/CharacterInfo", Nothing, fileName).ConfigureAwait(False)
 
             If eveResponse.Errors.Count <> 0 AndAlso raiseEvents Then
                 OnErrorOccurred(Me, New ErrorOccurredEventArgs(eveResponse.Errors))
@@ -180,10 +180,10 @@ Namespace EveOnline.EndPoints
             Dim uri As New Uri(XmlApiBaseUrl & relativeUrl & path)
 
             ' The cacheRoot is passed on; the file name comes from the URI hash.
-            Dim cacheDirectory As String = Await Task.Run(Function() ComputeHash(uri.ToString()))
-            Dim rootPath As String = $"/{cacheDirectory}.dat"
+            Dim hash As String = Await Task.Run(Function() ComputeHash(uri.ToString()))
+            Dim fileName As String = $"/{hash}.dat"
 
-            Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterInfo), CharacterInfo)(uri, True, "/CharacterInfo", cacheRoot, rootPath).ConfigureAwait(False)
+            Dim eveResponse = Await GenericRequestAsync(Of EveResponse(Of CharacterInfo), CharacterInfo)(uri, True, "/CharacterInfo", cacheRoot, fileName).ConfigureAwait(False)
 
             If eveResponse.Errors.Count <> 0 Then
                 OnErrorOccurred(Me, New ErrorOccurredEventArgs(eveResponse.Errors))

@@ -14,10 +14,10 @@ Namespace EveOnline.EndPoints
         ''' event is raised only when raiseEvents is True.
         ''' </summary>
         Public Async Function GetServerStatusResponseAsync(Optional ByVal raiseEvents As Boolean = False, Optional ByVal cacheRoot As String = Nothing) As Task(Of EveResponse(Of ServerStatus))
-            Dim s As String = String.Empty
-            Dim shortUrl As String = String.Empty
-            _relativeUrlDictionary.TryGetValue(DataEntityTypes.ServerStatus, shortUrl)
-            Dim requestUri = New Uri(XmlApiBaseUrl & shortUrl & s)
+            Dim queryString As String = String.Empty
+            Dim relativeUrl As String = String.Empty
+            _relativeUrlDictionary.TryGetValue(DataEntityTypes.ServerStatus, relativeUrl)
+            Dim requestUri = New Uri(XmlApiBaseUrl & relativeUrl & queryString)
             Dim response = Await GenericRequestAsync(Of EveResponse(Of ServerStatus), ServerStatus)(requestUri, True, Nothing, cacheRoot, Nothing).ConfigureAwait(False)
             If response.Errors.Count <> 0 Then
                 If raiseEvents Then
@@ -32,10 +32,10 @@ Namespace EveOnline.EndPoints
         ''' and it can be Nothing or partly filled after a parse failure.
         ''' </summary>
         Public Async Function GetServerStatusAsync(Optional ByVal cacheRoot As String = Nothing) As Task(Of ServerStatus)
-            Dim s As String = String.Empty
-            Dim shortUrl As String = String.Empty
-            _relativeUrlDictionary.TryGetValue(DataEntityTypes.ServerStatus, shortUrl)
-            Dim requestUri = New Uri(XmlApiBaseUrl & shortUrl & s)
+            Dim queryString As String = String.Empty
+            Dim relativeUrl As String = String.Empty
+            _relativeUrlDictionary.TryGetValue(DataEntityTypes.ServerStatus, relativeUrl)
+            Dim requestUri = New Uri(XmlApiBaseUrl & relativeUrl & queryString)
             Dim response = Await GenericRequestAsync(Of EveResponse(Of ServerStatus), ServerStatus)(requestUri, True, Nothing, cacheRoot, Nothing).ConfigureAwait(False)
 
             If response.Errors.Count <> 0 Then

@@ -33,13 +33,13 @@ Namespace EveOnline.ErrorEntities
             _version = xmlHelper.ParseToValue(Of Double)("version", XmlEntities.Attribute, Nothing)
 
             Dim currentTime As DateTime = xmlHelper.ParseToValue(Of DateTime)("currentTime", XmlEntities.Element, Nothing)
-            Dim serverCache As DateTime = xmlHelper.ParseToValue(Of DateTime)("cachedUntil", XmlEntities.Element, Nothing)
+            Dim serverCachedUntil As DateTime = xmlHelper.ParseToValue(Of DateTime)("cachedUntil", XmlEntities.Element, Nothing)
             ' Shifts the server's expiry onto the local clock. For example, server currentTime
             ' 12:00, cachedUntil 12:30 and local now 14:05 give a difference of 2:05 and a local
             ' CachedUntil of 14:35.
             Dim timeDif As TimeSpan = DateTime.Now - currentTime
 
-            _cachedUntil = serverCache + timeDif
+            _cachedUntil = serverCachedUntil + timeDif
             _errorId = xmlHelper.ParseToValue(Of Integer)("error", XmlEntities.Attribute, "code")
             _errorMessage = xmlHelper.ParseToValue(Of String)("error", XmlEntities.Element, Nothing)
         End Sub

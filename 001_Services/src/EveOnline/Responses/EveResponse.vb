@@ -66,12 +66,12 @@ Namespace EveOnline.Responses
                 _version = xmlHelper.ParseToValue(Of Double)("version", XmlEntities.Attribute, Nothing)
 
                 Dim currentTime As DateTime = xmlHelper.ParseToValue(Of DateTime)("currentTime", XmlEntities.Element, Nothing)
-                Dim serverCache As DateTime = xmlHelper.ParseToValue(Of DateTime)("cachedUntil", XmlEntities.Element, Nothing)
+                Dim serverCachedUntil As DateTime = xmlHelper.ParseToValue(Of DateTime)("cachedUntil", XmlEntities.Element, Nothing)
                 ' Same local-clock shift as EveApiError, so CacheExpired can compare against
                 ' DateTime.Now.
                 Dim timeDif As TimeSpan = DateTime.Now - currentTime
 
-                _cachedUntil = serverCache + timeDif
+                _cachedUntil = serverCachedUntil + timeDif
                 ' The entity is assigned before its own Parse runs. A failure inside it leaves
                 ' partly filled data, while a failure earlier leaves ResponseData Nothing.
                 _responseData = New T

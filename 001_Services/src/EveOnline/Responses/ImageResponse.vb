@@ -48,13 +48,13 @@ Namespace EveOnline.Responses
             ' Blocks the calling thread until the file can be opened exclusively. The body runs at
             ' most retryCount + 1 times, so the defaults allow up to six waits of 1000 ms.
             ' retryDelay must fit in an Integer or CInt throws.
-            While Not IsFileOpen(New FileInfo(filePath)) AndAlso i <= retryCount
+            While Not CanOpenExclusively(New FileInfo(filePath)) AndAlso i <= retryCount
                 Thread.Sleep(CInt(retryDelay))
                 i += 1
             End While
 
             ' One last check after the loop; a missing file also fails here.
-            If Not IsFileOpen(New FileInfo(filePath)) Then
+            If Not CanOpenExclusively(New FileInfo(filePath)) Then
                 _ErrorList.Add(New SystemError(9))
                 _Source = ResponseSource.Error
                 Return
@@ -85,7 +85,7 @@ Namespace EveOnline.Responses
             _Source = ResponseSource.Error
         End Sub
 
-        Private Function IsFileOpen(file As FileInfo) As Boolean
+        Private Function CanOpenExclusively(file As FileInfo) As Boolean
             Try
                 ' Returns True when the file is free, meaning it opens for read with no
                 ' sharing. Any exception gives False, including a missing file.

@@ -77,7 +77,7 @@ Namespace EveOnline.Util
 
         Private WithEvents _initialTimer As New DispatcherTimer
         Private WithEvents _periodTimer As New DispatcherTimer
-        Private WithEvents _eveTimeTimer As New DispatcherTimer With {.Interval = New TimeSpan(0, 0, 1)}
+        Private WithEvents _eveTimeTimer As New DispatcherTimer With {.Interval = _second}
         ReadOnly _currentCulture As CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         ReadOnly _myAssembly As Assembly = Reflection.Assembly.GetExecutingAssembly
 
@@ -97,7 +97,7 @@ Namespace EveOnline.Util
                 ' Set and start the initial timer when initialized.
                 ' Will fire one second after Start() is called.
 
-                _initialTimer.Interval = New TimeSpan(0, 0, 1)
+                _initialTimer.Interval = _second
                 _initialTimer.Start()
             End If
         End Sub

@@ -342,13 +342,11 @@ Public Class XmlHelper
                 ' Double - e.g. Charisma - for this we need to use the server culture
                 ' as a period (.) is used to indicate decimals in XML files on the server
                 ' whereas in some locales (like some European ones) they use a comma (,) for decimals
-                ' This fixes a known bug: https://myeve.eve-online.com/ingameboard.asp?a=topic&threadID=1066864 accessed 18/08/2011
                 newObject = CTypeDynamic(Of T)(Double.Parse(strRawValue, _serverCulture))
             Case GetType(T) Is GetType(Decimal)
                 ' Decimal - e.g. ISK value in wallet transactions - for this we need to use the server culture
                 ' as a period (.) is used to indicate decimals in XML files on the server
                 ' whereas in some locales (like some European ones) they use a comma (,) for decimals
-                ' This fixes a known bug: https://myeve.eve-online.com/ingameboard.asp?a=topic&threadID=1066864 accessed 18/08/2011
                 newObject = CTypeDynamic(Of T)(Decimal.Parse(strRawValue, _serverCulture))
             Case GetType(T) Is GetType(XElement)
                 ' XElement - for this we use the datatype directly from the XElement we are working with (yes this is used)
@@ -383,25 +381,25 @@ Public Class XmlHelper
         ' Initialise a list of DataEntity objects
         Dim returnList As New List(Of T)
         ' A new instance per row, so rows never share state.
-        Dim t1 As T
+        Dim rowEntity As T
 
         ' An element with no <row> children gives an empty list, not an error.
         If _xCurrentElement.Elements("row") IsNot Nothing Then
             ' For each <row> parse the data and add to the list
             For Each xRowElement As XElement In _xCurrentElement.Elements("row")
                 ' Create new object
-                t1 = New T
+                rowEntity = New T
                 ' The default parameter value equals TimeSpan.Zero, so passing an explicit zero
                 ' offset also uses the overload without an offset.
                 If timeOffset = TimeSpan.Zero Then
                     ' Parse the output
-                    t1.Parse(xRowElement)
+                    rowEntity.Parse(xRowElement)
                 Else
                     ' Parse the output with a time offset
-                    t1.Parse(xRowElement, timeOffset)
+                    rowEntity.Parse(xRowElement, timeOffset)
                 End If
                 ' Add to return list
-                returnList.Add(t1)
+                returnList.Add(rowEntity)
             Next
 
         End If

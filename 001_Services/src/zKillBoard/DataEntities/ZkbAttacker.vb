@@ -19,7 +19,7 @@ Public Class ZkbAttacker
     ''' </summary>
     Public WriteOnly Property FinalBlowString As String
         Set
-            Me.FinalBlow = If(Value = "1", True, False)
+            Me.FinalBlow = Value = "1"
         End Set
     End Property
 

@@ -42,7 +42,7 @@ Public Class ZkbItem
         Set
             ' Only "1" sets Singleton to True. Any other string, including Nothing, sets it to
             ' False.
-            Singleton = If(Value = "1", True, False)
+            Singleton = Value = "1"
         End Set
     End Property
 #End Region ' Properties

@@ -85,15 +85,15 @@ Namespace Tables.Inventory
         ''' an "iconID" key the icon id is -1, so Link does no lookup.
         ''' </summary>
         Public Sub New(node As KeyValuePair(Of YamlNode, YamlNode))
-            Dim nameYaml As New YamlScalarNode
+            Dim scalar As New YamlScalarNode
             _CategoryId = CInt(CType(node.Key, YamlScalarNode).Value)
-            If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("iconID"), nameYaml) Then _IconId = CInt(nameYaml) Else _IconId = -1
-            If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("published"), nameYaml) Then _Published = CBool(nameYaml)
-            Dim nameYaml_Mapping As New YamlMappingNode
+            If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("iconID"), scalar) Then _IconId = CInt(scalar) Else _IconId = -1
+            If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("published"), scalar) Then _Published = CBool(scalar)
+            Dim mapping As New YamlMappingNode
             ' Only the "en" translation is kept. Without one the name stays Nothing and ToString
             ' returns an empty string.
-            If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("name"), nameYaml_Mapping) Then
-                For Each child In nameYaml_Mapping.Children
+            If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("name"), mapping) Then
+                For Each child In mapping.Children
                     If CType(child.Key, YamlScalarNode).Value = "en" Then
                         _CategoryName = CType(child.Value, YamlScalarNode).Value
                         Exit For

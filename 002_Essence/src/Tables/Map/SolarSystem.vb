@@ -64,35 +64,35 @@ Namespace Tables.Map
 
             'set group
             If Me._GroupId <> -1 AndAlso Not Me._groupLinked Then
-                If dataCore.Browser.TryFind(CType(DataTables.Groups, Int32), Me._GroupId, Me._Group) Then Me._groupLinked = True
+                If dataCore.Browser.TryFind(DataTables.Groups, Me._GroupId, Me._Group) Then Me._groupLinked = True
             Else
                 Me._groupLinked = True
             End If
 
             'set type
             If Me._TypeId <> -1 AndAlso Not Me._productTypeLinked Then
-                If dataCore.Browser.TryFind(CType(DataTables.ProductTypes, Int32), Me._TypeId, Me._Type) Then Me._productTypeLinked = True
+                If dataCore.Browser.TryFind(DataTables.ProductTypes, Me._TypeId, Me._Type) Then Me._productTypeLinked = True
             Else
                 Me._productTypeLinked = True
             End If
 
             'region
             If Me._RegionId <> -1 AndAlso Not Me._regionLinked Then
-                If dataCore.Browser.TryFind(CType(DataTables.Regions, Int32), Me._RegionId, Me._Region) Then Me._regionLinked = True
+                If dataCore.Browser.TryFind(DataTables.Regions, Me._RegionId, Me._Region) Then Me._regionLinked = True
             Else
                 Me._regionLinked = True
             End If
 
             'constellation
             If Me._ConstellationId <> -1 AndAlso Not Me._constellationLinked Then
-                If dataCore.Browser.TryFind(CType(DataTables.Constellations, Int32), Me._ConstellationId, Me._Constellation) Then Me._constellationLinked = True
+                If dataCore.Browser.TryFind(DataTables.Constellations, Me._ConstellationId, Me._Constellation) Then Me._constellationLinked = True
             Else
                 Me._constellationLinked = True
             End If
 
             'parent
             If Me._SolarSystemId <> -1 AndAlso Not Me._solarSystemLinked Then
-                If dataCore.Browser.TryFind(CType(DataTables.SolarSystems, Int32), Me._SolarSystemId, Me._SolarSystem) Then Me._solarSystemLinked = True
+                If dataCore.Browser.TryFind(DataTables.SolarSystems, Me._SolarSystemId, Me._SolarSystem) Then Me._solarSystemLinked = True
             Else
                 Me._solarSystemLinked = True
             End If
@@ -335,7 +335,7 @@ Namespace Tables.Map
 
             'from solarsystem
             If _FromSolarSystemId <> -1 AndAlso Not _fromSolarSystemLinked Then
-                If dataCore.Browser.TryFind(CType(DataTables.SolarSystems, Int32), _FromSolarSystemId, _FromSolarSystem) Then _fromSolarSystemLinked = True
+                If dataCore.Browser.TryFind(DataTables.SolarSystems, _FromSolarSystemId, _FromSolarSystem) Then _fromSolarSystemLinked = True
             Else
                 _fromSolarSystemLinked = True
             End If
@@ -346,7 +346,7 @@ Namespace Tables.Map
                 ' neighbours, when the from system was found. The flag is set in the same branch,
                 ' so repeated calls add the neighbour once. Only the from side gets a neighbour;
                 ' the reverse direction needs its own jump entry.
-                If dataCore.Browser.TryFind(CType(DataTables.SolarSystems, Int32), _ToSolarSystemId, _ToSolarSystem) Then
+                If dataCore.Browser.TryFind(DataTables.SolarSystems, _ToSolarSystemId, _ToSolarSystem) Then
                     _FromSolarSystem?.AddAdjacentSolarSystem(_ToSolarSystem)
                     _toSolarSystemLinked = True
                 End If
@@ -356,28 +356,28 @@ Namespace Tables.Map
 
             'from region
             If _FromRegionId <> -1 AndAlso Not _fromRegionLinked Then
-                If dataCore.Browser.TryFind(CType(DataTables.Regions, Int32), _FromRegionId, _FromRegion) Then _fromRegionLinked = True
+                If dataCore.Browser.TryFind(DataTables.Regions, _FromRegionId, _FromRegion) Then _fromRegionLinked = True
             Else
                 _fromRegionLinked = True
             End If
 
             'to region
             If _ToRegionId <> -1 AndAlso Not _toRegionLinked Then
-                If dataCore.Browser.TryFind(CType(DataTables.Regions, Int32), _ToRegionId, _ToRegion) Then _toRegionLinked = True
+                If dataCore.Browser.TryFind(DataTables.Regions, _ToRegionId, _ToRegion) Then _toRegionLinked = True
             Else
                 _toRegionLinked = True
             End If
 
             'from constellation
             If _FromConstellationId <> -1 AndAlso Not _fromConstellationLinked Then
-                If dataCore.Browser.TryFind(CType(DataTables.Constellations, Int32), _FromConstellationId, _FromConstellation) Then _fromConstellationLinked = True
+                If dataCore.Browser.TryFind(DataTables.Constellations, _FromConstellationId, _FromConstellation) Then _fromConstellationLinked = True
             Else
                 _fromConstellationLinked = True
             End If
 
             'to constellation
             If _ToConstellationId <> -1 AndAlso Not _toConstellationLinked Then
-                If dataCore.Browser.TryFind(CType(DataTables.Constellations, Int32), _ToConstellationId, _ToConstellation) Then _toConstellationLinked = True
+                If dataCore.Browser.TryFind(DataTables.Constellations, _ToConstellationId, _ToConstellation) Then _toConstellationLinked = True
             Else
                 _toConstellationLinked = True
             End If

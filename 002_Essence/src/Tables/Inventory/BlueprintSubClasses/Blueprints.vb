@@ -82,10 +82,10 @@ Namespace Tables.Inventory.BlueprintSubClasses
         ''' and a key outside the five listed leaves the id at -1.
         ''' </summary>
         Public Sub New(node As KeyValuePair(Of YamlNode, YamlNode), ByRef dataCore As DataCore)
-            Dim nameYaml As New YamlScalarNode()
+            Dim scalar As New YamlScalarNode()
 
             ' A missing "time" key leaves the time at 0.
-            If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("time"), nameYaml) Then _Time = nameYaml
+            If CType(node.Value, YamlMappingNode).Children.TryGetValue(New YamlScalarNode("time"), scalar) Then _Time = scalar
 
             Select Case CType(node.Key, YamlScalarNode).Value
                 Case "manufacturing"
@@ -183,9 +183,9 @@ Namespace Tables.Inventory.BlueprintSubClasses
         ''' MaterialProductType stays Nothing.
         ''' </summary>
         Public Sub New(child As YamlMappingNode, ByRef dataCore As DataCore)
-            Dim nameYaml As New YamlScalarNode()
-            If child.Children.TryGetValue(New YamlScalarNode("quantity"), nameYaml) Then _Quantity = CInt(nameYaml)
-            If child.Children.TryGetValue(New YamlScalarNode("typeID"), nameYaml) Then _TypeId = nameYaml
+            Dim scalar As New YamlScalarNode()
+            If child.Children.TryGetValue(New YamlScalarNode("quantity"), scalar) Then _Quantity = CInt(scalar)
+            If child.Children.TryGetValue(New YamlScalarNode("typeID"), scalar) Then _TypeId = scalar
 
             If _TypeId <> -1 AndAlso Not _materialProductTypeLinked AndAlso dataCore.Browser.TryFind(DataTables.ProductTypes, _TypeId, _MaterialProductType) Then _materialProductTypeLinked = True
         End Sub
@@ -246,12 +246,12 @@ Namespace Tables.Inventory.BlueprintSubClasses
         End Sub
 
         Public Sub New(child As YamlMappingNode, ByRef dataCore As DataCore)
-            Dim nameYaml As New YamlScalarNode()
-            If child.Children.TryGetValue(New YamlScalarNode("quantity"), nameYaml) Then _Quantity = CInt(nameYaml)
+            Dim scalar As New YamlScalarNode()
+            If child.Children.TryGetValue(New YamlScalarNode("quantity"), scalar) Then _Quantity = CInt(scalar)
             ' Parsed with the invariant culture so a value such as "0.3" reads the same on every
             ' machine locale. A missing key leaves the probability at 0.
-            If child.Children.TryGetValue(New YamlScalarNode("probability"), nameYaml) Then _Probability = Double.Parse(nameYaml.Value, Global.System.Globalization.CultureInfo.InvariantCulture)
-            If child.Children.TryGetValue(New YamlScalarNode("typeID"), nameYaml) Then _TypeId = CInt(nameYaml)
+            If child.Children.TryGetValue(New YamlScalarNode("probability"), scalar) Then _Probability = Double.Parse(scalar.Value, Global.System.Globalization.CultureInfo.InvariantCulture)
+            If child.Children.TryGetValue(New YamlScalarNode("typeID"), scalar) Then _TypeId = CInt(scalar)
 
             ' Linking happens only here, so a type that is not found leaves the product NotLinked.
             If _TypeId <> -1 AndAlso Not _productProductTypeLinked AndAlso dataCore.Browser.TryFind(DataTables.ProductTypes, _TypeId, _ProductProductType) Then _productProductTypeLinked = True
@@ -308,9 +308,9 @@ Namespace Tables.Inventory.BlueprintSubClasses
         ''' Missing keys leave the id at -1 and the level at 0.
         ''' </summary>
         Public Sub New(child As YamlMappingNode, ByRef dataCore As DataCore)
-            Dim nameYaml As New YamlScalarNode()
-            If child.Children.TryGetValue(New YamlScalarNode("level"), nameYaml) Then _Level = nameYaml
-            If child.Children.TryGetValue(New YamlScalarNode("typeID"), nameYaml) Then _TypeId = nameYaml
+            Dim scalar As New YamlScalarNode()
+            If child.Children.TryGetValue(New YamlScalarNode("level"), scalar) Then _Level = scalar
+            If child.Children.TryGetValue(New YamlScalarNode("typeID"), scalar) Then _TypeId = scalar
 
             If _TypeId <> -1 AndAlso Not _skillProductTypeLinked AndAlso dataCore.Browser.TryFind(DataTables.ProductTypes, _TypeId, _SkillProductType) Then _skillProductTypeLinked = True
         End Sub
