@@ -701,10 +701,10 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
         ' The diagonal is drawn only when both cut-ins of the corner are nonzero. This matches
         ' DrawBackground, which keeps the corner square if either one is zero.
         If Me.TopLeftHeightCutIn <> 0 AndAlso Me.TopLeftWidthCutIn <> 0 Then
-            Dim VerticalCut As New LineGeometry()
-            VerticalCut.StartPoint = New Point(Borders.TopLeft.X, Borders.TopLeft.Y + Me.TopLeftHeightCutIn)
-            VerticalCut.EndPoint = New Point(Borders.TopLeft.X + Me.TopLeftWidthCutIn, Borders.TopLeft.Y + Borders.TopLeft.Y)
-            Geo.Children.Add(VerticalCut)
+            Dim DiagonalCut As New LineGeometry()
+            DiagonalCut.StartPoint = New Point(Borders.TopLeft.X, Borders.TopLeft.Y + Me.TopLeftHeightCutIn)
+            DiagonalCut.EndPoint = New Point(Borders.TopLeft.X + Me.TopLeftWidthCutIn, Borders.TopLeft.Y + Borders.TopLeft.Y)
+            Geo.Children.Add(DiagonalCut)
         End If
         If Me.TopLeftWidthAppendix <> 0 Then
             Dim HorizontalG As New LineGeometry()
@@ -721,14 +721,14 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
 
         ' Strokes are centred on the element's bounds, so half of the thickness on the straight
         ' edges falls outside the rect 0..ActualWidth, 0..ActualHeight.
-        Dim BGorder As New Pen
-        BGorder.Brush = Me.BorderBrush
-        BGorder.Thickness = Me.BorderThickness
+        Dim BorderPen As New Pen
+        BorderPen.Brush = Me.BorderBrush
+        BorderPen.Thickness = Me.BorderThickness
         ' Round caps extend each line by half the thickness past its end points. This closes the
         ' joins between the edge strokes and the diagonal without a shared path.
-        BGorder.EndLineCap = PenLineCap.Round
-        BGorder.StartLineCap = PenLineCap.Round
-        drawingContext.DrawGeometry(Nothing, BGorder, Geo)
+        BorderPen.EndLineCap = PenLineCap.Round
+        BorderPen.StartLineCap = PenLineCap.Round
+        drawingContext.DrawGeometry(Nothing, BorderPen, Geo)
     End Sub
     Private Sub DrawTopRightBorder(drawingContext As DrawingContext)
         Dim Borders As New Rect(0, 0, Me.ActualWidth, Me.ActualHeight)
@@ -748,10 +748,10 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
             End If
         End If
         If Me.TopRightHeightCutIn <> 0 AndAlso Me.TopRightWidthCutIn <> 0 Then
-            Dim VerticalCut As New LineGeometry()
-            VerticalCut.StartPoint = New Point(Borders.TopRight.X - Me.TopRightWidthCutIn, Borders.TopRight.Y)
-            VerticalCut.EndPoint = New Point(Borders.TopRight.X, Borders.TopRight.Y + Me.TopRightHeightCutIn)
-            Geo.Children.Add(VerticalCut)
+            Dim DiagonalCut As New LineGeometry()
+            DiagonalCut.StartPoint = New Point(Borders.TopRight.X - Me.TopRightWidthCutIn, Borders.TopRight.Y)
+            DiagonalCut.EndPoint = New Point(Borders.TopRight.X, Borders.TopRight.Y + Me.TopRightHeightCutIn)
+            Geo.Children.Add(DiagonalCut)
         End If
         If Me.TopRightHeightAppendix <> 0 Then
             Dim VerticalG As New LineGeometry()
@@ -766,12 +766,12 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
             End If
         End If
 
-        Dim BGorder As New Pen
-        BGorder.Brush = Me.BorderBrush
-        BGorder.Thickness = Me.BorderThickness
-        BGorder.EndLineCap = PenLineCap.Round
-        BGorder.StartLineCap = PenLineCap.Round
-        drawingContext.DrawGeometry(Nothing, BGorder, Geo)
+        Dim BorderPen As New Pen
+        BorderPen.Brush = Me.BorderBrush
+        BorderPen.Thickness = Me.BorderThickness
+        BorderPen.EndLineCap = PenLineCap.Round
+        BorderPen.StartLineCap = PenLineCap.Round
+        drawingContext.DrawGeometry(Nothing, BorderPen, Geo)
     End Sub
     Private Sub DrawBottomRightBorder(drawingContext As DrawingContext)
         Dim Borders As New Rect(0, 0, Me.ActualWidth, Me.ActualHeight)
@@ -792,10 +792,10 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
             End If
         End If
         If Me.BottomRightHeightCutIn <> 0 AndAlso Me.BottomRightWidthCutIn <> 0 Then
-            Dim VerticalCut As New LineGeometry()
-            VerticalCut.StartPoint = New Point(Borders.BottomRight.X, Borders.BottomRight.Y - Me.BottomRightHeightCutIn)
-            VerticalCut.EndPoint = New Point(Borders.BottomRight.X - Me.BottomRightWidthCutIn, Borders.BottomRight.Y)
-            Geo.Children.Add(VerticalCut)
+            Dim DiagonalCut As New LineGeometry()
+            DiagonalCut.StartPoint = New Point(Borders.BottomRight.X, Borders.BottomRight.Y - Me.BottomRightHeightCutIn)
+            DiagonalCut.EndPoint = New Point(Borders.BottomRight.X - Me.BottomRightWidthCutIn, Borders.BottomRight.Y)
+            Geo.Children.Add(DiagonalCut)
         End If
         If Me.BottomRightWidthAppendix <> 0 Then
             Dim HorizontalG As New LineGeometry()
@@ -810,12 +810,12 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
             End If
         End If
 
-        Dim BGorder As New Pen
-        BGorder.Brush = Me.BorderBrush
-        BGorder.Thickness = Me.BorderThickness
-        BGorder.EndLineCap = PenLineCap.Round
-        BGorder.StartLineCap = PenLineCap.Round
-        drawingContext.DrawGeometry(Nothing, BGorder, Geo)
+        Dim BorderPen As New Pen
+        BorderPen.Brush = Me.BorderBrush
+        BorderPen.Thickness = Me.BorderThickness
+        BorderPen.EndLineCap = PenLineCap.Round
+        BorderPen.StartLineCap = PenLineCap.Round
+        drawingContext.DrawGeometry(Nothing, BorderPen, Geo)
     End Sub
     Private Sub DrawBottomLeftBorder(drawingContext As DrawingContext)
         Dim Borders As New Rect(0, 0, Me.ActualWidth, Me.ActualHeight)
@@ -835,10 +835,10 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
             End If
         End If
         If Me.BottomLeftHeightCutIn <> 0 AndAlso Me.BottomLeftWidthCutIn <> 0 Then
-            Dim VerticalCut As New LineGeometry()
-            VerticalCut.StartPoint = New Point(Borders.BottomLeft.X + Me.BottomLeftWidthCutIn, Borders.BottomLeft.Y)
-            VerticalCut.EndPoint = New Point(Borders.BottomLeft.X, Borders.BottomLeft.Y - Me.BottomLeftHeightCutIn)
-            Geo.Children.Add(VerticalCut)
+            Dim DiagonalCut As New LineGeometry()
+            DiagonalCut.StartPoint = New Point(Borders.BottomLeft.X + Me.BottomLeftWidthCutIn, Borders.BottomLeft.Y)
+            DiagonalCut.EndPoint = New Point(Borders.BottomLeft.X, Borders.BottomLeft.Y - Me.BottomLeftHeightCutIn)
+            Geo.Children.Add(DiagonalCut)
         End If
         If Me.BottomLeftHeightAppendix <> 0 Then
             Dim VerticalG As New LineGeometry()
@@ -853,12 +853,12 @@ DependencyProperty = DependencyProperty.Register(NameOf(BottomRightHeightAppendi
             End If
         End If
 
-        Dim BGorder As New Pen
-        BGorder.Brush = Me.BorderBrush
-        BGorder.Thickness = Me.BorderThickness
-        BGorder.EndLineCap = PenLineCap.Round
-        BGorder.StartLineCap = PenLineCap.Round
-        drawingContext.DrawGeometry(Nothing, BGorder, Geo)
+        Dim BorderPen As New Pen
+        BorderPen.Brush = Me.BorderBrush
+        BorderPen.Thickness = Me.BorderThickness
+        BorderPen.EndLineCap = PenLineCap.Round
+        BorderPen.StartLineCap = PenLineCap.Round
+        drawingContext.DrawGeometry(Nothing, BorderPen, Geo)
     End Sub
 
     ''' <summary>

@@ -256,11 +256,11 @@ Namespace Controls
             Dim pathfig As New PathFigure(startPoint, pathsegcol, True)
             Dim pathfigcol As New PathFigureCollection
             pathfigcol.Add(pathfig)
-            Dim speedo As New PathGeometry(pathfigcol)
+            Dim backgroundGeometry As New PathGeometry(pathfigcol)
 
             ' No pen here; OnRender draws the outline.
             drawingContext.PushOpacity(BackgroundOpacity)
-            drawingContext.DrawGeometry(BackgroundBrush, Nothing, speedo)
+            drawingContext.DrawGeometry(BackgroundBrush, Nothing, backgroundGeometry)
             drawingContext.Pop()
         End Sub
 

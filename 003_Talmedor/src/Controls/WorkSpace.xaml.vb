@@ -372,9 +372,9 @@ Namespace Controls
                 Case NotifyCollectionChangedAction.Reset
                     ContentWidth = MinimumContentWidth
                     ContentHeight = MinimumContentHeight
-                    Dim vpc As Double = ContentWidth / MinimumContentWidth
-                    Dim vpr As Double = ContentHeight / MinimumContentHeight
-                    _expansionMatrix = New ExpansionMatrix(CUInt(vpr), CUInt(vpc))
+                    Dim columnCount As Double = ContentWidth / MinimumContentWidth
+                    Dim rowCount As Double = ContentHeight / MinimumContentHeight
+                    _expansionMatrix = New ExpansionMatrix(CUInt(rowCount), CUInt(columnCount))
             End Select
 
             If Not _disableCollectionChangedUndoRedo Then
@@ -651,9 +651,9 @@ Namespace Controls
             ContentHeight = System.Math.Ceiling(maxY / MinimumContentHeight) * MinimumContentHeight
             ' Read back after the setters, so the matrix uses the coerced sizes. With minimums of
             ' 1200 by 800, a size of 3600 by 1600 gives 2 rows and 3 columns.
-            Dim vpc As Double = ContentWidth / MinimumContentWidth
-            Dim vpr As Double = ContentHeight / MinimumContentHeight
-            _expansionMatrix = New ExpansionMatrix(CUInt(vpr), CUInt(vpc))
+            Dim columnCount As Double = ContentWidth / MinimumContentWidth
+            Dim rowCount As Double = ContentHeight / MinimumContentHeight
+            _expansionMatrix = New ExpansionMatrix(CUInt(rowCount), CUInt(columnCount))
         End Sub
 
         Public Sub DisableUndo()
@@ -716,12 +716,12 @@ Namespace Controls
                 If _keepAliveTimer750 IsNot Nothing Then
                     _keepAliveTimer750.Complete()
                 End If
-                Dim timerList As New List(Of WorkSpaceItem)
+                Dim movedItems As New List(Of WorkSpaceItem)
                 For Each wsiInWorkSpace As WorkSpaceItem In PART_WorkSpaceListBox.Items
-                    If wsiInWorkSpace.IsSelected Then timerList.Add(wsiInWorkSpace)
+                    If wsiInWorkSpace.IsSelected Then movedItems.Add(wsiInWorkSpace)
                 Next
                 If _validMove Then
-                    NeedsResize(timerList, Enums.WsiActions.Move)
+                    NeedsResize(movedItems, Enums.WsiActions.Move)
                     _validMove = False
                 End If
             End If
@@ -892,17 +892,17 @@ Namespace Controls
                 _keepAliveTimer750.Complete()
             End If
 
-            Dim timerList As New List(Of WorkSpaceItem)
+            Dim movedItems As New List(Of WorkSpaceItem)
             ' Connected items of items that update them are included, so the resize check also
             ' covers items that may have moved with the selection.
             If (CType(sender, WorkSpaceItem).IsSelected) Then
                 For Each wsiInWorkSpace As WorkSpaceItem In PART_WorkSpaceListBox.Items
                     If wsiInWorkSpace.IsSelected Then
-                        timerList.Add(wsiInWorkSpace)
+                        movedItems.Add(wsiInWorkSpace)
                         If wsiInWorkSpace.UpdatesConnectedItems Then
                             For Each connection As KeyValuePair(Of Integer, Tuple(Of WindowsPoint, List(Of WorkSpaceItem))) In wsiInWorkSpace.ConnectedItems
                                 For Each connectedItem As WorkSpaceItem In connection.Value.Item2
-                                    timerList.Add(connectedItem)
+                                    movedItems.Add(connectedItem)
                                 Next
                             Next
                         End If
@@ -910,7 +910,7 @@ Namespace Controls
                 Next
             End If
             If _validMove Then
-                NeedsResize(timerList, Enums.WsiActions.Move)
+                NeedsResize(movedItems, Enums.WsiActions.Move)
                 _validMove = False
             Else
                 If Not (Keyboard.IsKeyDown(Key.LeftCtrl)) AndAlso Not (Keyboard.IsKeyDown(Key.RightCtrl)) Then
@@ -950,7 +950,7 @@ Namespace Controls
                 ' call moves the items by the increment only.
                 Dim drag As Vector = currentPosition - _wsiMouseDown
                 _wsiMouseDown = currentPosition
-                Dim timerList As New List(Of WorkSpaceItem)
+                Dim movedItems As New List(Of WorkSpaceItem)
                 If (CType(sender, WorkSpaceItem).IsSelected) Then
                     For Each wsiInWorkSpace As WorkSpaceItem In PART_WorkSpaceListBox.Items
                         If wsiInWorkSpace.IsSelected Then
@@ -958,14 +958,14 @@ Namespace Controls
                             wsiInWorkSpace.Y += drag.Y
                             wsiInWorkSpace.UpdateConnectionPointLocations(drag)
                             wsiInWorkSpace.UpdateConnectedItems()
-                            timerList.Add(wsiInWorkSpace)
+                            movedItems.Add(wsiInWorkSpace)
                         End If
                     Next
                 End If
                 ' A zero step neither starts the timer nor marks a move.
                 If drag.X <> 0 OrElse drag.Y <> 0 Then
-                    If timerList.Count > 0 Then
-                        DelayedMove750(CloneList(timerList), drag)
+                    If movedItems.Count > 0 Then
+                        DelayedMove750(CloneList(movedItems), drag)
                         _validMove = True
                     End If
                 End If
@@ -983,9 +983,9 @@ Namespace Controls
         ''' </summary>
         Private Sub InitializeExpansionAndShrink()
             If _expansionMatrix Is Nothing Then
-                Dim vpc As Double = ContentWidth / MinimumContentWidth
-                Dim vpr As Double = ContentHeight / MinimumContentHeight
-                _expansionMatrix = New ExpansionMatrix(CUInt(vpr), CUInt(vpc))
+                Dim columnCount As Double = ContentWidth / MinimumContentWidth
+                Dim rowCount As Double = ContentHeight / MinimumContentHeight
+                _expansionMatrix = New ExpansionMatrix(CUInt(rowCount), CUInt(columnCount))
             End If
         End Sub
         ''' <summary>
@@ -995,7 +995,7 @@ Namespace Controls
         ''' </summary>
         Private Function NeedsResize(targetItems As List(Of WorkSpaceItem), action As Enums.WsiActions) As Boolean
             InitializeExpansionAndShrink()
-            Dim performedExpansion As Boolean
+            Dim performedResize As Boolean
 
             If action = Enums.WsiActions.Add Then
                 'See if any expansion is needed  
@@ -1011,7 +1011,7 @@ Namespace Controls
                         _redoStack.Clear()
                         CommandManager.InvalidateRequerySuggested()
                         Expand(expansionOperations)
-                        performedExpansion = True
+                        performedResize = True
                     End If
                 End If
 
@@ -1020,7 +1020,7 @@ Namespace Controls
                 UpdateExpansionMatrix(targetItems, action)
 
                 'If we performed an expansion operation we might also need to shrink
-                If performedExpansion Then
+                If performedResize Then
                     ' Runs even when the result is empty. The entry is then still replaced with
                     ' AddExpandAndShrink, holding an empty shrink dictionary.
                     Dim shrinkOperations = CheckAndGetShrinkOperations()
@@ -1030,7 +1030,7 @@ Namespace Controls
                     _redoStack.Clear()
                     CommandManager.InvalidateRequerySuggested()
 
-                    performedExpansion = True
+                    performedResize = True
                     Shrink(shrinkOperations)
                 End If
             ElseIf action = Enums.WsiActions.Remove Then
@@ -1042,7 +1042,7 @@ Namespace Controls
                     _undoStack.Push(New WsResize(Nothing, shrinkOperations, Enums.ResizeTypes.RemoveShrink, CloneList(targetItems)))
                     _redoStack.Clear()
                     CommandManager.InvalidateRequerySuggested()
-                    performedExpansion = True
+                    performedResize = True
                     Shrink(shrinkOperations)
                 End If
             ElseIf action = Enums.WsiActions.Move Then
@@ -1061,7 +1061,7 @@ Namespace Controls
                         _redoStack.Clear()
                         CommandManager.InvalidateRequerySuggested()
                         Expand(expansionOperations)
-                        performedExpansion = True
+                        performedResize = True
                     End If
                 End If
 
@@ -1071,7 +1071,7 @@ Namespace Controls
 
                 If shrinkOperations.Count > 0 Then
                     'If we performed an expansion operation we might also need to shrink
-                    If performedExpansion Then
+                    If performedResize Then
                         'Only pop to remove the move operations, after this remove the last element with .pop (we don't need to add it back since it will be re-added in the WsResize operation)
                         Dim tempResizeAction As WsResize = CType(_undoStack.Pop(), WsResize)
 
@@ -1087,13 +1087,13 @@ Namespace Controls
                         _redoStack.Clear()
                         CommandManager.InvalidateRequerySuggested()
                     End If
-                    performedExpansion = True
+                    performedResize = True
                     Shrink(shrinkOperations)
                 End If
                 UpdateExpansionMatrix(targetItems, action)
             End If
 
-            Return performedExpansion
+            Return performedResize
         End Function
 
         Private Function NeedsExpansion(targetItems As List(Of WorkSpaceItem)) As List(Of WorkSpaceItem)
@@ -1484,8 +1484,8 @@ Namespace Controls
                 _disableCollectionChangedUndoRedo = True
                 If addOrRemoveAction.ActionType = Enums.WsiActions.Add Then
                     'Was an add, remove items from the workspace
-                    For Each wsiToAdd In addOrRemoveAction.TargetItems
-                        CType(PART_WorkSpaceListBox.ItemsSource, ICollection(Of WorkSpaceItem)).Remove(wsiToAdd)
+                    For Each wsiToRemove In addOrRemoveAction.TargetItems
+                        CType(PART_WorkSpaceListBox.ItemsSource, ICollection(Of WorkSpaceItem)).Remove(wsiToRemove)
                     Next
                     'Also go disconnect the items, all items that were connected to them need to disconnect unless they were connected before (thus would've been deleted before this add)
                     DisconnectAdd(addOrRemoveAction.TargetItems)
@@ -1525,8 +1525,8 @@ Namespace Controls
                 _disableCollectionChangedUndoRedo = True
                 If resizeAction.ResizeType = Enums.ResizeTypes.AddExpand Then
                     'Was an expandaction, just remove the items without doing anything else
-                    For Each wsiToAdd In resizeAction.TargetItems
-                        CType(PART_WorkSpaceListBox.ItemsSource, ICollection(Of WorkSpaceItem)).Remove(wsiToAdd)
+                    For Each wsiToRemove In resizeAction.TargetItems
+                        CType(PART_WorkSpaceListBox.ItemsSource, ICollection(Of WorkSpaceItem)).Remove(wsiToRemove)
                     Next
                     Shrink(resizeAction.ExpandOperations)
 
@@ -1550,8 +1550,8 @@ Namespace Controls
                     'First fix shrink operations (so expand then shrink normally) By reversing it
                     Expand(resizeAction.ShrinkOperations)
                     'Fix the expand operations
-                    For Each wsiToAdd In resizeAction.TargetItems
-                        CType(PART_WorkSpaceListBox.ItemsSource, ICollection(Of WorkSpaceItem)).Remove(wsiToAdd)
+                    For Each wsiToRemove In resizeAction.TargetItems
+                        CType(PART_WorkSpaceListBox.ItemsSource, ICollection(Of WorkSpaceItem)).Remove(wsiToRemove)
                     Next
 
                     'Shrink back
@@ -1793,23 +1793,23 @@ Namespace Controls
         ''' </summary>
         Private Sub DoConnectedRemove(ByRef wsiList As List(Of WorkSpaceItem))
             'Loop though de deletion list and see if it contains any items that should also remove connected items if removed
-            Dim removeDeleteTheConnections As New List(Of WorkSpaceItem)
+            Dim cascadingItems As New List(Of WorkSpaceItem)
             Dim addDisconnectList As New List(Of WorkSpaceItem)
             For Each itm In wsiList
                 If itm.RemovesConnectedItems Then
-                    removeDeleteTheConnections.Add(itm)
+                    cascadingItems.Add(itm)
                 ElseIf itm.ConnectedItems.Count > 0 Then
                     addDisconnectList.Add(itm)
                 End If
             Next
-            If removeDeleteTheConnections.Count > 0 Then
+            If cascadingItems.Count > 0 Then
                 ' Tracking is off, so the cascaded removals do not record entries of their own.
                 _disableCollectionChangedUndoRedo = True
                 'If there's any items with a connected delete we loop though its connections and add them
-                For Each mgcItem In removeDeleteTheConnections
-                    If mgcItem.RemovesConnectedItems Then
+                For Each cascadingItem In cascadingItems
+                    If cascadingItem.RemovesConnectedItems Then
                         'Add the objects to delete with the main list
-                        For Each connections In mgcItem.ConnectedItems
+                        For Each connections In cascadingItem.ConnectedItems
                             For Each connItem In connections.Value.Item2
                                 'The items should be found in the content area and can be removed 
                                 Dim wsiFound = FindItemInContentArea(connItem)
@@ -1831,15 +1831,15 @@ Namespace Controls
             End If
             If addDisconnectList.Count > 0 Then
                 'This shouldn't be the case, needs more testing but since it could end up in a deadlock it's best to disconnect/reconnect the ClonedDisconnectsList
-                For Each nonMgcItem In addDisconnectList
+                For Each disconnectingItem In addDisconnectList
                     ' Emptied before the disconnects, so Reconnect later replays only this
                     ' removal's disconnects.
-                    nonMgcItem.ClonedDisconnects.Clear()
-                    For Each connections In nonMgcItem.ConnectedItems
+                    disconnectingItem.ClonedDisconnects.Clear()
+                    For Each connections In disconnectingItem.ConnectedItems
                         For Each item In connections.Value.Item2
-                            Dim docntd = FindItemInContentArea(item)
-                            If Not (docntd Is Nothing) Then
-                                nonMgcItem.DisconnectFrom(docntd)
+                            Dim connectedWsi = FindItemInContentArea(item)
+                            If Not (connectedWsi Is Nothing) Then
+                                disconnectingItem.DisconnectFrom(connectedWsi)
                             End If
                         Next
                     Next

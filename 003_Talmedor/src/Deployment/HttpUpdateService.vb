@@ -133,7 +133,7 @@ Namespace Deployment
             Try
                 If String.IsNullOrWhiteSpace(_serverInfo.Url) Then Return False
 
-                Dim listDirectoryReq As HttpWebRequest = DirectCast(WebRequest.CreateHttp(New Uri(If(String.IsNullOrWhiteSpace(_listDirectoryScriptName), _serverInfo.Url, String.Format("{0}/{1}", _serverInfo.Url, _listDirectoryScriptName)))), HttpWebRequest)
+                Dim listDirectoryReq As HttpWebRequest = WebRequest.CreateHttp(New Uri(If(String.IsNullOrWhiteSpace(_listDirectoryScriptName), _serverInfo.Url, String.Format("{0}/{1}", _serverInfo.Url, _listDirectoryScriptName))))
                 listDirectoryReq.Method = "GET"
                 listDirectoryReq.ContentType = "text/xml"
                 listDirectoryReq.Credentials = New NetworkCredential(_serverInfo.Username, _serverInfo.Password)
@@ -180,7 +180,7 @@ Namespace Deployment
 
             If String.IsNullOrWhiteSpace(fileName) Then Return False
 
-            Dim installFileDownloadRequest As HttpWebRequest = DirectCast(WebRequest.CreateHttp(New Uri(String.Format("{0}/{1}?fileName={2}&chunkSize={3}", _serverInfo.Url, _downloadFileScriptName, Uri.EscapeDataString(fileName), chunkSize))), HttpWebRequest)
+            Dim installFileDownloadRequest As HttpWebRequest = WebRequest.CreateHttp(New Uri(String.Format("{0}/{1}?fileName={2}&chunkSize={3}", _serverInfo.Url, _downloadFileScriptName, Uri.EscapeDataString(fileName), chunkSize)))
             installFileDownloadRequest.Method = "GET"
             installFileDownloadRequest.ContentType = "text/plain"
             installFileDownloadRequest.Credentials = New NetworkCredential(_serverInfo.Username, _serverInfo.Password)
@@ -279,7 +279,7 @@ Namespace Deployment
             If clientSavePath.EndsWith("\") Then clientSavePath = clientSavePath.Remove(clientSavePath.LastIndexOf("\", StringComparison.Ordinal))
             If String.IsNullOrWhiteSpace(remoteFileName) Then Return False
 
-            Dim installFileDownloadRequest As HttpWebRequest = DirectCast(WebRequest.CreateHttp(New Uri(String.Format("{0}/{1}?fileName={2}&chunkSize={3}", _serverInfo.Url, _downloadFileScriptName, Uri.EscapeDataString(remoteFileName), chunkSize))), HttpWebRequest)
+            Dim installFileDownloadRequest As HttpWebRequest = WebRequest.CreateHttp(New Uri(String.Format("{0}/{1}?fileName={2}&chunkSize={3}", _serverInfo.Url, _downloadFileScriptName, Uri.EscapeDataString(remoteFileName), chunkSize)))
 
             installFileDownloadRequest.Method = "GET"
             installFileDownloadRequest.ContentType = "application/octet-stream"

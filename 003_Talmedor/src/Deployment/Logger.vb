@@ -173,7 +173,7 @@ Namespace Deployment
         ''' </summary>
         ''' <param name="g">The group to be removed.</param>
         ''' <returns>Whether the group has been removed successfully.</returns>
-        Public Function TryRemovegroup(ByVal g As Util.Group) As Boolean Implements IGroupManager.TryRemoveGroup
+        Public Function TryRemoveGroup(ByVal g As Util.Group) As Boolean Implements IGroupManager.TryRemoveGroup
             For Each p In _groupsDictionary
                 If p.Value = g Then
                     _groupsDictionary.Remove(p.Key)
@@ -329,7 +329,7 @@ Namespace Deployment
         Public Function Log(ByVal msg As String, ByVal ParamArray groups As Integer()) As Boolean
             Dim dispatcher = System.Windows.Application.Current?.Dispatcher
             If dispatcher Is Nothing Then Return Log(New LogMessage(msg, groups))
-            Return CBool(dispatcher.Invoke(Function() Log(New LogMessage(msg, groups))))
+            Return dispatcher.Invoke(Function() Log(New LogMessage(msg, groups)))
         End Function
 
         ''' <summary>

@@ -435,12 +435,12 @@ Namespace Deployment
             _updateInformation.Clear()
             RaiseEvent CheckForUpdatesStarted(Me, Nothing)
 
-            Dim hasUpdates As Boolean
+            Dim checkSucceeded As Boolean
             Dim fromSecondarySource As Boolean
 
             Select Case _updateMode
                 Case Deployment.Enums.UpdateModes.Http
-                    hasUpdates = Await CheckForUpdatesHttp()
+                    checkSucceeded = Await CheckForUpdatesHttp()
 
                     If Not IsUpdateAvailable AndAlso _checkSecondarySource AndAlso
                        Not String.IsNullOrWhiteSpace(_listDirectoryScriptNameSecondary) AndAlso
@@ -448,7 +448,7 @@ Namespace Deployment
                         _httpUpdateManager.ListDirectoryScriptName = _listDirectoryScriptNameSecondary
                         _httpUpdateManager.DownloadFileScriptName = _fileDownloadScriptNameSecondary
 
-                        hasUpdates = Await CheckForUpdatesHttp()
+                        checkSucceeded = Await CheckForUpdatesHttp()
 
                         _httpUpdateManager.ListDirectoryScriptName = _listDirectoryScriptName
                         _httpUpdateManager.DownloadFileScriptName = _fileDownloadScriptName
@@ -456,12 +456,12 @@ Namespace Deployment
                         fromSecondarySource = True
                     End If
                 Case Deployment.Enums.UpdateModes.Ftp
-                    hasUpdates = Await CheckForUpdatesFtp()
+                    checkSucceeded = Await CheckForUpdatesFtp()
                 Case Else
                     Throw New NotImplementedException("The chosen update mode does not exist or is not yet implemented.")
             End Select
 
-            If hasUpdates Then
+            If checkSucceeded Then
                 RaiseEvent CheckForUpdatesEnded(Me, Nothing)
             End If
 
@@ -604,10 +604,10 @@ Namespace Deployment
                 Return False
             End If
 
-            Dim dpVersionInfo = String.Empty
+            Dim instructionsText = String.Empty
 
             If Not Await Task.Run(
-                Function() _httpUpdateManager.DownloadTextFile(_remoteUpdateInstructionsFileName, dpVersionInfo,
+                Function() _httpUpdateManager.DownloadTextFile(_remoteUpdateInstructionsFileName, instructionsText,
                                                      remoteUpdateInstructionFileSize, 8192UI, True)) Then
                 RaiseEvent UpdateErrorOccurred(Me,
                                                New MessageEventArgs(
@@ -615,7 +615,7 @@ Namespace Deployment
                 Return False
             End If
 
-            ParseInstructions(dpVersionInfo)
+            ParseInstructions(instructionsText)
 
             Return True
         End Function

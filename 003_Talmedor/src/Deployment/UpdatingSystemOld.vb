@@ -16,9 +16,9 @@ Namespace Deployment
             Get
                 Return _guiDispatcher
             End Get
-            Set(sender As Dispatcher)
-                If _guiDispatcher Is sender Then Return
-                _guiDispatcher = sender
+            Set(value As Dispatcher)
+                If _guiDispatcher Is value Then Return
+                _guiDispatcher = value
             End Set
         End Property
 
@@ -38,8 +38,8 @@ Namespace Deployment
             If (GuiDispatcher Is Nothing) Then
                 Me.OnDownloadedNrOfBytes(sender, e)
             Else
-                Dim metho As New DownloadedNrOfBytesDelegate(AddressOf OnDownloadedNrOfBytes)
-                GuiDispatcher.BeginInvoke(metho, sender, e)
+                Dim handler As New DownloadedNrOfBytesDelegate(AddressOf OnDownloadedNrOfBytes)
+                GuiDispatcher.BeginInvoke(handler, sender, e)
             End If
         End Sub
 
@@ -51,8 +51,8 @@ Namespace Deployment
             If (GuiDispatcher Is Nothing) Then
                 Me.OnDownloadedNrOfBytesText(sender, e)
             Else
-                Dim metho As New DownloadedNrOfBytesTextDelegate(AddressOf OnDownloadedNrOfBytesText)
-                GuiDispatcher.BeginInvoke(metho, sender, e)
+                Dim handler As New DownloadedNrOfBytesTextDelegate(AddressOf OnDownloadedNrOfBytesText)
+                GuiDispatcher.BeginInvoke(handler, sender, e)
             End If
         End Sub
         Private Sub OnDownloadedNrOfBytesText(sender As Object, e As Deployment.EventArguments.DownloadEventArgs)
@@ -92,13 +92,13 @@ Namespace Deployment
             End Get
         End Property
 
-        Public Sub New(filesToMonitor As List(Of FileSystem.FileInformationExtended), updateDownloadDirectory As String, patcherInfo As FileSystem.FileInformationExtended, serverInfo As ServerInformation, remoteUpdateInformationFileNameName As String, iconToUse As FileSystem.FileInformationExtended, fileToRun As FileSystem.FileInformationExtended, Optional uiDispatcher As Dispatcher = Nothing)
+        Public Sub New(filesToMonitor As List(Of FileSystem.FileInformationExtended), updateDownloadDirectory As String, patcherInfo As FileSystem.FileInformationExtended, serverInfo As ServerInformation, remoteUpdateInformationFileName As String, iconToUse As FileSystem.FileInformationExtended, fileToRun As FileSystem.FileInformationExtended, Optional uiDispatcher As Dispatcher = Nothing)
             _filesToMonitor = filesToMonitor
             _updateDownloadDirectory = updateDownloadDirectory
             _patcherInfo = patcherInfo
             _serverInfo = serverInfo
             _myFtp = New Ftp(serverInfo)
-            _remoteUpdateInformationFileName = remoteUpdateInformationFileNameName
+            _remoteUpdateInformationFileName = remoteUpdateInformationFileName
             GuiDispatcher = uiDispatcher
             _fileToRun = fileToRun
             _iconToUse = iconToUse
@@ -110,8 +110,8 @@ Namespace Deployment
                 Dim args As String = $"""{_fileToRun.Name} Patcher"""
                 args &= $" ""{_iconToUse.FullPath}"""
                 args &= $" ""{_fileToRun.FullPath}"""
-                For Each erRemoteFile As FileSystem.RemoteFileInformationExt In _updateInformation
-                    args &= $" ""{_updateDownloadDirectory}\{erRemoteFile.NameAndExtension}"""
+                For Each remoteFile As FileSystem.RemoteFileInformationExt In _updateInformation
+                    args &= $" ""{_updateDownloadDirectory}\{remoteFile.NameAndExtension}"""
                 Next
                 Process.Start(_patcherInfo.FullPath, args)
                 Return True

@@ -122,10 +122,10 @@ Public Class TaskBar
         Dim state As Integer = result.ToInt32()
 
         ' Initialize the other properties.
-        AlwaysOnTop = ((state And 2) = 2)
+        AlwaysOnTop = ((state And AppBarState.AlwaysOnTop) = AppBarState.AlwaysOnTop)
         ' As defined for the GetState message, bit value 2 above is always-on-top and bit value 1
         ' here is auto-hide.
-        AutoHide = ((state And 1) = 1)
+        AutoHide = ((state And AppBarState.AutoHide) = AppBarState.AutoHide)
     End Sub
 End Class
 End Namespace

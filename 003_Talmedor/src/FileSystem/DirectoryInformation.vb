@@ -123,17 +123,17 @@ Public Class DirectoryInformation
   Public ReadOnly Property ParentDirectoryName As String
     Get
       If String.IsNullOrWhiteSpace(_FullPath) Then Return String.Empty
-      Dim _splitArray As String()
+      Dim splitArray As String()
       If _FullPath.Contains("\") Then
-        _splitArray = _FullPath.Split("\"c)
+        splitArray = _FullPath.Split("\"c)
       ElseIf _FullPath.Contains("/") Then
-        _splitArray = _FullPath.Split("/"c)
+        splitArray = _FullPath.Split("/"c)
       Else
         Return String.Empty
       End If
 
-      If _splitArray.Count() <= 2 Then Return String.Empty
-      Return _splitArray(_splitArray.Count() - 2)
+      If splitArray.Count() <= 2 Then Return String.Empty
+      Return splitArray(splitArray.Count() - 2)
     End Get
   End Property
 

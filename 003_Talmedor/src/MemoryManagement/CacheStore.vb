@@ -121,7 +121,7 @@ Namespace MemoryManagement
         ''' <param name="g">The group to remove.</param>
         ''' <returns>'True' if removal was successful, otherwise 'false'.</returns>
         ''' <remarks></remarks>
-        Function TryRemovegroup(g As Group) As Boolean _
+        Function TryRemoveGroup(g As Group) As Boolean _
                              Implements Interfaces.IGroupManager.TryRemoveGroup
             For Each kvp In _groupsDictionary
                 If kvp.Value = g Then

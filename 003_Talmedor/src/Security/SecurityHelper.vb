@@ -230,15 +230,15 @@ Namespace Security
                 ' The result is built as bits: granted read adds 2 and granted write adds 4, so
                 ' both give 6. A right that wasn't asked for never adds.
                 If readAccess AndAlso bFoundReadAccess AndAlso bFoundDenyReadAccess = False Then
-                    lastReturn += 2
+                    lastReturn += AccessReturn.ReadAccess
                 End If
                 If writeAccess AndAlso bFoundWriteAccess AndAlso bFoundDenyWriteAccess = False Then
-                    lastReturn += 4
+                    lastReturn += AccessReturn.WriteAccess
                 End If
                 ' When nothing is granted the value becomes 1, so "no access" never comes back as
                 ' 0.
                 If lastReturn = 0 Then
-                    lastReturn += 1
+                    lastReturn += AccessReturn.NoAccess
                 End If
                 Return CType(lastReturn, AccessReturn)
             Catch ex As Exception
@@ -280,7 +280,7 @@ Namespace Security
                         End If
                     Catch ex As Exception
                         If ex.Message <> "Access is denied" AndAlso
-                           Not (TypeOf ex Is Win32Exception AndAlso DirectCast(ex, Win32Exception).NativeErrorCode = 5) Then
+                           Not (TypeOf ex Is Win32Exception AndAlso DirectCast(ex, Win32Exception).NativeErrorCode = WinAPI.WinAPIEnums.SystemErrorCodes.ErrorAccessDenied) Then
                             Throw New Exception(ex.Message)
                         End If
                     Finally
@@ -647,8 +647,8 @@ Namespace Security
                 CurrentWindowsIdentity.Name.LastIndexOf("\", StringComparison.Ordinal) + 1,
                 CurrentWindowsIdentity.Name.Length - CurrentWindowsIdentity.Name.LastIndexOf("\", StringComparison.Ordinal) - 1)
             Dim numberOfRoles = 0
-            Dim bit2 = False 'flag which gets set if user is in the 'Administrators' group
-            Dim bit1 = False 'flag which gets set if user is in the 'Users' group
+            Dim isInAdministrators = False 'flag which gets set if user is in the 'Administrators' group
+            Dim isInUsers = False 'flag which gets set if user is in the 'Users' group
             For Each role As WindowsBuiltInRole In roleArray
                 If CurrentPrincipal.IsInRole(role) Then
                     ' Grows the array by one per role, so numberOfRoles always equals its length.
@@ -662,9 +662,9 @@ Namespace Security
                     ' These are WindowsBuiltInRole names in the singular. The group names appended
                     ' below are plural, so the two never mix.
                     If role = "Administrator" Then
-                        bit2 = True
+                        isInAdministrators = True
                     ElseIf role = "User" Then
-                        bit1 = True
+                        isInUsers = True
                     End If
                 Next
                 Try
@@ -672,7 +672,7 @@ Namespace Security
                     Dim groupMembers As Object
                     Dim member As Object
 
-                    If Not bit2 Then
+                    If Not isInAdministrators Then
                         ' Local group names differ by language, so the name is picked by the
                         ' English name of the installed UI culture. Any other language falls back
                         ' to the English names.
@@ -698,7 +698,7 @@ Namespace Security
                             End If
                         Next
                     End If
-                    If Not bit1 Then
+                    If Not isInUsers Then
                         Select Case systemInfo.InstallLanguage
                             Case "English (United States)"
                                 dirVar = New DirectoryEntry("WinNT://" + myMachine + "/" + "Users")

@@ -127,31 +127,31 @@ Namespace Styling
 #Region "Serialization"
 
         Public Shared Sub Serialize(obj As GuiStyleManager, filePath As String)
-            Dim FileInformation As FileInfo = New FileInfo(filePath)
-            If (Not FileInformation.Directory.Exists) Then FileInformation.Directory.Create()
+            Dim fileInfo As FileInfo = New FileInfo(filePath)
+            If (Not fileInfo.Directory.Exists) Then fileInfo.Directory.Create()
 
-            Using FileStream As FileStream = New FileStream(filePath, _
+            Using stream As FileStream = New FileStream(filePath, _
                                                             FileMode.Create, _
                                                             FileAccess.ReadWrite, _
                                                             FileShare.Read)
 
-                Dim BinaryFormatter As BinaryFormatter = New BinaryFormatter()
+                Dim formatter As BinaryFormatter = New BinaryFormatter()
 
-                BinaryFormatter.Serialize(FileStream, obj)
+                formatter.Serialize(stream, obj)
             End Using
         End Sub
 
         Public Shared Function Deserialize(ByRef deserializeTo As GuiStyleManager, filePath As String) As Boolean
             If Not IO.File.Exists(filePath) Then Return False
 
-            Using FileStream As FileStream = New FileStream(filePath, _
+            Using stream As FileStream = New FileStream(filePath, _
                                                             FileMode.Open, _
                                                             FileAccess.ReadWrite, _
                                                             FileShare.Read)
 
-                Dim BinaryFormatter As BinaryFormatter = New BinaryFormatter()
+                Dim formatter As BinaryFormatter = New BinaryFormatter()
 
-                deserializeTo = DirectCast(BinaryFormatter.Deserialize(FileStream), GuiStyleManager)
+                deserializeTo = DirectCast(formatter.Deserialize(stream), GuiStyleManager)
             End Using
 
             deserializeTo.InitializeManager(deserializeTo._currentGuiStyle.Name, deserializeTo._currentColorScheme?.Name, deserializeTo._applicationGuiStyles)
@@ -246,13 +246,13 @@ Namespace Styling
                 Not Directory.Exists(Me.StylesLocation) Then Return
             'Find GuiStyle-ResourceDictionaries (the GuiStyles with default ColorScheme for MergeDictionaries)
             For Each guiStyleFolder As String In Directory.EnumerateDirectories(Me.StylesLocation)
-                Dim guiStyleColorSchemes = Directory.EnumerateFiles(guiStyleFolder, "*.xaml")
+                Dim styleSetFiles = Directory.EnumerateFiles(guiStyleFolder, "*.xaml")
 
-                If guiStyleColorSchemes.Count Then
-                    Dim defaultColorScheme As New ResourceFile(guiStyleColorSchemes(0), ResourceFileTypes.File, ResourceTypes.ControlStyleSet)
+                If styleSetFiles.Count Then
+                    Dim styleSetResource As New ResourceFile(styleSetFiles(0), ResourceFileTypes.File, ResourceTypes.ControlStyleSet)
 
-                    If Not IsGuiStyleKnown(defaultColorScheme.Name) Then
-                        Me._guiStyles.Add(New GuiStyle(defaultColorScheme))
+                    If Not IsGuiStyleKnown(styleSetResource.Name) Then
+                        Me._guiStyles.Add(New GuiStyle(styleSetResource))
                     End If
                 End If
 

@@ -23,11 +23,10 @@ Namespace Util
 
         Public ReadOnly Property RunTime() As TimeSpan
             Get
-                Dim cancelled As Boolean? = If(_runTime Is Nothing, True, False)
+                Dim running As Boolean? = If(_runTime Is Nothing, True, False)
                 ' While a run is in progress _runTime is Nothing, so elapsed time is measured
                 ' live; otherwise the frozen value is returned.
-                Dim result As TimeSpan = IIf(cancelled, Date.UtcNow.Subtract(_startTime), _runTime)
-                Return result
+                Return IIf(running, Date.UtcNow.Subtract(_startTime), _runTime)
             End Get
         End Property
 

@@ -5,7 +5,7 @@ Namespace WinAPI.User32Enums
     Public Enum DmDisplayOrientation As UInteger
         Natural = 0
         Cw90 = 1
-        Cw80 = 2
+        Cw180 = 2
         Cw270 = 3
     End Enum
 End Namespace

@@ -12,7 +12,7 @@ Namespace WinAPI.User32Enums
         WmChangecbChain = &H30D     'WM_CHANGECBCHAIN
         WmChar = &H102              'WM_CHAR
         WmCharToItem = &H2F         'WM_CHARTOITEM
-        WmChildCctivate = &H22      'WM_CHILDACTIVATE
+        WmChildActivate = &H22      'WM_CHILDACTIVATE
         WmChooseFontGetLogFont = &H401  'WM_CHOOSEFONT_GETLOGFONT
         WmChooseFontSetFlags = &H466    'WM_CHOOSEFONT_SETFLAGS
         WmChooseFontSetLogFont = &H465  'WM_CHOOSEFONT_SETLOGFONT

@@ -422,15 +422,15 @@ Namespace Controls.ControlHelpers.WorkSpaceHelpers
         ''' Returns the indices of the ConnectionPoints to which it was connected.
         ''' </summary>
         Public Overridable Function Disconnect(wsi As WorkSpaceItem) As List(Of Integer)
-            Dim dCpis As New List(Of Integer)
+            Dim disconnectedPointIndices As New List(Of Integer)
             For Each conI In _connectedItems
                 ' Removes wsi from every connection point it occupies. The result is empty when it
                 ' was not connected.
                 If conI.Value.Item2.Remove(wsi) Then
-                    dCpis.Add(conI.Key)
+                    disconnectedPointIndices.Add(conI.Key)
                 End If
             Next
-            Return dCpis
+            Return disconnectedPointIndices
         End Function
 
         ''' <summary>
