@@ -233,7 +233,7 @@ Namespace Core
                                 Select Case intelligence.FleetClassification
                                     ' Classification 0 falls back to the same count-and-distance
                                     ' sentence as structure 0.
-                                    Case 0
+                                    Case Entities.Enums.FleetSizes.Unknown
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
@@ -263,7 +263,7 @@ Namespace Core
                                             builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                             builder.AppendText("out!")
                                         End Try
-                                    Case 1
+                                    Case Entities.Enums.FleetSizes.Solo
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
@@ -295,7 +295,7 @@ Namespace Core
                                             builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                             builder.AppendText("out!")
                                         End Try
-                                    Case 2
+                                    Case Entities.Enums.FleetSizes.SmallGang
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
@@ -333,7 +333,7 @@ Namespace Core
                                             builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                             builder.AppendText("out!")
                                         End Try
-                                    Case 3
+                                    Case Entities.Enums.FleetSizes.Fleet
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
@@ -368,7 +368,7 @@ Namespace Core
                                             builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                             builder.AppendText("out!")
                                         End Try
-                                    Case 4
+                                    Case Entities.Enums.FleetSizes.Armada
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
@@ -414,7 +414,7 @@ Namespace Core
                                 ' A FleetClassification outside 0 to 4 skips every case, so only
                                 ' the system name below is spoken.
                                 Select Case intelligence.FleetClassification
-                                    Case 0
+                                    Case Entities.Enums.FleetSizes.Unknown
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
@@ -447,7 +447,7 @@ Namespace Core
                                             builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                             builder.AppendText("out in")
                                         End Try
-                                    Case 1
+                                    Case Entities.Enums.FleetSizes.Solo
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
@@ -476,7 +476,7 @@ Namespace Core
                                             builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                             builder.AppendText("out in")
                                         End Try
-                                    Case 2
+                                    Case Entities.Enums.FleetSizes.SmallGang
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
@@ -511,7 +511,7 @@ Namespace Core
                                             builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                             builder.AppendText("out in")
                                         End Try
-                                    Case 3
+                                    Case Entities.Enums.FleetSizes.Fleet
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
@@ -546,7 +546,7 @@ Namespace Core
                                             builder.AppendText(IIf(a.Radius <= 1, "jump", "jumps"))
                                             builder.AppendText("out in")
                                         End Try
-                                    Case 4
+                                    Case Entities.Enums.FleetSizes.Armada
                                         Try
                                             'check if a language is selected
                                             If a.CurrentVoice.Culture <> "en-US" AndAlso a.CurrentVoice.Culture <> "en-GB" OrElse
@@ -634,8 +634,8 @@ Namespace Core
                                         ' Classification 0 adds no tail, and neither does a value
                                         ' outside 1 to 4, so the sentence ends at the system name.
                                         Select Case intelligence.FleetClassification
-                                            Case 0
-                                            Case 1
+                                            Case Entities.Enums.FleetSizes.Unknown
+                                            Case Entities.Enums.FleetSizes.Solo
                                                 ' The solo tail opens with A_33 while the group
                                                 ' tails open with A_34, matching the different
                                                 ' lead-ins of the English fallback ("as a solo
@@ -644,7 +644,7 @@ Namespace Core
                                                 builder.AppendText(CType(Application.Current.FindResource("A_33"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_25"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_26"), String))
-                                            Case 2
+                                            Case Entities.Enums.FleetSizes.SmallGang
                                                 builder.AppendText(CType(Application.Current.FindResource("A_34"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_25"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_28"), String))
@@ -652,13 +652,13 @@ Namespace Core
                                                 ' In the group tails the count comes last, after
                                                 ' A_32, as in the English "with a small gang of N".
                                                 builder.AppendText(intelligence.RefCount)
-                                            Case 3
+                                            Case Entities.Enums.FleetSizes.Fleet
                                                 builder.AppendText(CType(Application.Current.FindResource("A_34"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_25"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_29"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_32"), String))
                                                 builder.AppendText(intelligence.RefCount)
-                                            Case 4
+                                            Case Entities.Enums.FleetSizes.Armada
                                                 builder.AppendText(CType(Application.Current.FindResource("A_34"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_30"), String))
                                                 builder.AppendText(CType(Application.Current.FindResource("A_31"), String))
@@ -682,16 +682,16 @@ Namespace Core
                                             builder.AppendText(intelligence.SystemName)
                                         End If
                                         Select Case intelligence.FleetClassification
-                                            Case 0
-                                            Case 1
+                                            Case Entities.Enums.FleetSizes.Unknown
+                                            Case Entities.Enums.FleetSizes.Solo
                                                 builder.AppendText("as a solo pilot.")
-                                            Case 2
+                                            Case Entities.Enums.FleetSizes.SmallGang
                                                 builder.AppendText("with a small gang of")
                                                 builder.AppendText(intelligence.RefCount)
-                                            Case 3
+                                            Case Entities.Enums.FleetSizes.Fleet
                                                 builder.AppendText("with a fleet of")
                                                 builder.AppendText(intelligence.RefCount)
-                                            Case 4
+                                            Case Entities.Enums.FleetSizes.Armada
                                                 builder.AppendText("with an armada of")
                                                 builder.AppendText(intelligence.RefCount)
                                         End Select
@@ -713,16 +713,16 @@ Namespace Core
                                         builder.AppendText(intelligence.SystemName)
                                     End If
                                     Select Case intelligence.FleetClassification
-                                        Case 0
-                                        Case 1
+                                        Case Entities.Enums.FleetSizes.Unknown
+                                        Case Entities.Enums.FleetSizes.Solo
                                             builder.AppendText("as a solo pilot.")
-                                        Case 2
+                                        Case Entities.Enums.FleetSizes.SmallGang
                                             builder.AppendText("with a small gang of")
                                             builder.AppendText(intelligence.RefCount)
-                                        Case 3
+                                        Case Entities.Enums.FleetSizes.Fleet
                                             builder.AppendText("with a fleet of")
                                             builder.AppendText(intelligence.RefCount)
-                                        Case 4
+                                        Case Entities.Enums.FleetSizes.Armada
                                             builder.AppendText("with an armada of")
                                             builder.AppendText(intelligence.RefCount)
                                     End Select

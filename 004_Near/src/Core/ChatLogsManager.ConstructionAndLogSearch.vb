@@ -117,7 +117,7 @@ Partial Public Class ChatLogsManager
     ''' <summary>
     ''' Searches the logs of all listeners.
     ''' </summary>
-    Private Sub XSearchLogs()
+    Private Sub SearchLogs()
         FindChannelLogs(_listeners.Listeners.ToList())
     End Sub
 
@@ -206,9 +206,9 @@ Partial Public Class ChatLogsManager
 
         ' This is a private copy of the channel's listeners. Entries are removed from it as files
         ' are found, and the list held in the channel dictionary is left unchanged.
-        Dim tmpFiles As New List(Of Listener)
+        Dim waitingListeners As New List(Of Listener)
         For Each listener In listeners
-            tmpFiles.Add(listener)
+            waitingListeners.Add(listener)
         Next
 
 
@@ -219,15 +219,15 @@ Partial Public Class ChatLogsManager
         For Each file In newFiles
             ' Local logs, game logs and other chat logs each have their own parser. All three take
             ' the waiting list and return Nothing when they cannot read the file.
-            Dim msgFileInfo = If(ApplicationHelper.IsLocalName(channelName), ParseLocalLogFile(file.FullName, tmpFiles), If(ApplicationHelper.IsGameLogName(channelName), ParseGameLogFile(file.FullName, tmpFiles), ParseLogFile(file.FullName, tmpFiles)))
+            Dim msgFileInfo = If(ApplicationHelper.IsLocalName(channelName), ParseLocalLogFile(file.FullName, waitingListeners), If(ApplicationHelper.IsGameLogName(channelName), ParseGameLogFile(file.FullName, waitingListeners), ParseLogFile(file.FullName, waitingListeners)))
 
             If msgFileInfo IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(msgFileInfo.ListenerName) AndAlso
                Not String.IsNullOrWhiteSpace(msgFileInfo.ChannelName) Then
 
                 If msgFileInfo IsNot Nothing Then
-                    Dim item = (From t In tmpFiles Where t.CharacterName.EqualsOic(msgFileInfo.ListenerName)).FirstOrDefault
+                    Dim item = (From t In waitingListeners Where t.CharacterName.EqualsOic(msgFileInfo.ListenerName)).FirstOrDefault
                     If item IsNot Nothing Then
-                        tmpFiles.Remove(item)
+                        waitingListeners.Remove(item)
                     End If
                 End If
                 ' The log is attached to the matching listener from the full listener list, which
@@ -263,7 +263,7 @@ Partial Public Class ChatLogsManager
                 End If
                 ' Every listener waiting on this channel now has a file, so the remaining older
                 ' files are skipped.
-                If tmpFiles.Count = 0 Then
+                If waitingListeners.Count = 0 Then
                     Return
                 End If
                 If _cancelLogSearch Then

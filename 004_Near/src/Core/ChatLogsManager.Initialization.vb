@@ -28,41 +28,41 @@ Namespace Core
 
                 ' TryFindResource returns Nothing when the key is absent, and the English text
                 ' below is then kept.
-                Dim d8 As Object = Application.Current.TryFindResource("Sm_13")
+                Dim localizedMessage As Object = Application.Current.TryFindResource("Sm_13")
 
-                Dim xxxx = "Couldn't find both of EVE's logs directories. " +
+                Dim message = "Couldn't find both of EVE's logs directories. " +
                            "Make sure you have EVE Online installed or point towards the proper location for both the chat and game logs."
 
-                If (Not d8 Is Nothing) Then _
-                    xxxx = CType(d8, String)
+                If (Not localizedMessage Is Nothing) Then _
+                    message = CType(localizedMessage, String)
 
-                MessageBox.Show(xxxx)
+                MessageBox.Show(message)
 
                 Exit Sub
             End If
 
             If Not Directory.Exists(_userSettings.ChatLogsDirectory) Then
-                Dim d81 As Object = Application.Current.TryFindResource("Sm_8")
+                Dim localizedMessage As Object = Application.Current.TryFindResource("Sm_8")
 
-                Dim xxxx = "Couldn't find EVE's chat log directory. Make sure you have EVE Online installed or point towards the proper location."
+                Dim message = "Couldn't find EVE's chat log directory. Make sure you have EVE Online installed or point towards the proper location."
 
-                If (Not d81 Is Nothing) Then _
-                    xxxx = CType(d81, String)
+                If (Not localizedMessage Is Nothing) Then _
+                    message = CType(localizedMessage, String)
 
-                MessageBox.Show(xxxx)
+                MessageBox.Show(message)
 
                 Exit Sub
             End If
 
             If Not Directory.Exists(_userSettings.GameLogsDirectory) Then
-                Dim d81 As Object = Application.Current.TryFindResource("Sm_12")
+                Dim localizedMessage As Object = Application.Current.TryFindResource("Sm_12")
 
-                Dim xxxx = "Couldn't find EVE's game log directory. Make sure you have EVE Online installed or point towards the proper location."
+                Dim message = "Couldn't find EVE's game log directory. Make sure you have EVE Online installed or point towards the proper location."
 
-                If (Not d81 Is Nothing) Then _
-                    xxxx = CType(d81, String)
+                If (Not localizedMessage Is Nothing) Then _
+                    message = CType(localizedMessage, String)
 
-                MessageBox.Show(xxxx)
+                MessageBox.Show(message)
 
                 Exit Sub
             End If
@@ -206,7 +206,7 @@ Namespace Core
                                    ' The write lock is held for the whole search, so every other
                                    ' holder of _threadLock waits for it to finish.
                                    _threadLock.EnterWriteLock()
-                                   XSearchLogs()
+                                   SearchLogs()
                                Finally
                                    _threadLock.ExitWriteLock()
                                End Try

@@ -308,12 +308,12 @@ Partial Public Class ChatLogsManager
         End If
 
         #Region "Parse killmail and remove it"
-        Dim killCount As Boolean
+        Dim killFound As Boolean
         Try
             Dim killMailPattern As Regex = _intelPatternsTable("KillMailPattern")
             Dim currentMatch As Match = killMailPattern.Match(msg)
             While currentMatch.Success
-                killCount = True
+                killFound = True
                 Dim name As String = currentMatch.Groups("Name").Value ' The name is unique that's why we can retrieve all the info from the name even if the name has spaces.
                 Dim ship As String = currentMatch.Groups("ShipName").Value
                 intelInstance.Classification = IntelClassifications.KillMail
@@ -338,7 +338,7 @@ Partial Public Class ChatLogsManager
 
         ' Any kill found makes the whole message a kill mail. The rest of the text is not parsed
         ' for status or hostiles.
-        If Not killCount Then
+        If Not killFound Then
             Return False
         End If
 

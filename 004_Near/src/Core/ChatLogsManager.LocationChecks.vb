@@ -30,8 +30,7 @@ Partial Public Class ChatLogsManager
                     ' The running search is flagged to stop, and the new search starts only after
                     ' WaitForCancel completes.
                     _cancelLogSearch = True
-                    Dim waitTask As Task = Task.Run(AddressOf WaitForCancel)
-                    Await waitTask
+                    Await Task.Run(AddressOf WaitForCancel)
                 End If
 
                 ' A subscribed log marked Invalid triggers a new search whether or not a search

@@ -176,8 +176,8 @@ Partial Public Class ChatLogsManager
                     Dim match As Match
                     Dim patternStart As String = String.Empty
                     Dim continueShip As Boolean
-                    Dim codeBlock1Int As Integer
-                    Dim codeBlock1Str As String
+                    Dim looseCount As Integer
+                    Dim looseSymbol As String
                     ' The loop repeats while the solo-count pattern still matches. Every path
                     ' through the body removes the matched text from msg, by Replace or Remove,
                     ' and this is what makes the loop end. A new branch that leaves msg unchanged
@@ -194,28 +194,28 @@ Partial Public Class ChatLogsManager
                                 continueShip = True
                                 Dim complete As String = match.Groups("Complete").Value
                                 If match.Groups("Count") IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(match.Groups("Count").Value) Then
-                                    codeBlock1Int = match.Groups("Count").Value
+                                    looseCount = match.Groups("Count").Value
                                 ElseIf match.Groups("Count2") IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(match.Groups("Count2").Value) Then
-                                    codeBlock1Int = match.Groups("Count2").Value
+                                    looseCount = match.Groups("Count2").Value
                                 Else
-                                    codeBlock1Int = 0
+                                    looseCount = 0
                                 End If
                                 Dim symbolAfter As Boolean
                                 If match.Groups("Symbol").Success Then
-                                    codeBlock1Str = match.Groups("Symbol").Value
+                                    looseSymbol = match.Groups("Symbol").Value
                                 ElseIf match.Groups("Symbol2").Success Then
-                                    codeBlock1Str = match.Groups("Symbol2").Value
+                                    looseSymbol = match.Groups("Symbol2").Value
                                     symbolAfter = True
                                 ElseIf match.Groups("Symbol3").Success Then
-                                    codeBlock1Str = match.Groups("Symbol3").Value
+                                    looseSymbol = match.Groups("Symbol3").Value
                                 ElseIf match.Groups("Symbol4").Success Then
-                                    codeBlock1Str = match.Groups("Symbol4").Value
+                                    looseSymbol = match.Groups("Symbol4").Value
                                     symbolAfter = True
                                 Else
-                                    codeBlock1Str = String.Empty
+                                    looseSymbol = String.Empty
                                 End If
                                 'Find ship names and multiply count
-                                If codeBlock1Str = "x" AndAlso symbolAfter Then
+                                If looseSymbol = "x" AndAlso symbolAfter Then
                                     For Each ship In shipDic
                                         Try
                                             Dim intelSingleNumberRegex = New Regex(
@@ -224,17 +224,17 @@ Partial Public Class ChatLogsManager
                                             match = intelSingleNumberRegex.Match(msg.ToLower)
                                             If match.Success Then
                                                 complete = match.Groups("Complete").Value
-                                                Select Case codeBlock1Str
+                                                Select Case looseSymbol
                                                     Case "+", "="
                                                         If symbolAfter Then
-                                                            ship.Value.Count = codeBlock1Int
+                                                            ship.Value.Count = looseCount
                                                         Else
-                                                            ship.Value.Count += codeBlock1Int
+                                                            ship.Value.Count += looseCount
                                                         End If
                                                     Case "x"
-                                                        ship.Value.Count = codeBlock1Int
+                                                        ship.Value.Count = looseCount
                                                     Case Else
-                                                        ship.Value.Count = codeBlock1Int
+                                                        ship.Value.Count = looseCount
                                                 End Select
                                                 msg = msg.ToLower.Replace(complete, String.Empty)
                                                 msgCopy = msgCopy.ToLower.Replace(complete, String.Empty)
@@ -259,7 +259,7 @@ Partial Public Class ChatLogsManager
                                     ' before the count) OrElse (name-before-count order already
                                     ' fixed). In that case the number is tied to the ship name in
                                     ' front of it.
-                                    If (codeBlock1Str = "x") AndAlso Not symbolAfter OrElse patternStart = "A" Then
+                                    If (looseSymbol = "x") AndAlso Not symbolAfter OrElse patternStart = "A" Then
                                         ' only happens when there are more than one set (for example Wolfpack 8 Bhaalgorn 2 pode 6)
                                         For Each ship In shipDic
                                             Try
@@ -270,17 +270,17 @@ Partial Public Class ChatLogsManager
                                                 If match.Success Then
                                                     complete = match.Groups("Complete").Value
 
-                                                    Select Case codeBlock1Str
+                                                    Select Case looseSymbol
                                                         Case "+", "="
                                                             If symbolAfter Then
-                                                                ship.Value.Count = codeBlock1Int
+                                                                ship.Value.Count = looseCount
                                                             Else
-                                                                ship.Value.Count += codeBlock1Int
+                                                                ship.Value.Count += looseCount
                                                             End If
                                                         Case "x"
-                                                            ship.Value.Count = codeBlock1Int
+                                                            ship.Value.Count = looseCount
                                                         Case Else
-                                                            ship.Value.Count = codeBlock1Int
+                                                            ship.Value.Count = looseCount
                                                     End Select
                                                     msg = msg.ToLower.Replace(complete, String.Empty)
                                                     msgCopy = msgCopy.ToLower.Replace(complete, String.Empty)
@@ -303,17 +303,17 @@ Partial Public Class ChatLogsManager
                                                     match = intelSingleNumberRegex.Match(msg.ToLower)
                                                     If match.Success Then
                                                         complete = match.Groups("Complete").Value
-                                                        Select Case codeBlock1Str
+                                                        Select Case looseSymbol
                                                             Case "+", "="
                                                                 If symbolAfter Then
-                                                                    ship.Value.Count = codeBlock1Int
+                                                                    ship.Value.Count = looseCount
                                                                 Else
-                                                                    ship.Value.Count += codeBlock1Int
+                                                                    ship.Value.Count += looseCount
                                                                 End If
                                                             Case "x"
-                                                                ship.Value.Count = codeBlock1Int
+                                                                ship.Value.Count = looseCount
                                                             Case Else
-                                                                ship.Value.Count = codeBlock1Int
+                                                                ship.Value.Count = looseCount
                                                         End Select
                                                         msg = msg.ToLower.Replace(complete, String.Empty)
                                                         msgCopy = msgCopy.ToLower.Replace(complete, String.Empty)
@@ -335,17 +335,17 @@ Partial Public Class ChatLogsManager
                                                     match = intelSingleNumberRegex.Match(msg.ToLower)
                                                     If match.Success Then
                                                         complete = match.Groups("Complete").Value
-                                                        Select Case codeBlock1Str
+                                                        Select Case looseSymbol
                                                             Case "+", "="
                                                                 If symbolAfter Then
-                                                                    ship.Value.Count = codeBlock1Int
+                                                                    ship.Value.Count = looseCount
                                                                 Else
-                                                                    ship.Value.Count += codeBlock1Int
+                                                                    ship.Value.Count += looseCount
                                                                 End If
                                                             Case "x"
-                                                                ship.Value.Count = codeBlock1Int
+                                                                ship.Value.Count = looseCount
                                                             Case Else
-                                                                ship.Value.Count = codeBlock1Int
+                                                                ship.Value.Count = looseCount
                                                         End Select
                                                         msg = msg.ToLower.Replace(complete, String.Empty)
                                                         msgCopy = msgCopy.ToLower.Replace(complete, String.Empty)
@@ -371,17 +371,17 @@ Partial Public Class ChatLogsManager
                                                     If match.Success Then
                                                         complete = match.Groups("Complete").Value
 
-                                                        Select Case codeBlock1Str
+                                                        Select Case looseSymbol
                                                             Case "+", "="
                                                                 If symbolAfter Then
-                                                                    ship.Value.Count = codeBlock1Int
+                                                                    ship.Value.Count = looseCount
                                                                 Else
-                                                                    ship.Value.Count += codeBlock1Int
+                                                                    ship.Value.Count += looseCount
                                                                 End If
                                                             Case "x"
-                                                                ship.Value.Count = codeBlock1Int
+                                                                ship.Value.Count = looseCount
                                                             Case Else
-                                                                ship.Value.Count = codeBlock1Int
+                                                                ship.Value.Count = looseCount
                                                         End Select
 
                                                         msg = msg.ToLower.Replace(complete, String.Empty)

@@ -70,8 +70,8 @@ Partial Public Class ChatLogsManager
                     ' extra captures the rest of the word after the short name. With ShortName
                     ' "ab" and the word "abcd", extra is "cd", and the system is kept only if its
                     ' Name contains "abcd".
-                    Dim sigPatternX As New Regex($"{checkSystem.ShortName.ToLower}(?<extra>[^\s]*)", RegexOptions.Compiled)
-                    match = sigPatternX.Match(msg.ToLower)
+                    Dim shortNamePattern As New Regex($"{checkSystem.ShortName.ToLower}(?<extra>[^\s]*)", RegexOptions.Compiled)
+                    match = shortNamePattern.Match(msg.ToLower)
 
                     If match.Success Then
                         extra = match.Groups("extra").Value
@@ -105,8 +105,8 @@ Partial Public Class ChatLogsManager
                 msg = msg.ToLower.Replace($" {possibleSystems.Values(0).ShortName.ToLower}", String.Empty)
             Else
                 Try
-                    Dim sigPatternX As New Regex($"{possibleSystems.Values(0).ShortName.ToLower}(?<extra>[^\s]*)", RegexOptions.Compiled)
-                    match = sigPatternX.Match(msg.ToLower)
+                    Dim shortNamePattern As New Regex($"{possibleSystems.Values(0).ShortName.ToLower}(?<extra>[^\s]*)", RegexOptions.Compiled)
+                    match = shortNamePattern.Match(msg.ToLower)
 
                     If match.Success Then
                         extra = match.Groups("extra").Value
@@ -139,44 +139,44 @@ Partial Public Class ChatLogsManager
                 If _intelMngr.CurrentLocalSystem Is Nothing AndAlso _userSettings.HomeSystem Is Nothing Then
                     Return False
                 Else
-                    Dim system1 As SolarSystem = Nothing
-                    Dim system2 As SolarSystem = Nothing
-                    Dim range1 As Integer
+                    Dim candidateSystem As SolarSystem = Nothing
+                    Dim nearestSystem As SolarSystem = Nothing
+                    Dim candidateRange As Integer
 
                     ' -1 means no range has been recorded yet. Because only a strictly smaller
                     ' range replaces the best, the first candidate found wins a tie. A negative
                     ' range (unreachable or beyond 100 jumps) is kept only until a candidate
                     ' with a jump count is found.
-                    Dim range = -1
+                    Dim nearestRange = -1
 
                     For Each possibleSystem As KeyValuePair(Of String, IntelSolarSystem) In possibleSystems
                         If Not String.IsNullOrWhiteSpace(possibleSystem.Value.Name) Then
                             ' Candidates the browser cannot resolve by name take no part in the
                             ' range comparison.
-                            If _myCore.Browser.TryFindSolarSystemByName(possibleSystem.Value.Name, system1) Then
+                            If _myCore.Browser.TryFindSolarSystemByName(possibleSystem.Value.Name, candidateSystem) Then
 
                                 If _intelMngr.CurrentLocalSystem IsNot Nothing Then
-                                    range1 = _intelMngr.CurrentLocalSystem.RangeTo(system1)
+                                    candidateRange = _intelMngr.CurrentLocalSystem.RangeTo(candidateSystem)
                                 ElseIf _userSettings.HomeSystem IsNot Nothing Then
                                     Dim homeSystem As SolarSystem = Nothing
                                     _myCore.Browser.TryFindSolarSystemByName(_userSettings.HomeSystem.Name, homeSystem)
-                                    range1 = system1.RangeTo(homeSystem)
+                                    candidateRange = candidateSystem.RangeTo(homeSystem)
                                 End If
 
-                                If range = -1 Then
-                                    range = range1
-                                    system2 = system1
-                                ElseIf range1 >= 0 AndAlso (range < 0 OrElse range1 < range) Then
-                                    range = range1
-                                    system2 = system1
+                                If nearestRange = -1 Then
+                                    nearestRange = candidateRange
+                                    nearestSystem = candidateSystem
+                                ElseIf candidateRange >= 0 AndAlso (nearestRange < 0 OrElse candidateRange < nearestRange) Then
+                                    nearestRange = candidateRange
+                                    nearestSystem = candidateSystem
                                 End If
                             End If
                         End If
                     Next possibleSystem
 
-                    If system2 IsNot Nothing Then
+                    If nearestSystem IsNot Nothing Then
                         For Each possibleSystem As KeyValuePair(Of String, IntelSolarSystem) In possibleSystems
-                            If system2.Name = possibleSystem.Value.Name Then
+                            If nearestSystem.Name = possibleSystem.Value.Name Then
                                 fineFilteredPossibleSystems.Add(possibleSystem.Value.Name, possibleSystem.Value)
                             End If
                         Next possibleSystem
@@ -203,8 +203,8 @@ Partial Public Class ChatLogsManager
                         msg = msg.ToLower.Replace($" {fineFilteredPossibleSystems.Values(0).ShortName.ToLower}", String.Empty)
                     Else
                         Try
-                            Dim sigPatternX As New Regex($"{fineFilteredPossibleSystems.Values(0).ShortName.ToLower}(?<extra>[^\s]*)", RegexOptions.Compiled)
-                            match = sigPatternX.Match(msg.ToLower)
+                            Dim shortNamePattern As New Regex($"{fineFilteredPossibleSystems.Values(0).ShortName.ToLower}(?<extra>[^\s]*)", RegexOptions.Compiled)
+                            match = shortNamePattern.Match(msg.ToLower)
 
                             If match.Success Then
                                 extra = match.Groups("extra").Value

@@ -285,16 +285,16 @@ Public Class IntelManager
 
         ' True when an entry for this character already exists and was updated. Only otherwise is
         ' cp added.
-        Dim newChraPos As Boolean
+        Dim positionFound As Boolean
         For Each pl In _characterPositions
             If pl.CharacterName = cp.CharacterName Then
                 pl.IsActiveListener = cp.IsActiveListener
                 pl.SystemName = cp.SystemName
-                newChraPos = True
+                positionFound = True
                 Exit For
             End If
         Next
-        If Not newChraPos Then _characterPositions.Add(cp)
+        If Not positionFound Then _characterPositions.Add(cp)
 
         _tacticalMap.UpdateCharacterPosition(cp)
     End Sub
@@ -659,7 +659,7 @@ Public Class IntelManager
     End Function
 
     'Event handler for the opening of the tooltips on the radar, to add the rendering information.
-    Private Sub _radarGenerator_ToolTipOpening(sender As Object, e As Controls.ToolTipEventArgs) Handles _renderer.ToolTipOpening
+    Private Sub _renderer_ToolTipOpening(sender As Object, e As Controls.ToolTipEventArgs) Handles _renderer.ToolTipOpening
         Dim rss As RadarSimpleSystem = sender
         ' GetSystemIntel creates entries by default, so opening a tooltip on a system with no
         ' intel adds an empty entry to IntelCollection.

@@ -384,20 +384,18 @@ Namespace Core
         End Sub
 
         Private Async Function CreateVerifyRequest(accessToken As String) As Task(Of VerifyResponse)
-            Dim httpHandler As New HttpClient
-            httpHandler.BaseAddress = New Uri(VerifyAddress)
+            Dim verifyClient As New HttpClient
+            verifyClient.BaseAddress = New Uri(VerifyAddress)
             ' The Host header is set to the verify endpoint's host, and the token is sent as a
             ' Bearer credential.
-            httpHandler.DefaultRequestHeaders.Host = New Uri(VerifyAddress).Host
-            httpHandler.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", accessToken)
-            Dim response As HttpResponseMessage = Await httpHandler.GetAsync(New Uri(VerifyAddress))
+            verifyClient.DefaultRequestHeaders.Host = New Uri(VerifyAddress).Host
+            verifyClient.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", accessToken)
+            Dim response As HttpResponseMessage = Await verifyClient.GetAsync(New Uri(VerifyAddress))
 
             ' Any non-success status returns Nothing, which the caller reports as a server error.
             If response.IsSuccessStatusCode Then
                 Dim json As String = Await response.Content.ReadAsStringAsync
-                Dim respObject As VerifyResponse = Newtonsoft.Json.JsonConvert.DeserializeObject(Of VerifyResponse)(json)
-
-                Return respObject
+                Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of VerifyResponse)(json)
             End If
 
             Return Nothing

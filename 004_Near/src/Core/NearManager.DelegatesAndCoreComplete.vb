@@ -41,7 +41,7 @@ Partial Public Class NearManager
     Public Delegate Sub HandleSoundEventHandler(sender As Object, e As HandleAudioEventArgs)
     Public Delegate Sub LastActivityDbQueryCompletedEventHandler(sender As Object, e As EventArgs)
     Public Delegate Sub ListenerInfoRetrievedEventHandler(sender As Object, e As GetListenerInfoEventArgs)
-    Public Delegate Sub ListerInfoDelegate(sender As Object, e As GetListenerInfoEventArgs)
+    Public Delegate Sub ListenerInfoDelegate(sender As Object, e As GetListenerInfoEventArgs)
     Public Delegate Sub LogAnalysisCompleteEventHandler(sender As Object, e As LogAnalysisEventArgs)
     Public Delegate Sub LogAnalysisDelegate(sender As Object, e As LogAnalysisEventArgs)
     Public Delegate Sub LogAnalysisInitializationEventHandler(sender As Object, e As LogAnalysisEventArgs)

@@ -263,7 +263,7 @@ Namespace Core
             RaiseEvent NisSearchForCharacterCompleted(sender, e)
         End Sub
 
-        Private Sub _nigs_ValidateKnownNameCompleted(sender As Object, e As EventArgs) Handles _nigs.AddKnownNameCompleted
+        Private Sub _nigs_AddKnownNameCompleted(sender As Object, e As EventArgs) Handles _nigs.AddKnownNameCompleted
             RaiseEvent NisAddKnownNameCompleted(sender, e)
         End Sub
 

@@ -440,7 +440,7 @@ Namespace Core
 
         Private Sub _listeners_ListenerInfoRetrieved(sender As Object, e As GetListenerInfoEventArgs) Handles _listeners.ListenerInfoRetrieved
 
-            Dim del As New ListerInfoDelegate(AddressOf OnListenerInfoRetrieved)
+            Dim del As New ListenerInfoDelegate(AddressOf OnListenerInfoRetrieved)
 
             Application.Current.Dispatcher.BeginInvoke(del, New Object() {sender, e})
 
@@ -448,7 +448,7 @@ Namespace Core
 
         Private Sub _listeners_RetrieveListenerInfoEnded(sender As Object, e As GetListenerInfoEventArgs) Handles _listeners.RetrieveListenerInfoEnded
 
-            Dim del As New ListerInfoDelegate(AddressOf OnRetrieveListenerInfoEnded)
+            Dim del As New ListenerInfoDelegate(AddressOf OnRetrieveListenerInfoEnded)
 
             Application.Current.Dispatcher.BeginInvoke(del, New Object() {sender, e})
 
@@ -456,7 +456,7 @@ Namespace Core
 
         Private Sub _listeners_RetrieveListenerInfoStarted(sender As Object, e As GetListenerInfoEventArgs) Handles _listeners.RetrieveListenerInfoStarted
 
-            Dim del As New ListerInfoDelegate(AddressOf OnRetrieveListenerInfoStarted)
+            Dim del As New ListenerInfoDelegate(AddressOf OnRetrieveListenerInfoStarted)
 
             Application.Current.Dispatcher.BeginInvoke(del, New Object() {sender, e})
 
@@ -477,7 +477,7 @@ Namespace Core
         '###############################################################################################################################################################################################################################################################################################
         Private Sub _listeners_UpdateActiveListenerInfoStarted(sender As Object, e As GetListenerInfoEventArgs) Handles _listeners.UpdateActiveListenerInfoStarted
 
-            Dim del As New ListerInfoDelegate(AddressOf OnUpdateActiveListenerInfoStarted)
+            Dim del As New ListenerInfoDelegate(AddressOf OnUpdateActiveListenerInfoStarted)
 
             Application.Current.Dispatcher.BeginInvoke(del, New Object() {sender, e})
 
@@ -490,7 +490,7 @@ Namespace Core
 
         Private Sub _listeners_UpdateActiveListenerInfoEnded(sender As Object, e As GetListenerInfoEventArgs) Handles _listeners.UpdateActiveListenerInfoEnded
 
-            Dim del As New ListerInfoDelegate(AddressOf OnUpdateActiveListenerInfoEnded)
+            Dim del As New ListenerInfoDelegate(AddressOf OnUpdateActiveListenerInfoEnded)
 
             Application.Current.Dispatcher.BeginInvoke(del, New Object() {sender, e})
 
@@ -543,7 +543,7 @@ Namespace Core
             RaiseEvent LogAnalysisComplete(sender, e)
         End Sub
 
-        Private Sub _chatLogs_LogSearchCancelled(ByVal sender As Object, ByVal e As LogAnalysisEventArgs) Handles _chatLogs.LogAnalyzed
+        Private Sub _chatLogs_LogAnalyzed(ByVal sender As Object, ByVal e As LogAnalysisEventArgs) Handles _chatLogs.LogAnalyzed
             Dim del As New LogAnalysisDelegate(AddressOf OnLogAnalyzed)
             Application.Current.Dispatcher.BeginInvoke(del, New Object() {sender, e})
         End Sub

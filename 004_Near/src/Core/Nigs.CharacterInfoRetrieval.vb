@@ -98,7 +98,7 @@ Partial Public Class Nigs
                         haveData = True
                     End If
                 End If
-                If haveData Then _q.Enqueue(New NigsTask(c, NigsTasks.UpdateCharacter, Nothing))
+                If haveData Then _taskQueue.Enqueue(New NigsTask(c, NigsTasks.UpdateCharacter, Nothing))
                 Log($"Retrieved personal info for '{c.Name}' in {sw.ElapsedMilliseconds} ms.")
             Else
                 Log($"Couldn't retrieve personal info for '{c.Name}' after {sw.ElapsedMilliseconds} ms.")

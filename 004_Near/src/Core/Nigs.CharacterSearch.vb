@@ -29,7 +29,7 @@ Partial Public Class Nigs
     ''' </summary>
     Public Async Sub SearchCharacter(characterName As String, Optional spawnTask As Boolean = False)
         If spawnTask Then
-            _q.Enqueue(New NigsTask(characterName, Enums.NigsTasks.SearchCharacter))
+            _taskQueue.Enqueue(New NigsTask(characterName, Enums.NigsTasks.SearchCharacter))
         Else
             Await SearchCharacterAsync(characterName, spawnTask)
         End If
@@ -61,9 +61,9 @@ Partial Public Class Nigs
             NisSearchStatus = "Searching for character..."
         End If
 
-        Dim foundCharacterInInternalCache As Boolean = False
+        Dim characterFound As Boolean = False
         ' Stays the active character unless a match is found; it is only used when
-        ' foundCharacterInInternalCache is True.
+        ' characterFound is True.
         Dim character = _activeCharacter
         Try
             If _characters Is Nothing Then
@@ -75,7 +75,7 @@ Partial Public Class Nigs
                 ' Names match without regard to case, and the first match wins.
                 If cachedChar.Name.ToLowerInvariant() = characterName.ToLowerInvariant() Then
                     character = cachedChar
-                    foundCharacterInInternalCache = True
+                    characterFound = True
                     Exit For
                 End If
             Next
@@ -87,7 +87,7 @@ Partial Public Class Nigs
 
         ' The database is skipped while the status is "Offline" or "Initializing", so the search
         ' goes straight to name validation.
-        If Not foundCharacterInInternalCache AndAlso _nigsStatus <> "Offline" AndAlso _nigsStatus <> "Initializing" Then
+        If Not characterFound AndAlso _nigsStatus <> "Offline" AndAlso _nigsStatus <> "Initializing" Then
             ' search in the db
             Dim possibleCharacter = Await FindCharacterByNameAsync(characterName)
 
@@ -95,14 +95,14 @@ Partial Public Class Nigs
                 ' Cached in memory so the next search for this name is found without the database.
                 _characters.Add(possibleCharacter)
                 character = possibleCharacter
-                foundCharacterInInternalCache = True
+                characterFound = True
             End If
         End If
 
-        If foundCharacterInInternalCache Then
+        If characterFound Then
             NigsSearchChar = String.Empty
 
-            _q.Enqueue(New NigsTask(character, Enums.NigsTasks.RetrieveGeneralInfo, True))
+            _taskQueue.Enqueue(New NigsTask(character, Enums.NigsTasks.RetrieveGeneralInfo, True))
 
             msg = Application.Current.TryFindResource("Sm_1")
             If msg IsNot Nothing Then
@@ -148,7 +148,7 @@ Partial Public Class Nigs
                             _characters.Add(namedChar)
 
                             'add to db
-                            _q.Enqueue(New NigsTask(namedChar, Enums.NigsTasks.StoreCharacter))
+                            _taskQueue.Enqueue(New NigsTask(namedChar, Enums.NigsTasks.StoreCharacter))
 
                             foundCharacters.Add(namedChar)
                         End If
@@ -185,7 +185,7 @@ Partial Public Class Nigs
                         End If
                     End If
 
-                    _q.Enqueue(New NigsTask([char], Enums.NigsTasks.RetrieveGeneralInfo, True))
+                    _taskQueue.Enqueue(New NigsTask([char], Enums.NigsTasks.RetrieveGeneralInfo, True))
 
                     Log($"SearchForChar - Validated and added '{[char].Name}' in {searchTimer.ElapsedMilliseconds} ms.")
                 Next
@@ -214,7 +214,7 @@ Partial Public Class Nigs
     ''' </summary>
     Public Async Sub LastActivityQuery(activityInterval As String, Optional spawnTask As Boolean = False)
         If spawnTask Then
-            _q.Enqueue(New NigsTask(activityInterval, Enums.NigsTasks.QueryLastActivity))
+            _taskQueue.Enqueue(New NigsTask(activityInterval, Enums.NigsTasks.QueryLastActivity))
         Else
             Await LastActivityQueryAsync(activityInterval, spawnTask)
         End If

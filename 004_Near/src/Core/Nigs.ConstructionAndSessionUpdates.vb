@@ -152,14 +152,14 @@ Namespace Core
                             Case "Names:"
                         End Select
                     Case "CharacterId"
-                        Dim queuedCharTask As NigsCharacter = (From ch In _characters Where ch.Id = CLng(e.Parameter(1))).FirstOrDefault
-                        If queuedCharTask IsNot Nothing Then
+                        Dim targetCharacter As NigsCharacter = (From ch In _characters Where ch.Id = CLng(e.Parameter(1))).FirstOrDefault
+                        If targetCharacter IsNot Nothing Then
                             ' A retrieval is queued only when none is pending for this character;
                             ' the match is by reference, and the switch variant counts too.
-                            Dim retrieveTask As NigsTask = (From t In _q Where t.Target Is queuedCharTask AndAlso (t.Task = NigsTasks.RetrieveGeneralInfo OrElse t.Task = NigsTasks.RetrieveGeneralInfoSwitchCharacter)).FirstOrDefault
+                            Dim retrieveTask As NigsTask = (From t In _taskQueue Where t.Target Is targetCharacter AndAlso (t.Task = NigsTasks.RetrieveGeneralInfo OrElse t.Task = NigsTasks.RetrieveGeneralInfoSwitchCharacter)).FirstOrDefault
                             If retrieveTask Is Nothing Then
-                                _q.Enqueue(New NigsTask(queuedCharTask, NigsTasks.RetrieveGeneralInfo, True))
-                                Log($"Enqueued retrieval task for {queuedCharTask.Name}.")
+                                _taskQueue.Enqueue(New NigsTask(targetCharacter, NigsTasks.RetrieveGeneralInfo, True))
+                                Log($"Enqueued retrieval task for {targetCharacter.Name}.")
                                 ' The running retrieval is flagged as cancelled; the flag only
                                 ' signals, so it stops only where that task checks it.
                                 If _currentRetrievalTask IsNot Nothing Then
@@ -167,64 +167,64 @@ Namespace Core
                                     Log($"Signaled cancel retrieval task for {DirectCast(_currentRetrievalTask.Target, NigsCharacter).Name}.")
                                 End If
                             Else
-                                Log($"Didn't queue retrieval task for {queuedCharTask.Name}.")
+                                Log($"Didn't queue retrieval task for {targetCharacter.Name}.")
                             End If
                         End If
                     Case "Goto zKillBoard"
-                        Dim queuedCharTask As NigsCharacter = (From ch In _characters Where ch.Id = CLng(e.Parameter(1))).FirstOrDefault
+                        Dim targetCharacter As NigsCharacter = (From ch In _characters Where ch.Id = CLng(e.Parameter(1))).FirstOrDefault
                         ' A missing character and a blank link are logged separately; a failure to
                         ' start the link's handler is logged and not rethrown.
-                        If queuedCharTask IsNot Nothing AndAlso String.IsNullOrWhiteSpace(queuedCharTask.KillBoardLink) = False Then
+                        If targetCharacter IsNot Nothing AndAlso String.IsNullOrWhiteSpace(targetCharacter.KillBoardLink) = False Then
                             Try
-                                Process.Start(New ProcessStartInfo(queuedCharTask.KillBoardLink))
+                                Process.Start(New ProcessStartInfo(targetCharacter.KillBoardLink))
                             Catch ex As Exception
                                 Log($"Didn't goto zKillboard: {ex.Message}.")
                             End Try
-                        ElseIf queuedCharTask Is Nothing Then
+                        ElseIf targetCharacter Is Nothing Then
                             Log($"Didn't goto zKillboard: couldn't find character: {e.Parameter(1)}.")
-                        ElseIf String.IsNullOrWhiteSpace(queuedCharTask.KillBoardLink) Then
-                            Log($"Didn't goto zKillboard: improper killboard link: {queuedCharTask.Id}.")
+                        ElseIf String.IsNullOrWhiteSpace(targetCharacter.KillBoardLink) Then
+                            Log($"Didn't goto zKillboard: improper killboard link: {targetCharacter.Id}.")
                         End If
                 End Select
             End If
         End Sub
 
         Public Sub ShowCharacterInfo(ByVal characterId As Long)
-            Dim queuedCharTask As NigsCharacter = (From ch In _characters Where ch.Id = characterId).FirstOrDefault
-            If queuedCharTask IsNot Nothing Then
-                Dim retrieveTask As NigsTask = (From t In _q Where (t.Target Is queuedCharTask) AndAlso (t.Task = NigsTasks.RetrieveGeneralInfo OrElse t.Task = NigsTasks.RetrieveGeneralInfoSwitchCharacter)).FirstOrDefault
+            Dim targetCharacter As NigsCharacter = (From ch In _characters Where ch.Id = characterId).FirstOrDefault
+            If targetCharacter IsNot Nothing Then
+                Dim retrieveTask As NigsTask = (From t In _taskQueue Where (t.Target Is targetCharacter) AndAlso (t.Task = NigsTasks.RetrieveGeneralInfo OrElse t.Task = NigsTasks.RetrieveGeneralInfoSwitchCharacter)).FirstOrDefault
                 If retrieveTask Is Nothing Then
-                    _q.Enqueue(New NigsTask(queuedCharTask, NigsTasks.RetrieveGeneralInfo, True))
-                    Log($"Enqueued retrieval task for {queuedCharTask.Name}.")
+                    _taskQueue.Enqueue(New NigsTask(targetCharacter, NigsTasks.RetrieveGeneralInfo, True))
+                    Log($"Enqueued retrieval task for {targetCharacter.Name}.")
                     If _currentRetrievalTask IsNot Nothing Then
                         _currentRetrievalTask.IsCancelled = True
                         Log($"Signaled cancel retrieval task for {DirectCast(_currentRetrievalTask.Target, NigsCharacter).Name}.")
                     End If
                 Else
-                    Log($"Didn't queue retrieval task for {queuedCharTask.Name}.")
+                    Log($"Didn't queue retrieval task for {targetCharacter.Name}.")
                 End If
             End If
         End Sub
         Public Sub GoTozKillBoard(ByVal characterName As String)
             ' Matches on name and takes the first match only.
-            Dim queuedCharTask As NigsCharacter = (From ch In _characters Where ch.Name = characterName).FirstOrDefault
-            If queuedCharTask IsNot Nothing AndAlso String.IsNullOrWhiteSpace(queuedCharTask.KillBoardLink) = False Then
+            Dim targetCharacter As NigsCharacter = (From ch In _characters Where ch.Name = characterName).FirstOrDefault
+            If targetCharacter IsNot Nothing AndAlso String.IsNullOrWhiteSpace(targetCharacter.KillBoardLink) = False Then
                 Try
-                    Process.Start(New ProcessStartInfo(queuedCharTask.KillBoardLink))
+                    Process.Start(New ProcessStartInfo(targetCharacter.KillBoardLink))
                 Catch ex As Exception
                     Log($"Didn't goto zKillboard: {ex.Message}.")
                 End Try
-            ElseIf queuedCharTask Is Nothing Then
+            ElseIf targetCharacter Is Nothing Then
                 Log($"Didn't goto zKillboard: couldn't find character: {characterName}.")
-            ElseIf String.IsNullOrWhiteSpace(queuedCharTask.KillBoardLink) Then
-                Log($"Didn't goto zKillboard: improper killboard link: {queuedCharTask.Id}.")
+            ElseIf String.IsNullOrWhiteSpace(targetCharacter.KillBoardLink) Then
+                Log($"Didn't goto zKillboard: improper killboard link: {targetCharacter.Id}.")
             End If
         End Sub
 
         Public Sub ValidateNames(intelligence As Intel, Optional countUpdate As Boolean = False)
             ' An empty enemy list queues nothing.
             If intelligence.Enemies.Count > 0 Then
-                _q.Enqueue(New NigsTask(intelligence, NigsTasks.ValidateName, countUpdate))
+                _taskQueue.Enqueue(New NigsTask(intelligence, NigsTasks.ValidateName, countUpdate))
                 Return
             End If
         End Sub
@@ -240,7 +240,7 @@ Namespace Core
         Public Sub ValidateNamesClipboard(names As String())
             ' An empty name list queues nothing.
             If names.Count > 0 Then
-                _q.Enqueue(New NigsTask(names, NigsTasks.ValidateNameClipboard, Nothing))
+                _taskQueue.Enqueue(New NigsTask(names, NigsTasks.ValidateNameClipboard, Nothing))
                 Return
             End If
         End Sub
@@ -297,7 +297,7 @@ Namespace Core
 
         Public Sub UpdateLastKnownLocation(intelligence As Intel)
             If intelligence.Enemies.Count > 0 Then
-                _q.Enqueue(New NigsTask(intelligence, NigsTasks.UpdateLastKnownLocation, Nothing))
+                _taskQueue.Enqueue(New NigsTask(intelligence, NigsTasks.UpdateLastKnownLocation, Nothing))
                 Return
             End If
         End Sub
@@ -321,12 +321,12 @@ Namespace Core
             ' and not counted.
             For Each c As NigsCharacter In intelligence.Enemies
                 If c.Valid Then
-                    Dim uC As NigsCharacter = (From ch In _characters Where ch.Id = c.Id).FirstOrDefault
-                    If uC IsNot Nothing Then
-                        uC.LastKnownLocation = intelligence.SystemName
-                        uC.LastKnownLocationDate = intelligence.IntelTimeStamp
+                    Dim storedCharacter As NigsCharacter = (From ch In _characters Where ch.Id = c.Id).FirstOrDefault
+                    If storedCharacter IsNot Nothing Then
+                        storedCharacter.LastKnownLocation = intelligence.SystemName
+                        storedCharacter.LastKnownLocationDate = intelligence.IntelTimeStamp
                         ' The location change is saved through a queued UpdateCharacter task.
-                        _q.Enqueue(New NigsTask(uC, NigsTasks.UpdateCharacter, Nothing))
+                        _taskQueue.Enqueue(New NigsTask(storedCharacter, NigsTasks.UpdateCharacter, Nothing))
                         i += 1
                     End If
                 End If
@@ -346,7 +346,7 @@ Namespace Core
         Public Sub UpdateLastKnownShip(charactersAndShipInfo As ReceivedShipUpdateEventArgs)
             ' An empty enemy list queues nothing.
             If charactersAndShipInfo.Enemies.Count > 0 Then
-                _q.Enqueue(New NigsTask(charactersAndShipInfo, NigsTasks.UpdateLastKnownShip, Nothing))
+                _taskQueue.Enqueue(New NigsTask(charactersAndShipInfo, NigsTasks.UpdateLastKnownShip, Nothing))
                 Return
             End If
         End Sub
@@ -387,14 +387,14 @@ Namespace Core
                     If c.Valid Then
                         ' Updates go to the tracked instance in _characters, not the instance from
                         ' the intel, so the stored record and the list view change.
-                        Dim uC As NigsCharacter = (From ch In _characters Where ch.Id = c.Id).FirstOrDefault
-                        If uC IsNot Nothing Then
-                            uC.LastKnownShip = charactersAndShipInfo.Ships(0).Name
-                            uC.LastKnownShipId = charactersAndShipInfo.Ships(0).TypeId
-                            uC.LastKnownShipDate = charactersAndShipInfo.IntelTimeStamp
+                        Dim storedCharacter As NigsCharacter = (From ch In _characters Where ch.Id = c.Id).FirstOrDefault
+                        If storedCharacter IsNot Nothing Then
+                            storedCharacter.LastKnownShip = charactersAndShipInfo.Ships(0).Name
+                            storedCharacter.LastKnownShipId = charactersAndShipInfo.Ships(0).TypeId
+                            storedCharacter.LastKnownShipDate = charactersAndShipInfo.IntelTimeStamp
                             ' Each changed character is queued for an UpdateCharacter task rather
                             ' than written here.
-                            _q.Enqueue(New NigsTask(uC, NigsTasks.UpdateCharacter, Nothing))
+                            _taskQueue.Enqueue(New NigsTask(storedCharacter, NigsTasks.UpdateCharacter, Nothing))
                         End If
                     End If
                 Next
@@ -418,14 +418,14 @@ Namespace Core
                 End If
                 For Each c As NigsCharacter In toUpdate
                     If c.Valid Then
-                        Dim uC As NigsCharacter = (From ch In _characters Where ch.Id = c.Id).FirstOrDefault
-                        If uC IsNot Nothing Then
-                            uC.LastKnownShip = shipName
+                        Dim storedCharacter As NigsCharacter = (From ch In _characters Where ch.Id = c.Id).FirstOrDefault
+                        If storedCharacter IsNot Nothing Then
+                            storedCharacter.LastKnownShip = shipName
                             ' A joined name stands for no single type, so the type id is reset
                             ' rather than left pointing at an older ship.
-                            uC.LastKnownShipId = Nothing
-                            uC.LastKnownShipDate = charactersAndShipInfo.IntelTimeStamp
-                            _q.Enqueue(New NigsTask(uC, NigsTasks.UpdateCharacter, Nothing))
+                            storedCharacter.LastKnownShipId = Nothing
+                            storedCharacter.LastKnownShipDate = charactersAndShipInfo.IntelTimeStamp
+                            _taskQueue.Enqueue(New NigsTask(storedCharacter, NigsTasks.UpdateCharacter, Nothing))
                         End If
                     End If
                 Next
@@ -438,7 +438,7 @@ Namespace Core
         Public Sub UpdateShipsInCurrentSession(charactersAndShipInfo As ReceivedShipUpdateEventArgs)
             ' A null argument or an empty enemy list queues nothing.
             If charactersAndShipInfo IsNot Nothing AndAlso charactersAndShipInfo.Enemies.Count > 0 Then
-                _q.Enqueue(New NigsTask(charactersAndShipInfo, NigsTasks.UpdateShipsInCurrentSession, Nothing))
+                _taskQueue.Enqueue(New NigsTask(charactersAndShipInfo, NigsTasks.UpdateShipsInCurrentSession, Nothing))
             End If
         End Sub
 
@@ -482,10 +482,10 @@ Namespace Core
             For Each c As NigsCharacter In toUpdate
                 ' Looked up by id again so the tracked instance is the one updated, even when the
                 ' entry came straight from the intel.
-                Dim uC As NigsCharacter = (From ch In _characters Where ch.Id = c.Id).FirstOrDefault
-                If uC IsNot Nothing Then
+                Dim storedCharacter As NigsCharacter = (From ch In _characters Where ch.Id = c.Id).FirstOrDefault
+                If storedCharacter IsNot Nothing Then
                     ' toUpdate.Count tells each character how many enemies shared this ship list.
-                    uC.UpdateSessionShips(charactersAndShipInfo.Ships, toUpdate.Count)
+                    storedCharacter.UpdateSessionShips(charactersAndShipInfo.Ships, toUpdate.Count)
                 End If
             Next
 
@@ -496,7 +496,7 @@ Namespace Core
         Public Sub UpdateLocationsInCurrentSession(locationInfo As NisLocationsUpdate)
             ' A null update queues nothing.
             If locationInfo IsNot Nothing Then
-                _q.Enqueue(New NigsTask(locationInfo, NigsTasks.UpdateLocationsInCurrentSession, Nothing))
+                _taskQueue.Enqueue(New NigsTask(locationInfo, NigsTasks.UpdateLocationsInCurrentSession, Nothing))
             End If
         End Sub
 

@@ -21,35 +21,35 @@ Partial Public Class Nigs
                             Try
                                 Dim api As New ESI.Api.UniverseApi(EsiHelper.Config)
                                 Try
-                                    Dim kr = Await api.GetUniverseSystemKillsAsyncWithHttpInfo(Nothing, Nothing)
-                                    If kr.StatusCode = 200 Then
+                                    Dim killsResponse = Await api.GetUniverseSystemKillsAsyncWithHttpInfo(Nothing, Nothing)
+                                    If killsResponse.StatusCode = 200 Then
                                         ' Nothing here is DateTime.MinValue. A missing or
                                         ' unparsable header leaves it at that value, which the
                                         ' check below treats as "not found".
-                                        Dim le As DateTime = Nothing                ' Last evaluation of data into Near's data structure
-                                        For Each h In kr.Headers
+                                        Dim lastModified As DateTime = Nothing                ' Last evaluation of data into Near's data structure
+                                        For Each h In killsResponse.Headers
                                             ' Header names are compared case-insensitively, and
                                             ' the first match wins.
                                             If h.Key.ToLowerInvariant = "last-modified" Then
                                                 Date.TryParse(
                                                         h.Value,
-                                                        le)
+                                                        lastModified)
                                                 Exit For
                                             End If
                                         Next
-                                        If le = Nothing Then
-                                            le = Date.Now
+                                        If lastModified = Nothing Then
+                                            lastModified = Date.Now
                                         End If
                                         ' Each nullable field is read with .Value, so a record
                                         ' missing one throws. That is caught below, and the
                                         ' re-query timer is then scheduled for one hour.
-                                        kills.AddRange(kr.Data.Select(Function(sk)
+                                        kills.AddRange(killsResponse.Data.Select(Function(sk)
                                                                           Return New TacticalSystemStatisticsKills With {
                                                                               .SystemId = sk.SystemId.Value,
                                                                               .NpcKills = sk.NpcKills.Value,
                                                                               .PodKills = sk.PodKills.Value,
                                                                               .ShipKills = sk.ShipKills.Value,
-                                                                              .DataTime = le
+                                                                              .DataTime = lastModified
                                                                           }
                                                                       End Function
                                                       ))
@@ -59,21 +59,21 @@ Partial Public Class Nigs
                                     ' The interval comes from the response headers even when the
                                     ' status was not 200.
                                     Dim requeryInterval As TimeSpan
-                                    Dim e As DateTime = Nothing                 ' Time of next evaluation of data in ESI
-                                    For Each h In kr.Headers
+                                    Dim expires As DateTime = Nothing                 ' Time of next evaluation of data in ESI
+                                    For Each h In killsResponse.Headers
                                         If h.Key.ToLowerInvariant = "expires" Then
                                             Date.TryParse(
                                                     h.Value,
-                                                    e)
+                                                    expires)
                                             Exit For
                                         End If
                                     Next
-                                    If e = Nothing Then
+                                    If expires = Nothing Then
                                         requeryInterval = TimeSpan.FromHours(1.0)
                                     Else
                                         ' For example, an Expires of 12:05:00 read at 12:00:30
                                         ' gives 4.5 minutes.
-                                        requeryInterval = e - Date.Now
+                                        requeryInterval = expires - Date.Now
                                     End If
                                     ' An already-past Expires falls back to one hour, because
                                     ' DispatcherTimer rejects a negative interval. Zero is not
@@ -128,29 +128,29 @@ Partial Public Class Nigs
                             Try
                                 Dim api As New ESI.Api.UniverseApi(EsiHelper.Config)
                                 Try
-                                    Dim kr = Await api.GetUniverseSystemJumpsAsyncWithHttpInfo(Nothing, Nothing)
-                                    If kr.StatusCode = 200 Then
+                                    Dim jumpsResponse = Await api.GetUniverseSystemJumpsAsyncWithHttpInfo(Nothing, Nothing)
+                                    If jumpsResponse.StatusCode = 200 Then
                                         ' Nothing is DateTime.MinValue, which stands for "no
                                         ' usable Last-Modified header".
-                                        Dim le As DateTime = Nothing
-                                        For Each h In kr.Headers
+                                        Dim lastModified As DateTime = Nothing
+                                        For Each h In jumpsResponse.Headers
                                             If h.Key.ToLowerInvariant = "last-modified" Then
                                                 Date.TryParse(
                                                         h.Value,
-                                                        le)
+                                                        lastModified)
                                                 Exit For
                                             End If
                                         Next
-                                        If le = Nothing Then
-                                            le = Date.Now
+                                        If lastModified = Nothing Then
+                                            lastModified = Date.Now
                                         End If
                                         ' A record missing SystemId or ShipJumps throws here, so
                                         ' the handler below schedules the timer for one hour.
-                                        jumps.AddRange(kr.Data.Select(Function(j)
+                                        jumps.AddRange(jumpsResponse.Data.Select(Function(j)
                                                                           Return New TacticalSystemStatisticsJumps With {
                                                                               .SystemId = j.SystemId.Value,
                                                                               .Jumps = j.ShipJumps.Value,
-                                                                              .DataTime = le
+                                                                              .DataTime = lastModified
                                                                           }
                                                                       End Function
                                                       ))
@@ -158,21 +158,21 @@ Partial Public Class Nigs
                                         Log("Failed to query ESI for universe jump information.")
                                     End If
                                     Dim requeryInterval As TimeSpan
-                                    Dim re As DateTime = Nothing
-                                    For Each h In kr.Headers
+                                    Dim expires As DateTime = Nothing
+                                    For Each h In jumpsResponse.Headers
                                         If h.Key.ToLowerInvariant = "expires" Then
                                             Date.TryParse(
                                                     h.Value,
-                                                    re)
+                                                    expires)
                                             Exit For
                                         End If
                                     Next
-                                    If re = Nothing Then
+                                    If expires = Nothing Then
                                         requeryInterval = TimeSpan.FromHours(1.0)
                                     Else
                                         ' For example, Expires 12:10:00 minus now 12:00:00 gives
                                         ' 10 minutes.
-                                        requeryInterval = re - Date.Now
+                                        requeryInterval = expires - Date.Now
                                     End If
                                     ' A negative interval would be rejected by DispatcherTimer, so
                                     ' it becomes one hour.

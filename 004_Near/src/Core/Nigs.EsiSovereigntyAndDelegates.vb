@@ -31,7 +31,7 @@ Namespace Core
         Private Function QueryEsiSovereignty() As Task(Of List(Of TacticalSystemStatisticsSovereignty))
             Return Task.Run(Async Function()
                                 Dim result As New List(Of TacticalSystemStatisticsSovereignty)()
-                                Dim esilm As DateTime
+                                Dim lastModified As DateTime
                                 Dim factions As New List(Of GetUniverseFactions200Ok)
 
                                 ' These caches live only for one call. Each alliance or
@@ -45,9 +45,9 @@ Namespace Core
                                 sw.Start()
 
                                 Try
-                                    Dim uapi As New UniverseApi(EsiHelper.Config)
+                                    Dim universeApi As New UniverseApi(EsiHelper.Config)
                                     Try
-                                        Dim res = Await uapi.GetUniverseFactionsAsyncWithHttpInfo()
+                                        Dim res = Await universeApi.GetUniverseFactionsAsyncWithHttpInfo()
                                         If res.StatusCode <> 200 Then
                                             Log("Failed to query ESI for faction information.")
                                         Else
@@ -76,14 +76,14 @@ Namespace Core
                                         If res.StatusCode <> 200 Then
                                             Log("Failed to query ESI for sovereignty information.")
                                         Else
-                                            esilm = DateTime.MinValue
+                                            lastModified = DateTime.MinValue
                                             ' Header names are compared case-insensitively and the
                                             ' first last-modified header wins. If it fails to
-                                            ' parse, TryParse leaves esilm at MinValue.
+                                            ' parse, TryParse leaves lastModified at MinValue.
                                             For Each h As KeyValuePair(Of String, String) In res.Headers
                                                 Select Case h.Key.ToLowerInvariant()
                                                     Case "last-modified"
-                                                        DateTime.TryParse(h.Value, esilm)
+                                                        DateTime.TryParse(h.Value, lastModified)
                                                         Exit For
                                                 End Select
                                             Next
@@ -91,8 +91,8 @@ Namespace Core
                                             ' If there is no usable last-modified header, the
                                             ' local clock stands in, so DataTime is always set for
                                             ' every row.
-                                            If esilm = DateTime.MinValue Then
-                                                esilm = DateTime.Now
+                                            If lastModified = DateTime.MinValue Then
+                                                lastModified = DateTime.Now
                                             End If
 
                                             For Each item In res.Data
@@ -101,7 +101,7 @@ Namespace Core
                                                 Dim sovereignty As New TacticalSystemStatisticsSovereignty With
                                                   {
                                                       .SystemId = item.SystemId.Value,
-                                                      .DataTime = esilm,
+                                                      .DataTime = lastModified,
                                                       .FactionId = IIf(item.FactionId.HasValue, item.FactionId, 0),
                                                       .AllianceId = IIf(item.AllianceId.HasValue, item.AllianceId, 0),
                                                       .CorporationId = IIf(item.CorporationId.HasValue, item.CorporationId, 0)

@@ -21,7 +21,7 @@ Partial Public Class Nigs
     ''' tell these cases apart. The status is checked once here, with no retry.
     ''' </summary>
     Public Async Function FindEveEntityAsync(characterName As String) As Task(Of NigsCharacter)
-        Dim res = Await Task.Run(Function() As NigsCharacter
+        Return Await Task.Run(Function() As NigsCharacter
                                      Try
                                          If _nigsStatus = "Offline" Then
                                              Log(String.Format("Failed to find character: Nigs is offline"))
@@ -55,11 +55,10 @@ Partial Public Class Nigs
                                      End Try
                                      Return Nothing
                                  End Function)
-        Return res
     End Function
 
     Public Async Function StoreEveEntityAsync(character As NigsCharacter) As Task(Of Boolean)
-        Dim res = Await Task.Run(Function() As Boolean
+        Return Await Task.Run(Function() As Boolean
                                      Try
                                          ' Ids of zero or below are refused before the status
                                          ' check, and nothing is logged.
@@ -108,11 +107,10 @@ Partial Public Class Nigs
                                          _taskInProgress = False
                                      End Try
                                  End Function)
-        Return res
     End Function
 
     Public Async Function UpdateEveEntityAsync(character As NigsCharacter) As Task(Of Boolean)
-        Dim res = Await Task.Run(Function() As Boolean
+        Return Await Task.Run(Function() As Boolean
                                      Try
                                          If character.Id <= 0 Then
                                              Return False
@@ -179,11 +177,10 @@ Partial Public Class Nigs
                                          _taskInProgress = False
                                      End Try
                                  End Function)
-        Return res
     End Function
 
     Public Async Function GetKnownNames(delta As TimeSpan) As Task(Of List(Of KnownName))
-        Dim res = Await Task.Run(Function() As List(Of KnownName)
+        Return Await Task.Run(Function() As List(Of KnownName)
                                      Dim names As New List(Of KnownName)
                                      Try
                                          ' The status is checked at most 3 times, 500 ms apart, so
@@ -246,7 +243,6 @@ Partial Public Class Nigs
                                          Return names
                                      End Try
                                  End Function)
-        Return res
     End Function
 
 #End Region

@@ -153,29 +153,29 @@ Namespace Core
                         ctx.SaveChanges()
                     End If
 
-                    For Each System As TacticalSystemStatisticsFull In _systemStatistics
-                        Dim TacticalSystemStatisticsKills As New List(Of TacticalSystemStatisticsKills)
+                    For Each systemStatistic As TacticalSystemStatisticsFull In _systemStatistics
+                        Dim expiredKills As New List(Of TacticalSystemStatisticsKills)
 
-                        For Each Kill As TacticalSystemStatisticsKills In System.Kills
+                        For Each killStatistic As TacticalSystemStatisticsKills In systemStatistic.Kills
                             ' The cutoff here is the retention period before now; zero or less keeps everything.
-                            If retention.TotalDays > 0 AndAlso Kill.DataTime < (Date.Now - retention) Then
-                                TacticalSystemStatisticsKills.Add(Kill)
+                            If retention.TotalDays > 0 AndAlso killStatistic.DataTime < (Date.Now - retention) Then
+                                expiredKills.Add(killStatistic)
                             End If
                         Next
                         ' Removal happens in a second pass so the collection is not changed while
                         ' it is being enumerated.
-                        For Each Kill As TacticalSystemStatisticsKills In TacticalSystemStatisticsKills
-                            System.Kills.Remove(Kill)
+                        For Each killStatistic As TacticalSystemStatisticsKills In expiredKills
+                            systemStatistic.Kills.Remove(killStatistic)
                         Next
 
-                        Dim TacticalSystemStatisticsJumps As New List(Of TacticalSystemStatisticsJumps)
-                        For Each Jump In System.Jumps
-                            If retention.TotalDays > 0 AndAlso Jump.DataTime < (Date.Now - retention) Then
-                                TacticalSystemStatisticsJumps.Add(Jump)
+                        Dim expiredJumps As New List(Of TacticalSystemStatisticsJumps)
+                        For Each jumpStatistic In systemStatistic.Jumps
+                            If retention.TotalDays > 0 AndAlso jumpStatistic.DataTime < (Date.Now - retention) Then
+                                expiredJumps.Add(jumpStatistic)
                             End If
                         Next
-                        For Each Jump In TacticalSystemStatisticsJumps
-                            System.Jumps.Remove(Jump)
+                        For Each jumpStatistic In expiredJumps
+                            systemStatistic.Jumps.Remove(jumpStatistic)
                         Next
                     Next
 

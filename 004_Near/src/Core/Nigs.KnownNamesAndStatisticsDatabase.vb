@@ -12,7 +12,7 @@ Partial Public Class Nigs
 
     Public Function GetKnownNamesAsNisCharacters(olderThanDays As TimeSpan) As List(Of NigsCharacter)
 
-        Dim wait As Boolean
+        Dim nisOnline As Boolean
         Dim knownCharacters As New List(Of NigsCharacter)
 
         Try
@@ -29,11 +29,11 @@ Partial Public Class Nigs
                         Thread.Sleep(500)
                     Case Else
                         retries = 0
-                        wait = True
+                        nisOnline = True
                 End Select
             Loop While retries <> 0
 
-            If wait = False Then
+            If nisOnline = False Then
                 Return knownCharacters
             End If
 
@@ -85,7 +85,7 @@ Partial Public Class Nigs
 
     Public Function GetStatistics(olderThanDays As TimeSpan) As List(Of TacticalSystemStatisticsFull)
 
-        Dim wait As Boolean
+        Dim nisOnline As Boolean
         Dim systemStats As New List(Of TacticalSystemStatisticsFull)
 
         Try
@@ -102,11 +102,11 @@ Partial Public Class Nigs
                         Thread.Sleep(500)
                     Case Else
                         retries = 0
-                        wait = True
+                        nisOnline = True
                 End Select
             Loop While retries <> 0
 
-            If wait = False Then
+            If nisOnline = False Then
                 Return systemStats
             End If
 

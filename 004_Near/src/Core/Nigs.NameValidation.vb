@@ -33,9 +33,9 @@ Partial Public Class Nigs
             For i As Integer = names.Count - 1 To 0 Step -1
                 ' The loop runs backwards so RemoveAt does not shift names still to be visited.
                 ' Names already in memory never reach the DB or the servers.
-                Dim name = _characters.FirstOrDefault(Function(x) x.Name = names(i))
-                If Not name Is Nothing Then
-                    validatedCharacters.Add(name)
+                Dim cachedCharacter = _characters.FirstOrDefault(Function(x) x.Name = names(i))
+                If Not cachedCharacter Is Nothing Then
+                    validatedCharacters.Add(cachedCharacter)
                     names.RemoveAt(i)
                 End If
             Next
@@ -95,7 +95,7 @@ Partial Public Class Nigs
                                 ' Adding to _characters lets the next run find this name in
                                 ' memory. The queued task stores it.
                                 _characters.Add(thisChar)
-                                _q.Enqueue(New NigsTask(thisChar, NigsTasks.StoreCharacter, Nothing))
+                                _taskQueue.Enqueue(New NigsTask(thisChar, NigsTasks.StoreCharacter, Nothing))
                                 validatedCharacters.Add(thisChar)
                             End If
                         ElseIf item.CharacterId > 2200000000 Then
@@ -162,9 +162,9 @@ Partial Public Class Nigs
             For i As Integer = tempNames.Count - 1 To 0 Step -1
                 ' Unlike the intel path, both sides are lowercased, so clipboard names match
                 ' regardless of case.
-                Dim name = _characters.FirstOrDefault(Function(x) x.Name.ToLowerInvariant() = tempNames(i).ToLowerInvariant())
-                If Not name Is Nothing Then
-                    validatedCharacters.Add(name)
+                Dim cachedCharacter = _characters.FirstOrDefault(Function(x) x.Name.ToLowerInvariant() = tempNames(i).ToLowerInvariant())
+                If Not cachedCharacter Is Nothing Then
+                    validatedCharacters.Add(cachedCharacter)
                     tempNames.RemoveAt(i)
                 End If
             Next
@@ -209,7 +209,7 @@ Partial Public Class Nigs
                                 thisChar.Valid = True
                                 thisChar.Id = item.CharacterId
                                 _characters.Add(thisChar)
-                                _q.Enqueue(New NigsTask(thisChar, NigsTasks.StoreCharacter, Nothing))
+                                _taskQueue.Enqueue(New NigsTask(thisChar, NigsTasks.StoreCharacter, Nothing))
                                 validatedCharacters.Add(thisChar)
                             End If
                         ElseIf item.CharacterId > 2200000000 Then
@@ -237,7 +237,7 @@ Partial Public Class Nigs
                 Dim validChar As NigsCharacter = validatedCharacters.FirstOrDefault(Function(x) x.Valid)
 
                 If Not validChar Is Nothing Then
-                    _q.Enqueue(New NigsTask(validChar, NigsTasks.RetrieveGeneralInfo, True))
+                    _taskQueue.Enqueue(New NigsTask(validChar, NigsTasks.RetrieveGeneralInfo, True))
                     If _userSettings.MakeNisVisibleAfterValidation = True Then
                         ' BeginInvoke runs MakeNisVisible on the UI thread. Awaiting the operation
                         ' delays clearing the flag until it has run.

@@ -36,7 +36,7 @@ Partial Public Class Nigs
         ' The dequeue is tested last, so OrElse short-circuits it while a validation or task is
         ' running. A job is therefore only removed from the queue on a tick where it will actually
         ' run, and at most one job starts per tick.
-        If _nameValidationInProgress OrElse _nameValidationClipboardInProgress OrElse _taskInProgress OrElse _q.TryDequeue(nTask) = False Then
+        If _nameValidationInProgress OrElse _nameValidationClipboardInProgress OrElse _taskInProgress OrElse _taskQueue.TryDequeue(nTask) = False Then
             Return
         End If
 

@@ -67,7 +67,7 @@ Partial Public Class Nigs
 
     Private Sub _userSettings_TacticalMapEnableStatisticsChanged(sender As Object, e As PropertyChangedExtEventArgs(Of Boolean)) Handles _userSettings.TacticalMapEnableStatisticsChanged
         If e.NewValue Then
-            _q.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.RetrieveStats, True, True))
+            _taskQueue.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.RetrieveStats, True, True))
         Else
             ' Turning statistics off drops both the local copy and what the map shows.
             _systemStatistics.Clear()
@@ -108,7 +108,7 @@ Partial Public Class Nigs
                     End If
                 Next
 
-                If format = 0 Then
+                If format = DataFormat.Text Then
 
                     Dim clipboardText = CStr(dataObject.GetData(format.ToString()))
 
@@ -252,9 +252,9 @@ Partial Public Class Nigs
         OnPropertyChanged(NameOf(CharactersView))
 
         ' CleanStats is queued ahead of RetrieveStats, so it is dequeued first.
-        _q.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.CleanStats, Nothing))
+        _taskQueue.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.CleanStats, Nothing))
         If _userSettings.IsMapStatisticsEnabled Then
-            _q.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.RetrieveStats, True, True))
+            _taskQueue.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.RetrieveStats, True, True))
         End If
 
         _statCleanUpTimer.Start()

@@ -68,13 +68,13 @@ Namespace Core
 				If kills.Count > 0 Then
 					' Storage is queued for later processing rather than awaited; the in-memory
 					' update below proceeds without waiting for the database write.
-					_q.Enqueue(New NigsTask(Nothing, NigsTasks.StoreStatsKills,
+					_taskQueue.Enqueue(New NigsTask(Nothing, NigsTasks.StoreStatsKills,
 					                        kills))
 					Await UpdateKillStatistics(kills)
 				End If
 
 				If jumps.Count > 0 Then
-					_q.Enqueue(New NigsTask(Nothing, NigsTasks.StoreStatsJumps, jumps))
+					_taskQueue.Enqueue(New NigsTask(Nothing, NigsTasks.StoreStatsJumps, jumps))
 					Await UpdateJumpStatistics(jumps)
 				End If
 
@@ -105,7 +105,7 @@ Namespace Core
 			Dim kills = Await QueryEsiKills()
 
             If kills.Count > 0 Then
-                _q.Enqueue(New NigsTask(Nothing, NigsTasks.StoreStatsKills, kills))
+                _taskQueue.Enqueue(New NigsTask(Nothing, NigsTasks.StoreStatsKills, kills))
                 Await UpdateKillStatistics(kills)
             End If
 
@@ -129,7 +129,7 @@ Namespace Core
 			Dim jumps = Await QueryEsiJumps()
 
             If jumps.Count > 0 Then
-                _q.Enqueue(New NigsTask(Nothing, NigsTasks.StoreStatsJumps, jumps))
+                _taskQueue.Enqueue(New NigsTask(Nothing, NigsTasks.StoreStatsJumps, jumps))
 
                 Await UpdateJumpStatistics(jumps)
             End If

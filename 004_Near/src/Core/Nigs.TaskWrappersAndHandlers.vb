@@ -63,14 +63,14 @@ Namespace Core
         End Sub
 
         ''' <summary>
-        ''' With isTask True, the work goes onto _q and the returned task completes once it is
+        ''' With isTask True, the work goes onto _taskQueue and the returned task completes once it is
         ''' queued, not when the search is done. With False, the search runs directly on a
         ''' thread-pool thread and skips the queue.
         ''' </summary>
         Public Function SearchCharacterAsync(characterName As String, Optional isTask As Boolean = True) As Task
             Return Task.Run(Sub()
                                 If isTask Then
-                                    _q.Enqueue(New NigsTask(characterName, Enums.NigsTasks.SearchCharacter))
+                                    _taskQueue.Enqueue(New NigsTask(characterName, Enums.NigsTasks.SearchCharacter))
                                 Else
                                     SearchCharacterInternal(characterName, isTask)
                                 End If
@@ -80,7 +80,7 @@ Namespace Core
         Public Function LastActivityQueryAsync(activityInterval As String, Optional isTask As Boolean = True) As Task
             Return Task.Run(Sub()
                                 If isTask Then
-                                    _q.Enqueue(New NigsTask(activityInterval, Enums.NigsTasks.QueryLastActivity))
+                                    _taskQueue.Enqueue(New NigsTask(activityInterval, Enums.NigsTasks.QueryLastActivity))
                                 Else
                                     QueryLastActivity(activityInterval)
                                 End If
@@ -90,7 +90,7 @@ Namespace Core
         Public Function AddKnownNameAsync(character As String, Optional isTask As Boolean = True) As Task
             Return Task.Run(Sub()
                                 If isTask Then
-                                    _q.Enqueue(New NigsTask(character, Enums.NigsTasks.AddKnownName))
+                                    _taskQueue.Enqueue(New NigsTask(character, Enums.NigsTasks.AddKnownName))
                                 Else
                                     ' The duplicate check runs only on the direct path. It is a
                                     ' case-sensitive comparison against _knownNames, not against
@@ -317,17 +317,17 @@ Namespace Core
         End Function
 
         Private Sub _clearExpiredNamesProcessTimer_Tick(sender As Object, e As EventArgs) Handles _clearExpiredNamesProcessTimer.Tick
-            Dim r As Integer = 0
-            Dim f As Integer = 0
-            Dim n As Integer = 0
-            Dim e2 As Integer = 0
+            Dim removedNames As Integer = 0
+            Dim failedNames As Integer = 0
+            Dim notExpiredNames As Integer = 0
+            Dim excludedNames As Integer = 0
             For Each name As KnownName In _concurrentKnownNames.Values
                 ' A setting of 0 turns expiration off, and every name is counted as not expired.
                 If _userSettings.NigsKnownNamesExpiration = 0 Then
-                    n += 1
+                    notExpiredNames += 1
                 Else
                     If name.ExcludeFromExpiration Then
-                        e2 += 1
+                        excludedNames += 1
                     Else
                         ' NigsKnownNamesExpiration is in days: this TimeSpan constructor takes
                         ' days, hours, minutes, seconds, milliseconds. With 3, a name retrieved
@@ -339,39 +339,39 @@ Namespace Core
                             ' as unable to remove. Values is a snapshot, so removing entries does
                             ' not disturb this loop.
                             If _concurrentKnownNames.TryRemove(name.CharacterName, x) Then
-                                r += 1
+                                removedNames += 1
                             Else
-                                f += 1
+                                failedNames += 1
                             End If
                         Else
-                            n += 1
+                            notExpiredNames += 1
                         End If
                     End If
                 End If
             Next
 
-            Log($"Known names removal: {r} removed, {n} not expired, {e2} excluded, {f} unable to remove.")
+            Log($"Known names removal: {removedNames} removed, {notExpiredNames} not expired, {excludedNames} excluded, {failedNames} unable to remove.")
 
             ' The stream exists only to measure the serialized size for the log and is thrown
             ' away. Every object reachable from the dictionary must be serializable, or Serialize
             ' throws inside this tick.
-            Dim m As Long
+            Dim dictionaryBytes As Long
             Using stream = New MemoryStream()
                 Dim formatter = New BinaryFormatter()
                 formatter.Serialize(stream, _concurrentKnownNames)
-                m = stream.Length
+                dictionaryBytes = stream.Length
             End Using
-            Log($"Memory size of known names dictionary: {m} Bytes; {_concurrentKnownNames.Count} items.")
+            Log($"Memory size of known names dictionary: {dictionaryBytes} Bytes; {_concurrentKnownNames.Count} items.")
             Log($"Size of characters list: {_characters.Count} items.")
 
-            Dim r2 As Integer = 0
-            Dim nr2 As Integer = 0
+            Dim removedCharacters As Integer = 0
+            Dim notExpiredCharacters As Integer = 0
             ' Removal waits for a second loop so _characters is not changed while it is being
             ' enumerated.
             Dim toRemove As List(Of NigsCharacter) = New List(Of NigsCharacter)
             For Each c As NigsCharacter In _characters
                 If _userSettings.NigsCharacterInfoExpiration = 0 Then
-                    nr2 += 1
+                    notExpiredCharacters += 1
                 Else
                     If c.LastKnownLocationDate Is Nothing Then
                         ' NigsCharacterInfoExpiration is in hours: this constructor takes hours,
@@ -380,7 +380,7 @@ Namespace Core
                         If c.CreatedOn + New TimeSpan(_userSettings.NigsCharacterInfoExpiration, 0, 0) < DateTime.Now Then
                             toRemove.Add(c)
                         Else
-                            nr2 += 1
+                            notExpiredCharacters += 1
                         End If
                     Else
                         ' A character with a known location expires from its last sighting, not
@@ -388,16 +388,16 @@ Namespace Core
                         If c.LastKnownLocationDate.Value + New TimeSpan(_userSettings.NigsCharacterInfoExpiration, 0, 0) < DateTime.Now Then
                             toRemove.Add(c)
                         Else
-                            nr2 += 1
+                            notExpiredCharacters += 1
                         End If
                     End If
                 End If
             Next
             For Each c As NigsCharacter In toRemove
                 _characters.Remove(c)
-                r2 += 1
+                removedCharacters += 1
             Next
-            Log($"Character info removal: {r2} removed, {nr2} not expired.")
+            Log($"Character info removal: {removedCharacters} removed, {notExpiredCharacters} not expired.")
         End Sub
 
         ''' <summary>
@@ -492,7 +492,7 @@ Namespace Core
             ' argument. The task carries _activeCharacter as it is at that moment, which may be
             ' Nothing.
             If Not e.NewValue Then
-                _q.Enqueue(New NigsTask(_activeCharacter, Enums.NigsTasks.RetrieveGeneralInfo, {True}))
+                _taskQueue.Enqueue(New NigsTask(_activeCharacter, Enums.NigsTasks.RetrieveGeneralInfo, {True}))
             End If
         End Sub
 
@@ -593,21 +593,21 @@ Namespace Core
 
         Private Sub _statCleanUpTimer_Tick(sender As Object, e As EventArgs) Handles _statCleanUpTimer.Tick
             ' Cleanup is always queued, even when map statistics are disabled.
-            _q.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.CleanStats, Nothing))
+            _taskQueue.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.CleanStats, Nothing))
         End Sub
 
         Private Sub _statRetrieveJumpsTimer_Tick(sender As Object, e As EventArgs) Handles _statRetrieveJumpsTimer.Tick
             ' The timer stops only after a query is queued. While map statistics are disabled, it
             ' keeps ticking and queues nothing.
             If _userSettings.IsMapStatisticsEnabled Then
-                _q.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.QueryEsiJumps, Nothing))
+                _taskQueue.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.QueryEsiJumps, Nothing))
                 _statRetrieveJumpsTimer.Stop()
             End If
         End Sub
 
         Private Sub _statRetrieveKillsTimer_Tick(sender As Object, e As EventArgs) Handles _statRetrieveKillsTimer.Tick
             If _userSettings.IsMapStatisticsEnabled Then
-                _q.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.QueryEsiKills, Nothing))
+                _taskQueue.Enqueue(New NigsTask(Nothing, Enums.NigsTasks.QueryEsiKills, Nothing))
                 _statRetrieveKillsTimer.Stop()
             End If
         End Sub

@@ -91,7 +91,7 @@ Namespace Core
         ''' Work items for background processing. The concurrent queue lets any thread enqueue
         ''' without locking.
         ''' </summary>
-        Private ReadOnly _q As New ConcurrentQueue(Of NigsTask)
+        Private ReadOnly _taskQueue As New ConcurrentQueue(Of NigsTask)
 
 #Region "Known Names"
 
@@ -174,7 +174,7 @@ Namespace Core
                     c.Ignore = p.Ignore
                     ' The character change is queued for later processing rather than applied
                     ' here, and only when a character with that name is loaded.
-                    _q.Enqueue(New NigsTask(c, NigsTasks.UpdateCharacter, Nothing))
+                    _taskQueue.Enqueue(New NigsTask(c, NigsTasks.UpdateCharacter, Nothing))
                 End If
             End If
         End Sub

@@ -517,12 +517,12 @@ Namespace Core
             If audio Is Nothing Then Throw New ArgumentNullException("audio")
 
             'Add all non Wh systems to collection
-            For Each sigCol As SolarSystem In core.SolarSystems
+            For Each solarSystem As SolarSystem In core.SolarSystems
                 ' Wormhole systems never enter _systems, so neither system view and none of the
                 ' security band filters ever see them. Every other system is wrapped in a new
                 ' IntelSolarSystem holding its name, security status and region name.
-                If sigCol.SecurityStatus <> SecurityStatuses.Wormhole Then _
-                    _systems.Add(New IntelSolarSystem(sigCol.Name, sigCol.SecurityStatus, sigCol.Region.Name))
+                If solarSystem.SecurityStatus <> SecurityStatuses.Wormhole Then _
+                    _systems.Add(New IntelSolarSystem(solarSystem.Name, solarSystem.SecurityStatus, solarSystem.Region.Name))
             Next
 
             'Add regions

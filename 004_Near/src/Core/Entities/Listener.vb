@@ -449,11 +449,11 @@ Namespace Core.Entities
             If SubscribedChannels Is Nothing OrElse String.IsNullOrWhiteSpace(channelName) Then
                 Return False
             Else
-                For Each Str As String In SubscribedChannels
-                    If String.IsNullOrWhiteSpace(Str) Then
+                For Each subscribedChannel As String In SubscribedChannels
+                    If String.IsNullOrWhiteSpace(subscribedChannel) Then
                         Continue For
                     End If
-                    If Str.ToLowerInvariant = channelName.ToLowerInvariant Then
+                    If subscribedChannel.ToLowerInvariant = channelName.ToLowerInvariant Then
                         Return True
                     Else
                         ' The pattern needs a space, bracketed digits and at most one whitespace
@@ -463,8 +463,8 @@ Namespace Core.Entities
                         Dim match = regex.Match(channelName.ToLowerInvariant)
                         If match.Success Then
                             Dim ch = match.Groups("capCount").Value
-                            If channelName.ToLowerInvariant = Str.ToLowerInvariant & ch Then
-                                channelName = Str
+                            If channelName.ToLowerInvariant = subscribedChannel.ToLowerInvariant & ch Then
+                                channelName = subscribedChannel
                                 Return True
                             End If
                         End If

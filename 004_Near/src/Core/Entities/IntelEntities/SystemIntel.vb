@@ -825,10 +825,8 @@ Namespace Core.Entities.IntelEntities
                     EnemyShips = "Unknown"
                 End If
             Else
-                Dim cnt As Integer = _receivedIntel.Count
-                IntelCount = CInt(cnt.ToString)
-                cnt = _history.Count
-                ExpiredIntelCount = CInt(cnt.ToString)
+                IntelCount = _receivedIntel.Count
+                ExpiredIntelCount = _history.Count
                 TotalIntelCount = _intelCount + _expiredIntelCount
 
                 'Calculation of enemy population

@@ -573,27 +573,27 @@ Namespace Core.Entities.KillBoardEntities
 
             ' The shown attacker is the one whose CharacterId equals killBoardOwnerId. The loop
             ' does not stop early, so if several attackers match, the last one wins.
-            Dim attackerLooted As Global.Services.zKillBoard.DataEntities.ZkbAttacker = Nothing
+            Dim shownAttacker As Global.Services.zKillBoard.DataEntities.ZkbAttacker = Nothing
             For Each killer In zKill.Attackers
                 If killer.CharacterId = killBoardOwnerId Then
-                    attackerLooted = killer
+                    shownAttacker = killer
                 End If
             Next
             ' When no attacker matches the owner, the first listed attacker is used instead.
-            If attackerLooted Is Nothing AndAlso zKill.Attackers.Count > 0 Then attackerLooted = zKill.Attackers(0)
+            If shownAttacker Is Nothing AndAlso zKill.Attackers.Count > 0 Then shownAttacker = zKill.Attackers(0)
 
             ' Victim fields are filled only inside this block. A kill with an empty attacker list
             ' leaves victim ids, names and ship unset as well.
-            If Not attackerLooted Is Nothing Then
+            If Not shownAttacker Is Nothing Then
                 ' Ids are written to the protected fields because their public properties are
                 ' read-only. Names go through the setters so that they raise PropertyChanged.
-                _ShipTypeIdAttacker = attackerLooted.ShipTypeId
-                _CharacterIdAttacker = attackerLooted.CharacterId
-                CharacterNameAttacker = attackerLooted.CharacterName
-                _AllianceIdAttacker = attackerLooted.AllianceId
-                AllianceNameAttacker = attackerLooted.AllianceName
-                _CorporationIdAttacker = attackerLooted.CorporationId
-                CorporationNameAttacker = attackerLooted.CorporationName
+                _ShipTypeIdAttacker = shownAttacker.ShipTypeId
+                _CharacterIdAttacker = shownAttacker.CharacterId
+                CharacterNameAttacker = shownAttacker.CharacterName
+                _AllianceIdAttacker = shownAttacker.AllianceId
+                AllianceNameAttacker = shownAttacker.AllianceName
+                _CorporationIdAttacker = shownAttacker.CorporationId
+                CorporationNameAttacker = shownAttacker.CorporationName
 
                 _ShipTypeIdVictim = zKill.Victim.ShipTypeId
                 _CharacterIdVictim = zKill.Victim.CharacterId
@@ -603,20 +603,20 @@ Namespace Core.Entities.KillBoardEntities
                 _CorporationIdVictim = zKill.Victim.CorporationId
                 CorporationNameVictim = zKill.Victim.CorporationName
 
-                Dim prodcutType As ProductType = Nothing
+                Dim productType As ProductType = Nothing
 
                 ' If the type id has no ProductTypes row, the ship name stays Nothing.
-                If dataCore.Browser.TryFind(DataTables.ProductTypes, Me._ShipTypeIdVictim, prodcutType) Then
-                    If prodcutType IsNot Nothing Then
-                        ShipNameVictim = prodcutType.Name
+                If dataCore.Browser.TryFind(DataTables.ProductTypes, Me._ShipTypeIdVictim, productType) Then
+                    If productType IsNot Nothing Then
+                        ShipNameVictim = productType.Name
                     End If
                 End If
-                ' prodcutType is reused here. It only matters when this TryFind succeeds, which
+                ' productType is reused here. It only matters when this TryFind succeeds, which
                 ' replaces its value.
-                If dataCore.Browser.TryFind(DataTables.ProductTypes, Me._ShipTypeIdAttacker, prodcutType) Then
-                    If prodcutType IsNot Nothing Then
+                If dataCore.Browser.TryFind(DataTables.ProductTypes, Me._ShipTypeIdAttacker, productType) Then
+                    If productType IsNot Nothing Then
                         ' Ship types named "#System" are shown as "Unknown" instead of that name.
-                        If Not prodcutType.Name = "#System" Then ShipNameAttacker = prodcutType.Name Else ShipNameAttacker = "Unknown"
+                        If Not productType.Name = "#System" Then ShipNameAttacker = productType.Name Else ShipNameAttacker = "Unknown"
                     End If
                 End If
             End If
