@@ -1,5 +1,5 @@
 ' Stand-in for the game's old XML API (https://api.eveonline.com): the account, char, corp, eve and
-' server routes that 001_Services calls, with the API's error answer.
+' server routes that Services calls, with the API's error answer.
 Imports System.Globalization
 Imports System.Net
 
