@@ -47,8 +47,6 @@ Public Class NotifyIconExt
     Private _mouseEntered As Boolean
     Private _mouseLeaveDelay As Integer = 100 'in ms
     Private _disposedValue As Boolean
-
-    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
 #End Region
 
 #Region "Public"
@@ -145,7 +143,7 @@ Public Class NotifyIconExt
                 Using tmpIcon = System.Drawing.Icon.FromHandle(hIcon)
                     _notifyIcon.Icon = CType(tmpIcon.Clone(), System.Drawing.Icon)
                 End Using
-                DestroyIcon(hIcon)
+                User32.DestroyIcon(hIcon)
                 If oldIcon IsNot Nothing Then oldIcon.Dispose()
             End Using
         End Using

@@ -38,6 +38,10 @@ Namespace WinAPI
         Public Shared Function ReleaseCapture() As <MarshalAs(UnmanagedType.Bool)> Boolean
         End Function
 
+        <DllImport("user32.dll", SetLastError:=True)>
+        Public Shared Function DestroyIcon(hIcon As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
+        End Function
+
         <DllImport("user32.dll", CharSet:=CharSet.Auto)>
         Public Shared Function SendMessage(hWnd As IntPtr, msg As MessageType, wParam As IntPtr, lParam As IntPtr) As IntPtr
         End Function
