@@ -138,6 +138,11 @@ Public Class XmlApiTests
         Assert.Equal("Deep Corp", info.CorporationName)
         Assert.Equal(2.5, info.SecurityStatus)
         Assert.Equal(98000001L, info.EmploymentHistory.Single().CorporationId)
+        ' An id past the 32-bit range is read as it stands.
+        Dim later As New XElement(_api.World.<character>.First())
+        later.@characterID = "2200000001"
+        _api.World.Add(later)
+        Assert.Equal(2200000001L, eve.GetCharacterInfoAsync(2200000001L).Result.CharacterId)
 
         Assert.Equal("Outpost", eve.GetConquerableStationsAsync().Result.Stations.Single().StationName)
     End Sub

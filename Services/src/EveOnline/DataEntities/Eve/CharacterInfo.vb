@@ -15,10 +15,7 @@ Public Class CharacterInfo
 
 #Region " Private Members "
     Private _characterName As String
-	''' <summary>
-	''' This is Int32 even though the source value is parsed as Int64; see Parse.
-	''' </summary>
-	Private _characterId As Int32
+	Private _characterId As Int64
     Private _corporationName As String
 	Private _corporationId As Int64
     Private _corporationDate As DateTime
@@ -49,7 +46,7 @@ Public Class CharacterInfo
 		End Get
 	End Property
 
-	Public ReadOnly Property CharacterId() As Int32
+	Public ReadOnly Property CharacterId() As Int64
 		Get
 			Return (_characterId)
 		End Get
@@ -173,9 +170,7 @@ Public Class CharacterInfo
         If (xmlHelper.Contains("characterName", XmlEntities.DescendantElement)) Then
             _characterName = xmlHelper.ParseToValue(Of String)("characterName", XmlEntities.DescendantElement)
         End If
-        ' The value is parsed as Int64 and narrowed with CInt, which throws OverflowException
-        ' above 2147483647 or below -2147483648.
-        _characterId = CInt(xmlHelper.ParseToValue(Of Int64)("characterID", XmlEntities.DescendantElement))
+        _characterId = xmlHelper.ParseToValue(Of Int64)("characterID", XmlEntities.DescendantElement)
         ' The corporation name comes from the "corporation" element, and the alliance name comes
         ' from "alliance", not from elements ending in "Name".
         _corporationName = xmlHelper.ParseToValue(Of String)("corporation", XmlEntities.DescendantElement)
