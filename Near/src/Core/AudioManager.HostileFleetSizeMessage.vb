@@ -118,8 +118,8 @@ Namespace Core
                     End Select
                 Else
                     'load hostile details
-                    Dim type As Integer = _randomGenerator.Next(0, 2)
-                    ' Next(0, 2) returns 0 or 1. Turning VaryMessages off pins the structure to 0.
+                    Dim type As Integer = _randomGenerator.Next(0, 1)
+                    ' A named hostile has one message structure, so Next(0, 1) always returns 0.
                     If _userSettings.VaryMessages = False Then
                         type = 0
                     End If

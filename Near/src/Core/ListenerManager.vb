@@ -684,6 +684,7 @@ Namespace Core
             RaiseEvent UpdateActiveListenerInfoStarted(Me, New GetListenerInfoEventArgs(CUInt(_listeners.Count), 0UI, _activeListener))
             Log(String.Format("Retrieving public data for listener {0} - {1}...", _activeListener.CharacterId, _activeListener.CharacterName))
 
+            Dim imagesClaimed As Boolean = False
             Try
                 Dim character As ApiResponse(Of GetCharactersCharacterIdOk) = Await New CharacterApi(EsiHelper.Config).GetCharactersCharacterIdAsyncWithHttpInfo(CInt(_activeListener.CharacterId), Nothing, Nothing)
 
@@ -727,6 +728,7 @@ Namespace Core
                                    Loop While _appSettings.ImageBeingAccessed
                                End Sub)
                 _appSettings.ImageBeingAccessed = True
+                imagesClaimed = True
 
                 Log(String.Format("Character image retrieval for '{0}' - '{1}' started.", _activeListener.CharacterId, _activeListener.CharacterName))
                 Dim imgChar As ImageResponse = Await _images.GetCharacterPortraitResponseAsync(CInt(_activeListener.CharacterId), CharacterPortraitSizes.S1024, False, "/Images")
@@ -777,6 +779,7 @@ Namespace Core
                 _appSettings.ImageBeingAccessed = False
                 RaiseEvent UpdateActiveListenerInfoEnded(Me, New GetListenerInfoEventArgs(CUInt(_listeners.Count), 0UI, _activeListener))
             Catch ex As Exception
+                If imagesClaimed Then _appSettings.ImageBeingAccessed = False
                 Log(String.Format("Could not update active listener info ('{0}'): {1}", _activeListener.CharacterName, ex.Message))
             End Try
         End Sub
@@ -835,7 +838,7 @@ Namespace Core
 
                     If character.StatusCode <> 200 Then
                         Log("Public character data retrieval failed.")
-                        Exit Sub
+                        Continue For
                     End If
 
                     item.AllianceName = String.Empty
@@ -848,7 +851,7 @@ Namespace Core
 
                         If alliance.StatusCode <> 200 Then
                             Log("Public alliance data retrieval failed.")
-                            Exit Sub
+                            Continue For
                         End If
 
                         item.AllianceName = alliance.Data.Name
@@ -861,7 +864,7 @@ Namespace Core
 
                         If corporation.StatusCode <> 200 Then
                             Log("Public corporation data retrieval failed.")
-                            Exit Sub
+                            Continue For
                         End If
 
                         item.CorporationName = corporation.Data.Name

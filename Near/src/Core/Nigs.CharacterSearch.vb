@@ -130,6 +130,7 @@ Partial Public Class Nigs
                 If isTask Then _taskInProgress = False
                 NisSearchInProgress = False
                 Log($"SearchForChar - Name validation failed in: {searchTimer.ElapsedMilliseconds} ms; {e.Message}")
+                Application.Current.Dispatcher.BeginInvoke(Sub() RaiseEvent SearchForCharacterCompleted(Me, Nothing))
                 Return
             End Try
             If validatedNames IsNot Nothing Then

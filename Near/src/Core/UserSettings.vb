@@ -862,7 +862,7 @@ Namespace Core
 
                 _saveOnClose = value
                 OnPropertyChanged("SaveOnClose")
-                RaiseEvent DebugModeChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value))
+                RaiseEvent SaveOnCloseChanged(Me, New PropertyChangedExtEventArgs(Of Boolean)(oldval, value))
             End Set
         End Property
 
@@ -3722,6 +3722,12 @@ Namespace Core
         ''' </summary>
         <NonSerialized>
         Public Event DebugModeChanged(sender As Object, e As PropertyChangedExtEventArgs(Of Boolean))
+
+        ''' <summary>
+        '''     Raised when the 'SaveOnClose' setting changes value
+        ''' </summary>
+        <NonSerialized>
+        Public Event SaveOnCloseChanged(sender As Object, e As PropertyChangedExtEventArgs(Of Boolean))
 
         ''' <summary>
         '''     Raised when the 'chatLogDirectory' setting changes value

@@ -739,8 +739,8 @@ Public Class TacticalMapViewModel
 
         OnPropertyChanged("TacticalMapsView")
 
-        ' Each view here is built only when a tactical map is already set and the view does not
-        ' yet exist. TacticalMapLoaded builds the item and jump bridge views itself.
+        ' The item and jump bridge views here are built only when a tactical map is already set
+        ' and the view does not yet exist. TacticalMapLoaded builds them itself.
         If _tacticalMapItemsView Is Nothing AndAlso _tacticalMap IsNot Nothing Then
             _tacticalMapItemsView = New ListCollectionView(_tacticalMap.TacticalMapItems)
             _tacticalMapItemsView.SortDescriptions.Add(New SortDescription("Name", ListSortDirection.Ascending))
@@ -780,9 +780,9 @@ Public Class TacticalMapViewModel
             OnPropertyChanged("JumpBridgeSystemBEditView")
         End If
 
-        ' Route views are built only in this handler. They stay Nothing unless a tactical map is
-        ' already set when settings initialization completes.
-        If _routeSystemAView Is Nothing AndAlso _tacticalMap IsNot Nothing Then
+        ' Route views are built only in this handler, whether or not a tactical map is set yet:
+        ' their filters ask the map when it is there.
+        If _routeSystemAView Is Nothing Then
             _routeSystemAView = New ListCollectionView(_userSettings.Systems)
             _routeSystemAView.SortDescriptions.Add(New SortDescription("Name", ListSortDirection.Ascending))
             _routeSystemAView.Filter = AddressOf RouteSystemsAFilter
@@ -790,7 +790,7 @@ Public Class TacticalMapViewModel
             OnPropertyChanged("RouteSystemAView")
         End If
 
-        If _routeSystemBView Is Nothing AndAlso _tacticalMap IsNot Nothing Then
+        If _routeSystemBView Is Nothing Then
             _routeSystemBView = New ListCollectionView(_userSettings.Systems)
             _routeSystemBView.SortDescriptions.Add(New SortDescription("Name", ListSortDirection.Ascending))
             _routeSystemBView.Filter = AddressOf RouteSystemsBFilter
@@ -798,7 +798,7 @@ Public Class TacticalMapViewModel
             OnPropertyChanged("RouteSystemBView")
         End If
 
-        If _routeSystemAEditView Is Nothing AndAlso _tacticalMap IsNot Nothing Then
+        If _routeSystemAEditView Is Nothing Then
             _routeSystemAEditView = New ListCollectionView(_userSettings.Systems)
             _routeSystemAEditView.SortDescriptions.Add(New SortDescription("Name", ListSortDirection.Ascending))
             _routeSystemAEditView.Filter = AddressOf RouteSystemsAEditFilter
@@ -806,7 +806,7 @@ Public Class TacticalMapViewModel
             OnPropertyChanged("RouteSystemAEditView")
         End If
 
-        If _routeSystemBEditView Is Nothing AndAlso _tacticalMap IsNot Nothing Then
+        If _routeSystemBEditView Is Nothing Then
             _routeSystemBEditView = New ListCollectionView(_userSettings.Systems)
             _routeSystemBEditView.SortDescriptions.Add(New SortDescription("Name", ListSortDirection.Ascending))
             _routeSystemBEditView.Filter = AddressOf RouteSystemsBEditFilter

@@ -704,7 +704,7 @@ Namespace Profiling
                 '' if _ActiveProfile's file is empty, fuggeddaboutit
                 '' this behavior will occur if the _ActiveProfile was "recreated" by the FileSysWatcher
                 If fileStreamReader.BaseStream.Length = 0 Then
-                    ClearProfile()
+                    col.Clear()
                     Return True
                 End If
 

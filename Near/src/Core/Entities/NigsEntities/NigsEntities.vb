@@ -695,8 +695,7 @@ Namespace Core.Entities.NigsEntities
                 ' taken. For example, at UTC+2 a stored 10:00 becomes 12:00 local, and at 12:30
                 ' local ts is 30 minutes.
                 Dim ts As TimeSpan = DateTime.Now - (insightsDate - (DateTime.UtcNow - DateTime.Now))
-                ' ts.Hours is only the hour part of the span (0 to 23), not the total hours.
-                If ts.Hours >= 12 Then
+                If ts.TotalHours >= 12 Then
                     ' This shows the stored value as day-month-year hour:minute. Only the minute
                     ' is padded, so hour 9 and minute 5 give "9:05".
                     Me.LastKnownLocationDateStr = String.Format("({2}-{3}-{4} {0}:{1})", insightsDate.Hour, IIf(insightsDate.Minute < 10, "0" & insightsDate.Minute, insightsDate.Minute), insightsDate.Day, insightsDate.Month, insightsDate.Year)
@@ -713,7 +712,7 @@ Namespace Core.Entities.NigsEntities
                 Dim shipDate As DateTime = Me._lastKnownShipDate.Value
                 ' This is the same UTC-to-local shift as for the location date.
                 Dim ts As TimeSpan = DateTime.Now - (shipDate - (DateTime.UtcNow - DateTime.Now))
-                If ts.Hours >= 12 Then
+                If ts.TotalHours >= 12 Then
                     Me.LastKnownShipDateStr = String.Format("({2}-{3}-{4} {0}:{1})", shipDate.Hour, IIf(shipDate.Minute < 10, "0" & shipDate.Minute, shipDate.Minute), shipDate.Day, shipDate.Month, shipDate.Year)
                 Else
                     Me.LastKnownShipDateStr = String.Format("({0}h {1}m {2}s ago)", ts.Hours, ts.Minutes, ts.Seconds)
