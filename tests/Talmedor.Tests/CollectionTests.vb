@@ -58,7 +58,9 @@ Public Class SortedCollectionTests
         Assert.Same(replacement, c(1))
         b.Value = 7
         a.Value = 3
-        Assert.Equal({CObj(a)}, changed.ToArray())
+        replacement.Value = 1
+        Assert.Equal({CObj(a), replacement}, changed.ToArray())
+        Assert.Equal({replacement, a}, c.ToArray())
     End Sub
 End Class
 

@@ -105,13 +105,19 @@ Public Class LinearProgramTests
     <Fact>
     Public Sub SimplexFindsTheOptimumOfAMaximization()
         ' max 3x + 5y, x <= 4, 2y <= 12, 3x + 2y <= 18: x = 2, y = 6, value 36.
-        Dim p = Lp("[3, 5]", ObjectiveTypes.Maximization,
-                   ("[1, 0]", 4L, ConstraintTypes.LessThanOrEqualTo),
-                   ("[0, 2]", 12L, ConstraintTypes.LessThanOrEqualTo),
-                   ("[3, 2]", 18L, ConstraintTypes.LessThanOrEqualTo))
+        Dim rows = {("[1, 0]", 4L, ConstraintTypes.LessThanOrEqualTo),
+                    ("[0, 2]", 12L, ConstraintTypes.LessThanOrEqualTo),
+                    ("[3, 2]", 18L, ConstraintTypes.LessThanOrEqualTo)}
+        Dim p = Lp("[3, 5]", ObjectiveTypes.Maximization, rows)
         Assert.True(LpOperations.Simplex(p))
         Assert.Equal("36", p.OptimalValue.ToString())
         Assert.Equal("x₁=2, x₂=6", p.Solution.ToString())
+        ' A constant 10 in the objective is added to the optimum, also on a copy.
+        Dim withConstant As New LinearProgram(New ObjectiveRow(New Row("[3, 5, 10]"), ObjectiveTypes.Maximization, {VariableTypes.Normal, VariableTypes.Normal, VariableTypes.Constant}), Lp("[3, 5]", ObjectiveTypes.Maximization, rows).Constraints, True)
+        Assert.True(LpOperations.Simplex(withConstant))
+        Dim copy = CType(withConstant.Clone(), LinearProgram)
+        copy.CreateSolution()
+        Assert.Equal("46", copy.OptimalValue.ToString())
     End Sub
 
     <Fact>

@@ -100,12 +100,20 @@ Public Class LoggerTests
         AddHandler logger.NewLogMessage, Sub(s, e) raised.Add(e.Message.Message)
         Assert.True(logger.Log(New LogMessage("first - entry", {27, 3})))
         Assert.True(logger.Log(New LogMessage("second", {1})))
+        Assert.True(logger.Log(New LogMessage("third - no groups")))
+        ' Every message is on disk before the log is closed.
+        Dim logFile As New FileInfo(Path.Combine(Path.GetDirectoryName(GetType(Logger).Assembly.Location), _folder, logger.ToString()))
+        Dim written = logFile.Length
         logger.OnClosing()
+        logFile.Refresh()
+        Assert.Equal(logFile.Length, written)
         Dim read = logger.GetLogMsgsToday()
-        Assert.Equal({"first - entry", "second"}, read.Select(Function(m) m.Message).ToArray())
+        Assert.Equal({"first - entry", "second", "third - no groups"}, read.Select(Function(m) m.Message).ToArray())
         Assert.Equal({27, 3}, read(0).Groups)
-        Assert.Equal({"first - entry", "second"}, raised.ToArray())
+        Assert.Empty(read(2).Groups)
+        Assert.Equal({"first - entry", "second", "third - no groups"}, raised.ToArray())
         Assert.StartsWith("Near ", logger.ToString())
+        Assert.Empty(logger.GetLogMsgs(TimeSpan.FromDays(3)))
     End Sub
 
     <Fact>
@@ -153,5 +161,31 @@ Public Class FileTests
         Assert.Equal({"README", "", "README"}, {noDot.Name, noDot.Extension, noDot.NameAndExtension})
         Dim unix As New FileInformation("/home/pilot/.config")
         Assert.Equal({"", ".config"}, {unix.Name, unix.Extension})
+    End Sub
+
+    ''' <summary>
+    ''' A directory watcher that tells whether it holds a watcher for a path.
+    ''' </summary>
+    Private Class DirectoryWatcher
+        Inherits MultiDirectoryWatcher
+
+        Public Function Watches(dir As String) As Boolean
+            Return FindFileSysWatcher(dir) IsNot Nothing
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub ClearingTheWatchedDirectoriesStopsTheirWatchers()
+        Dim dir As New DirectoryInformation(Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "talmedor-watch-" & Guid.NewGuid().ToString("N"))).FullName)
+        Dim watcher As New DirectoryWatcher
+        Try
+            watcher.WatchedDirectories.Add(dir)
+            Assert.True(watcher.Watches(dir.FullPath))
+            watcher.WatchedDirectories.Clear()
+            Assert.False(watcher.Watches(dir.FullPath))
+        Finally
+            watcher.StopWatch()
+            Directory.Delete(dir.FullPath)
+        End Try
     End Sub
 End Class

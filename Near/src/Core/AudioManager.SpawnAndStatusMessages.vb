@@ -354,6 +354,13 @@ Namespace Core
                                         promptString.AppendText(CType(Application.Current.FindResource("A_6"), String))
                                         promptString.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
                                         promptString.AppendText(CType(Application.Current.FindResource("A_7"), String))
+                                    Else
+                                        promptString.ClearContent()
+                                        promptString.StartVoice(a.CurrentVoice.Name)
+                                        promptString.Culture = New CultureInfo("en-US")
+                                        promptString.AppendText("The status of ")
+                                        promptString.AppendTextWithHint(intelligence.SystemName, SayAs.SpellOut)
+                                        promptString.AppendText(" has been requested.")
                                     End If
                                 Catch ex As Exception
                                     ' Cleared because A_6 and the spelled name may already be in

@@ -230,10 +230,10 @@ Namespace Core
         End Sub
 #Region "Validation methods"
         Public Function AddAndValidateListenersAsync(names As String) As Task
-            Return Task.Run(Sub() AddAndValidateListeners(names))
+            Return Task.Run(Function() AddAndValidateListeners(names))
         End Function
 
-        Private Async Sub AddAndValidateListeners(names As String)
+        Private Async Function AddAndValidateListeners(names As String) As Task
             ' Nothing means there was nothing to validate: the input was empty or every name was
             ' already present.
             Dim l = Await ValidateNamesAsync(names)
@@ -242,7 +242,7 @@ Namespace Core
                 Await GetListenerInfoAsync(l)
                 AddListenersAsync(l)
             End If
-        End Sub
+        End Function
 
         ''' <summary>
         ''' The work runs on a pool thread. Duplicate and validation events are raised from that
@@ -305,9 +305,9 @@ Namespace Core
         End Function
 
         Public Function GetImageDataAsync() As Task
-            Return Task.Run(Sub()
-                                GetImageData()
-                            End Sub)
+            Return Task.Run(Function()
+                                Return GetImageData()
+                            End Function)
         End Function
 
         Private Sub Log(msg As String)
@@ -596,7 +596,7 @@ Namespace Core
         ''' The list is taken before waiting, so listeners added during the wait get no images in
         ''' this pass.
         ''' </summary>
-        Public Async Sub GetImageData()
+        Public Async Function GetImageData() As Task
             Dim validListeners As New List(Of Listener)
 
             For Each l As Listener In _listeners
@@ -613,59 +613,64 @@ Namespace Core
                            End Sub)
             _appSettings.ImageBeingAccessed = True
 
-            For Each item As Listener In validListeners
-                Log(String.Format("Character image retrieval for '{0}' - '{1}' started.", item.CharacterId, item.CharacterName))
-                Dim character As ImageResponse = Await _images.GetCharacterPortraitResponseAsync(CInt(item.CharacterId), CharacterPortraitSizes.S1024, False, "/Images")
+            Try
+                For Each item As Listener In validListeners
+                    Log(String.Format("Character image retrieval for '{0}' - '{1}' started.", item.CharacterId, item.CharacterName))
+                    Dim character As ImageResponse = Await _images.GetCharacterPortraitResponseAsync(CInt(item.CharacterId), CharacterPortraitSizes.S1024, False, "/Images")
 
-                ' A non-zero error count converts to True.
-                If character.Errors.Count Then
-                    Log(String.Format("Character image retrieval for '{0}' - '{1}' failed:", item.CharacterId, item.CharacterName))
+                    ' A non-zero error count converts to True.
+                    If character.Errors.Count Then
+                        Log(String.Format("Character image retrieval for '{0}' - '{1}' failed:", item.CharacterId, item.CharacterName))
 
-                    For Each err As ErrorEntity In character.Errors
-                        Log(String.Format("-- {0}", err.ErrorMessage))
-                    Next
-                End If
-
-                ' The portrait is assigned even when errors were logged, so it may become empty or
-                ' partial data.
-                item.Portrait = character.ResponseData
-
-                ' A non-zero CorporationId converts to True. A zero id means there is no
-                ' corporation, and its logo is not requested.
-                If item.CorporationId Then
-                    Log(String.Format("Corporation image retrieval for '{0}' - '{1}' started.", item.CorporationId, item.CorporationName))
-                    Dim corporation As ImageResponse = Await _images.GetCorporationLogoResponseAsync(CInt(item.CorporationId), CorporationLogoSizes.S256, False, "/Images")
-
-                    If corporation.Errors.Count Then
-                        Log(String.Format("Character image retrieval for '{0}' - '{1}' failed:", item.CorporationId, item.CorporationId))
-
-                        For Each err As ErrorEntity In corporation.Errors
+                        For Each err As ErrorEntity In character.Errors
                             Log(String.Format("-- {0}", err.ErrorMessage))
                         Next
                     End If
 
-                    item.CorporationLogo = corporation.ResponseData
-                End If
+                    ' The portrait is assigned even when errors were logged, so it may become empty or
+                    ' partial data.
+                    item.Portrait = character.ResponseData
 
-                If item.AllianceId Then
-                    Log(String.Format("Alliance image retrieval for '{0}' - '{1}' started", item.AllianceId, item.AllianceName))
-                    Dim alliance As ImageResponse = Await _images.GetAllianceLogoResponseAsync(CInt(item.AllianceId), AllianceLogoSizes.S128, False, "/Images")
+                    ' A non-zero CorporationId converts to True. A zero id means there is no
+                    ' corporation, and its logo is not requested.
+                    If item.CorporationId Then
+                        Log(String.Format("Corporation image retrieval for '{0}' - '{1}' started.", item.CorporationId, item.CorporationName))
+                        Dim corporation As ImageResponse = Await _images.GetCorporationLogoResponseAsync(CInt(item.CorporationId), CorporationLogoSizes.S256, False, "/Images")
 
-                    If alliance.Errors.Count Then
-                        Log(String.Format("Alliance image retrieval for '{0}' - '{1}' failed:", item.AllianceId, item.AllianceName))
+                        If corporation.Errors.Count Then
+                            Log(String.Format("Character image retrieval for '{0}' - '{1}' failed:", item.CorporationId, item.CorporationId))
 
-                        For Each err As ErrorEntity In alliance.Errors
-                            Log(String.Format("-- {0}", err.ErrorMessage))
-                        Next
+                            For Each err As ErrorEntity In corporation.Errors
+                                Log(String.Format("-- {0}", err.ErrorMessage))
+                            Next
+                        End If
+
+                        item.CorporationLogo = corporation.ResponseData
                     End If
 
-                    item.AllianceLogo = alliance.ResponseData
-                End If
-            Next
+                    If item.AllianceId Then
+                        Log(String.Format("Alliance image retrieval for '{0}' - '{1}' started", item.AllianceId, item.AllianceName))
+                        Dim alliance As ImageResponse = Await _images.GetAllianceLogoResponseAsync(CInt(item.AllianceId), AllianceLogoSizes.S128, False, "/Images")
 
-            ' The flag is cleared only after every listener's images have been requested.
+                        If alliance.Errors.Count Then
+                            Log(String.Format("Alliance image retrieval for '{0}' - '{1}' failed:", item.AllianceId, item.AllianceName))
+
+                            For Each err As ErrorEntity In alliance.Errors
+                                Log(String.Format("-- {0}", err.ErrorMessage))
+                            Next
+                        End If
+
+                        item.AllianceLogo = alliance.ResponseData
+                    End If
+                Next
+            Catch ex As Exception
+                Log(String.Format("Image retrieval for the listeners failed: {0}", ex.Message))
+            End Try
+
+            ' The flag is cleared after every listener's images have been requested, or after a
+            ' request failed.
             _appSettings.ImageBeingAccessed = False
-        End Sub
+        End Function
 
         Public Async Sub UpdateActiveListenerInfoAsync()
             Await Task.Run(Sub() UpdateActiveListenerInfo())

@@ -307,9 +307,9 @@ Public Class TacticalMapViewModel
     End Function
 
     Private Sub ResetListenerBehaviour(oldBehaviour As ActiveListenerFollowBehaviors)
-        ' The timer and its closure are created on the first call only. It always restores the
-        ' oldBehaviour captured on that call; later calls just nudge the existing timer.
-        If _resetListenerBehaviourTimer Is Nothing Then
+        ' A timer and its closure are created when none is counting down. It restores the
+        ' oldBehaviour captured on that call; calls while it counts down just nudge it.
+        If _resetListenerBehaviourTimer Is Nothing OrElse Not _resetListenerBehaviourTimer.IsRunning Then
             _resetListenerBehaviourTimer = New KeepAliveTimer(TimeSpan.FromMilliseconds(5000),
                                                       Sub()
                                                           _userSettings.CurrentFollowListenerOnTacticalMapBehavior = oldBehaviour
@@ -1211,12 +1211,13 @@ Public Class TacticalMapViewModel
 
     Private Sub _tacticalMap_OpenRegionMapByRegionName(sender As Object, e As EventArgs) Handles _tacticalMap.OpenRegionMapByRegionName
         Dim regionName As String
-        ' A switch happens only when AutoSwitchRegionMaps is on and the active profile's name does
-        ' not already contain the region. A map that already matches is left as it is.
+        ' A switch happens only when AutoSwitchRegionMaps is on and no profile is active or the
+        ' active profile's name does not already contain the region. A map that already matches
+        ' is left as it is.
         If sender IsNot Nothing AndAlso _userSettings.AutoSwitchRegionMaps Then
             regionName = TryCast(sender, String)
-            If Not String.IsNullOrWhiteSpace(regionName) AndAlso
-                    Not _tacticalMapsManager.ActiveProfile.Name.ToLowerInvariant().Contains(regionName.ToLowerInvariant()) Then
+            If Not String.IsNullOrWhiteSpace(regionName) AndAlso (_tacticalMapsManager.ActiveProfile Is Nothing OrElse
+                    Not _tacticalMapsManager.ActiveProfile.Name.ToLowerInvariant().Contains(regionName.ToLowerInvariant())) Then
                 For Each item In _tacticalMapsManager.Profiles
                     If item.Name.ToLowerInvariant().Contains(regionName.ToLowerInvariant()) Then
                         _tacticalMapsManager.ActiveProfile = item

@@ -26,9 +26,20 @@ Namespace Collections
         <NonSerialized> Public Event ItemPropertyChanged As System.ComponentModel.PropertyChangedEventHandler
 
         ''' <summary>
-        ''' Raises the OnitemPropertyChanged event.
+        ''' Moves the changed item to the place its ordering now calls for, then raises the
+        ''' OnitemPropertyChanged event.
         ''' </summary>
         Protected Sub OnItemPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
+            ' The item is taken out of the underlying list only to search its new place among the
+            ' others; MoveItem then reports the change as one Move.
+            Dim item = DirectCast(sender, T)
+            Dim oldIndex = Me.Items.IndexOf(item)
+            If oldIndex >= 0 Then
+                Me.Items.RemoveAt(oldIndex)
+                Dim newIndex = DivideAndConquer(item, 0, Me.Items.Count - 1)
+                Me.Items.Insert(oldIndex, item)
+                If newIndex <> oldIndex Then MyBase.MoveItem(oldIndex, newIndex)
+            End If
             ' The sender is the item whose property changed, not this collection, because the
             ' handler is attached directly to each item.
             RaiseEvent ItemPropertyChanged(sender, e)

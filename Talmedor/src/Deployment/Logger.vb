@@ -344,6 +344,7 @@ Namespace Deployment
                 Return False
             ElseIf UpdateOrCreateCurrentLogFile() Then
                 _streamWriter.WriteLine(msg.ToString())
+                _streamWriter.Flush()
                 RaiseEvent NewLogMessage(Me, New LogMessageEventArgs(msg))
                 Return True
             Else
@@ -373,6 +374,7 @@ Namespace Deployment
         Public Function GetLogMsgs(ByVal ts As TimeSpan) As List(Of LogMessage)
             Dim fi = GetFileInfo(DateTime.Now - ts)
             Dim output = New List(Of LogMessage)
+            If Not fi.Exists Then Return output
             Using fs = File.Open(fi.FullPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 Using sr = New StreamReader(fs)
                     While Not sr.EndOfStream
@@ -407,7 +409,7 @@ Namespace Deployment
             Dim groups = New List(Of Integer)
             If Not DateTime.TryParseExact(timestamp, "dd-MM-yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dt) Then Return Nothing
             If rg.Groups("Message") IsNot Nothing Then message = rg.Groups("Message").Value
-            If rg.Groups("Groups") IsNot Nothing Then
+            If rg.Groups("Groups").Success Then
                 Dim gStrs = rg.Groups("Groups").Value.Split(",")
                 For Each gStr In gStrs
                     groups.Add(CInt(gStr))
@@ -439,7 +441,7 @@ Namespace Deployment
         End Function
 
         Private Shared ReadOnly PatternsTable As New Dictionary(Of String, Regex) From {
-                {"LogMessage", New Regex("^\<(?<TimeStamp>.*)\>: (?<Message>.*) - (?<Groups>.*)$", RegexOptions.Compiled)}
+                {"LogMessage", New Regex("^\<(?<TimeStamp>.*)\>: (?<Message>.*?)( - (?<Groups>\d+(, \d+)*))?$", RegexOptions.Compiled)}
             }
     End Class
 

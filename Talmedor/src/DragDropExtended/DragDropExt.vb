@@ -657,7 +657,7 @@ GetType(DragDropExt), New PropertyMetadata(True))
                         FinalizePreviewControlMouseUp()
                     End If
                 Catch ex As Exception
-
+                    FinalizePreviewControlMouseUp()
                 End Try
             Case DropStates.CannotDrop
                 Try
@@ -697,8 +697,7 @@ GetType(DragDropExt), New PropertyMetadata(True))
                         FinalizePreviewControlMouseUp()
                     End If
                 Catch ex As Exception
-
-
+                    FinalizePreviewControlMouseUp()
                 End Try
         End Select
 

@@ -137,8 +137,8 @@ Namespace FileSystem
     ''' <remarks></remarks>
     Private Sub _watchedDirectories_CollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs) _
       Handles _WatchedDirectories.CollectionChanged
-      ' Only Add and Remove start or stop watchers. Replace, Move and Reset leave the watchers
-      ' unchanged.
+      ' Add and Remove start or stop watchers, and Reset, raised when the collection is cleared,
+      ' stops them all. Replace and Move leave the watchers unchanged.
       Select Case e.Action
         Case NotifyCollectionChangedAction.Add
           For Each dirInfo As DirectoryInformation In e.NewItems
@@ -164,6 +164,9 @@ Namespace FileSystem
             fsw.Dispose()
             _fileSysWatchers.Remove(fsw)
           Next
+
+        Case NotifyCollectionChangedAction.Reset
+          StopWatch()
       End Select
     End Sub
 

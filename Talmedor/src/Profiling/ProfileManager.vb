@@ -559,13 +559,14 @@ Namespace Profiling
                 Catch ex As Exception
                     '' User hit save in the file dialog, then clicked cancel -> file has 0 bytes. Method generates an empty list.
                     '' This doesn't crash the xmlSerializer, just generates an empty list which is the correct behaviour.
-                    '' -> "Do nothing" handles the exception well.
+                    '' -> the entities stay as they were, and the failure is reported as False.
                     '' apparently, more things can go wrong during deserialization than anticipated,
                     '' among them memory corruption as well.
+                    Return False
                 End Try
             End Using
-            ' True is returned even when deserialization threw. False comes only from a null or
-            ' non-existent active profile.
+            ' False comes from a null or non-existent active profile, or from a file that could
+            ' not be read.
             Return True
         End Function
 
@@ -725,9 +726,10 @@ Namespace Profiling
                 Catch ex As Exception
                     '' User hit save in the file dialog, then clicked cancel -> file has 0 bytes. Method generates an empty list.
                     '' This doesn't crash the xmlSerializer, just generates an empty list which is the correct behaviour.
-                    '' -> "Do nothing" handles the exception well.
+                    '' -> the caller's collection stays as it was, and the failure is reported as False.
                     '' apparently, more things can go wrong during deserialization than anticipated,
                     '' among them memory corruption as well.
+                    Return False
                 End Try
             End Using
             Return True

@@ -18,7 +18,7 @@ Namespace Math.Optimization
         Private ReadOnly _constraints As New List(Of LpRow)
         Private ReadOnly _nonNegativityConstraints As New List(Of LpRow)
 
-        Private ReadOnly _originalObjectiveFunction As ObjectiveRow
+        Private _originalObjectiveFunction As ObjectiveRow
         Private ReadOnly _objectiveFunction As ObjectiveRow
         Private _reducedCostCoefficients As RccRow
         Private _solution As SolutionRow
@@ -27,11 +27,14 @@ Namespace Math.Optimization
 
         ''' <summary>
         ''' Goes through the full constructor, which clones every row again, so the copy shares no
-        ''' row objects with this instance.
+        ''' row objects with this instance. The working objective holds no constants, so the copy
+        ''' takes a clone of this instance's original objective.
         ''' </summary>
         Public Overrides Function Clone() As Object
-            Return New LinearProgram(_objectiveFunction, _constraints, _reducedCostCoefficients, _
+            Dim copy As New LinearProgram(_objectiveFunction, _constraints, _reducedCostCoefficients, _
                                              _nonNegativityConstraints, _solution, _optimalValue, _FractionFormat, _MatrixFormat)
+            copy._originalObjectiveFunction = _originalObjectiveFunction.Clone()
+            Return copy
         End Function
 
         Public ReadOnly Property Constraints As List(Of LpRow)

@@ -374,8 +374,8 @@ Namespace Core.Entities.NigsEntities
             Get
                 ' This returns a new list on each call, so callers get a snapshot that later
                 ' updates do not change. The backing collection is Nothing until the work queued
-                ' by Initialize has run on the dispatcher.
-                Return Me._sessionLocations.ToList()
+                ' by Initialize has run on the dispatcher, and the list is empty until then.
+                Return If(Me._sessionLocations?.ToList(), New List(Of NisSessionLocation))
             End Get
         End Property
 
